@@ -256,13 +256,13 @@ Module AddArticles
         bActive = False
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.ArtikelIstBezeichnungSchrift)) = -1 Then
             If Demo = True Then
-                dict.Add("name:1", ArticleValues.get_Name_Demo(rs))
+                dict.Add("name:1", ArticleValues.Name_Demo(rs))
             Else
-                dict.Add("name:1", ArticleValues.get_Name(rs))
+                dict.Add("name:1", ArticleValues.Name(rs))
             End If
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.Artikelsteuersatz)) = -1 Then
-            dict.Add("taxId:1", ArticleValues.get_Tax(rs))
+            dict.Add("taxId:1", ArticleValues.Tax(rs))
         End If
         dict.Add("mainDetail:2", add_mainDetail(rs, Preis, WebshopID, bActive))
         ' Unlike most switches, any non-zero value enables the meta title.
@@ -270,16 +270,16 @@ Module AddArticles
             dict.Add("metaTitle:1", ReplaceZeichen(ConversionHelper.ToString(rs("Title")), False, False))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.ArtikelHerstellerID)) = -1 Then
-            dict.Add("supplierId:1", ArticleValues.get_SupplierId(rs))
+            dict.Add("supplierId:1", ArticleValues.SupplierId(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.ArtikelKurztext)) = -1 Then
-            dict.Add("description:1", ArticleValues.get_ShortDescription(rs))
+            dict.Add("description:1", ArticleValues.ShortDescription(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.ArtikelLangtext)) = -1 Then
-            dict.Add("descriptionLong:1", ArticleValues.get_Description(rs))
+            dict.Add("descriptionLong:1", ArticleValues.Description(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.ArtikelHinzufuegen)) = -1 Then
-            dict.Add("added:1", ArticleValues.get_Added(rs))
+            dict.Add("added:1", ArticleValues.Added(rs))
         End If
         ' LagTyp decides how "active" is found, and nothing is sent unless ArtikelAktiv is -1.
         ' With 0 the value comes from get_Active. With -1 an article without variants is active
@@ -288,7 +288,7 @@ Module AddArticles
         ' with variants use get_Active in every mode.
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.LagTyp)) = 0 Then
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.ArtikelAktiv)) = -1 Then
-                dict.Add("active:2", ArticleValues.get_Active(rs))
+                dict.Add("active:2", ArticleValues.Active(rs))
             End If
         ElseIf ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.LagTyp)) = -1 Then
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.ArtikelAktiv)) = -1 Then
@@ -306,7 +306,7 @@ Module AddArticles
                     End If
                 Else
                     If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.ArtikelAktiv)) = -1 Then
-                        dict.Add("active:2", ArticleValues.get_Active(rs))
+                        dict.Add("active:2", ArticleValues.Active(rs))
                     End If
                 End If
             End If
@@ -325,25 +325,25 @@ Module AddArticles
                         End If
                     Else
                         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.ArtikelAktiv)) = -1 Then
-                            dict.Add("active:2", ArticleValues.get_Active(rs))
+                            dict.Add("active:2", ArticleValues.Active(rs))
                         End If
                     End If
                 Else
                     If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.ArtikelAktiv)) = -1 Then
-                        dict.Add("active:2", ArticleValues.get_Active(rs))
+                        dict.Add("active:2", ArticleValues.Active(rs))
                     End If
                 End If
             Else
                 If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.ArtikelAktiv)) = -1 Then
-                    dict.Add("active:2", ArticleValues.get_Active(rs))
+                    dict.Add("active:2", ArticleValues.Active(rs))
                 End If
             End If
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.Highlight)) = -1 Then
-            dict.Add("highlight:2", ArticleValues.get_Highlight(rs))
+            dict.Add("highlight:2", ArticleValues.Highlight(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.Keywords)) = -1 Then
-            dict.Add("keywords:1", ArticleValues.get_Keywords(rs))
+            dict.Add("keywords:1", ArticleValues.Keywords(rs))
         End If
         If ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.BilderUebertragen) > -2 Then
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.BilderMitUebertragen)) = -1 And WithImages = True Then
@@ -355,7 +355,7 @@ Module AddArticles
         End If
         ' catIDs is read in both cases. On creation, categories are always sent; on an update,
         ' only with UebertragenKategorieUpdaten -1.
-        catIDs = ArticleValues.get_CatIds(rs)
+        catIDs = ArticleValues.CatIds(rs)
         If Update = True Then
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.UebertragenKategorieUpdaten)) = -1 Then
                 dict.Add("categories:2", add_categories(catIDs))
@@ -365,24 +365,24 @@ Module AddArticles
         End If
 
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.Ausverkaufsliste)) = -1 Then
-            dict.Add("laststock:2", ArticleValues.get_Laststock(rs))
+            dict.Add("laststock:2", ArticleValues.Laststock(rs))
         End If
 
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.ArtikelIstUebersetzung)) = -1 Then
-            dict.Add("translations:2", ArticleValues.get_translations(rs))
+            dict.Add("translations:2", ArticleValues.translations(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.Prop_Artikel_Links)) = -1 Then
-            dict.Add("links:2", ArticleValues.get_links(rs, WebshopID))
+            dict.Add("links:2", ArticleValues.links(rs, WebshopID))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.Prop_Artikel_Zubehoer)) = -1 Then
-            dict.Add("related:2", ArticleValues.get_Zubehoer(rs, WebshopID))
+            dict.Add("related:2", ArticleValues.Zubehoer(rs, WebshopID))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.Prop_Artikel_AehnlicheArtikel)) = -1 Then
-            dict.Add("similar:2", ArticleValues.get_aehnlicheArtikel(rs, WebshopID))
+            dict.Add("similar:2", ArticleValues.aehnlicheArtikel(rs, WebshopID))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.Prop_Item_Eigenschaften)) = -1 Then
             If ConversionHelper.ToInt32(rs("ArtikeleigenschaftSetID")) <> 0 Then
-                Properties = ArticleValues.get_propertyValues(rs("ArtikeleigenschaftSetID"), WebshopID, rs("Artikelnummer"))
+                Properties = ArticleValues.propertyValues(rs("ArtikeleigenschaftSetID"), WebshopID, rs("Artikelnummer"))
                 ' A result of "[{}]" counts as no property values. The filter group is then sent
                 ' empty and propertyValues is left out.
                 If Properties = "[{}]" Then
@@ -440,7 +440,7 @@ Module AddArticles
         Dim SQL As String
         Dim VarGroups As New List(Of String)
         '-------------Varianten ermitteln--------------
-        VarGroups = ArticleValues.get_VarGroups(rs)
+        VarGroups = ArticleValues.VarGroups(rs)
         '-------------------------------------------------
         SQL = "SELECT tswiWebshopVarianten.Auspraegung1, tswiWebshopVarianten.Auspraegung2, tswiWebshopVarianten.Option1, tswiWebshopVarianten.Option2, KHKVariantenAuspraegungen.AuspraegungID, jaldetoWebshopArtikelVarianten.WebshopID, KHKArtikelVarianten.Lagerbestand, KHKArtikel.*,jaldetoWebshopArtikel.*, jaldetoWebshopArtikelVarianten.Inhalt, KHKArtikelVarianten.EANNummer AS EAN, KHKArtikelVarianten.MittlererEK, KHKArtikelVarianten.LetzterEK, KHKArtikelVarianten.KalkulatorischerEK " & _
               "FROM tswiWebshopVarianten INNER JOIN KHKVariantenAuspraegungen ON tswiWebshopVarianten.Option1 = KHKVariantenAuspraegungen.Auspraegung1 AND tswiWebshopVarianten.Option2 = KHKVariantenAuspraegungen.Auspraegung2 AND tswiWebshopVarianten.Variante = KHKVariantenAuspraegungen.Variante INNER JOIN jaldetoWebshopArtikelVarianten ON KHKVariantenAuspraegungen.Mandant = jaldetoWebshopArtikelVarianten.Mandant AND KHKVariantenAuspraegungen.AuspraegungID = jaldetoWebshopArtikelVarianten.AuspraegungID INNER JOIN KHKArtikelVarianten ON KHKVariantenAuspraegungen.Mandant = KHKArtikelVarianten.Mandant AND KHKVariantenAuspraegungen.AuspraegungID = KHKArtikelVarianten.AuspraegungID AND jaldetoWebshopArtikelVarianten.Artikelnummer = KHKArtikelVarianten.Artikelnummer INNER JOIN KHKArtikel ON jaldetoWebshopArtikelVarianten.Mandant = KHKArtikel.Mandant AND jaldetoWebshopArtikelVarianten.Artikelnummer = KHKArtikel.Artikelnummer INNER JOIN jaldetoWebshopArtikel ON jaldetoWebshopArtikelVarianten.Artikelnummer = jaldetoWebshopArtikel.Artikelnummer AND jaldetoWebshopArtikelVarianten.Mandant = jaldetoWebshopArtikel.Mandant AND jaldetoWebshopArtikelVarianten.WebshopID = jaldetoWebshopArtikel.WebshopID " & _
@@ -466,8 +466,8 @@ Module AddArticles
             Dim VarInstock As Decimal = Nothing
             bLagerbestand = False
             dict.Clear()
-            dict.Add("isMain:1", ArticleValues.get_isMain(rs2, WebshopID))
-            dict.Add("number:1", ArticleValues.get_VarNumber(rs2))
+            dict.Add("isMain:1", ArticleValues.isMain(rs2, WebshopID))
+            dict.Add("number:1", ArticleValues.VarNumber(rs2))
 
             VarInstock = ArticleValues.get_InstockVar(rs2)
             ' bLagerbestand was reset above, so this test always runs and the flag reflects only
@@ -487,10 +487,10 @@ Module AddArticles
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.BestandUebertragen)) = -1 Then
                 dict.Add("instock:1", VarInstock)
             End If
-            dict.Add("additionaltext:1", ArticleValues.get_additionaltext(rs2))
+            dict.Add("additionaltext:1", ArticleValues.additionaltext(rs2))
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.VersandkostenFrei)) = -1 Then
                 ' Shipping-free is taken from the parent record rs, not from the variant row.
-                dict.Add("shippingFree:5", ArticleValues.get_ShippingFree(rs))
+                dict.Add("shippingFree:5", ArticleValues.ShippingFree(rs))
             End If
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.EANUebertragen)) = -1 Then
                 dict.Add("ean:1", ConversionHelper.ToString(rs2("EAN")))
@@ -498,7 +498,7 @@ Module AddArticles
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.LagTyp)) = 0 Then
                 ' When LagTyp is not 0, including -2, a variant is active only when its own stock
                 ' is above 0. Unlike add_varOVM, get_LookupAbverkauf is not consulted here.
-                dict.Add("active:1", CStr(ConversionHelper.ToInt32(ArticleValues.get_Active(rs2))))
+                dict.Add("active:1", CStr(ConversionHelper.ToInt32(ArticleValues.Active(rs2))))
             Else
                 If bLagerbestand = True Then
                     dict.Add("active:1", 1)
@@ -510,8 +510,8 @@ Module AddArticles
                 ' CStr follows the current culture, so a content of 0.75 becomes "0,75" on a
                 ' German system. The comma is swapped for a point before sending: 1,5 becomes 1.5.
                 dict.Add("purchaseUnit:1", Replace(CStr(ConversionHelper.ToDecimal(rs2("Inhalt"))), ",", "."))
-                dict.Add("referenceUnit:1", ArticleValues.get_Referenceunit(rs2))
-                dict.Add("unitId:1", CStr(ArticleValues.get_UnitId(rs2)))
+                dict.Add("referenceUnit:1", ArticleValues.Referenceunit(rs2))
+                dict.Add("unitId:1", CStr(ArticleValues.UnitId(rs2)))
             Else
                 ' Without a content, both units are sent empty and unitId is left out.
                 dict.Add("purchaseUnit:1", "")
@@ -526,7 +526,7 @@ Module AddArticles
             ' the full attributes, the shipping time and the supplier number, while the other
             ' variants get add_attributesVar. Above -3, every variant gets add_attributesVar.
             If Not ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.BilderUebertragen)) > -3 Then
-                If ArticleValues.get_isMain(rs2, WebshopID) = 1 Then
+                If ArticleValues.isMain(rs2, WebshopID) = 1 Then
                     If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.UebergabeAttribute)) = -1 Then
                         dict.Add("attribute:2", add_attributes(rs2))
                     End If
@@ -534,7 +534,7 @@ Module AddArticles
                         dict.Add("shippingtime:1", ConversionHelper.ToString(rs2("USER_jaldetoWebshopLieferzeit")))
                     End If
                     If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.PrioHstNr)) = -1 Then
-                        dict.Add("supplierNumber:1", ArticleValues.get_SupplierNumber(rs))
+                        dict.Add("supplierNumber:1", ArticleValues.SupplierNumber(rs))
                     End If
                 Else
                     If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.UebergabeAttribute)) = -1 Then
@@ -605,7 +605,7 @@ Module AddArticles
                 ' distinct within this call. Because + binds tighter than &, "A100" & "_" & 120 +
                 ' 1 gives "A100_121".
                 If lookup.GetInt32("AuspraegungID", "KHKVariantenAuspraegungen", "Mandant=" & ShopwareConnector._mandant.Id & " AND Auspraegung1='" & SqlText(rs2("Option1")) & "' AND Auspraegung2='" & SqlText(rs2("Option2")) & "'") = 0 Then
-                    dict.Add("number:1", ConversionHelper.ToString(rs("Artikelnummer")) & "_" & ArticleValues.get_MaxID() + i)
+                    dict.Add("number:1", ConversionHelper.ToString(rs("Artikelnummer")) & "_" & ArticleValues.MaxID() + i)
                     i = i + 1
                 Else
                     ' An existing combination uses its AuspraegungID as the suffix, for example
@@ -614,7 +614,7 @@ Module AddArticles
                 End If
             Else
                 If lookup.GetInt32("AuspraegungID", "KHKVariantenAuspraegungen", "Mandant=" & ShopwareConnector._mandant.Id & " AND Auspraegung1='" & SqlText(rs2("Option1")) & "' AND Auspraegung2 is NULL") = 0 Then
-                    dict.Add("number:1", ConversionHelper.ToString(rs("Artikelnummer")) & "_" & ArticleValues.get_MaxID() + i)
+                    dict.Add("number:1", ConversionHelper.ToString(rs("Artikelnummer")) & "_" & ArticleValues.MaxID() + i)
                     i = i + 1
                 Else
                     dict.Add("number:1", ConversionHelper.ToString(rs("Artikelnummer")) & "_" & lookup.GetInt32("AuspraegungID", "KHKVariantenAuspraegungen", "Mandant=" & ShopwareConnector._mandant.Id & " AND Auspraegung1='" & SqlText(rs2("Option1")) & "' AND Auspraegung2 is NULL"))
@@ -694,9 +694,9 @@ Module AddArticles
         Do Until rs.EOF = True
             bLagerbestand = False
             k = Nothing
-            k = ArticleValues.get_InstockVarOVM(rs, WebshopID)
+            k = ArticleValues.InstockVarOVM(rs, WebshopID)
             dict.Clear()
-            dict.Add("isMain:1", ArticleValues.get_isMainOVM(rs))
+            dict.Add("isMain:1", ArticleValues.isMainOVM(rs))
             If ConversionHelper.ToInt32(rs("AuspraegungID")) <> 0 Then
                 ' A child with an AuspraegungID gets its number plus "_" and the ID, for example
                 ' "B200_4". Otherwise it keeps its own article number.
@@ -711,12 +711,12 @@ Module AddArticles
                 End If
             End If
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.BestandUebertragen)) = -1 Then
-                dict.Add("instock:1", ArticleValues.get_InstockVarOVM(rs, WebshopID))
+                dict.Add("instock:1", ArticleValues.InstockVarOVM(rs, WebshopID))
             End If
             ' The text has the form "Variante: Rot | XL".
             dict.Add("additionaltext:1", ConversionHelper.ToString("Variante: " & ReplaceZeichen(rs("Variantentext"), False, False) & " | " & ReplaceZeichen(ConversionHelper.ToString(rs("Variantentext2")), False, False)))
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.VersandkostenFrei)) = -1 Then
-                dict.Add("shippingFree:5", ArticleValues.get_ShippingFree(rs))
+                dict.Add("shippingFree:5", ArticleValues.ShippingFree(rs))
             End If
             ' k holds the stock read at the top of the loop. bLagerbestand was reset there, so the
             ' state applies to this child only.
@@ -728,7 +728,7 @@ Module AddArticles
                 End If
             End If
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.LagTyp)) = 0 Then
-                dict.Add("active:1", CStr(ConversionHelper.ToInt32(ArticleValues.get_ActiveOVM(rs))))
+                dict.Add("active:1", CStr(ConversionHelper.ToInt32(ArticleValues.ActiveOVM(rs))))
             ElseIf ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.LagTyp)) = -1 Then
                 If bLagerbestand = True Then
                     dict.Add("active:1", 1)
@@ -745,13 +745,13 @@ Module AddArticles
                         dict.Add("active:1", "0")
                     End If
                 Else
-                    dict.Add("active:1", CStr(ConversionHelper.ToInt32(ArticleValues.get_ActiveOVM(rs))))
+                    dict.Add("active:1", CStr(ConversionHelper.ToInt32(ArticleValues.ActiveOVM(rs))))
                 End If
             End If
 
 
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.GewichtVerwenden)) = -1 Then
-                dict.Add("weight:1", ArticleValues.get_Weight(rs))
+                dict.Add("weight:1", ArticleValues.Weight(rs))
             End If
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.EANUebertragen)) = -1 Then
                 dict.Add("ean:1", ConversionHelper.ToString(rs("EAN")))
@@ -759,10 +759,10 @@ Module AddArticles
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.LieferzeitwertUebertragen)) = -1 Then
                 dict.Add("shippingtime:1", ConversionHelper.ToString(rs("USER_jaldetoWebshopLieferzeit")))
             End If
-            If ConversionHelper.ToDecimal(ArticleValues.get_Purchaseunit(rs)) <> 0 Then
-                dict.Add("purchaseUnit:1", ArticleValues.get_Purchaseunit(rs))
-                dict.Add("referenceUnit:1", ArticleValues.get_Referenceunit(rs))
-                dict.Add("unitId:1", CStr(ArticleValues.get_UnitId(rs)))
+            If ConversionHelper.ToDecimal(ArticleValues.Purchaseunit(rs)) <> 0 Then
+                dict.Add("purchaseUnit:1", ArticleValues.Purchaseunit(rs))
+                dict.Add("referenceUnit:1", ArticleValues.Referenceunit(rs))
+                dict.Add("unitId:1", CStr(ArticleValues.UnitId(rs)))
             Else
                 dict.Add("purchaseUnit:1", "")
                 dict.Add("referenceUnit:1", "")
@@ -957,14 +957,14 @@ Module AddArticles
         Dim i As Integer
         Dim VarGroups As New List(Of String)
         Dim OptName As String
-        VarGroups = ArticleValues.get_VarGroups(rs)
+        VarGroups = ArticleValues.VarGroups(rs)
         'kreuze anzahl vargroups durch
         vaLen = VarGroups.Count - 1
         For i = 0 To vaLen
             dict.Clear()
             OptName = ReplaceZeichen(VarGroups.Item(i).ToString, False, False)
             dict.Add("group:1", OptName)
-            dict.Add("option:3", ArticleValues.get_confoptionname(rs, WebshopID, VarGroups.Item(i).ToString, Artikelnummer, modus))
+            dict.Add("option:3", ArticleValues.confoptionname(rs, WebshopID, VarGroups.Item(i).ToString, Artikelnummer, modus))
             For Each key In dict.Keys
                 values = Split(key, ":")
                 Select Case CInt(values(1))
@@ -1046,7 +1046,7 @@ Module AddArticles
         Dim JSON As String = ""
         Dim sb As New System.Text.StringBuilder
         Dim VarGroups As New List(Of String)
-        VarGroups = ArticleValues.get_VarGroups(rs)
+        VarGroups = ArticleValues.VarGroups(rs)
         dict.Add("groups:4", add_confgroups(rs, VarGroups, WebshopID))
         For Each key In dict.Keys
             values = Split(key, ":")
@@ -1339,15 +1339,15 @@ Module AddArticles
         Dim JSON As String = ""
         Dim sb As New System.Text.StringBuilder
         '------Mainvarianteselektierung---
-        dict.Add("number:1", ArticleValues.get_Number(rs))
+        dict.Add("number:1", ArticleValues.Number(rs))
         '----------------------------------
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.Einheit)) = -1 Then
-            dict.Add("unitId:2", ArticleValues.get_UnitId(rs))
+            dict.Add("unitId:2", ArticleValues.UnitId(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.PrioHstNr)) = -1 Then
-            dict.Add("supplierNumber:1", ArticleValues.get_SupplierNumber(rs))
+            dict.Add("supplierNumber:1", ArticleValues.SupplierNumber(rs))
         End If
-        Dim Instock As Decimal = ArticleValues.get_Instock(rs, WebshopID)
+        Dim Instock As Decimal = ArticleValues.Instock(rs, WebshopID)
         ' The flag is set from the main article's stock only when it arrives False; add_Article
         ' clears it beforehand.
         If bLagerbestand = False Then
@@ -1363,7 +1363,7 @@ Module AddArticles
             End If
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.Ausverkaufsliste)) = -1 Then
-            dict.Add("laststock:2", ArticleValues.get_Laststock(rs))
+            dict.Add("laststock:2", ArticleValues.Laststock(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.BestandUebertragen)) = -1 Then
             ' Instock goes through the string dictionary, and CStr uses the current culture, so
@@ -1373,36 +1373,36 @@ Module AddArticles
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.MindestAnzahl)) = -1 Then
             ' The key has a space after the 1. CInt ignores it, so this entry is still written as
             ' type 1.
-            dict.Add("stockMin:1 ", ArticleValues.get_Stockmin(rs))
+            dict.Add("stockMin:1 ", ArticleValues.Stockmin(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.GewichtVerwenden)) = -1 Then
-            dict.Add("weight:1", ArticleValues.get_Weight(rs))
+            dict.Add("weight:1", ArticleValues.Weight(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.BreiteUebertragen)) = -1 Then
-            dict.Add("width:1", ArticleValues.get_Width(rs))
+            dict.Add("width:1", ArticleValues.Width(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.LaengeUebertragen)) = -1 Then
-            dict.Add("len:1", ArticleValues.get_Len(rs))
+            dict.Add("len:1", ArticleValues.Length(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.HoeheUebertragen)) = -1 Then
-            dict.Add("height:1", ArticleValues.get_Height(rs))
+            dict.Add("height:1", ArticleValues.Height(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.EANUebertragen)) = -1 Then
-            dict.Add("ean:1", ArticleValues.get_EAN(rs))
+            dict.Add("ean:1", ArticleValues.EAN(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.Preiseinheit)) = -1 Then
-            dict.Add("purchaseUnit:1", ArticleValues.get_Purchaseunit(rs))
+            dict.Add("purchaseUnit:1", ArticleValues.Purchaseunit(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.Referenzeinheit)) = -1 Then
-            dict.Add("referenceUnit:1", ArticleValues.get_Referenceunit(rs))
+            dict.Add("referenceUnit:1", ArticleValues.Referenceunit(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.Packinhalt)) = -1 Then
-            dict.Add("packUnit:1", ArticleValues.get_Packunit(rs))
+            dict.Add("packUnit:1", ArticleValues.Packunit(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.VersandkostenFrei)) = -1 Then
             ' mainDetail writes shippingFree raw as type 2. The variant builders use type 5, which
             ' is written the same way.
-            dict.Add("shippingFree:2", ArticleValues.get_ShippingFree(rs))
+            dict.Add("shippingFree:2", ArticleValues.ShippingFree(rs))
         End If
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.UebergabeAttribute)) = -1 Then
             dict.Add("attribute:2", add_attributes(rs))
@@ -1492,11 +1492,11 @@ Module AddArticles
     ''' </returns>
     ''' <remarks></remarks>
     Public Function add_attributes(ByVal rs As IGenericRecordset) As String
-        Return ArticleValues.get_Attributes(rs)
+        Return ArticleValues.Attributes(rs)
     End Function
 
     Public Function add_attributesVar(ByVal rs As IGenericRecordset) As String
-        Return ArticleValues.get_AttributesVar(rs)
+        Return ArticleValues.AttributesVar(rs)
     End Function
 
     ''' <summary>
@@ -1634,9 +1634,9 @@ Module AddArticles
                             ' and Pseudopreis follow the same rule.
                             If BruttoNetto = "Netto" Then
                                 If bBrutto = True Then
-                                    einzelpreis = ConversionHelper.ToDecimal(einzelpreis) / ((100 + ArticleValues.get_Steuersatz(rs)) / 100)
-                                    sonderpreis = ConversionHelper.ToDecimal(rs("Sonderpreis")) / ((100 + ArticleValues.get_Steuersatz(rs)) / 100)
-                                    pseudoPreis = ConversionHelper.ToDecimal(rs("Pseudopreis")) / ((100 + ArticleValues.get_Steuersatz(rs)) / 100)
+                                    einzelpreis = ConversionHelper.ToDecimal(einzelpreis) / ((100 + ArticleValues.Steuersatz(rs)) / 100)
+                                    sonderpreis = ConversionHelper.ToDecimal(rs("Sonderpreis")) / ((100 + ArticleValues.Steuersatz(rs)) / 100)
+                                    pseudoPreis = ConversionHelper.ToDecimal(rs("Pseudopreis")) / ((100 + ArticleValues.Steuersatz(rs)) / 100)
                                 Else
                                     einzelpreis = ConversionHelper.ToDecimal(einzelpreis)
                                     sonderpreis = ConversionHelper.ToDecimal(rs("Sonderpreis"))
@@ -1648,11 +1648,11 @@ Module AddArticles
                                     sonderpreis = ConversionHelper.ToDecimal(rs("Sonderpreis"))
                                     pseudoPreis = ConversionHelper.ToDecimal(rs("Pseudopreis"))
                                 Else
-                                    steuer = ConversionHelper.ToDecimal(einzelpreis) * ArticleValues.get_Steuersatz(rs) / 100
+                                    steuer = ConversionHelper.ToDecimal(einzelpreis) * ArticleValues.Steuersatz(rs) / 100
                                     einzelpreis = ConversionHelper.ToDecimal(einzelpreis) + steuer
-                                    steuer = ConversionHelper.ToDecimal(rs("Sonderpreis")) * ArticleValues.get_Steuersatz(rs) / 100
+                                    steuer = ConversionHelper.ToDecimal(rs("Sonderpreis")) * ArticleValues.Steuersatz(rs) / 100
                                     sonderpreis = ConversionHelper.ToDecimal(rs("Sonderpreis")) + steuer
-                                    steuer = ConversionHelper.ToDecimal(rs("Pseudopreis")) * ArticleValues.get_Steuersatz(rs) / 100
+                                    steuer = ConversionHelper.ToDecimal(rs("Pseudopreis")) * ArticleValues.Steuersatz(rs) / 100
                                     pseudoPreis = ConversionHelper.ToDecimal(rs("Pseudopreis")) + steuer
                                 End If
                             End If
@@ -1719,7 +1719,7 @@ Module AddArticles
                             If str <> "" Then
                                 str = sb.Append(",").ToString()
                             End If
-                            str = sb.Append(add_price(Group, von, einzelpreis, ConversionHelper.ToDecimal(sonderpreis), 0, CStr(rs2.Item("AbMenge") - 1), VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.get_Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, rabatt, ConversionHelper.ToDecimal(pseudoPreis))).ToString()
+                            str = sb.Append(add_price(Group, von, einzelpreis, ConversionHelper.ToDecimal(sonderpreis), 0, CStr(rs2.Item("AbMenge") - 1), VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, rabatt, ConversionHelper.ToDecimal(pseudoPreis))).ToString()
                         End If
                         rs2.MoveNext()
                         ' Only the first row is checked here. The cursor is rewound below.
@@ -1758,9 +1758,9 @@ Module AddArticles
                 If bBrutto = True Then
                     ' This branch reads the AbMenge 0 price for every tier. The other branches use
                     ' the current tier row.
-                    einzelpreis = ConversionHelper.ToDecimal(lookup.GetDecimal("Einzelpreis", "KHKPreislistenArtikel", "Mandant=" & ShopwareConnector._mandant.Id & " AND Artikelnummer='" & SqlText(rs("Artikelnummer")) & "' AND AbMenge=0" & " AND AuspraegungID=" & rs("AuspraegungID") & " AND ListeID=" & ListeID & "") / ((100 + ArticleValues.get_Steuersatz(rs)) / 100))
-                    sonderpreis = ConversionHelper.ToDecimal(rs("Sonderpreis")) / ((100 + ArticleValues.get_Steuersatz(rs)) / 100)
-                    pseudoPreis = ConversionHelper.ToDecimal(rs("Pseudopreis")) / ((100 + ArticleValues.get_Steuersatz(rs)) / 100)
+                    einzelpreis = ConversionHelper.ToDecimal(lookup.GetDecimal("Einzelpreis", "KHKPreislistenArtikel", "Mandant=" & ShopwareConnector._mandant.Id & " AND Artikelnummer='" & SqlText(rs("Artikelnummer")) & "' AND AbMenge=0" & " AND AuspraegungID=" & rs("AuspraegungID") & " AND ListeID=" & ListeID & "") / ((100 + ArticleValues.Steuersatz(rs)) / 100))
+                    sonderpreis = ConversionHelper.ToDecimal(rs("Sonderpreis")) / ((100 + ArticleValues.Steuersatz(rs)) / 100)
+                    pseudoPreis = ConversionHelper.ToDecimal(rs("Pseudopreis")) / ((100 + ArticleValues.Steuersatz(rs)) / 100)
                 Else
                     einzelpreis = ConversionHelper.ToDecimal(rs2("Einzelpreis"))
                     sonderpreis = ConversionHelper.ToDecimal(rs("Sonderpreis"))
@@ -1772,11 +1772,11 @@ Module AddArticles
                     sonderpreis = ConversionHelper.ToDecimal(rs("Sonderpreis"))
                     pseudoPreis = ConversionHelper.ToDecimal(rs("Pseudopreis"))
                 Else
-                    steuer = ConversionHelper.ToDecimal(rs2("Einzelpreis")) * ArticleValues.get_Steuersatz(rs) / 100
+                    steuer = ConversionHelper.ToDecimal(rs2("Einzelpreis")) * ArticleValues.Steuersatz(rs) / 100
                     einzelpreis = ConversionHelper.ToDecimal(rs2("Einzelpreis")) + steuer
-                    steuer = ConversionHelper.ToDecimal(rs("Sonderpreis")) * ArticleValues.get_Steuersatz(rs) / 100
+                    steuer = ConversionHelper.ToDecimal(rs("Sonderpreis")) * ArticleValues.Steuersatz(rs) / 100
                     sonderpreis = ConversionHelper.ToDecimal(rs("Sonderpreis")) + steuer
-                    steuer = ConversionHelper.ToDecimal(rs("Pseudopreis")) * ArticleValues.get_Steuersatz(rs) / 100
+                    steuer = ConversionHelper.ToDecimal(rs("Pseudopreis")) * ArticleValues.Steuersatz(rs) / 100
                     pseudoPreis = ConversionHelper.ToDecimal(rs("Pseudopreis")) + steuer
                 End If
             End If
@@ -1865,18 +1865,18 @@ Module AddArticles
             If VergleichslisteID <> 0 Then
                 If PreisGruppen.Contains(Group) = False Then
                     If rs2.EOF Then
-                        str = sb.Append(add_price(Group, von, einzelpreis, ConversionHelper.ToDecimal(sonderpreis), 0, "beliebig", VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.get_Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, 0, pseudoPreis)).ToString()
+                        str = sb.Append(add_price(Group, von, einzelpreis, ConversionHelper.ToDecimal(sonderpreis), 0, "beliebig", VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, 0, pseudoPreis)).ToString()
                     Else
-                        str = sb.Append(add_price(Group, von, einzelpreis, ConversionHelper.ToDecimal(sonderpreis), 0, CStr(i), VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.get_Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, 0, pseudoPreis)).ToString()
+                        str = sb.Append(add_price(Group, von, einzelpreis, ConversionHelper.ToDecimal(sonderpreis), 0, CStr(i), VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, 0, pseudoPreis)).ToString()
                     End If
                     PreisGruppen = PreisGruppen & Group & ";"
                 End If
             Else
                 ' The last tier has no upper bound and is sent as "beliebig".
                 If rs2.EOF Then
-                    str = sb.Append(add_price(Group, von, einzelpreis, ConversionHelper.ToDecimal(sonderpreis), 0, "beliebig", VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.get_Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, rabatt, pseudoPreis)).ToString()
+                    str = sb.Append(add_price(Group, von, einzelpreis, ConversionHelper.ToDecimal(sonderpreis), 0, "beliebig", VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, rabatt, pseudoPreis)).ToString()
                 Else
-                    str = sb.Append(add_price(Group, von, einzelpreis, ConversionHelper.ToDecimal(sonderpreis), 0, CStr(i), VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.get_Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, rabatt, pseudoPreis)).ToString()
+                    str = sb.Append(add_price(Group, von, einzelpreis, ConversionHelper.ToDecimal(sonderpreis), 0, CStr(i), VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, rabatt, pseudoPreis)).ToString()
                 End If
             End If
         Loop
@@ -2088,7 +2088,7 @@ schreiben:
             End If
             dict.Add("position", ConversionHelper.ToInt32(rs2("Position")))
             If ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.BilderUebertragen) < -1 Then
-                sRelations = ArticleValues.get_Relations(rs2, rs("Artikelnummer"), CInt(rs("WebshopID")))
+                sRelations = ArticleValues.Relations(rs2, rs("Artikelnummer"), CInt(rs("WebshopID")))
                 ' "[[]]" and "[]" mean there are no variant relations, and options is then left
                 ' out.
                 If sRelations <> "[[]]" And sRelations <> "[]" Then

@@ -224,7 +224,7 @@ Partial Module ArticleValues
 
                                     End If
                                 Else
-                                    lSLBestand(i) = GetStuecklistenLagerbestand(WebshopID, 1, sElement(i))
+                                    lSLBestand(i) = get_StuecklistenLagerbestand(WebshopID, 1, sElement(i))
                                 End If
                                 ' This converts component stock into sets. For example, 50 base
                                 ' units with Menge 4 per set gives 12.5, and the fraction is kept.
@@ -278,7 +278,7 @@ Partial Module ArticleValues
                                     End If
                                 Else
                                     ' Mode 2 corresponds to the chosen-places branch.
-                                    lSLBestand(i) = GetStuecklistenLagerbestand(WebshopID, 2, sElement(i))
+                                    lSLBestand(i) = get_StuecklistenLagerbestand(WebshopID, 2, sElement(i))
                                 End If
                                 lSLBestand(i) /= lMenge(i)
 
@@ -347,7 +347,7 @@ Partial Module ArticleValues
                                     Tools.getDispoBestand(sElement(i), iAID(i), dtLieferdatum, dtDateFrom, dtDateUntil)
                             Else
                                 ' Mode 3 corresponds to the planning branch.
-                                lSLBestand2(i) = GetStuecklistenLagerbestand(WebshopID, 3, sElement(i))
+                                lSLBestand2(i) = get_StuecklistenLagerbestand(WebshopID, 3, sElement(i))
                             End If
 
                             ' Any component with zero or negative planned stock ends the

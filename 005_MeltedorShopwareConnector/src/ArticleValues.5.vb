@@ -161,7 +161,7 @@ Partial Module ArticleValues
                                 ' A component that is itself a parts list is passed to
                                 ' StuecklistenLagerbestand. The mode argument matches this branch:
                                 ' 1 here, 2 for the warehouse list and 3 for planned availability.
-                                OrderItemsLager(tCount) = StuecklistenLagerbestand(WebshopID, 1, VaterSTKL(tCount))
+                                OrderItemsLager(tCount) = get_StuecklistenLagerbestand(WebshopID, 1, VaterSTKL(tCount))
                             End If
                             ' The result is the number of sets this component can supply. The
                             ' query keeps only Menge>0, so the divisor is always positive. For
@@ -194,7 +194,7 @@ Partial Module ArticleValues
                                     OrderItemsLager(tCount) = OrderItemsLager(tCount) * ConversionHelper.ToDecimal(ListWawiDevice.GetDecimal("UmrechnungsFaktorLME", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & sElement & "'"))
                                 End If
                             Else
-                                OrderItemsLager(tCount) = StuecklistenLagerbestand(WebshopID, 2, VaterSTKL(tCount))
+                                OrderItemsLager(tCount) = get_StuecklistenLagerbestand(WebshopID, 2, VaterSTKL(tCount))
                             End If
                             OrderItemsLager(tCount) = OrderItemsLager(tCount) / VaterSTKLMenge(tCount)
                         Next
@@ -228,7 +228,7 @@ Partial Module ArticleValues
                             OrderItemsDispo(tCount) = getDispoBestand(VaterSTKL(tCount), VaterSTKLAusp(tCount), tDateAppKalk, dtSDate, dtEDate)
                         Else
 
-                            OrderItemsDispo(tCount) = StuecklistenLagerbestand(WebshopID, 3, VaterSTKL(tCount))
+                            OrderItemsDispo(tCount) = get_StuecklistenLagerbestand(WebshopID, 3, VaterSTKL(tCount))
                         End If
                         ' The planned-availability path stops at the first component with zero or
                         ' negative available stock and returns 0 before any division. Components
@@ -320,7 +320,7 @@ Partial Module ArticleValues
         End Get
     End Property
 
-    Public ReadOnly Property [Len](rs As IGenericRecordset) As String
+    Public ReadOnly Property [Length](rs As IGenericRecordset) As String
         Get
 
             Dim sLen As String

@@ -118,10 +118,10 @@ Module ImportOrdersService
                     Dim xmlOrder As New XmlDocument
                     Dim xmlRoot As XmlElement = xmlOrder.CreateElement("RootNode")
                     Try
-                        ' The JSON is wrapped under RootNode because ImportSingleOrder reads the
+                        ' The JSON is wrapped under RootNode because ImportOrder2 reads the
                         ' order as XML.
                         xmlOrder = JsonConvert.DeserializeXmlNode(strJson, "RootNode")
-                        If ImportOrders.ImportSingleOrder(True, xmlOrder) Then
+                        If ImportOrders.ImportOrder2(True, xmlOrder) Then
                             ' GetState(1) asks which state property holds the value 1. If none
                             ' does (10), the shop is not updated.
                             orderState = GetState(1)
@@ -131,7 +131,7 @@ Module ImportOrdersService
                         End If
                         Threading.Thread.Sleep(100)
                         ' n counts orders that got through without an exception, including those
-                        ' where ImportSingleOrder returned False.
+                        ' where ImportOrder2 returned False.
                         n += 1
                     Catch ex As Exception
                     End Try

@@ -9,7 +9,6 @@ Imports Sagede.Core.Tools
 Imports System.Runtime.InteropServices
 Imports Meltedor.Billsafe.Connector
 
-<ClassInterface(ClassInterfaceType.None)>
 <ComClass()>
 Public Class ShopwareConnector
 
@@ -547,7 +546,11 @@ Public Class ShopwareConnector
         fCategoryPos = New frmImportCategoryPositions(WebshopID)
         fCategoryPos.ShowDialog()
     End Sub
+    ''' <summary>
+    ''' Order update of Meltedor.ShopwareServiceOrders.dll, loaded by name: that part references this one.
+    ''' </summary>
     Sub UpdateBestellungen()
+        CallByName(Activator.CreateInstance(Type.GetType("Meltedor.ShopwareServiceOrders.MeltedorShopwareServiceOrders, Meltedor.ShopwareServiceOrders", True), _mandant), "UpdateOrders", CallType.Method)
     End Sub
 
 End Class 'ShopwareConnector

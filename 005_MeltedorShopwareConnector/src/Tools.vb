@@ -1316,4 +1316,29 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Runs one statement with the values as parameters @p0, @p1, ...
+    ''' </summary>
+    Public Sub ExecuteSQL(ByVal sSQL As String, ByVal ParamArray aValues() As Object)
+        Dim oCommand As IGenericCommand = ShopwareConnector._mandant.MainDevice.GenericConnection.CreateSqlStringCommand(sSQL)
+        For iIndex As Integer = 0 To aValues.Length - 1
+            oCommand.AppendInParameter("p" & iIndex, If(aValues(iIndex)?.GetType(), GetType(Object)), aValues(iIndex))
+        Next
+        oCommand.ExecuteNonQuery()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the "data" part of a shop object or list (mode 20, section e.g. manufacturers).
+    ''' </summary>
+    Public Function GetShopData(ByVal sUrlCredentials As String, ByVal sSection As String) As Object
+        Return New JavaScriptSerializer().Deserialize(Of Dictionary(Of String, Object))(New WebClient().DownloadString(sUrlCredentials & "&mode=20&section=" & sSection))("data")
+    End Function
+
+    ''' <summary>
+    ''' A key the shop left out reads as Nothing.
+    ''' </summary>
+    Public Function JsonItem(ByVal dictJson As Dictionary(Of String, Object), ByVal sKey As String) As Object
+        Return If(dictJson.ContainsKey(sKey), dictJson(sKey), Nothing)
+    End Function
+
 End Module

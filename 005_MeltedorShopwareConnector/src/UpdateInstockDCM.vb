@@ -111,7 +111,7 @@ Module UpdateInstockDCM
 
                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
                         'Nur Abverkauf (Instock = 0 >> Inactive)
-                        If LookupAbverkauf(rs.Item("Artikelnummer"), iWebshopID) = True Then
+                        If get_LookupAbverkauf(rs.Item("Artikelnummer"), iWebshopID) = True Then
                             'Abverkauf
                             If ConversionHelper.ToDecimal(InStock) > 0 Then
                                 url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & ConversionHelper.ToDecimal(InStock) & """,""active"":1}]}"
@@ -155,7 +155,7 @@ Module UpdateInstockDCM
 
                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
                         'Nur Abverkauf (Instock = 0 >> Inactive)
-                        If LookupAbverkauf(rs.Item("Artikelnummer"), iWebshopID) = True Then
+                        If get_LookupAbverkauf(rs.Item("Artikelnummer"), iWebshopID) = True Then
                             'Abverkauf
                             If ConversionHelper.ToDecimal(InStock) > 0 Then
                                 url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & ConversionHelper.ToDecimal(InStock) & """,""active"":1}]}"

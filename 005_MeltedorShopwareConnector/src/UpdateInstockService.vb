@@ -368,13 +368,13 @@ setDataRowValue:
                                 If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
                                     ' With StueckBestandU at 0 the forecast stock comes from
                                     ' getDispoBestand with AuspraegungID 0 and the dates set
-                                    ' before the loop. Otherwise ArticleValues.get_Instock
+                                    ' before the loop. Otherwise ArticleValues.Instock
                                     ' supplies it.
                                     If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
                                         dPrice = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
                                         strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
                                     Else
-                                        dPrice = ConversionHelper.ToDecimal(ArticleValues.get_Instock(rsUpdate, iShopwareID))
+                                        dPrice = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iShopwareID))
 
                                         strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
                                     End If
@@ -389,7 +389,7 @@ setDataRowValue:
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         Else
-                                            dPrice = ConversionHelper.ToDecimal(ArticleValues.get_Instock(rsUpdate, iShopwareID))
+                                            dPrice = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iShopwareID))
 
                                             strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """active"":1," & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
@@ -402,7 +402,7 @@ setDataRowValue:
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         Else
-                                            dPrice = ConversionHelper.ToDecimal(ArticleValues.get_Instock(rsUpdate, iShopwareID))
+                                            dPrice = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iShopwareID))
 
                                             strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """active"":0," & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
@@ -418,7 +418,7 @@ setDataRowValue:
                                                 sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             Else
-                                                dPrice = ConversionHelper.ToDecimal(ArticleValues.get_Instock(rsUpdate, iShopwareID))
+                                                dPrice = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iShopwareID))
 
                                                 strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """active"":1," & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
                                                 sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
@@ -431,7 +431,7 @@ setDataRowValue:
                                                 sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             Else
-                                                dPrice = ConversionHelper.ToDecimal(ArticleValues.get_Instock(rsUpdate, iShopwareID))
+                                                dPrice = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iShopwareID))
 
                                                 strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """active"":0," & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
                                                 sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
@@ -443,7 +443,7 @@ setDataRowValue:
                                             dPrice = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
                                             strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
                                         Else
-                                            dPrice = ConversionHelper.ToDecimal(ArticleValues.get_Instock(rsUpdate, iShopwareID))
+                                            dPrice = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iShopwareID))
 
                                             strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
                                         End If

@@ -148,7 +148,7 @@ Public Class frmGetCategories
 
         Loop
 
-        Dim sString3 As String = "UPDATE KHKTan SET Tan=" & AddCategories.MaxKatID & " WHERE Mandant=" & ShopwareConnector._mandant.Id & " AND Tabelle='jaldetoWebshopKategorien'"
+        Dim sString3 As String = "UPDATE KHKTan SET Tan=" & AddCategories.get_MaxKatID() & " WHERE Mandant=" & ShopwareConnector._mandant.Id & " AND Tabelle='jaldetoWebshopKategorien'"
 
         CType(ShopwareConnector._mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sString3)
         Me.Close()

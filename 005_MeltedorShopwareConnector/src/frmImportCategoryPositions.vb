@@ -114,7 +114,7 @@ Public Class frmImportCategoryPositions
         Loop
 
         ' This is reached only if every category was processed without an exception.
-        strXML = "UPDATE KHKTan SET Tan=" + CStr(AddCategories.MaxKatID) + " WHERE Mandant=" & _Mandant.Id & " AND Tabelle='jaldetoWebshopKategorien'"
+        strXML = "UPDATE KHKTan SET Tan=" + CStr(AddCategories.get_MaxKatID()) + " WHERE Mandant=" & _Mandant.Id & " AND Tabelle='jaldetoWebshopKategorien'"
         CType(_Mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strXML)
         Me.Close()
     End Sub

@@ -117,7 +117,7 @@ Public Class frmImportOrders
 
             Try
                 doc = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(_jsonString, "RootNode")
-                If ImportOrders.LoadOrderNodes(False, doc) Then
+                If ImportOrders.ImportOrder2(False, doc) Then
                     ' The integer 1 becomes the string "1", so every loaded order gets the same
                     ' state.
                     orderState = GetState(1) 'Status aus DB laden

@@ -7,6 +7,19 @@ Partial Public Class frmUpdateInstock
 
     Friend WithEvents Timer As System.Windows.Forms.Timer
     Dim i As Int32
+    Public WebshopID As Int32
+    Public Lagerkennung As String
+    Public mitVarianten As Boolean
+    Public iMode As Integer
+    Public iKatID As Integer
+
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
+    Private Sub frmUpdateInstock_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        Timer.Start()
+    End Sub
 
     Private Sub Timer_Tick(sender As Object, e As EventArgs) Handles Timer.Tick
 

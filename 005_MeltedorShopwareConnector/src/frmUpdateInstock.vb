@@ -349,7 +349,7 @@ Partial Public Class frmUpdateInstock
                         ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
                             ' Only articles LookupAbverkauf accepts have their visibility
                             ' switched. The others receive stock alone.
-                            If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                            If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
                                 If ConversionHelper.ToDecimal(instock) > 0 Then
                                     sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
@@ -410,7 +410,7 @@ Partial Public Class frmUpdateInstock
                         ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
                             ' Same LookupAbverkauf gate, combined with the StueckBestandU choice
                             ' of quantity.
-                            If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                            If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
                                 If ConversionHelper.ToDecimal(instock) > 0 Then
                                     If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
                                         sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
@@ -451,11 +451,11 @@ Partial Public Class frmUpdateInstock
 
                         If iMode = 2 Then
                             ' iMode 2 and property 71125 = -1 both lead here, so variant rows in
-                            ' this branch always use ArticleValues.InstockVar.
-                            instock = ArticleValues.InstockVar(oRs)
+                            ' this branch always use ArticleValues.get_InstockVar.
+                            instock = ArticleValues.get_InstockVar(oRs)
                         Else
                             If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71125)) = -1 Then
-                                instock = ArticleValues.InstockVar(oRs)
+                                instock = ArticleValues.get_InstockVar(oRs)
                             Else
                                 If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71135)) = 0 Then
                                     instock = ConversionHelper.ToDecimal(oRs("Lagerbestand"))
@@ -489,7 +489,7 @@ Partial Public Class frmUpdateInstock
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
                                     If ConversionHelper.ToDecimal(instock) > 0 Then
                                         sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(instock) & """,""active"":1}]}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
@@ -544,7 +544,7 @@ Partial Public Class frmUpdateInstock
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
                                 ' The LookupAbverkauf result for the parent applies to every one
                                 ' of its variants.
-                                If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
                                     If ConversionHelper.ToDecimal(instock) > 0 Then
                                         If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
                                             sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), CInt(oRs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """,""active"":1}]}"
@@ -607,7 +607,7 @@ Partial Public Class frmUpdateInstock
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
                                     If ConversionHelper.ToDecimal(instock) > 0 Then
                                         sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
@@ -653,7 +653,7 @@ Partial Public Class frmUpdateInstock
                                     End If
                                 End If
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
                                     If ConversionHelper.ToDecimal(instock) > 0 Then
                                         If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
                                             sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
@@ -727,7 +727,7 @@ Partial Public Class frmUpdateInstock
                                 DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                             End If
                         ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                            If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                            If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
                                 If ConversionHelper.ToDecimal(instock) > 0 Then
                                     sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
@@ -771,7 +771,7 @@ Partial Public Class frmUpdateInstock
                                 End If
                             End If
                         ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                            If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                            If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
                                 If ConversionHelper.ToDecimal(instock) > 0 Then
                                     If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
                                         sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
@@ -856,7 +856,7 @@ Partial Public Class frmUpdateInstock
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
                                 ' The LookupAbverkauf check uses the parent's number, so all
                                 ' children of one parent share its result.
-                                If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
                                     If ConversionHelper.ToDecimal(instock) > 0 Then
                                         sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(instock) & """,""active"":1}]}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
@@ -896,7 +896,7 @@ Partial Public Class frmUpdateInstock
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
                                     If ConversionHelper.ToDecimal(instock) > 0 Then
                                         sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """,""active"":1}]}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
@@ -929,7 +929,7 @@ Partial Public Class frmUpdateInstock
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
                                     If ConversionHelper.ToDecimal(instock) > 0 Then
                                         sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
@@ -965,7 +965,7 @@ Partial Public Class frmUpdateInstock
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
                                     If instock > 0 Then
                                         sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & instock & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"

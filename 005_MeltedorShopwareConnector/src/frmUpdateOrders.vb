@@ -42,4 +42,13 @@ Partial Public Class frmUpdateOrders
         End If
     End Sub
 
+    ''' <summary>
+    '''     Bestellungen aktualisieren (wie der Dienst, über ShopwareConnector.UpdateBestellungen)
+    ''' </summary>
+    Private Sub UpdateOrders()
+        Call New ShopwareConnector().UpdateBestellungen()
+        ProgressBar.Value = ProgressBar.Maximum
+        Me.Close()
+    End Sub
+
 End Class

@@ -295,6 +295,7 @@ Namespace Sagede.OfficeLine.Data
     Public Interface IGenericDataLookup
         Function GetString(field As String, table As String, Optional where As String = "") As String
         Function GetInt32(field As String, table As String, Optional where As String = "") As Integer
+        Function Sum(field As String, table As String, Optional where As String = "", Optional ignoreNull As Boolean = False) As Decimal
     End Interface
 
     ''' <summary>Single values: SELECT field FROM table WHERE where; no row gives the type's empty value.</summary>
@@ -343,7 +344,7 @@ Namespace Sagede.OfficeLine.Data
             Return Convert.ToDateTime(Value(field, table, where))
         End Function
 
-        Public Function Sum(field As String, table As String, Optional where As String = "", Optional ignoreNull As Boolean = False) As Decimal
+        Public Function Sum(field As String, table As String, Optional where As String = "", Optional ignoreNull As Boolean = False) As Decimal Implements IGenericDataLookup.Sum
             Return Convert.ToDecimal(Value("SUM(" & field & ")", table, where))
         End Function
 

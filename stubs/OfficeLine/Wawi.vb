@@ -1,0 +1,318 @@
+' Stand-in for Office Line's merchandise management (host program, not here) as the connector (005)
+' calls it: sales documents (Beleg/BelegPosition, saved to KHKVKBelege/KHKVKBelegePositionen),
+' stock forecast (GetLagerMengen from KHKDispoArtikel), currencies (KHKWaehrungen), week numbers,
+' query parameters and the two-argument conversions.
+Imports Sagede.Core.Tools
+Imports Sagede.OfficeLine.Data
+Imports Sagede.OfficeLine.Engine
+Imports Sagede.OfficeLine.Wawi.Tools
+
+Namespace Sagede.OfficeLine.Wawi.Tools
+    Public Enum Erfassungsart
+        ID_Auftrag = 4000
+    End Enum
+
+    Public Enum Positionstyp
+        Artikel = 1
+    End Enum
+End Namespace
+
+Namespace Sagede.OfficeLine.Wawi.BelegEngine
+    Public Class BelegError
+        Public Property Description As String
+    End Class
+
+    ''' <summary>The document type (KHKVKBelegarten) of a document.</summary>
+    Public Class Belegart
+        Public Property GleichgewichtsStatistikGeliefert As Boolean
+    End Class
+
+    ''' <summary>A sales document: what is set is kept and Save writes it to KHKVKBelege (header,
+    ''' user fields as columns) and KHKVKBelegePositionen.</summary>
+    Public Class Beleg
+        Private Const Columns As String = "Belegkennzeichen Belegdatum Periode Kto Bearbeiter Wkz Fremdwaehrungskurs A0Anrede A0Name1 A0Name2 A0Strasse A0Postleitzahl A0Ort A0Zusatz A1Anrede A1Name1 A1Name2 A1Strasse A1Postleitzahl A1Ort A1Zusatz A1Land"
+        Friend ReadOnly Mandant As Mandant
+        Private ReadOnly _user As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+        Public ReadOnly Property Errors As New List(Of BelegError)
+        Public ReadOnly Property Positionen As New List(Of BelegPosition)
+        Public Property BelID As Integer
+        Public Property Belegkennzeichen As String
+        Public Property Belegdatum As Date
+        Public Property Periode As Short
+        Public Property Kto As String
+        Public Property Bearbeiter As String
+        Public Property Wkz As String
+        Public Property Fremdwaehrungskurs As Decimal = 1
+        Public Property A0Anrede As String
+        Public Property A0Name1 As String
+        Public Property A0Name2 As String
+        Public Property A0Strasse As String
+        Public Property A0Postleitzahl As String
+        Public Property A0Ort As String
+        Public Property A0Zusatz As String
+        Public Property A1Anrede As String
+        Public Property A1Name1 As String
+        Public Property A1Name2 As String
+        Public Property A1Strasse As String
+        Public Property A1Postleitzahl As String
+        Public Property A1Ort As String
+        Public Property A1Zusatz As String
+        Public Property A1Land As String
+
+        Public Sub New(mandant As Mandant, art As Erfassungsart)
+            Me.Mandant = mandant
+        End Sub
+
+        Public Sub Initialize(kennzeichen As String, datum As Date, periode As Short)
+            Belegkennzeichen = kennzeichen
+            Belegdatum = datum
+            Me.Periode = periode
+            Wkz = If(ConversionHelper.ToString(Mandant.PropertyManager.GetValue(21)), "")
+            If Wkz = "" Then Wkz = "EUR"
+        End Sub
+
+        Public Sub SetKonto(konto As String, refresh As Boolean)
+            Kto = konto
+        End Sub
+
+        Public Property UserProperty(name As String) As Object
+            Get
+                Return If(_user.ContainsKey(name), _user(name), Nothing)
+            End Get
+            Set(value As Object)
+                _user(name) = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Belegart As Belegart
+            Get
+                Return New Belegart With {.GleichgewichtsStatistikGeliefert = New GenericDataLookup(Mandant.MainDevice).GetBoolean("GGGeliefert", "KHKVKBelegarten", "Kennzeichen='" & Replace(Belegkennzeichen, "'", "''") & "'")}
+            End Get
+        End Property
+
+        Public ReadOnly Property Handle As Integer
+            Get
+                Return BelID
+            End Get
+        End Property
+
+        Public ReadOnly Property BelegnummerFormatiert As String
+            Get
+                Return Belegkennzeichen & "-" & BelID.ToString("000000")
+            End Get
+        End Property
+
+        Public Sub Renumber()
+            For i = 0 To Positionen.Count - 1
+                Positionen(i).Position = i + 1
+            Next
+        End Sub
+
+        Public Function Validate() As Boolean
+            Errors.Clear()
+            If String.IsNullOrEmpty(Kto) OrElse New GenericDataLookup(Mandant.MainDevice).RowCount("KHKKontokorrent", "Mandant=" & Mandant.Id & " AND Kto='" & Replace(Kto, "'", "''") & "'") = 0 Then Errors.Add(New BelegError With {.Description = "Konto '" & Kto & "' ist nicht vorhanden"})
+            For Each p In Positionen.Where(Function(x) New GenericDataLookup(Mandant.MainDevice).RowCount("KHKArtikel", "Mandant=" & Mandant.Id & " AND Artikelnummer='" & Replace(x.Artikelnummer, "'", "''") & "'") = 0)
+                Errors.Add(New BelegError With {.Description = "Artikel '" & p.Artikelnummer & "' ist nicht vorhanden"})
+            Next
+            Return Errors.Count = 0
+        End Function
+
+        Public Function Save(Optional validate As Boolean = True) As Boolean
+            If validate AndAlso Not Me.Validate() Then Return False
+            Dim con = Mandant.MainDevice.GenericConnection
+            BelID = New GenericDataLookup(Mandant.MainDevice).GetInt32("COALESCE(MAX(BelID),0)+1", "KHKVKBelege", "Mandant=" & Mandant.Id)
+            Dim fields As New Dictionary(Of String, Object)(_user, StringComparer.OrdinalIgnoreCase) From {{"Mandant", Mandant.Id}, {"BelID", BelID}}
+            For Each name In Columns.Split(" "c)
+                fields(name) = CallByName(Me, name, CallType.Get)
+            Next
+            Insert(con, "KHKVKBelege", fields)
+            For Each p In Positionen
+                Dim pf As New Dictionary(Of String, Object)(p.UserFields, StringComparer.OrdinalIgnoreCase) From {
+                    {"Mandant", Mandant.Id}, {"BelID", BelID}, {"BelPosID", BelID * 1000 + p.Position}, {"Position", p.Position}, {"Artikelnummer", p.Artikelnummer}, {"AuspraegungID", p.AuspraegungID},
+                    {"Menge", p.Menge}, {"MengeBasis", p.MengeBasis}, {"Einzelpreis", p.Einzelpreis}, {"Rabatt", p.Rabatt}, {"RabattBetrag", p.RabattBetrag}}
+                Insert(con, "KHKVKBelegePositionen", pf)
+            Next
+            Return True
+        End Function
+
+        Private Shared Sub Insert(con As IGenericConnection, table As String, fields As Dictionary(Of String, Object))
+            Dim cmd = con.CreateSqlStringCommand("INSERT INTO " & table & "(" & String.Join(",", fields.Keys) & ") VALUES (" & String.Join(",", fields.Keys.Select(Function(k) "@" & k)) & ")")
+            For Each f In fields
+                cmd.AppendInParameter(f.Key, GetType(Object), f.Value)
+            Next
+            cmd.ExecuteNonQuery()
+        End Sub
+
+        Public Sub Load(belId As Integer)
+            Dim rs As New GenericRecordset(Mandant.MainDevice)
+            rs.Open("SELECT * FROM KHKVKBelege WHERE Mandant=" & Mandant.Id & " AND BelID=" & belId)
+            If rs.EOF Then Throw New InvalidOperationException("Beleg " & belId & " nicht vorhanden")
+            Me.BelID = belId
+            Belegkennzeichen = ConversionHelper.ToString(rs("Belegkennzeichen"))
+            Kto = ConversionHelper.ToString(rs("Kto"))
+        End Sub
+
+        Public Function Delete() As Boolean
+            Errors.Clear()
+            If New GenericDataLookup(Mandant.MainDevice).RowCount("KHKVKBelege", "Mandant=" & Mandant.Id & " AND ReferenzBelID=" & BelID) > 0 Then
+                Errors.Add(New BelegError With {.Description = "Beleg " & BelegnummerFormatiert & " hat Folgebelege"})
+                Return False
+            End If
+            Mandant.MainDevice.GenericConnection.ExecuteNonQuery("DELETE FROM KHKVKBelegePositionen WHERE Mandant=" & Mandant.Id & " AND BelID=" & BelID)
+            Mandant.MainDevice.GenericConnection.ExecuteNonQuery("DELETE FROM KHKVKBelege WHERE Mandant=" & Mandant.Id & " AND BelID=" & BelID)
+            Return True
+        End Function
+    End Class
+
+    ''' <summary>A document position; SetArtikel/RefreshArtikelpreis take the price of the
+    ''' account's price list (KHKKontokorrent.Preisliste, KHKPreislistenArtikel AbMenge 0).</summary>
+    Public Class BelegPosition
+        Private ReadOnly _beleg As Beleg
+        Friend ReadOnly UserFields As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+        Public Property Position As Integer
+        Public Property Artikelnummer As String
+        Public Property AuspraegungID As Integer
+        Public Property Menge As Decimal
+        Public Property MengeBasis As Decimal
+        Public Property Einzelpreis As Decimal
+        Public Property Rabatt As Decimal
+        Public Property RabattBetrag As Decimal
+
+        Public Sub New(beleg As Beleg)
+            _beleg = beleg
+        End Sub
+
+        Public Sub Initialize(typ As Positionstyp)
+        End Sub
+
+        Public WriteOnly Property UserDefinedProperty(name As String) As Object
+            Set(value As Object)
+                UserFields(name) = value
+            End Set
+        End Property
+
+        Public Sub SetArtikel(artikelnummer As String, auspraegungId As Integer)
+            Me.Artikelnummer = artikelnummer
+            Me.AuspraegungID = auspraegungId
+            RefreshArtikelpreis()
+        End Sub
+
+        Public Sub RefreshArtikelpreis()
+            Dim m = _beleg.Mandant, lookup As New GenericDataLookup(m.MainDevice)
+            Dim konto = "Mandant=" & m.Id & " AND Kto='" & Replace(_beleg.Kto, "'", "''") & "'"
+            Dim liste = lookup.GetInt32("Preisliste", "KHKKontokorrent", konto)
+            Einzelpreis = lookup.GetDecimal("Einzelpreis", "KHKPreislistenArtikel", "Mandant=" & m.Id & " AND ListeID=" & liste & " AND AbMenge=0 AND AuspraegungID=" & AuspraegungID & " AND Artikelnummer='" & Replace(Artikelnummer, "'", "''") & "'")
+            Rabatt = lookup.GetDecimal("Rabatt", "KHKKontokorrent", konto)
+        End Sub
+    End Class
+End Namespace
+
+Namespace Sagede.OfficeLine.Wawi.LagerEngine
+    Public Module BasicFunctions
+        ''' <summary>Stock at a date: the given stock plus the planned movements (KHKDispoArtikel)
+        ''' due by then.</summary>
+        Public Function GetLagerMengen(mandant As Mandant, artikelnummer As String, auspraegungId As Integer, kw As Integer, datum As Date, mitBestellungen As Boolean, mitAuftraegen As Boolean, mitProduktion As Boolean, menge1 As Decimal, menge2 As Decimal, lagerbestand As Decimal) As Decimal
+            Return lagerbestand + New GenericDataLookup(mandant.MainDevice).Sum("Menge", "KHKDispoArtikel", "Mandant=" & mandant.Id & " AND AuspraegungID=" & auspraegungId & " AND Artikelnummer='" & Replace(artikelnummer, "'", "''") & "' AND Liefertermin<='" & datum.ToString("yyyy-MM-dd") & "'")
+        End Function
+    End Module
+End Namespace
+
+Namespace OLSysTool81
+    Public Class BasicFunctions
+    End Class
+
+    Public Class DateFunctions
+        Public Function glDate2Week(datum As Date) As Integer
+            Return Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(datum, Globalization.CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
+        End Function
+    End Class
+End Namespace
+
+Namespace Sagede.OfficeLine.Engine
+    Partial Public Class Mandant
+        Private _waehrungen As WaehrungsManager
+        Public ReadOnly Property WaehrungsManager As WaehrungsManager
+            Get
+                If _waehrungen Is Nothing Then _waehrungen = New WaehrungsManager(Me)
+                Return _waehrungen
+            End Get
+        End Property
+    End Class
+
+    Public Enum WaehrungEnums
+        olCurrTageskurs = 1
+    End Enum
+
+    ''' <summary>Currencies of the Mandant: the base currency is property 21, the rates of the
+    ''' others (units per base unit) are in KHKWaehrungen (Mandant, Wkz, Kurs).</summary>
+    Public Class WaehrungsManager
+        Private ReadOnly _mandant As Mandant
+
+        Friend Sub New(mandant As Mandant)
+            _mandant = mandant
+        End Sub
+
+        Public Function IsFremdwaehrung(wkz As String, periode As Integer) As Boolean
+            Return Not String.Equals(wkz, ConversionHelper.ToString(_mandant.PropertyManager.GetValue(21)), StringComparison.OrdinalIgnoreCase)
+        End Function
+
+        Public Function GetWaehrung(wkz As String) As _Waehrung
+            Return New _Waehrung With {.Wkz = wkz, .Mandant = _mandant}
+        End Function
+
+        Public Function CreateUmrechnung(von As String, nach As String, periode As Integer) As WaehrungUmrechnung
+            Return New WaehrungUmrechnung With {.Faktor = GetWaehrung(nach).Kurs(_mandant.Id, periode, WaehrungEnums.olCurrTageskurs) / GetWaehrung(von).Kurs(_mandant.Id, periode, WaehrungEnums.olCurrTageskurs)}
+        End Function
+    End Class
+
+    Public Class _Waehrung
+        Friend Mandant As Mandant
+        Public Property Wkz As String
+
+        Public Function Kurs(mandantId As Short, periode As Integer, art As WaehrungEnums) As Decimal
+            If Not Mandant.WaehrungsManager.IsFremdwaehrung(Wkz, periode) Then Return 1D
+            Dim value = New GenericDataLookup(Mandant.MainDevice).GetDecimal("Kurs", "KHKWaehrungen", "Mandant=" & mandantId & " AND Wkz='" & Replace(Wkz, "'", "''") & "'")
+            If value = 0 Then Throw New InvalidOperationException("Kein Kurs für " & Wkz)
+            Return value
+        End Function
+    End Class
+
+    Public Class WaehrungUmrechnung
+        Public Property Faktor As Decimal
+
+        Public Function Calculate(betrag As Decimal) As Decimal
+            Return Math.Round(betrag * Faktor, 2)
+        End Function
+    End Class
+End Namespace
+
+Namespace Sagede.OfficeLine.Data
+    Public Class QueryParameterList
+        Friend ReadOnly Clauses As New List(Of KeyValuePair(Of String, Object))
+
+        Public Sub AddClauseParameter(name As String, value As Object)
+            Clauses.Add(New KeyValuePair(Of String, Object)(name, value))
+        End Sub
+    End Class
+End Namespace
+
+Namespace Sagede.OfficeLine.Data.Enumerations
+    Public Enum ParameterTyp
+        ByItem = 1
+        ByItem2 = 3
+    End Enum
+End Namespace
+
+Namespace Sagede.Core.Tools
+    Partial Public Class ConversionHelper
+        ''' <summary>Values as the shop sends them: with invariant = True a point is the decimal sign.</summary>
+        Public Shared Function ToDouble(value As Object, invariant As Boolean) As Double
+            If Not invariant OrElse TypeOf value IsNot String Then Return ToDouble(value)
+            Return If(String.IsNullOrWhiteSpace(CStr(value)), 0.0, Double.Parse(CStr(value), Globalization.CultureInfo.InvariantCulture))
+        End Function
+
+        Public Shared Shadows Function ToString(value As Object, invariant As Boolean) As String
+            Return If(invariant, Convert.ToString(If(value Is DBNull.Value, Nothing, value), Globalization.CultureInfo.InvariantCulture), ToString(value))
+        End Function
+    End Class
+End Namespace
