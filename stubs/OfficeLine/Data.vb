@@ -147,6 +147,7 @@ Namespace Sagede.OfficeLine.Data
     End Enum
 
     Public Interface IGenericRecordset
+        Inherits IDisposable
         Sub Open(sql As String, Optional editable As Boolean = False)
         ReadOnly Property EOF As Boolean
         ReadOnly Property BOF As Boolean
@@ -289,6 +290,10 @@ Namespace Sagede.OfficeLine.Data
         Public Sub Close() Implements IGenericRecordset.Close
             _rows.Clear()
             _state = GenericRecordsetState.Closed
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Close()
         End Sub
     End Class
 
