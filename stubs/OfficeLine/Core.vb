@@ -1,33 +1,43 @@
 ' Stand-in for the host's helper and logging types (Sagede.Core.Tools, Sagede.Core.Logging,
-' Sagede.OfficeLine.Shared.Logger): conversions that take Nothing/DBNull as empty, logs to stderr.
+' Sagede.OfficeLine.Shared.Logger): conversions that give the type's empty value for Nothing, DBNull
+' or text that is no such value; logs to stderr.
 Namespace Sagede.Core.Tools
     Public NotInheritable Class ConversionHelper
         Private Shared Function IsEmpty(value As Object) As Boolean
             Return value Is Nothing OrElse value Is DBNull.Value OrElse (TypeOf value Is String AndAlso String.IsNullOrWhiteSpace(CStr(value)))
         End Function
 
+        Private Shared Function Convert(Of T)(value As Object, conversion As Func(Of Object, T)) As T
+            If IsEmpty(value) Then Return Nothing
+            Try
+                Return conversion(value)
+            Catch ex As InvalidCastException
+                Return Nothing
+            End Try
+        End Function
+
         Public Shared Shadows Function ToString(value As Object) As String
-            Return If(value Is Nothing OrElse value Is DBNull.Value, "", Convert.ToString(value))
+            Return If(value Is Nothing OrElse value Is DBNull.Value, "", System.Convert.ToString(value))
         End Function
 
         Public Shared Function ToInt32(value As Object) As Integer
-            Return If(IsEmpty(value), 0, CInt(value))
+            Return Convert(Of Integer)(value, Function(v) CInt(v))
         End Function
 
         Public Shared Function ToInt16(value As Object) As Short
-            Return If(IsEmpty(value), 0S, CShort(value))
+            Return Convert(Of Short)(value, Function(v) CShort(v))
         End Function
 
         Public Shared Function ToDecimal(value As Object) As Decimal
-            Return If(IsEmpty(value), 0D, CDec(value))
+            Return Convert(Of Decimal)(value, Function(v) CDec(v))
         End Function
 
         Public Shared Function ToDouble(value As Object) As Double
-            Return If(IsEmpty(value), 0.0, CDbl(value))
+            Return Convert(Of Double)(value, Function(v) CDbl(v))
         End Function
 
         Public Shared Function ToBoolean(value As Object) As Boolean
-            Return Not IsEmpty(value) AndAlso CBool(value)
+            Return Convert(Of Boolean)(value, Function(v) CBool(v))
         End Function
 
         Public Shared Function ToDBBoolean(value As Object) As Short
@@ -35,7 +45,7 @@ Namespace Sagede.Core.Tools
         End Function
 
         Public Shared Function ToDateTime(value As Object) As Date
-            Return If(IsEmpty(value), Date.MinValue, CDate(value))
+            Return Convert(Of Date)(value, Function(v) CDate(v))
         End Function
     End Class
 End Namespace
