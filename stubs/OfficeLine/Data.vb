@@ -311,7 +311,7 @@ Namespace Sagede.OfficeLine.Data
         End Sub
 
         Private Function Value(field As String, table As String, where As String) As Object
-            Using cmd = _connection.Command("SELECT " & field & " FROM " & table & If(String.IsNullOrWhiteSpace(where), "", " WHERE " & where) & " LIMIT 1")
+            Using cmd = _connection.Command("SELECT " & field & " FROM " & table & If(String.IsNullOrWhiteSpace(where), "", " WHERE " & where))
                 Dim result = cmd.ExecuteScalar()
                 Return If(result Is DBNull.Value, Nothing, result)
             End Using
