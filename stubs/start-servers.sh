@@ -8,7 +8,7 @@ gw=${SHOPGATEWAY_PORT:-8089}; ftp=${FTP_PORT:-2121}
 listening() { (exec 3<>/dev/tcp/127.0.0.1/"$1") 2>/dev/null; }
 pg_ctlcluster 15 main start 2>/dev/null || true
 if ! listening "$gw"; then
-  nohup mono stubs/ShopGateway/bin/Debug/ShopGateway.exe "$gw" /tmp/shopgateway-store.json >/tmp/shopgateway.log 2>&1 &
+  nohup mono stubs/ShopGateway/bin/Debug/ShopGateway.exe "$gw" /tmp/shopgateway-store.json apikey=testkey >/tmp/shopgateway.log 2>&1 &
 fi
 if ! listening "$ftp"; then
   mkdir -p /tmp/shopware-ftp

@@ -4,6 +4,8 @@ Imports System.Net
 Imports System.Windows.Forms
 Imports Sagede.OfficeLine.Engine
 
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Module Support
     Public ReadOnly Root As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", ".."))
     Public ReadOnly GatewayPort As String = If(Environment.GetEnvironmentVariable("SHOPGATEWAY_PORT"), "8089")
