@@ -116,6 +116,7 @@ Namespace Sagede.OfficeLine.Data.Entities.Main
             Adressen = New EntitySet(Of AdressenItem)(device)
             Kontokorrent = New EntitySet(Of KontokorrentItem)(device)
             Ansprechpartner = New EntitySet(Of AnsprechpartnerItem)(device)
+            Adressenverweise = New AdressenverweiseAdapter(device)
         End Sub
 
         Public ReadOnly Property Adapter As IEntityAdapter

@@ -1,7 +1,7 @@
 ' Stand-in for Office Line's merchandise management (host program, not here) as the connector (005)
 ' calls it: sales documents (Beleg/BelegPosition, saved to KHKVKBelege/KHKVKBelegePositionen),
-' stock forecast (GetLagerMengen from KHKDispoArtikel), currencies (KHKWaehrungen), week numbers,
-' query parameters and the two-argument conversions.
+' stock forecast (GetLagerMengen from KHKDispoArtikel), currencies (KHKWaehrungen), week numbers
+' and the two-argument conversions.
 Imports Sagede.Core.Tools
 Imports Sagede.OfficeLine.Data
 Imports Sagede.OfficeLine.Engine
@@ -119,29 +119,27 @@ Namespace Sagede.OfficeLine.Wawi.BelegEngine
 
         Public Function Save(Optional validate As Boolean = True) As Boolean
             If validate AndAlso Not Me.Validate() Then Return False
-            Dim con = Mandant.MainDevice.GenericConnection
-            BelID = New GenericDataLookup(Mandant.MainDevice).GetInt32("COALESCE(MAX(BelID),0)+1", "KHKVKBelege", "Mandant=" & Mandant.Id)
-            Dim fields As New Dictionary(Of String, Object)(_user, StringComparer.OrdinalIgnoreCase) From {{"Mandant", Mandant.Id}, {"BelID", BelID}}
+            Dim fields As New Dictionary(Of String, Object)(_user, StringComparer.OrdinalIgnoreCase) From {{"Mandant", Mandant.Id}}
             For Each name In Columns.Split(" "c)
                 fields(name) = CallByName(Me, name, CallType.Get)
             Next
-            Insert(con, "KHKVKBelege", fields)
+            BelID = Insert("KHKVKBelege", fields, "BelID")
             For Each p In Positionen
-                Dim pf As New Dictionary(Of String, Object)(p.UserFields, StringComparer.OrdinalIgnoreCase) From {
-                    {"Mandant", Mandant.Id}, {"BelID", BelID}, {"BelPosID", BelID * 1000 + p.Position}, {"Position", p.Position}, {"Artikelnummer", p.Artikelnummer}, {"AuspraegungID", p.AuspraegungID},
-                    {"Menge", p.Menge}, {"MengeBasis", p.MengeBasis}, {"Einzelpreis", p.Einzelpreis}, {"Rabatt", p.Rabatt}, {"RabattBetrag", p.RabattBetrag}}
-                Insert(con, "KHKVKBelegePositionen", pf)
+                Insert("KHKVKBelegePositionen", New Dictionary(Of String, Object)(p.UserFields, StringComparer.OrdinalIgnoreCase) From {
+                    {"Mandant", Mandant.Id}, {"BelID", BelID}, {"Position", p.Position}, {"Positionstyp", CInt(p.Positionstyp)}, {"Artikelnummer", p.Artikelnummer}, {"AuspraegungID", p.AuspraegungID},
+                    {"Menge", p.Menge}, {"MengeBasis", p.MengeBasis}, {"Einzelpreis", p.Einzelpreis}, {"Rabatt", p.Rabatt}, {"RabattBetrag", p.RabattBetrag}}, "BelPosID")
             Next
             Return True
         End Function
 
-        Private Shared Sub Insert(con As IGenericConnection, table As String, fields As Dictionary(Of String, Object))
-            Dim cmd = con.CreateSqlStringCommand("INSERT INTO " & table & "(" & String.Join(",", fields.Keys) & ") VALUES (" & String.Join(",", fields.Keys.Select(Function(k) "@" & k)) & ")")
-            For Each f In fields
-                cmd.AppendInParameter(f.Key, GetType(Object), f.Value)
-            Next
-            cmd.ExecuteNonQuery()
-        End Sub
+        Private Function Insert(table As String, fields As Dictionary(Of String, Object), key As String) As Integer
+            Using cmd = DirectCast(Mandant.MainDevice.GenericConnection, GenericConnection).Command("INSERT INTO " & table & "(" & String.Join(",", fields.Keys) & ") VALUES (" & String.Join(",", fields.Keys.Select(Function(k) "@" & k)) & ") RETURNING " & key)
+                For Each f In fields
+                    cmd.Parameters.Add(SqlDialect.Parameter(f.Key, f.Value))
+                Next
+                Return CInt(cmd.ExecuteScalar())
+            End Using
+        End Function
 
         Public Sub Load(belId As Integer)
             Dim rs As New GenericRecordset(Mandant.MainDevice)
@@ -170,6 +168,7 @@ Namespace Sagede.OfficeLine.Wawi.BelegEngine
         Private ReadOnly _beleg As Beleg
         Friend ReadOnly UserFields As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         Public Property Position As Integer
+        Public Property Positionstyp As Positionstyp
         Public Property Artikelnummer As String
         Public Property AuspraegungID As Integer
         Public Property Menge As Decimal
@@ -183,6 +182,7 @@ Namespace Sagede.OfficeLine.Wawi.BelegEngine
         End Sub
 
         Public Sub Initialize(typ As Positionstyp)
+            Positionstyp = typ
         End Sub
 
         Public WriteOnly Property UserDefinedProperty(name As String) As Object
@@ -202,7 +202,7 @@ Namespace Sagede.OfficeLine.Wawi.BelegEngine
             Dim konto = "Mandant=" & m.Id & " AND Kto='" & Replace(_beleg.Kto, "'", "''") & "'"
             Dim liste = lookup.GetInt32("Preisliste", "KHKKontokorrent", konto)
             Einzelpreis = lookup.GetDecimal("Einzelpreis", "KHKPreislistenArtikel", "Mandant=" & m.Id & " AND ListeID=" & liste & " AND AbMenge=0 AND AuspraegungID=" & AuspraegungID & " AND Artikelnummer='" & Replace(Artikelnummer, "'", "''") & "'")
-            Rabatt = lookup.GetDecimal("Rabatt", "KHKKontokorrent", konto)
+            Rabatt = lookup.GetDecimal("Rabattsatz", "KHKKontokorrent", konto)
         End Sub
     End Class
 End Namespace
@@ -286,16 +286,6 @@ Namespace Sagede.OfficeLine.Engine
     End Class
 End Namespace
 
-Namespace Sagede.OfficeLine.Data
-    Public Class QueryParameterList
-        Friend ReadOnly Clauses As New List(Of KeyValuePair(Of String, Object))
-
-        Public Sub AddClauseParameter(name As String, value As Object)
-            Clauses.Add(New KeyValuePair(Of String, Object)(name, value))
-        End Sub
-    End Class
-End Namespace
-
 Namespace Sagede.OfficeLine.Data.Enumerations
     Public Enum ParameterTyp
         ByItem = 1
@@ -312,7 +302,7 @@ Namespace Sagede.Core.Tools
         End Function
 
         Public Shared Shadows Function ToString(value As Object, invariant As Boolean) As String
-            Return If(invariant, Convert.ToString(If(value Is DBNull.Value, Nothing, value), Globalization.CultureInfo.InvariantCulture), ToString(value))
+            Return If(invariant, System.Convert.ToString(If(value Is DBNull.Value, Nothing, value), Globalization.CultureInfo.InvariantCulture), ToString(value))
         End Function
     End Class
 End Namespace
