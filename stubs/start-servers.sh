@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
 # Starts what the tests and the programs talk to, where it is not running yet: PostgreSQL, the shop
-# gateway stand-in (SHOPGATEWAY_PORT, default 8089) and an FTP server (FTP_PORT, default 2121,
+# gateway stand-in (SHOPGATEWAY_PORT, default 8089; also the version check at versioncheck.example when
+# stubs/mail-sink.sh has put that name in /etc/hosts) and an FTP server (FTP_PORT, default 2121,
 # anonymous with write access to /tmp/shopware-ftp).
 set -euo pipefail
 cd "$(dirname "$0")/.."
@@ -8,7 +9,7 @@ gw=${SHOPGATEWAY_PORT:-8089}; ftp=${FTP_PORT:-2121}
 listening() { (exec 3<>/dev/tcp/127.0.0.1/"$1") 2>/dev/null; }
 pg_ctlcluster 15 main start 2>/dev/null || true
 if ! listening "$gw"; then
-  nohup mono stubs/ShopGateway/bin/Debug/ShopGateway.exe "$gw" /tmp/shopgateway-store.json apikey=testkey >/tmp/shopgateway.log 2>&1 &
+  nohup mono stubs/ShopGateway/bin/Debug/ShopGateway.exe "$gw" /tmp/shopgateway-store.json apikey=testkey $(grep -qs versioncheck.example /etc/hosts && echo http://versioncheck.example:80/) >/tmp/shopgateway.log 2>&1 &
 fi
 if ! listening "$ftp"; then
   mkdir -p /tmp/shopware-ftp

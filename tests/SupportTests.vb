@@ -10,7 +10,7 @@ Public Class SupportTests
     Shared ReadOnly Sink As String = If(Environment.GetEnvironmentVariable("MAIL_SINK_DIR"), "/tmp/mail-sink")
 
     Private Shared Function Open() As frmSupportForm
-        Admin("/admin/settings", "{""shopVersion"":""5.4.6"",""interfaceVersion"":""5.3.0"",""apikey"":""testkey""}")
+        Admin("/admin/settings", "{""shopVersion"":""5.4.6"",""interfaceVersion"":""5.3.0""}")
         CreateObject("Meltedor.Support.MeltedorSupport").InitMandant(New Sagede.OfficeLine.Interop71.Mandant(Mandant), 0)
         Dim form As New frmSupportForm With {.Mode = 1, .momentaneSchnittstellenVersion = "5.2.1"}
         form.Show()

@@ -15,7 +15,7 @@ class Save:
 
 tls = ssl.create_default_context(ssl.Purpose.CLIENT_AUTH)
 tls.load_cert_chain(sys.argv[1], sys.argv[2])
-tls.set_ciphers("DEFAULT:@SECLEVEL=0")
+tls.set_ciphers("DEFAULT:@SECLEVEL=0")  # Mono's TLS client fails at the default level ("no suitable signature algorithm")
 Controller(Save(), hostname="127.0.0.1", port=587, tls_context=tls, require_starttls=True,
            authenticator=lambda *a: AuthResult(success=True), auth_require_tls=True).start()
 threading.Event().wait()
