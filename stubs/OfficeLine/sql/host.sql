@@ -3,7 +3,7 @@
 -- texts citext (case-insensitive like the ERP's collation), amounts numeric(19,4).
 CREATE TABLE khkmandanten (
     Mandant smallint NOT NULL, Jahr smallint NOT NULL DEFAULT 0, Eigenschaft int NOT NULL,
-    Wert citext, Bezeichnung citext,
+    Wert citext, Bezeichnung citext NOT NULL DEFAULT '',
     PRIMARY KEY (Mandant, Jahr, Eigenschaft));
 
 CREATE TABLE khkgruppen (
