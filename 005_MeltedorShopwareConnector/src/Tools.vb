@@ -1328,10 +1328,10 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
     End Sub
 
     ''' <summary>
-    ''' Reads the "data" part of a shop object or list (mode 20, section e.g. manufacturers).
+    ''' Reads the "data" part of a shop list (mode 20, section e.g. manufacturers); an empty list has none.
     ''' </summary>
     Public Function GetShopData(ByVal sUrlCredentials As String, ByVal sSection As String) As Object
-        Return New JavaScriptSerializer().Deserialize(Of Dictionary(Of String, Object))(New WebClient().DownloadString(sUrlCredentials & "&mode=20&section=" & sSection))("data")
+        Return If(JsonItem(New JavaScriptSerializer().Deserialize(Of Dictionary(Of String, Object))(New WebClient().DownloadString(sUrlCredentials & "&mode=20&section=" & sSection)), "data"), New ArrayList)
     End Function
 
     ''' <summary>

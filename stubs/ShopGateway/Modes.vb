@@ -119,8 +119,8 @@ Module Modes
             Case "variants"
                 Dim found = FindDetail(key)
                 Return If(found.Item1 Is Nothing, Fail("Variant by number " & key & " not found"), Ok(found.Item2))
-            Case "categories", "countries"
-                If key = "" Then Return OkList(Col(parts(0)).OfType(Of JObject))
+            Case "categories", "countries", "manufacturers", "units", "propertyGroups"
+                If key = "" Then Return OkList(Col(If(parts(0) = "manufacturers", "suppliers", parts(0))).OfType(Of JObject))
             Case "articles", "media", "orders", "customers"
             Case Else
                 Return Fail("Unknown section " & section)
