@@ -1,6 +1,6 @@
 ' Stand-in for the Office Line host's part: it opens a session and Mandant for a database, hands the
 ' add-in the interop Mandant its InitMandant asks for, and calls one method the way a macro does.
-'   Host <database> <mandant> <progid> <method> [args...]
+'   Host <database> <mandant> <progid> <method> [args...]   (an argument @Mandant stands for the interop Mandant)
 Imports Sagede.OfficeLine.Engine
 
 Module Host
@@ -28,6 +28,6 @@ Module Host
             initArgs.Add(If(p.IsOptional, p.DefaultValue, If(p.ParameterType.IsValueType, Activator.CreateInstance(p.ParameterType), Nothing)))
         Next
         init.Invoke(addIn, initArgs.ToArray())
-        Return CallByName(addIn, method, CallType.Method, args)
+        Return CallByName(addIn, method, CallType.Method, args.Select(Function(a) If("@Mandant".Equals(a), wrapper, a)).ToArray())
     End Function
 End Module
