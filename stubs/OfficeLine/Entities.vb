@@ -59,19 +59,22 @@ Namespace Sagede.OfficeLine.Data.Entities
         End Function
 
         Public Sub Save()
-            Dim mandant = Prop("Mandant").GetValue(Me)
-            Dim key = Prop(_key)
+            Dim mandant = Prop("Mandant").GetValue(Me), key = Prop(_key)
             If _isNew AndAlso key.FieldType Is GetType(Integer) AndAlso CInt(key.GetValue(Me)) = 0 Then
                 Using cmd = Command("SELECT COALESCE(MAX(" & _key & "),0)+1 FROM " & _table & " WHERE Mandant=@p0", mandant)
                     key.SetValue(Me, CInt(cmd.ExecuteScalar()))
                 End Using
             End If
-            Dim names = Me.GetType().GetFields(BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly).Select(Function(p) p.Name).Concat(UserDefinedFields.Keys).ToList()
-            Dim values = Me.GetType().GetFields(BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly).Select(Function(p) p.GetValue(Me)).Concat(UserDefinedFields.Values.Select(Function(f) f.Value)).Select(Function(v) If(TypeOf v Is Date AndAlso CDate(v) = Date.MinValue, Nothing, v)).ToList()
+            ' A new row leaves out what is unset, so the table's defaults apply.
+            Dim columns = Me.GetType().GetFields(BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly).Select(Function(f) (Name:=f.Name, Value:=f.GetValue(Me))).
+                Concat(UserDefinedFields.Select(Function(u) (Name:=u.Key, Value:=u.Value.Value))).
+                Select(Function(c) (c.Name, Value:=If(TypeOf c.Value Is Date AndAlso CDate(c.Value) = Date.MinValue, Nothing, c.Value))).
+                Where(Function(c) Not _isNew OrElse c.Value IsNot Nothing).ToList()
+            Dim names = columns.Select(Function(c) c.Name).ToList()
             Dim sql = If(_isNew,
                 "INSERT INTO " & _table & "(" & String.Join(",", names) & ") VALUES (" & String.Join(",", names.Select(Function(n, i) "@p" & (i + 2))) & ")",
                 "UPDATE " & _table & " SET " & String.Join(",", names.Select(Function(n, i) n & "=@p" & (i + 2))) & " WHERE Mandant=@p0 AND " & _key & "=@p1")
-            Using cmd = Command(sql, {mandant, key.GetValue(Me)}.Concat(values).ToArray())
+            Using cmd = Command(sql, {mandant, key.GetValue(Me)}.Concat(columns.Select(Function(c) c.Value)).ToArray())
                 cmd.ExecuteNonQuery()
             End Using
             _isNew = False

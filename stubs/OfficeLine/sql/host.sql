@@ -119,12 +119,27 @@ CREATE TABLE khkadressen (
     LieferStrasse citext, LieferPLZ citext, LieferOrt citext, LieferLand citext, LieferZusatz citext,
     Telefon citext, Telefax citext, EMail citext, Memo text, Erstkontakt timestamp,
     USER__jaldetoShopCustomerNumber citext, USER_Newsletter smallint DEFAULT 0,
+    A1Besteuerung smallint DEFAULT 0, Aktiv smallint DEFAULT -1, Abladestelle citext, Auswertungskennzeichen citext,
+    Gruppe citext, Homepage citext, Kategorie citext, Mobilfunk citext, PostStrasse citext, PostPLZ citext,
+    PostOrt citext, PostLand citext, PostZusatz citext, Referenz citext, Sprache citext, Werkschluessel citext,
     PRIMARY KEY (Mandant, Adresse));
 
 CREATE TABLE khkkontokorrent (
     Mandant smallint NOT NULL, Kto citext NOT NULL, KtoArt citext DEFAULT 'D', Adresse int, Matchcode citext,
     Preiskennzeichen smallint DEFAULT 0, Zahlungskond citext, Versand citext, Lieferbedingung citext,
     EUUStID citext, USER_jaldetoWebshopKunde smallint DEFAULT 0,
+    Preisliste int, Rabattliste int, TransferSchemaID int, Aktiv smallint DEFAULT -1, Bebuchbarkeit smallint DEFAULT 0,
+    Besteuerung smallint DEFAULT 0, EUDreiecksgeschaeft smallint DEFAULT 0, Inkassoart smallint DEFAULT 0,
+    IstGesperrt smallint DEFAULT 0, Liefermoral smallint DEFAULT 0, Mahnwesen smallint DEFAULT 0,
+    Nettobedingung smallint DEFAULT 0, Provisionsfaehig smallint DEFAULT 0, Skontobedingung1 smallint DEFAULT 0,
+    Skontobedingung2 smallint DEFAULT 0, Teillieferungen smallint DEFAULT 0, Zahlungsavis smallint DEFAULT 0,
+    Zahlungsmoral smallint DEFAULT 0, Zahlungsverkehr smallint DEFAULT 0, Kreditlimit numeric(19,4) DEFAULT 0,
+    Rabattsatz numeric(19,4) DEFAULT 0, Skontoprozent1 numeric(19,4) DEFAULT 0, Skontoprozent2 numeric(19,4) DEFAULT 0,
+    LetzteMahnung timestamp, LetzterUmsatz timestamp, ABCKlasse citext, Auswertungskennzeichen citext,
+    DataNormLiefKuerzel citext, Erloescode citext, EULand citext, Formularvariante citext, GegenKto citext,
+    Geschaeftsart citext, Gruppe citext, Kostenstelle citext, Kostentraeger citext, KtoTyp citext, KundenSteuerNr citext,
+    Rabattgruppe citext, Rechnungsempfaenger citext, Rechnungskreis citext, Referenznummer citext, Sammelkto citext,
+    Tour citext, Verkehrszweig citext, Vertreter citext, WKz citext,
     PRIMARY KEY (Mandant, Kto));
 
 CREATE TABLE khkansprechpartner (
