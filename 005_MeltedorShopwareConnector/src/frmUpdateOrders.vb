@@ -47,7 +47,6 @@ Partial Public Class frmUpdateOrders
     ''' </summary>
     Private Sub UpdateOrders()
         Call New ShopwareConnector().UpdateBestellungen()
-        ProgressBar.Value = ProgressBar.Maximum
         Me.Close()
     End Sub
 
