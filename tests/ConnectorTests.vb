@@ -70,7 +70,7 @@ Public Class ConnectorTests
     Public Sub UpdateInstockSendsStockAndStampsUpload()
         Dim articleId = Seed("articles", "{""name"":""Lampe"",""mainDetail"":{""number"":""L-1"",""inStock"":0}}")
         Exec("INSERT INTO KHKArtikel(Mandant,Artikelnummer) VALUES(1,'L-1'); INSERT INTO KHKArtikelVarianten(Mandant,Artikelnummer,AuspraegungID,Lagerbestand) VALUES(1,'L-1',0,12);" &
-             "INSERT INTO KHKLagerplatzbestaende(Mandant,PlatzID,Artikelnummer,Bestand) VALUES(1,1,'L-1',7); INSERT INTO KHKMandanten(Mandant,Jahr,Eigenschaft,Wert) VALUES(1,0,71135,'0');" &
+             "INSERT INTO KHKLagerplatzbestaende(Mandant,PlatzID,Artikelnummer,Bestand) VALUES(1,1,'L-1',7);" &
              "INSERT INTO jaldetoWebshopArtikel(Mandant,WebshopID,Artikelnummer,ShopwareID) VALUES(1,1,'L-1'," & articleId & ")")
 
         Using dialogs As New Dialogs

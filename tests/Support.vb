@@ -12,6 +12,12 @@ Public Module Support
     Public ReadOnly FtpPort As String = If(Environment.GetEnvironmentVariable("FTP_PORT"), "2121")
     Public ReadOnly Gateway As String = "http://127.0.0.1:" & GatewayPort
 
+    ' All tests share one process, and some of the code leaves its responses open: without a higher
+    ' limit the third call to the same server waits for a free connection.
+    Sub New()
+        ServicePointManager.DefaultConnectionLimit = 1000
+    End Sub
+
     ''' <summary>Creates the database afresh through the README's setup step and opens Mandant 1.</summary>
     Public Function FreshMandant(database As String) As Mandant
         Dim setup = Process.Start(New ProcessStartInfo("bash", $"stubs/setup-db.sh {database} {GatewayPort} {FtpPort}") With {.WorkingDirectory = Root, .UseShellExecute = False, .RedirectStandardOutput = True})
