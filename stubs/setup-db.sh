@@ -41,6 +41,7 @@ INSERT INTO khkmandanten (Mandant, Jahr, Eigenschaft, Wert) VALUES
     (1, 0, 71089, 'http://127.0.0.1:' || :'gw' || '/gateway.php'),
     (1, 0, 71090, 'testkey'),
     (1, 0, 71091, 'http://127.0.0.1:' || :'gw' || '/shop'),
+    (1, 0, 21, 'EUR'),
     (1, 0, 71088, '-5'),
     (1, 0, 71067, :'log'),
     (1, 0, 71010, '127.0.0.1:' || :'ftp'),

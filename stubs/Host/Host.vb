@@ -28,6 +28,12 @@ Module Host
             initArgs.Add(If(p.IsOptional, p.DefaultValue, If(p.ParameterType.IsValueType, Activator.CreateInstance(p.ParameterType), Nothing)))
         Next
         init.Invoke(addIn, initArgs.ToArray())
-        Return CallByName(addIn, method, CallType.Method, args)
+        Dim result = CallByName(addIn, method, CallType.Method, args)
+        ' The host's message loop: a window the call left open (Show) runs until it closes.
+        While Windows.Forms.Application.OpenForms.Count > 0
+            Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        End While
+        Return result
     End Function
 End Module

@@ -110,22 +110,38 @@ Namespace Sagede.OfficeLine.Data
         Function GetValue(name As String) As Object
         Function GetInt32(name As String) As Integer
         Function GetString(name As String) As String
+        Function GetBoolean(name As String) As Boolean
+        Function GetDecimal(name As String) As Decimal
     End Interface
 
+    ''' <summary>The rows are read at once, so the add-on's lookups can run on the connection while
+    ''' it walks them.</summary>
     Friend Class GenericReader
         Implements IGenericReader
-        Private ReadOnly _reader As NpgsqlDataReader
+        Private ReadOnly _names As New List(Of String)
+        Private ReadOnly _rows As New List(Of Object())
+        Private _position As Integer = -1
 
         Public Sub New(reader As NpgsqlDataReader)
-            _reader = reader
+            Using reader
+                For i = 0 To reader.FieldCount - 1
+                    _names.Add(reader.GetName(i))
+                Next
+                While reader.Read()
+                    Dim values(reader.FieldCount - 1) As Object
+                    reader.GetValues(values)
+                    _rows.Add(values)
+                End While
+            End Using
         End Sub
 
         Public Function Read() As Boolean Implements IGenericReader.Read
-            Return _reader.Read()
+            _position += 1
+            Return _position < _rows.Count
         End Function
 
         Public Function GetValue(name As String) As Object Implements IGenericReader.GetValue
-            Return _reader.GetValue(SqlDialect.Ordinal(Enumerable.Range(0, _reader.FieldCount).Select(Function(i) _reader.GetName(i)).ToList(), name))
+            Return _rows(_position)(SqlDialect.Ordinal(_names, name))
         End Function
 
         Public Function GetInt32(name As String) As Integer Implements IGenericReader.GetInt32
@@ -136,8 +152,15 @@ Namespace Sagede.OfficeLine.Data
             Return Convert.ToString(GetValue(name))
         End Function
 
+        Public Function GetBoolean(name As String) As Boolean Implements IGenericReader.GetBoolean
+            Return Convert.ToBoolean(GetValue(name))
+        End Function
+
+        Public Function GetDecimal(name As String) As Decimal Implements IGenericReader.GetDecimal
+            Return Convert.ToDecimal(GetValue(name))
+        End Function
+
         Public Sub Dispose() Implements IDisposable.Dispose
-            _reader.Dispose()
         End Sub
     End Class
 

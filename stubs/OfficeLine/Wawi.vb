@@ -1,5 +1,6 @@
 ' Stand-in for Office Line's merchandise management (host program, not here) as the connector (005)
-' calls it: sales documents (Beleg/BelegPosition, saved to KHKVKBelege/KHKVKBelegePositionen),
+' and the order updater (007) call it: sales documents (Beleg/BelegPosition, saved to and loaded
+' from KHKVKBelege/KHKVKBelegePositionen, process quantities from KHKVKVorgaengePositionen),
 ' stock forecast (GetLagerMengen from KHKDispoArtikel), currencies (KHKWaehrungen), week numbers
 ' and the two-argument conversions.
 Imports Sagede.Core.Tools
@@ -10,10 +11,12 @@ Imports Sagede.OfficeLine.Wawi.Tools
 Namespace Sagede.OfficeLine.Wawi.Tools
     Public Enum Erfassungsart
         ID_Auftrag = 4000
+        NormaleVerkaufsabrechnung = 4100
     End Enum
 
     Public Enum Positionstyp
         Artikel = 1
+        Artikelposition = 1
     End Enum
 End Namespace
 
@@ -96,6 +99,14 @@ Namespace Sagede.OfficeLine.Wawi.BelegEngine
             End Get
         End Property
 
+        Public ReadOnly Property Kennzeichen As String
+            Get
+                Return Belegkennzeichen
+            End Get
+        End Property
+
+        Public Property HandleReferenzbeleg As Integer
+
         Public ReadOnly Property BelegnummerFormatiert As String
             Get
                 Return Belegkennzeichen & "-" & BelID.ToString("000000")
@@ -148,6 +159,15 @@ Namespace Sagede.OfficeLine.Wawi.BelegEngine
             Me.BelID = belId
             Belegkennzeichen = ConversionHelper.ToString(rs("Belegkennzeichen"))
             Kto = ConversionHelper.ToString(rs("Kto"))
+            HandleReferenzbeleg = ConversionHelper.ToInt32(rs("ReferenzBelID"))
+            Positionen.Clear()
+            rs.Open("SELECT P.*, V.GGBestellt, V.GGGeliefert FROM KHKVKBelegePositionen P LEFT JOIN KHKVKVorgaengePositionen V ON V.VorPosID=P.VorPosID WHERE P.Mandant=" & Mandant.Id & " AND P.BelID=" & belId & " ORDER BY P.Position")
+            Do Until rs.EOF
+                Positionen.Add(New BelegPosition(Me) With {.Handle = ConversionHelper.ToInt32(rs("BelPosID")), .VorgangspositionsHandle = ConversionHelper.ToInt32(rs("VorPosID")), .Position = ConversionHelper.ToInt32(rs("Position")),
+                    .Positionstyp = ConversionHelper.ToInt32(rs("Positionstyp")), .Artikelnummer = ConversionHelper.ToString(rs("Artikelnummer")), .AuspraegungID = ConversionHelper.ToInt32(rs("AuspraegungID")), .Menge = ConversionHelper.ToDecimal(rs("Menge")),
+                    .GleichgewichtsstatistikBestellt = ConversionHelper.ToDecimal(rs("GGBestellt")), .GleichgewichtsstatistikGeliefert = ConversionHelper.ToDecimal(rs("GGGeliefert"))})
+                rs.MoveNext()
+            Loop
         End Sub
 
         Public Function Delete() As Boolean
@@ -176,6 +196,16 @@ Namespace Sagede.OfficeLine.Wawi.BelegEngine
         Public Property Einzelpreis As Decimal
         Public Property Rabatt As Decimal
         Public Property RabattBetrag As Decimal
+        Public Property Handle As Integer
+        Public Property VorgangspositionsHandle As Integer
+        Public Property GleichgewichtsstatistikBestellt As Decimal
+        Public Property GleichgewichtsstatistikGeliefert As Decimal
+
+        Public ReadOnly Property AuspraegungsHandle As Integer
+            Get
+                Return AuspraegungID
+            End Get
+        End Property
 
         Public Sub New(beleg As Beleg)
             _beleg = beleg
