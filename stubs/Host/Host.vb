@@ -28,9 +28,10 @@ Public Module Host
             initArgs.Add(If(p.IsOptional, p.DefaultValue, If(p.ParameterType.IsValueType, Activator.CreateInstance(p.ParameterType), Nothing)))
         Next
         init.Invoke(addIn, initArgs.ToArray())
+        Dim before = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
         Dim result = CallByName(addIn, method, CallType.Method, args)
         ' The host's message loop: a window the call left open (Show) runs until it closes.
-        While Windows.Forms.Application.OpenForms.Count > 0
+        While Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Any(Function(f) f.Visible AndAlso Not before.Contains(f))
             Windows.Forms.Application.DoEvents()
             Threading.Thread.Sleep(10)
         End While
