@@ -1,6 +1,6 @@
 ' Stand-in for the Office Line host's part: it opens a session and Mandant for a database, hands the
 ' add-in the interop Mandant its InitMandant asks for, and calls one method the way a macro does.
-'   Host <database> <mandant> <progid> <method> [args...]
+'   Host <database> <mandant> <progid> <method> [args...]   (an argument @Mandant stands for the interop Mandant)
 Imports Sagede.OfficeLine.Engine
 
 Public Module Host
@@ -29,7 +29,7 @@ Public Module Host
         Next
         init.Invoke(addIn, initArgs.ToArray())
         Dim before = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
-        Dim result = CallByName(addIn, method, CallType.Method, args)
+        Dim result = CallByName(addIn, method, CallType.Method, args.Select(Function(a) If("@Mandant".Equals(a), wrapper, a)).ToArray())
         ' The host's message loop: a window the call left open (Show) runs until it closes.
         While Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Any(Function(f) f.Visible AndAlso Not before.Contains(f))
             Windows.Forms.Application.DoEvents()
