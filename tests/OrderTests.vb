@@ -1,3 +1,4 @@
+Imports Meltedor.ShopwareConnector
 Imports Newtonsoft.Json.Linq
 Imports Sagede.OfficeLine.Data
 Imports Sagede.OfficeLine.Engine
@@ -65,6 +66,14 @@ Public Class OrderTests
         Return o
     End Function
 
+    ''' <summary>What the action appends to a file in the log folder (property 71067).</summary>
+    Private Shared Function Appended(name As String, action As Action) As String
+        Dim file = IO.Path.Combine(CStr(Mandant.PropertyManager.GetValue(71067)), name)
+        Dim before = If(IO.File.Exists(file), IO.File.ReadAllText(file).Length, 0)
+        action()
+        Return IO.File.ReadAllText(file).Substring(before)
+    End Function
+
     Private Shared Function ShopOrder(id As Integer) As JObject
         Return JArray.Parse(Admin("/admin/orders")).OfType(Of JObject).First(Function(o) CInt(o("id")) = id)
     End Function
@@ -127,8 +136,9 @@ Public Class OrderTests
     Public Sub ReadOrdersServiceCreatesTheErpOrder()
         Settings(73010, "1", 71136, "-1", 71137, "D10000")
         PutOrder(604, 30004)
+        Call New ShopwareConnector().InitMandantNET(Mandant, False)
 
-        Run("ReadOrdersService")
+        Assert.Contains("Anzahl Vorbelege Bestellungen: 1", Appended("Log.log", Sub() Run("ReadOrdersService")))
 
         Assert.Equal("Max Muster", Lookup.GetString("Vorname || ' ' || Nachname", "jaldetoWebshopBelege", "ID=30004"))
         Dim belId = Lookup.GetInt32("BelID", "KHKVKBelege", "Belegkennzeichen='VWA' AND Kto='D10000' AND USER_jaldetoWebshopBestellID=30004")
@@ -177,14 +187,10 @@ Public Class OrderTests
 
     <Fact>
     Public Sub UpdateErrorWithDcmGoesToTheTextFile()
-        Dim file = IO.Path.Combine(CStr(Mandant.PropertyManager.GetValue(71067)), "Fehler_ShopUpload.txt")
-        Dim before = If(IO.File.Exists(file), IO.File.ReadAllText(file).Length, 0)
-
         Using dialogs As New Dialogs
-            Run("UpdateOrderByOrderNumber", 39999, 5, True)
+            Assert.StartsWith("Die Bestellung wurde nicht aktualisiert!", Appended("Fehler_ShopUpload.txt", Sub() Run("UpdateOrderByOrderNumber", 39999, 5, True)).TrimStart(ChrW(&HFEFF)))
             Assert.Empty(dialogs.Seen)
         End Using
-        Assert.StartsWith("Die Bestellung wurde nicht aktualisiert!", IO.File.ReadAllText(file).Substring(before).TrimStart(ChrW(&HFEFF)))
     End Sub
 
     <Fact>
