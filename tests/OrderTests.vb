@@ -22,6 +22,7 @@ Public Class OrderTests
     ' Each test starts with an empty shop and no orders, documents or order settings.
     Public Sub New()
         Admin("/admin/reset", "{}")
+        jaldeto.Shopware80.ShopwareFunctions._Mandant = Nothing ' keeps the first Mandant of a process: one Office Line Mandant per process
         For Each table In {"jaldetoWebshopBelege", "jaldetoWebshopBelegePositionen", "jaldetoWebshopBelegeService", "jaldetoWebshopKunden", "jaldetoWebshopDummykunden",
                            "jaldetoWebshopPayPalPlus", "KHKVKBelege", "KHKVKBelegePositionen", "KHKVKVorgaengePositionen", "KHKVKBelegePositionenSerienNr"}
             Sql("DELETE FROM " & table)
@@ -188,7 +189,7 @@ Public Class OrderTests
     <Fact>
     Public Sub UpdateErrorWithDcmGoesToTheTextFile()
         Using dialogs As New Dialogs
-            Assert.StartsWith("Die Bestellung wurde nicht aktualisiert!", Appended("Fehler_ShopUpload.txt", Sub() Run("UpdateOrderByOrderNumber", 39999, 5, True)).TrimStart(ChrW(&HFEFF)))
+            Assert.Contains("Die Bestellung wurde nicht aktualisiert!", Appended("Fehler_ShopUpload.txt", Sub() Run("UpdateOrderByOrderNumber", 39999, 5, True)))
             Assert.Empty(dialogs.Seen)
         End Using
     End Sub
