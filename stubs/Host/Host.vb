@@ -28,6 +28,13 @@ Public Module Host
             initArgs.Add(If(p.IsOptional, p.DefaultValue, If(p.ParameterType.IsValueType, Activator.CreateInstance(p.ParameterType), Nothing)))
         Next
         init.Invoke(addIn, initArgs.ToArray())
-        Return CallByName(addIn, method, CallType.Method, args.Select(Function(a) If("@Mandant".Equals(a), wrapper, a)).ToArray())
+        Dim before = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
+        Dim result = CallByName(addIn, method, CallType.Method, args.Select(Function(a) If("@Mandant".Equals(a), wrapper, a)).ToArray())
+        ' The host's message loop: a window the call left open (Show) runs until it closes.
+        While Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Any(Function(f) f.Visible AndAlso Not before.Contains(f))
+            Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        End While
+        Return result
     End Function
 End Module
