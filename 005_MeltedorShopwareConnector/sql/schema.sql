@@ -79,8 +79,8 @@ CREATE TABLE jaldetowebshopartikeleigenschaftenoptionsvalues (
 
 CREATE TABLE jaldetowebshopkategorien (
     Mandant smallint NOT NULL, WebshopID int NOT NULL, KatID int NOT NULL, VaterKatID int,
-    KategorienName citext, Position int, MetaDescription citext, MetaKeywords citext, cmsHeadline citext,
-    Beschreibung text, Template citext, Active smallint DEFAULT 0, Darstellungswechsel smallint DEFAULT 0,
+    KategorienName citext, Position int DEFAULT 0, MetaDescription citext DEFAULT '', MetaKeywords citext DEFAULT '', cmsHeadline citext DEFAULT '',
+    Beschreibung text, Template citext DEFAULT '', Active smallint DEFAULT 0, Darstellungswechsel smallint DEFAULT 0,
     blog smallint DEFAULT 0, TopN smallint DEFAULT 0, FilterG smallint DEFAULT 0, FilterA smallint DEFAULT 0,
     OldKatID int, HauptShopKatID int, ImportPosition smallint DEFAULT 0,
     PRIMARY KEY (Mandant, WebshopID, KatID));

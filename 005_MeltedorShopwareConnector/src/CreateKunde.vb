@@ -741,28 +741,25 @@ Module CreateKunde
         End If
 
 
-        ' The tag decides whether a comma follows the country. It is 3 (no comma) when phone and
-        ' fax are both off, and 1 otherwise. The value is the numeric id from add_country, written
-        ' quoted.
+        ' The country is followed by the attribute object, so it always carries a comma (tag 1).
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71088)) > -4 Then
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71334)) = 0 And ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71335)) = 0 Then
-                dict.Add("countryId:3", ReplaceZeichen(add_country(_Adresse.LieferLand), False, False))
+                dict.Add("countryId:1", ReplaceZeichen(add_country(_Adresse.LieferLand), False, False))
             Else
                 dict.Add("countryId:1", ReplaceZeichen(add_country(_Adresse.LieferLand), False, False))
             End If
         Else
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71334)) = 0 And ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71335)) = 0 Then
-                dict.Add("country:3", ReplaceZeichen(add_country(_Adresse.LieferLand), False, False))
+                dict.Add("country:1", ReplaceZeichen(add_country(_Adresse.LieferLand), False, False))
             Else
                 dict.Add("country:1", ReplaceZeichen(add_country(_Adresse.LieferLand), False, False))
             End If
         End If
 
-        ' Phone is tagged 3 when 71335 is 0 and tagged 1 otherwise, since in that case fax is
-        ' expected to follow it.
+        ' Phone is followed by fax or the attribute object, so it carries a comma too.
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71334)) = -1 Then
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71335)) = 0 Then
-                dict.Add("phone:3", ReplaceZeichen(ConversionHelper.ToString(_Adresse.Telefon), False, False))
+                dict.Add("phone:1", ReplaceZeichen(ConversionHelper.ToString(_Adresse.Telefon), False, False))
             Else
                 dict.Add("phone:1", ReplaceZeichen(ConversionHelper.ToString(_Adresse.Telefon), False, False))
             End If

@@ -68,7 +68,9 @@ Module Modes
             Case "51"
                 Dim a = Find("articles", id)
                 Return If(a Is Nothing, Fail("Article by id " & id & " not found"), Ok(Articles.Out(a)))
-            Case "80" : Return CreateIn("customers", payload)
+            Case "80"
+                If S(ParseJ(payload)("email")) = "" Then Return Fail("A customer needs an email address")
+                Return CreateIn("customers", payload)
             Case "81" : Return UpdateIn("customers", id, payload)
             Case "82" : Return CreateIn("customerGroups", payload)
             Case "83" : Return UpdateIn("customerGroups", id, payload)
