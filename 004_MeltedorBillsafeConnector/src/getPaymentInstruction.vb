@@ -37,6 +37,7 @@ Module getPaymentInstruction
             Dim responseStream As Stream = response.GetResponseStream()
             Dim responseReader As New StreamReader(responseStream)
             xmlResult = responseReader.ReadToEnd()
+            responseReader.Close()
 
 
             xmlDoc.loadxml(xmlResult)

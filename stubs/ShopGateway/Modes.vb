@@ -185,7 +185,7 @@ Module Modes
         Next
         Find("categories", catId).Remove()
         For Each a As JObject In Col("articles")
-            For Each c In a("categories").Where(Function(x) S(x("id")) = catId).ToList()
+            For Each c In If(a("categories"), New JArray).Where(Function(x) S(x("id")) = catId).ToList()
                 c.Remove()
             Next
         Next
