@@ -51,7 +51,9 @@ INSERT INTO khkmandanten (Mandant, Jahr, Eigenschaft, Wert) VALUES
     (1, 0, 71105, :'inv'),
     (1, 0, 71106, '/invoices/'),
     (1, 0, 71121, '/api/'),
-    (1, 0, 71135, '0');
+    (1, 0, 71135, '0'),
+    (1, 0, 71357, '0'),
+    (1, 0, 71358, '0');
 INSERT INTO jaldetowebshop (Mandant, WebshopID, ShopID, KatID, Lagerauswahl) VALUES (1, 1, 1, 3, '1');
 EOF
 echo "database $DB ready (socket /var/run/postgresql, user $ME, gateway 127.0.0.1:$GW, ftp 127.0.0.1:$FTP)"

@@ -99,7 +99,7 @@ Public Class ShopDataTests
     End Sub
 
     Private Sub WebshopCustomer(adresse As Integer, kto As String, email As String)
-        Exec("INSERT INTO KHKMandanten(Mandant,Jahr,Eigenschaft,Wert) SELECT 1,0,p,v FROM (VALUES (71357,'0'),(71358,'0'),(71336,'-1'),(71337,'-1'),(71338,'-1'),(71339,'-1'),(71340,'-1'),(71334,'-1')) s(p,v) ON CONFLICT DO NOTHING;" &
+        Exec("INSERT INTO KHKMandanten(Mandant,Jahr,Eigenschaft,Wert) SELECT 1,0,p,v FROM (VALUES (71336,'-1'),(71337,'-1'),(71338,'-1'),(71339,'-1'),(71340,'-1'),(71334,'-1')) s(p,v) ON CONFLICT DO NOTHING;" &
              $"INSERT INTO KHKAdressen(Mandant,Adresse,Anrede,Name1,LieferStrasse,LieferPLZ,LieferOrt,LieferLand,Telefon,EMail) VALUES(1,{adresse},'Herr','Max Muster','Hauptstr. 5','12345','Berlin','AT','030 123',{If(email Is Nothing, "NULL", $"'{email}'")});" &
              $"INSERT INTO KHKKontokorrent(Mandant,Kto,Adresse,USER_jaldetoWebshopKunde) VALUES(1,'{kto}',{adresse},-1);" &
              $"INSERT INTO jaldetoWebshopKunden(ID,Mandant,Kto,customerid,Zahlungsart,KDGruppe) VALUES({adresse},1,'{kto}',0,0,'H')")
