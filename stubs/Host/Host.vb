@@ -1,15 +1,24 @@
 ' Stand-in for the Office Line host's part: it opens a session and Mandant for a database, hands the
-' add-in the interop Mandant its InitMandant asks for, and calls one method the way a macro does.
+' add-in the interop Mandant its InitMandant asks for, and calls one method the way a macro does; or,
+' as after saving a document or stock posting, calls the add-in's DCM callback with its context.
 '   Host <database> <mandant> <progid> <method> [args...]
+'   Host <database> <mandant> dcm <EKBelegSave|VKBelegSave|LagerbuchungSaveDirect> <BelID|BuchungsHandle>
 Imports Sagede.OfficeLine.Engine
+Imports Sagede.OfficeLine.Shared.Customizing
+Imports Sagede.OfficeLine.Wawi.BelegEngine
+Imports Sagede.OfficeLine.Wawi.LagerEngine
 
-Module Host
+Public Module Host
     Function Main(args As String()) As Integer
         If args.Length < 4 Then
             Console.Error.WriteLine("Host <Datenbank> <Mandant> <ProgID> <Methode> [Argumente...]")
             Return 2
         End If
         Dim mandant = ApplicationEngine.CreateSession(args(0), ApplicationToken.Abf, Nothing, Nothing).CreateMandant(CShort(args(1)))
+        If args(2) = "dcm" Then
+            Console.WriteLine(Dcm(mandant, args(3), CInt(args(4))))
+            Return 0
+        End If
         Dim result = Invoke(mandant, args(2), args(3), args.Skip(4).Cast(Of Object).ToArray())
         If result IsNot Nothing Then Console.WriteLine(result)
         Return 0
@@ -29,5 +38,20 @@ Module Host
         Next
         init.Invoke(addIn, initArgs.ToArray())
         Return CallByName(addIn, method, CallType.Method, args)
+    End Function
+
+    ''' <summary>Builds the DCM context of the event for the saved document (BelID in KHKEKBelege or
+    ''' KHKVKBelege) or stock posting (BuchungsHandle) and calls the add-in's DCM callback.</summary>
+    Public Function Dcm(mandant As Mandant, eventName As String, key As Integer) As Boolean
+        Dim listId = CType([Enum].Parse(GetType(DcmDefinitionManager.DcmListId), eventName), DcmDefinitionManager.DcmListId)
+        Dim context As IDcmContext
+        If listId = DcmDefinitionManager.DcmListId.LagerbuchungSaveDirect Then
+            context = New DcmContextLagerbuchung(mandant, listId, New Lagerplatzbuchung(mandant, key))
+        Else
+            Dim beleg As New Beleg(mandant, Sagede.OfficeLine.Wawi.Tools.Erfassungsart.fWDisposition) With {.Einkauf = listId = DcmDefinitionManager.DcmListId.EKBelegSave}
+            beleg.Load(key)
+            context = New DcmContextBeleg(mandant, listId, beleg)
+        End If
+        Return New Meltedor.Shopware.DCM.DCM().Entry(context)
     End Function
 End Module

@@ -10,6 +10,7 @@ Imports Sagede.OfficeLine.Wawi.Tools
 Namespace Sagede.OfficeLine.Wawi.Tools
     Public Enum Erfassungsart
         ID_Auftrag = 4000
+        fWDisposition = 4001
     End Enum
 
     Public Enum Positionstyp
@@ -86,7 +87,7 @@ Namespace Sagede.OfficeLine.Wawi.BelegEngine
 
         Public ReadOnly Property Belegart As Belegart
             Get
-                Return New Belegart With {.GleichgewichtsStatistikGeliefert = New GenericDataLookup(Mandant.MainDevice).GetBoolean("GGGeliefert", "KHKVKBelegarten", "Kennzeichen='" & Replace(Belegkennzeichen, "'", "''") & "'")}
+                Return BelegEngine.Belegart.Read(Mandant, Bereich, Belegkennzeichen)
             End Get
         End Property
 
@@ -143,11 +144,12 @@ Namespace Sagede.OfficeLine.Wawi.BelegEngine
 
         Public Sub Load(belId As Integer)
             Dim rs As New GenericRecordset(Mandant.MainDevice)
-            rs.Open("SELECT * FROM KHKVKBelege WHERE Mandant=" & Mandant.Id & " AND BelID=" & belId)
+            rs.Open("SELECT * FROM KHK" & Bereich & "Belege WHERE Mandant=" & Mandant.Id & " AND BelID=" & belId)
             If rs.EOF Then Throw New InvalidOperationException("Beleg " & belId & " nicht vorhanden")
             Me.BelID = belId
             Belegkennzeichen = ConversionHelper.ToString(rs("Belegkennzeichen"))
             Kto = ConversionHelper.ToString(rs("Kto"))
+            LoadRest()
         End Sub
 
         Public Function Delete() As Boolean
@@ -207,8 +209,8 @@ Namespace Sagede.OfficeLine.Wawi.BelegEngine
     End Class
 End Namespace
 
-Namespace Sagede.OfficeLine.Wawi.LagerEngine
-    Public Module BasicFunctions
+Namespace Sagede.OfficeLine.Wawi.LagerEngine.BasicFunctions
+    Public Module Lagermengen
         ''' <summary>Stock at a date: the given stock plus the planned movements (KHKDispoArtikel)
         ''' due by then.</summary>
         Public Function GetLagerMengen(mandant As Mandant, artikelnummer As String, auspraegungId As Integer, kw As Integer, datum As Date, mitBestellungen As Boolean, mitAuftraegen As Boolean, mitProduktion As Boolean, menge1 As Decimal, menge2 As Decimal, lagerbestand As Decimal) As Decimal
