@@ -166,21 +166,14 @@ Namespace Sagede.OfficeLine.Wawi.BelegEngine
         Public Property Inkassoart As Integer
     End Class
 
-    ''' <summary>What Load reads besides number and account: header values and user fields, the
-    ''' positions, one tax entry per tax code of the positions, the payment terms of the header.</summary>
+    ''' <summary>What Load reads besides number, account and positions: header values and user
+    ''' fields, one tax entry per tax code of the positions, the payment terms of the header.</summary>
     Partial Public Class Beleg
         ''' <summary>A purchase document (KHKEK* tables) instead of a sales document.</summary>
         Public Property Einkauf As Boolean
         Public Property Bruttobetrag As Decimal
-        Public Property HandleReferenzbeleg As Integer
         Public ReadOnly Property Steuern As New List(Of BelegSteuer)
         Public ReadOnly Property ZKDs As New List(Of BelegZKD)
-
-        Public ReadOnly Property Kennzeichen As String
-            Get
-                Return Belegkennzeichen
-            End Get
-        End Property
 
         Public ReadOnly Property VKRechnungsempfaenger As String
             Get
@@ -200,51 +193,16 @@ Namespace Sagede.OfficeLine.Wawi.BelegEngine
             Periode = ConversionHelper.ToInt16(h("Periode"))
             Wkz = ConversionHelper.ToString(h("Wkz"))
             Bruttobetrag = ConversionHelper.ToDecimal(h("Bruttobetrag"))
-            HandleReferenzbeleg = ConversionHelper.ToInt32(h("ReferenzBelID"))
             For Each f In h.Where(Function(x) x.Key.StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
                 _user(f.Key) = f.Value
             Next
+            ZKDs.Clear()
             ZKDs.Add(New BelegZKD With {.Zkd = ConversionHelper.ToString(h("Zahlungskond")), .Inkassoart = ConversionHelper.ToInt32(h("Inkassoart"))})
-            Positionen.Clear()
             Steuern.Clear()
-            For Each r In Rows(Mandant, "SELECT * FROM khk" & Bereich & "belegepositionen WHERE Mandant=@p0 AND BelID=@p1 ORDER BY Position", Mandant.Id, BelID)
-                Positionen.Add(New BelegPosition(Me) With {.Handle = ConversionHelper.ToInt32(r("BelPosID")), .Position = ConversionHelper.ToInt32(r("Position")), .Positionstyp = CType(ConversionHelper.ToInt32(r("Positionstyp")), Tools.Positionstyp),
-                    .Artikelnummer = ConversionHelper.ToString(r("Artikelnummer")), .AuspraegungID = ConversionHelper.ToInt32(r("AuspraegungID")), .Menge = ConversionHelper.ToDecimal(r("Menge")),
-                    .VorgangspositionsHandle = ConversionHelper.ToInt32(r("VorPosID"))})
-                Dim code = ConversionHelper.ToInt32(r("Steuercode"))
-                If r("Steuercode") IsNot Nothing AndAlso Not Steuern.Any(Function(s) s.Steuercode = code) Then Steuern.Add(New BelegSteuer With {.Steuercode = code, .Umsatzsteuer = Mandant.UmsatzsteuerManager.GetUmsatzsteuer(code, Wkz, False)})
+            For Each r In Rows(Mandant, "SELECT DISTINCT Steuercode FROM khk" & Bereich & "belegepositionen WHERE Mandant=@p0 AND BelID=@p1 AND Steuercode IS NOT NULL", Mandant.Id, BelID)
+                Steuern.Add(New BelegSteuer With {.Steuercode = CInt(r("Steuercode")), .Umsatzsteuer = Mandant.UmsatzsteuerManager.GetUmsatzsteuer(CInt(r("Steuercode")), Wkz, False)})
             Next
         End Sub
-    End Class
-
-    ''' <summary>A loaded position; its ordered and delivered balances are those of its process
-    ''' position (KHKVKVorgaengePositionen).</summary>
-    Partial Public Class BelegPosition
-        Public Property Handle As Integer
-        Public Property VorgangspositionsHandle As Integer
-
-        Public ReadOnly Property AuspraegungsHandle As Integer
-            Get
-                Return AuspraegungID
-            End Get
-        End Property
-
-        Public ReadOnly Property GleichgewichtsstatistikBestellt As Decimal
-            Get
-                Return Vorgang("GGBestellt")
-            End Get
-        End Property
-
-        Public ReadOnly Property GleichgewichtsstatistikGeliefert As Decimal
-            Get
-                Return Vorgang("GGGeliefert")
-            End Get
-        End Property
-
-        Private Function Vorgang(field As String) As Decimal
-            Dim r = Rows(_beleg.Mandant, "SELECT " & field & " FROM khkvkvorgaengepositionen WHERE Mandant=@p0 AND VorPosID=@p1", _beleg.Mandant.Id, VorgangspositionsHandle).FirstOrDefault()
-            Return If(r Is Nothing, 0D, ConversionHelper.ToDecimal(r(field)))
-        End Function
     End Class
 End Namespace
 
