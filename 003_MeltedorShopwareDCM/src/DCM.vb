@@ -1238,8 +1238,8 @@ Cancel:
                 Seriennummer = "0" & Seriennummer
             End If
 
+            c.Berechtigungen(Seriennummer, "0")
             If CType(ShopwareConnector.ShopwareConnector.bBestellstatus, Int32) = 1 Then
-                c.Berechtigungen(Seriennummer, "0")
                 c.InitMandantNET(_mandant, True)
                 If CType(_mandant.PropertyManager.GetValue(71097), Int32) = -1 Then
                     If CType(_beleg.UserProperty("USER_jaldetoWebshopBestellID"), Int32) > 0 Then
