@@ -1,7 +1,7 @@
 ' Stand-in for the Office Line host's part: it opens a session and Mandant for a database, hands the
 ' add-in the interop Mandant its InitMandant asks for, and calls one method the way a macro does; or,
 ' as after saving a document or stock posting, calls the add-in's DCM callback with its context.
-'   Host <database> <mandant> <progid> <method> [args...]
+'   Host <database> <mandant> <progid> <method> [args...]   (an argument @Mandant stands for the interop Mandant)
 '   Host <database> <mandant> dcm <EKBelegSave|VKBelegSave|LagerbuchungSaveDirect> <BelID|BuchungsHandle>
 Imports Sagede.OfficeLine.Engine
 Imports Sagede.OfficeLine.Shared.Customizing
@@ -37,9 +37,10 @@ Public Module Host
             initArgs.Add(If(p.IsOptional, p.DefaultValue, If(p.ParameterType.IsValueType, Activator.CreateInstance(p.ParameterType), Nothing)))
         Next
         init.Invoke(addIn, initArgs.ToArray())
-        Dim result = CallByName(addIn, method, CallType.Method, args)
+        Dim before = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
+        Dim result = CallByName(addIn, method, CallType.Method, args.Select(Function(a) If("@Mandant".Equals(a), wrapper, a)).ToArray())
         ' The host's message loop: a window the call left open (Show) runs until it closes.
-        While Windows.Forms.Application.OpenForms.Count > 0
+        While Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Any(Function(f) f.Visible AndAlso Not before.Contains(f))
             Windows.Forms.Application.DoEvents()
             Threading.Thread.Sleep(10)
         End While
