@@ -3,7 +3,7 @@
 '   Host <database> <mandant> <progid> <method> [args...]
 Imports Sagede.OfficeLine.Engine
 
-Module Host
+Public Module Host
     Function Main(args As String()) As Integer
         If args.Length < 4 Then
             Console.Error.WriteLine("Host <Datenbank> <Mandant> <ProgID> <Methode> [Argumente...]")

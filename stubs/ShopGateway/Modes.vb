@@ -1,7 +1,7 @@
 ' Stand-in for the shop gateway (the real gateway script and shop are not here): the gateway modes
 ' (GET <gateway>?URL=<shop>&apikey=<key>&mode=NN&...), answered from the store.
 Module Modes
-    ReadOnly ReadOnlyModes As String() = {"7", "8", "20", "50", "51", "93", "94"}
+    ReadOnly ReadOnlyModes As String() = {"7", "8", "20", "50", "51", "94"}
 
     Function Gateway(p As Dictionary(Of String, String)) As String
         Dim mode = Arg(p, "mode")
@@ -83,6 +83,9 @@ Module Modes
             Case "93"
                 Dim a = Find("articles", id)
                 If a Is Nothing Then Return Fail("Article by id " & id & " not found")
+                For Each image As JObject In a("images")
+                    image("thumbnails") = 1
+                Next
                 Return Ok(New JObject From {{"id", a("id")}, {"images", a("images").Count()}})
             Case "94"
                 Dim m = Find("media", Arg(p, "mediaID"))
