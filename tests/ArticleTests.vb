@@ -36,8 +36,24 @@ Public Class ArticleTests
         Return m
     End Function
 
+    ''' <summary>Calls a job as the host does; a message box it opens is closed and fails the test.</summary>
     Private Shared Function Run(method As String, ParamArray args As Object()) As Object
-        Return Host.Invoke(Mandant, Connector, method, args)
+        Using dialogs As New Dialogs
+            Run = Host.Invoke(Mandant, Connector, method, args)
+            Assert.True(dialogs.Seen.Count = 0, String.Join(" | ", dialogs.Seen))
+        End Using
+    End Function
+
+    ''' <summary>Calls a job as the host does and returns the texts of the message boxes it opened,
+    ''' answered from answers (else OK).</summary>
+    Private Shared Function Boxes(answers As DialogResult(), method As String, ParamArray args As Object()) As List(Of String)
+        Using dialogs As New Dialogs
+            For Each answer In answers
+                dialogs.Answers.Enqueue(answer)
+            Next
+            Host.Invoke(Mandant, Connector, method, args)
+            Return dialogs.Seen
+        End Using
     End Function
 
     Private Shared Sub Exec(sql As String)
@@ -195,14 +211,11 @@ Public Class ArticleTests
         Dim nr = NewArticle()
         Exec("INSERT INTO jaldetowebshopimages (Mandant,WebshopID,Artikelnummer,AuspraegungID,BildID,Bild,Position) VALUES (1,1,'" & nr & "',0,1,'\tmp\fehlt\" & nr & ".jpg',1)")
         SetProperty(71088, "-1")
-        Using dialogs As New Dialogs
-            Try
-                Run("AddArticle", 1, nr)
-            Finally
-                SetProperty(71088, "-5")
-            End Try
-            Assert.Equal("Der Artikel " & nr & " konnte nicht angelegt werden!" & vbCrLf & vbCrLf & "Das Bild ist auf dem Server nicht vorhanden!", dialogs.Seen.Single())
-        End Using
+        Try
+            Assert.Equal({"Der Artikel " & nr & " konnte nicht angelegt werden!" & vbCrLf & vbCrLf & "Das Bild ist auf dem Server nicht vorhanden!"}, Boxes({}, "AddArticle", 1, nr))
+        Finally
+            SetProperty(71088, "-5")
+        End Try
 
         Assert.Equal(nr, CStr(Run("FailArticle")))
         For Each table In {"jaldetoWebshopArtikel", "jaldetoWebshopArtikelNode", "jaldetoWebshopImages"}
@@ -253,10 +266,7 @@ Public Class ArticleTests
         Exec("UPDATE jaldetowebshopartikel SET ShopwareID=999999 WHERE Artikelnummer='" & nr & "'")
         Dim file = CStr(Mandant.PropertyManager.GetValue(71067)) & "Fehler_Artikel" & nr & ".txt"
 
-        Using dialogs As New Dialogs
-            Run("UpdateArticle", 1, nr, False, False, False, True)
-            Assert.Empty(dialogs.Seen)
-        End Using
+        Run("UpdateArticle", 1, nr, False, False, False, True)
 
         Assert.Contains("Article by id 999999 not found", IO.File.ReadAllText(file))
     End Sub
@@ -335,10 +345,7 @@ Public Class ArticleTests
         Run("AddArticle", 1, nr)
         AddMediaRows(nr, True)
 
-        Using dialogs As New Dialogs
-            Run("UpdateImages", 1, nr)
-            Assert.Equal("Die Bilder wurden aktualisiert!", dialogs.Seen.Single())
-        End Using
+        Assert.Equal({"Die Bilder wurden aktualisiert!"}, Boxes({}, "UpdateImages", 1, nr))
 
         Dim image = ShopArticle(nr)("images").Single()
         Assert.Equal({"vorne", "1", "1"}, {CStr(image("description")), CStr(image("main")), CStr(image("thumbnails"))})
@@ -352,10 +359,7 @@ Public Class ArticleTests
         Run("AddArticle", 1, nr)
         AddMediaRows(nr, True)
 
-        Using dialogs As New Dialogs
-            Run("UpdateDownloads", 1, nr)
-            Assert.Equal("Die Downloads wurden aktualisiert!", dialogs.Seen.Single())
-        End Using
+        Assert.Equal({"Die Downloads wurden aktualisiert!"}, Boxes({}, "UpdateDownloads", 1, nr))
 
         Dim download = ShopArticle(nr)("downloads").Single()
         Assert.Equal({"Anleitung", "media/pdf/" & nr & ".pdf"}, {CStr(download("name")), CStr(download("file"))})
@@ -368,10 +372,7 @@ Public Class ArticleTests
         Run("AddArticle", 1, nr)
         AddMediaRows(nr, True)
 
-        Using dialogs As New Dialogs
-            Run("UpdateMedia", 1, nr)
-            Assert.Equal("Medien wurden aktualisiert!", dialogs.Seen.Single())
-        End Using
+        Assert.Equal({"Medien wurden aktualisiert!"}, Boxes({}, "UpdateMedia", 1, nr))
         Dim a = ShopArticle(nr)
         Dim imageMedia = a("images").Single()("mediaId"), downloadMedia = a("downloads").Single()("mediaId")
 
@@ -425,10 +426,7 @@ Public Class ArticleTests
         Dim local = Path.Combine(Path.GetTempPath(), name)
         File.WriteAllText(local, "<?php // gateway")
 
-        Using dialogs As New Dialogs
-            Run("APIUpload", name, local)
-            Assert.Equal("Die API-Datei wurde erfolgreich übertragen!", dialogs.Seen.Single())
-        End Using
+        Assert.Equal({"Die API-Datei wurde erfolgreich übertragen!"}, Boxes({}, "APIUpload", name, local))
 
         Assert.Equal("<?php // gateway", File.ReadAllText(Ftp & "api/" & name))
     End Sub
@@ -448,12 +446,7 @@ Public Class ArticleTests
             Assert.True(File.Exists(Ftp & "invoices/" & names(0)))
             Assert.False(File.Exists(Ftp & "invoices/" & names(1)))
 
-            Using dialogs As New Dialogs
-                dialogs.Answers.Enqueue(DialogResult.OK)
-                dialogs.Answers.Enqueue(DialogResult.Yes)
-                Assert.True(CBool(Run("PDFMultiUpload")))
-                Assert.Equal({"Die Übertragung der Datei(en) war erfolgreich!", "Möchten Sie die Dokumente lokal löschen?"}, dialogs.Seen)
-            End Using
+            Assert.Equal({"Die Übertragung der Datei(en) war erfolgreich!", "Möchten Sie die Dokumente lokal löschen?"}, Boxes({DialogResult.OK, DialogResult.Yes}, "PDFMultiUpload"))
         Finally
             SetProperty(71105, before)
         End Try

@@ -126,7 +126,7 @@ Module Articles
     Function FindDetail(number As String) As Tuple(Of JObject, JObject)
         For Each a As JObject In Col("articles")
             If S(a.SelectToken("mainDetail.number")) = number Then Return Tuple.Create(a, DirectCast(a("mainDetail"), JObject))
-            For Each d As JObject In a("details")
+            For Each d As JObject In If(a("details"), New JArray)
                 If S(d("number")) = number Then Return Tuple.Create(a, d)
             Next
         Next
