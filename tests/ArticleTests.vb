@@ -20,7 +20,7 @@ Public Class ArticleTests
         Dim m = FreshMandant("articles")
         Dim media = "ftp://127.0.0.1:" & FtpPort & "/media/"
         For Each statement In {"INSERT INTO khkmandanten (Mandant,Jahr,Eigenschaft,Wert) SELECT 1,0,e,'-1' FROM generate_series(71402,71436) e",
-                "INSERT INTO khkmandanten (Mandant,Jahr,Eigenschaft,Wert) VALUES (1,0,71125,'-1'),(1,0,71138,'0'),(1,0,71103,'0'),(1,0,71135,'0'),(1,0,71307,'-1'),(1,0,71309,'-1'),(1,0,71368,'-1'),(1,0,71102,'0'),(1,0,71438,'" & media & "'),(1,0,71439,'" & media & "')",
+                "INSERT INTO khkmandanten (Mandant,Jahr,Eigenschaft,Wert) VALUES (1,0,71125,'-1'),(1,0,71138,'0'),(1,0,71103,'0'),(1,0,71307,'-1'),(1,0,71309,'-1'),(1,0,71368,'-1'),(1,0,71102,'0'),(1,0,71438,'" & media & "'),(1,0,71439,'" & media & "')",
                 "INSERT INTO khksteuerklassen VALUES (1,'*',2),(2,'*',3),(3,'*',4)",
                 "INSERT INTO khksteuertabelle (Steuercode,Land,Steuersatz,AltBuchenAuf,GueltigAb) VALUES (2,'*',19,NULL,NULL),(3,'*',7,NULL,NULL),(4,'*',16,2,now()+interval '30 days')",
                 "INSERT INTO khkpreislisten VALUES (1,1,0,0),(1,2,0,-1)",
