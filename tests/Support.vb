@@ -43,11 +43,16 @@ Public Class Dialogs
     Public ReadOnly Answers As New Queue(Of DialogResult)
     Private ReadOnly _timer As Threading.Timer
 
+    ' The newest live instance closes the boxes, so one a test left undisposed takes none from later tests.
+    Private Shared _current As Dialogs
+
     Public Sub New()
+        _current = Me
         _timer = New Threading.Timer(AddressOf Look, Nothing, 100, 100)
     End Sub
 
     Private Sub Look(state As Object)
+        If _current IsNot Nothing AndAlso _current IsNot Me Then Return
         For Each form In Application.OpenForms.Cast(Of Form)().ToList()
             If form.GetType().Name <> "MessageBoxForm" OrElse Not form.Visible OrElse form.Tag IsNot Nothing Then Continue For
             form.Tag = "seen"
@@ -61,6 +66,7 @@ Public Class Dialogs
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        If _current Is Me Then _current = Nothing
         _timer.Dispose()
     End Sub
 End Class
