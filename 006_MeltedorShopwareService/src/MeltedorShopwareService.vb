@@ -113,7 +113,7 @@ Public Class MeltedorShopwareService
 
         AddHandler TimerService.Elapsed, AddressOf OnTimedEventService
         TimerService.Interval = 30000
-
+        TimerService.Enabled = True
 
         ' The jobs run once inside OnStart with bStart True, which skips the daily limits. The
         ' first order and stock passes re-arm their timers from the database.
