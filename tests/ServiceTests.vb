@@ -8,6 +8,8 @@ Imports Sagede.OfficeLine.Data
 Imports Sagede.OfficeLine.Engine
 
 Public Class ServiceTests
+    Private Const Serial = "12345.001"
+
     Private Shared Sub Sql(m As Mandant, text As String)
         m.MainDevice.GenericConnection.ExecuteNonQuery(text)
     End Sub
@@ -51,6 +53,25 @@ Public Class ServiceTests
         Return CInt(Regex.Match(Admin("/admin/articles"), """id"":" & id & ",.*?""inStock"":(\d+)").Groups(1).Value)
     End Function
 
+    ''' <summary>One timer pass of a service job (a private Sub of the service) as the timer runs it,
+    ''' with the licence flags set by the test: the licence server refuses here.</summary>
+    Private Shared Sub Pass(database As String, job As String)
+        Dim service = GetType(MeltedorShopwareService), flags = BindingFlags.NonPublic Or BindingFlags.Static
+        Environment.SetEnvironmentVariable("OFFICELINE_SERIALNUMBER", Serial)
+        Dim session As New cMandant(database, Environment.UserName, "", 1)
+        Environment.SetEnvironmentVariable("OFFICELINE_SERIALNUMBER", Nothing)
+        Dim licence As New cLizenz(session.Mandant)
+        For Each flag In {"bLizenzService", "bLizenzLagerbestand", "bLizenzArtikel", "bLizenzBestellungen"}
+            GetType(cLizenz).GetField(flag, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(licence, True)
+        Next
+        service.GetField("oMandant", flags).SetValue(Nothing, session)
+        service.GetField("oLizenz", flags).SetValue(Nothing, licence)
+        For Each name In {"TimerLager", "TimerArtikel", "TimerBestellungen"}
+            service.GetField(name, flags).SetValue(Nothing, New Threading.Timer(Sub(state) Return, Nothing, -1, -1))
+        Next
+        service.GetMethod(job, flags).Invoke(Nothing, {False})
+    End Sub
+
     <Fact>
     Public Sub ServiceStartsRefusesTheLicenceAndLogsItsStop()
         Dim m = FreshMandant("svc_start")
@@ -58,7 +79,7 @@ Public Class ServiceTests
         Dim lockFile = "/tmp/svc_start.lock"
         IO.File.Delete(lockFile)
         Dim start As New ProcessStartInfo("mono-service", "-l:" & lockFile & " -d:. MeltedorShopwareService.exe") With {.WorkingDirectory = IO.Path.Combine(Root, "006_MeltedorShopwareService/src/bin/Debug"), .UseShellExecute = False}
-        start.EnvironmentVariables("OFFICELINE_SERIALNUMBER") = "12345.001"
+        start.EnvironmentVariables("OFFICELINE_SERIALNUMBER") = Serial
         Process.Start(start).WaitForExit()
 
         Dim rows = WaitFor(m, "Lizenz: Keine Lizenz für Service vorhanden")
@@ -79,5 +100,31 @@ Public Class ServiceTests
         Assert.Equal(7, ShopStock(id))
         Assert.Equal(7D, New GenericDataLookup(m.MainDevice).GetDecimal("Lagerbestand", "tswiWebshopLagerbestand", "Artikelnummer='T-1'"))
         Assert.EndsWith("Anzahl Artikel: 1", IO.File.ReadAllLines(m.PropertyManager.GetValue(71067) & "Log.log").Last())
+    End Sub
+
+    <Fact>
+    Public Sub StockPassRunsOnlyInsideItsTimeWindow()
+        Dim m = FreshMandant("svc_window")
+        Dim id = StockArticle(m)
+        Sql(m, "INSERT INTO jaldetoWebshopService (Index, Funktion, ZeitVon, ZeitBis, TimerMinuten, Ruhemodus, Aktiv) VALUES (1, 'Lagerbestände', '00:00 Uhr', '00:00 Uhr', 10, 0, -1)")
+
+        Pass("svc_window", "Lagerbestaende")
+        Assert.Equal(0, ShopStock(id))
+        Assert.Contains("Lagerbestand: Ruhemodus außerhalb 00:00 Uhr - 00:00 Uhr", Log(m))
+
+        Sql(m, "UPDATE jaldetoWebshopService SET ZeitBis='23:59 Uhr' WHERE Index=1")
+        Pass("svc_window", "Lagerbestaende")
+        Assert.Equal(7, ShopStock(id))
+    End Sub
+
+    <Fact>
+    Public Sub ArticleUpdateRunsOncePerDay()
+        Dim m = FreshMandant("svc_daily")
+        Sql(m, "INSERT INTO jaldetoWebshopService (Index, Funktion, ZeitVon, ZeitBis, TimerMinuten, Ruhemodus, Aktiv) VALUES (1, 'Lagerbestände', '07:00 Uhr', '20:00 Uhr', 10, 3, 0), (2, 'UpdateArtikel', '00:00 Uhr', NULL, NULL, 0, -1)")
+
+        Pass("svc_daily", "UpdateArtikel")
+        Pass("svc_daily", "UpdateArtikel")
+
+        Assert.Single(Log(m), "UpdateArtikel: Start")
     End Sub
 End Class
