@@ -40,7 +40,7 @@ Public Class ServiceTests
 
     ''' <summary>Shop article with stock 0 and an ERP article T-1 with 7 on location 1.</summary>
     Private Shared Function StockArticle(m As Mandant) As String
-        Dim id = Regex.Match(Admin("/admin/articles", "{""name"":""Tasse"",""mainDetail"":{""number"":""T-1"",""inStock"":0}}"), "\[(\d+)\]").Groups(1).Value
+        Dim id = Regex.Match(Admin("/admin/articles", "{""name"":""Tasse"",""mainDetail"":{""number"":""T-1"",""inStock"":0},""details"":[]}"), "\[(\d+)\]").Groups(1).Value
         Sql(m, "INSERT INTO KHKArtikel (Mandant, Artikelnummer, Bezeichnung1) VALUES (1, 'T-1', 'Tasse');" &
                "INSERT INTO KHKArtikelVarianten (Mandant, Artikelnummer, AuspraegungID, Lagerbestand) VALUES (1, 'T-1', 0, 7);" &
                "INSERT INTO KHKLagerplatzbestaende (Mandant, PlatzID, Artikelnummer, AuspraegungID, Bestand) VALUES (1, 1, 'T-1', 0, 7);" &
@@ -50,7 +50,7 @@ Public Class ServiceTests
     End Function
 
     Private Shared Function ShopStock(id As String) As Integer
-        Return CInt(Regex.Match(Admin("/admin/articles"), """id"":" & id & ",.*?""inStock"":(\d+)").Groups(1).Value)
+        Return Newtonsoft.Json.Linq.JArray.Parse(Admin("/admin/articles")).Single(Function(a) CStr(a("id")) = id)("mainDetail")("inStock")
     End Function
 
     ''' <summary>One timer pass of a service job (a private Sub of the service) as the timer runs it,
@@ -126,5 +126,31 @@ Public Class ServiceTests
         Pass("svc_daily", "UpdateArtikel")
 
         Assert.Single(Log(m), "UpdateArtikel: Start")
+    End Sub
+
+    <Fact>
+    Public Sub ArticleJobsSendFlaggedArticlesAndClearTheirFlags()
+        Dim m = FreshMandant("svc_articles")
+        Admin("/admin/reset", "{}")
+        Sql(m, "INSERT INTO KHKArtikel (Mandant, Artikelnummer, Bezeichnung1, USER_jaldetoWebshopArtikelInsert) VALUES (1, 'A-1', 'Becher', -1);" &
+               "INSERT INTO KHKArtikelVarianten (Mandant, Artikelnummer, AuspraegungID) VALUES (1, 'A-1', 0);" &
+               "INSERT INTO jaldetoWebshopArtikel (Mandant, WebshopID, Artikelnummer) VALUES (1, 1, 'A-1');" &
+               "INSERT INTO jaldetoWebshopArtikelNode (Mandant, WebshopID, Artikelnummer, KatID) VALUES (1, 1, 'A-1', 3);" &
+               "INSERT INTO KHKGruppen (Mandant, Typ, Gruppe) VALUES (1, 50100, 'Funktionen');" &
+               "INSERT INTO KHKMandanten (Mandant, Jahr, Eigenschaft, Wert) VALUES (1, 0, " & CInt(Meltedor.Billsafe.Connector.Utils.MandantProperties.ArtikelIstBezeichnungSchrift) & ", '-1')")
+
+        Using New Dialogs
+            ' The connector's licence update, refused here, writes the licence entry the article calls look for.
+            Dim connector As New Meltedor.ShopwareConnector.ShopwareConnector
+            connector.InitMandantNET(m)
+            connector.Lizenz_abrufen("12345", "7.1.2")
+            Call New cArtikel(m).InsertArtikel()
+            Sql(m, "UPDATE KHKArtikel SET Bezeichnung1='Kaffeebecher', USER_jaldetoWebshopArtikelUpdate=-1 WHERE Artikelnummer='A-1'")
+            Call New cArtikel(m).UpdateArtikel()
+        End Using
+
+        Assert.Matches("""name"":""Kaffeebecher"".*""number"":""A-1""", Admin("/admin/articles"))
+        Assert.Equal(0, New GenericDataLookup(m.MainDevice).RowCount("KHKArtikel", "USER_jaldetoWebshopArtikelInsert<>0 OR USER_jaldetoWebshopArtikelUpdate<>0"))
+        Assert.Equal({"InsertArtikel: Anzahl Artikel: 1", "UpdateArtikel: Anzahl Artikel: 1"}, Log(m))
     End Sub
 End Class

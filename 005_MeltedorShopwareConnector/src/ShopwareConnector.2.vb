@@ -46,6 +46,7 @@ Public Class ShopwareConnector
 
     Public Sub InitMandantNET(ByVal Mandant As Sagede.OfficeLine.Engine.Mandant, Optional ByVal pbSQLLog As Boolean = True)
         ShopwareConnector._mandant = Mandant
+        ShopwareConnector.dtAppDate = Now.Date
         Dim lookup As GenericDataLookup
         lookup = New GenericDataLookup(ShopwareConnector._mandant.MainDevice.GenericConnection)
 
