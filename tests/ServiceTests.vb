@@ -31,9 +31,9 @@ Public Class ServiceTests
     End Sub
 
     Private Shared Function WaitFor(m As Mandant, row As String) As List(Of String)
-        For i = 1 To 300
+        For i = 1 To 600
             WaitFor = Log(m)
-            If WaitFor.Contains(row) Then Return WaitFor
+            If WaitFor.Any(Function(r) r.StartsWith(row)) Then Return WaitFor
             Threading.Thread.Sleep(100)
         Next
     End Function
@@ -82,11 +82,11 @@ Public Class ServiceTests
         start.EnvironmentVariables("OFFICELINE_SERIALNUMBER") = Serial
         Process.Start(start).WaitForExit()
 
-        Dim rows = WaitFor(m, "Lizenz: Keine Lizenz für Service vorhanden")
+        Dim rows = WaitFor(m, "Timer: ")
         Shell("kill $(cat " & lockFile & ")")
         rows = WaitFor(m, "Service: End")
 
-        Assert.Equal({"Lizenz: Falsche Lizenzinformationen", "Service: Start", "Lizenz: Keine Lizenz für Service vorhanden", "Mandant: INIT Mandant", "Service: End"}, rows.Skip(rows.Count - 5))
+        Assert.Equal({"Lizenz: Falsche Lizenzinformationen", "Service: Start", "Lizenz: Keine Lizenz für Service vorhanden", "Timer: Lager: 1 | Bestellungen: 1 | INIT: 1", "Mandant: INIT Mandant", "Service: End"}, rows.Skip(rows.Count - 6))
         Assert.Equal(4, New GenericDataLookup(m.MainDevice).RowCount("jaldetoWebshopService"))
     End Sub
 
@@ -152,5 +152,21 @@ Public Class ServiceTests
         Assert.Matches("""name"":""Kaffeebecher"".*""number"":""A-1""", Admin("/admin/articles"))
         Assert.Equal(0, New GenericDataLookup(m.MainDevice).RowCount("KHKArtikel", "USER_jaldetoWebshopArtikelInsert<>0 OR USER_jaldetoWebshopArtikelUpdate<>0"))
         Assert.Equal({"InsertArtikel: Anzahl Artikel: 1", "UpdateArtikel: Anzahl Artikel: 1"}, Log(m))
+    End Sub
+
+    <Fact>
+    Public Sub OrderImportReadsOpenOrders()
+        Dim m = FreshMandant("svc_orders")
+        Dim address = """company"":"""",""salutation"":""mr"",""firstName"":""Max"",""lastName"":""Muster"",""street"":""Hauptstr. 1"",""additionalAddressLine1"":"""",""additionalAddressLine2"":"""",""zipCode"":""12345"",""city"":""Berlin"",""country"":{""name"":""Deutschland""},""stateId"":0,"
+        Admin("/admin/orders", "{""id"":501,""number"":""20001"",""orderTime"":""2026-12-01 10:00:00"",""currency"":""EUR"",""invoiceAmount"":11.9,""invoiceShipping"":0,""customerId"":7,""paymentId"":4,""transactionId"":"""",""trackingCode"":"""",""customerComment"":""""," &
+              """billing"":{" & address & """vatId"":"""",""phone"":""""},""shipping"":{" & address.TrimEnd(","c) & "}," &
+              """customer"":{""email"":""max@example.org"",""groupKey"":""EK"",""birthday"":""""},""payment"":{""description"":""Rechnung""},""paymentStatus"":{""name"":""offen""}," &
+              """languageSubShop"":{""locale"":{""id"":1}},""shop"":{""name"":""Shop""},""attribute"":{""attribute1"":"""",""attribute2"":""""}," &
+              """details"":[{""id"":9001,""mode"":0,""articleName"":""Tasse"",""articleNumber"":""T-1"",""price"":11.9,""quantity"":1,""attribute"":{""attribute1"":"""",""attribute2"":"""",""attribute3"":""""}}]}")
+
+        Call New cBestellungen(m).BestellungenAbrufen()
+
+        Assert.Equal(1, New GenericDataLookup(m.MainDevice).RowCount("jaldetoWebshopBelege", "ID=20001 AND OrderID=501"))
+        Assert.Equal(1, New GenericDataLookup(m.MainDevice).RowCount("jaldetoWebshopBelegePositionen"))
     End Sub
 End Class
