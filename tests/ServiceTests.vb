@@ -14,9 +14,9 @@ Public Class ServiceTests
         m.MainDevice.GenericConnection.ExecuteNonQuery(text)
     End Sub
 
-    Private Shared Function Log(m As Mandant, Optional minId As Integer = 0) As List(Of String)
+    Private Shared Function Log(m As Mandant) As List(Of String)
         Dim rs As New GenericRecordset(m.MainDevice)
-        rs.Open("SELECT Event, Message FROM jaldetoWebshopServiceLog WHERE LogID>" & minId & " ORDER BY LogID")
+        rs.Open("SELECT Event, Message FROM jaldetoWebshopServiceLog ORDER BY LogID")
         Log = New List(Of String)
         Do Until rs.EOF
             Log.Add(rs("Event") & ": " & rs("Message"))
@@ -36,6 +36,7 @@ Public Class ServiceTests
             If WaitFor.Any(Function(r) r.StartsWith(row)) Then Return WaitFor
             Threading.Thread.Sleep(100)
         Next
+        Return Log(m)
     End Function
 
     ''' <summary>Shop article with stock 0 and an ERP article T-1 with 7 on location 1.</summary>
@@ -157,6 +158,7 @@ Public Class ServiceTests
     <Fact>
     Public Sub OrderImportReadsOpenOrders()
         Dim m = FreshMandant("svc_orders")
+        Admin("/admin/reset", "{}")
         Dim address = """company"":"""",""salutation"":""mr"",""firstName"":""Max"",""lastName"":""Muster"",""street"":""Hauptstr. 1"",""additionalAddressLine1"":"""",""additionalAddressLine2"":"""",""zipCode"":""12345"",""city"":""Berlin"",""country"":{""name"":""Deutschland""},""stateId"":0,"
         Admin("/admin/orders", "{""id"":501,""number"":""20001"",""orderTime"":""2026-12-01 10:00:00"",""currency"":""EUR"",""invoiceAmount"":11.9,""invoiceShipping"":0,""customerId"":7,""paymentId"":4,""transactionId"":"""",""trackingCode"":"""",""customerComment"":""""," &
               """billing"":{" & address & """vatId"":"""",""phone"":""""},""shipping"":{" & address.TrimEnd(","c) & "}," &
@@ -167,6 +169,21 @@ Public Class ServiceTests
         Call New cBestellungen(m).BestellungenAbrufen()
 
         Assert.Equal(1, New GenericDataLookup(m.MainDevice).RowCount("jaldetoWebshopBelege", "ID=20001 AND OrderID=501"))
-        Assert.Equal(1, New GenericDataLookup(m.MainDevice).RowCount("jaldetoWebshopBelegePositionen"))
+        Assert.Equal(1, New GenericDataLookup(m.MainDevice).RowCount("jaldetoWebshopBelegePositionen", "ID=20001"))
+    End Sub
+
+    <Fact>
+    Public Sub OrderUpdateSendsTheCancellationOfTheErpOrder()
+        Dim m = FreshMandant("svc_updates")
+        Admin("/admin/orders", "{""id"":601,""number"":""30001"",""details"":[]}")
+        Sql(m, "INSERT INTO jaldetoWebshopBelege (Mandant, ID, OrderID, Erzeugt) VALUES (1, 30001, 601, 0);" &
+               "INSERT INTO KHKVKBelegarten (Kennzeichen, Bezeichnung, Erfassungsart, GGBestellt) VALUES ('VVA', 'Auftrag', 4000, -1);" &
+               "INSERT INTO KHKVKBelege (Mandant, BelID, Belegkennzeichen, USER_jaldetoWebshopBestellID, USER_jaldetoWebshopStatusStorno) VALUES (1, 1101, 'VVA', 30001, -1);" &
+               "INSERT INTO jaldetoWebshopBelegeService (Mandant, BelID, OrderNo, Updated, Anlage) VALUES (1, 1101, 30001, 0, -1)")
+
+        Call New cUpdateBestellungen(m).UpdateBestellungen()
+
+        Assert.Equal("4", Newtonsoft.Json.Linq.JArray.Parse(Admin("/admin/orders")).Single(Function(o) CStr(o("id")) = "601")("orderStatusId").ToString())
+        Assert.Equal(0, New GenericDataLookup(m.MainDevice).RowCount("jaldetoWebshopBelegeService", "Updated=-1 OR Anlage=-1"))
     End Sub
 End Class

@@ -918,6 +918,7 @@ Ruhemodus:
 
                         'Bestellungen abfragen
                         oBestellungen.BestellungenAbrufen()
+                        Call New cUpdateBestellungen(oMandant.Mandant).UpdateBestellungen()
                     Else
                         oMandant.InsertLog("Bestellungen", "Ruhemodus außerhalb " & ConversionHelper.ToString(oRecord("ZeitVon")) & " - " & ConversionHelper.ToString(oRecord("ZeitBis")))
                     End If
