@@ -113,7 +113,7 @@ Public Class MeltedorShopwareService
 
         AddHandler TimerService.Elapsed, AddressOf OnTimedEventService
         TimerService.Interval = 30000
-
+        TimerService.Enabled = True
 
         ' The jobs run once inside OnStart with bStart True, which skips the daily limits. The
         ' first order and stock passes re-arm their timers from the database.
@@ -918,6 +918,7 @@ Ruhemodus:
 
                         'Bestellungen abfragen
                         oBestellungen.BestellungenAbrufen()
+                        Call New cUpdateBestellungen(oMandant.Mandant).UpdateBestellungen()
                     Else
                         oMandant.InsertLog("Bestellungen", "Ruhemodus außerhalb " & ConversionHelper.ToString(oRecord("ZeitVon")) & " - " & ConversionHelper.ToString(oRecord("ZeitBis")))
                     End If
