@@ -46,7 +46,7 @@ Public Class ServiceTests
                "INSERT INTO KHKArtikelVarianten (Mandant, Artikelnummer, AuspraegungID, Lagerbestand) VALUES (1, 'T-1', 0, 7);" &
                "INSERT INTO KHKLagerplatzbestaende (Mandant, PlatzID, Artikelnummer, AuspraegungID, Bestand) VALUES (1, 1, 'T-1', 0, 7);" &
                "INSERT INTO jaldetoWebshopArtikel (Mandant, WebshopID, Artikelnummer, ShopwareID) VALUES (1, 1, 'T-1', " & id & ");" &
-               "INSERT INTO KHKMandanten (Mandant, Jahr, Eigenschaft, Wert) VALUES (1, 0, 71130, '1'), (1, 0, 71135, '0')")
+               "INSERT INTO KHKMandanten (Mandant, Jahr, Eigenschaft, Wert) VALUES (1, 0, 71130, '1')")
         Return id
     End Function
 
