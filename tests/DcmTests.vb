@@ -40,10 +40,10 @@ Public Class DcmTests
         Admin("/admin/orders", "{'id':701,'number':'30001','details':[{'id':7011,'articleNumber':'A100_3'},{'id':7012,'articleNumber':'SHIPPING'}]}")
         For Each table In {"KHKEKBelege", "KHKEKBelegePositionen", "KHKVKBelege", "KHKVKBelegePositionen", "KHKVKVorgaengePositionen", "KHKVKBelegePositionenSerienNr",
                            "KHKLagerplatzbestaende", "KHKLagerplatzbuchungen", "KHKBuchungsjournal", "KHKBuchungssitzungen"}
-            Sql("DELETE FROM " & table)
+            Sql(Mandant, "DELETE FROM " & table)
         Next
-        Sql("DELETE FROM KHKMandanten WHERE Eigenschaft IN (71092,71096,71097,71101,71130,71135,71360,71365) OR Eigenschaft BETWEEN 73010 AND 73016")
-        Settings(71096, "-2", 71135, "-1", 71097, "-1")
+        Sql(Mandant, "DELETE FROM KHKMandanten WHERE Eigenschaft IN (71092,71096,71097,71101,71130,71135,71360,71365) OR Eigenschaft BETWEEN 73010 AND 73016")
+        Settings(Mandant, 71096, "-2", 71135, "-1", 71097, "-1")
         Connector.bLager = 1
         Connector.bBestellstatus = 1
     End Sub
@@ -51,20 +51,6 @@ Public Class DcmTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Connector.bLager = 0
         Connector.bBestellstatus = 0
-    End Sub
-
-    Private Sub Sql(text As String, ParamArray values() As Object)
-        Dim cmd = Mandant.MainDevice.GenericConnection.CreateSqlStringCommand(text)
-        For i = 0 To values.Length - 1
-            cmd.AppendInParameter("p" & i, GetType(Object), values(i))
-        Next
-        cmd.ExecuteNonQuery()
-    End Sub
-
-    Private Sub Settings(ParamArray pairs() As Object)
-        For i = 0 To pairs.Length - 1 Step 2
-            Sql("INSERT INTO KHKMandanten(Mandant,Jahr,Eigenschaft,Wert) VALUES (1,0,@p0,@p1)", pairs(i), pairs(i + 1))
-        Next
     End Sub
 
     Private Function Raise(eventName As String, key As Integer, ParamArray dialogTexts() As String) As JObject
@@ -81,8 +67,8 @@ Public Class DcmTests
 
     <Fact>
     Public Sub PurchaseDocumentSendsTheStockOfItsVariant()
-        Sql("INSERT INTO KHKEKBelege(Mandant,BelID,Belegkennzeichen) VALUES (1,1,'EBE')")
-        Sql("INSERT INTO KHKEKBelegePositionen(Mandant,BelID,Position,Positionstyp,Artikelnummer,AuspraegungID,Menge) VALUES (1,1,1,1,'A100',3,5)")
+        Sql(Mandant, "INSERT INTO KHKEKBelege(Mandant,BelID,Belegkennzeichen) VALUES (1,1,'EBE')")
+        Sql(Mandant, "INSERT INTO KHKEKBelegePositionen(Mandant,BelID,Position,Positionstyp,Artikelnummer,AuspraegungID,Menge) VALUES (1,1,1,1,'A100',3,5)")
 
         Dim store = Raise("EKBelegSave", 1, Refused)
 
@@ -92,19 +78,19 @@ Public Class DcmTests
 
     <Fact>
     Public Sub DebugModeShowsTheStepsAsDialogs()
-        Settings(71092, "-1")
-        Sql("INSERT INTO KHKEKBelege(Mandant,BelID,Belegkennzeichen) VALUES (1,1,'EBE')")
+        Settings(Mandant, 71092, "-1")
+        Sql(Mandant, "INSERT INTO KHKEKBelege(Mandant,BelID,Belegkennzeichen) VALUES (1,1,'EBE')")
 
         Raise("EKBelegSave", 1, "Entry Shopware DCM", "Entry UpdateInstock Shopware DCM", "UpdateInstock Try Shopware DCM", Refused)
     End Sub
 
     <Fact>
     Public Sub SalesDocumentSendsDeliveryAndStockAndBooksThePayment()
-        Settings(71101, "USER_Trackingcode", 71365, "-1", 71360, "-1", 73016, "3")
-        Sql("INSERT INTO KHKVKBelege(Mandant,BelID,Belegkennzeichen,Kto,Belegdatum,Periode,Wkz,Bruttobetrag,USER_jaldetoWebshopBestellID,USER_Trackingcode,Zahlungskond) VALUES (1,1,'VSR','D10000','2024-05-24',2024,'EUR',119,30001,'TRK-1','V14')")
-        Sql("INSERT INTO KHKVKVorgaengePositionen(Mandant,VorPosID,Artikelnummer,AuspraegungID,GGBestellt,GGGeliefert) VALUES (1,11,'A100',3,2,2)")
-        Sql("INSERT INTO KHKVKBelegePositionen(Mandant,BelPosID,BelID,VorPosID,Position,Positionstyp,Artikelnummer,AuspraegungID,Menge,Steuercode) VALUES (1,10,1,11,1,1,'A100',3,2,3)")
-        Sql("INSERT INTO KHKVKBelegePositionenSerienNr VALUES (1,10,'S1'),(1,10,'S2')")
+        Settings(Mandant, 71101, "USER_Trackingcode", 71365, "-1", 71360, "-1", 73016, "3")
+        Sql(Mandant, "INSERT INTO KHKVKBelege(Mandant,BelID,Belegkennzeichen,Kto,Belegdatum,Periode,Wkz,Bruttobetrag,USER_jaldetoWebshopBestellID,USER_Trackingcode,Zahlungskond) VALUES (1,1,'VSR','D10000','2024-05-24',2024,'EUR',119,30001,'TRK-1','V14')")
+        Sql(Mandant, "INSERT INTO KHKVKVorgaengePositionen(Mandant,VorPosID,Artikelnummer,AuspraegungID,GGBestellt,GGGeliefert) VALUES (1,11,'A100',3,2,2)")
+        Sql(Mandant, "INSERT INTO KHKVKBelegePositionen(Mandant,BelPosID,BelID,VorPosID,Position,Positionstyp,Artikelnummer,AuspraegungID,Menge,Steuercode) VALUES (1,10,1,11,1,1,'A100',3,2,3)")
+        Sql(Mandant, "INSERT INTO KHKVKBelegePositionenSerienNr VALUES (1,10,'S1'),(1,10,'S2')")
 
         Dim store = Raise("VKBelegSave", 1, Refused, Refused, Refused, Refused)
 
@@ -117,7 +103,7 @@ Public Class DcmTests
 
     <Fact>
     Public Sub CancelledSalesDocumentSetsState4()
-        Sql("INSERT INTO KHKVKBelege(Mandant,BelID,Belegkennzeichen,USER_jaldetoWebshopBestellID,USER_jaldetoWebshopStatusStorno) VALUES (1,1,'VVA',30001,-1)")
+        Sql(Mandant, "INSERT INTO KHKVKBelege(Mandant,BelID,Belegkennzeichen,USER_jaldetoWebshopBestellID,USER_jaldetoWebshopStatusStorno) VALUES (1,1,'VVA',30001,-1)")
 
         Dim store = Raise("VKBelegSave", 1, Refused, Refused)
 
@@ -126,10 +112,10 @@ Public Class DcmTests
 
     <Fact>
     Public Sub StockPostingSendsTheStockOfTheChosenPlaces()
-        Settings(71130, "5")
-        Sql("UPDATE KHKMandanten SET Wert='0' WHERE Eigenschaft=71135")
-        Sql("INSERT INTO KHKLagerplatzbestaende(Mandant,PlatzID,Artikelnummer,AuspraegungID,Bestand) VALUES (1,5,'A100',3,7),(1,6,'A100',3,4)")
-        Sql("INSERT INTO KHKLagerplatzbuchungen(Mandant,BuchungsHandle,PlatzID,Artikelnummer,AuspraegungID,Menge) VALUES (1,9,5,'A100',3,7)")
+        Settings(Mandant, 71130, "5")
+        Sql(Mandant, "UPDATE KHKMandanten SET Wert='0' WHERE Eigenschaft=71135")
+        Sql(Mandant, "INSERT INTO KHKLagerplatzbestaende(Mandant,PlatzID,Artikelnummer,AuspraegungID,Bestand) VALUES (1,5,'A100',3,7),(1,6,'A100',3,4)")
+        Sql(Mandant, "INSERT INTO KHKLagerplatzbuchungen(Mandant,BuchungsHandle,PlatzID,Artikelnummer,AuspraegungID,Menge) VALUES (1,9,5,'A100',3,7)")
 
         Dim store = Raise("LagerbuchungSaveDirect", 9, Refused)
 
@@ -139,9 +125,9 @@ Public Class DcmTests
 
     <Fact>
     Public Sub GetStateMapsTheHighestPropertyHoldingTheValue()
-        Settings(73012, "3", 73016, "3", 73013, "VST")
-        Sql("INSERT INTO KHKMandanten(Mandant,Jahr,Eigenschaft,Wert) VALUES (1,2024,73010,'1')")
-        Sql("INSERT INTO KHKEKBelege(Mandant,BelID,Belegkennzeichen) VALUES (1,1,'EAN')")
+        Settings(Mandant, 73012, "3", 73016, "3", 73013, "VST")
+        Sql(Mandant, "INSERT INTO KHKMandanten(Mandant,Jahr,Eigenschaft,Wert) VALUES (1,2024,73010,'1')")
+        Sql(Mandant, "INSERT INTO KHKEKBelege(Mandant,BelID,Belegkennzeichen) VALUES (1,1,'EAN')")
         Dim beleg As New Beleg(Mandant, Sagede.OfficeLine.Wawi.Tools.Erfassungsart.fWDisposition) With {.Einkauf = True}
         beleg.Load(1)
         Dim callback As New DCM

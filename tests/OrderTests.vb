@@ -25,23 +25,9 @@ Public Class OrderTests
         jaldeto.Shopware80.ShopwareFunctions._Mandant = Nothing ' keeps the first Mandant of a process: one Office Line Mandant per process
         For Each table In {"jaldetoWebshopBelege", "jaldetoWebshopBelegePositionen", "jaldetoWebshopBelegeService", "jaldetoWebshopKunden", "jaldetoWebshopDummykunden",
                            "jaldetoWebshopPayPalPlus", "KHKVKBelege", "KHKVKBelegePositionen", "KHKVKVorgaengePositionen", "KHKVKBelegePositionenSerienNr"}
-            Sql("DELETE FROM " & table)
+            Sql(Mandant, "DELETE FROM " & table)
         Next
-        Sql("DELETE FROM KHKMandanten WHERE Eigenschaft IN (71101,71121,71122,71136,71137,71360,71365,72200,72201,72202,72203,72204) OR Eigenschaft BETWEEN 73010 AND 73016")
-    End Sub
-
-    Private Sub Sql(text As String, ParamArray values() As Object)
-        Dim cmd = Mandant.MainDevice.GenericConnection.CreateSqlStringCommand(text)
-        For i = 0 To values.Length - 1
-            cmd.AppendInParameter("p" & i, GetType(Object), values(i))
-        Next
-        cmd.ExecuteNonQuery()
-    End Sub
-
-    Private Sub Settings(ParamArray pairs() As Object)
-        For i = 0 To pairs.Length - 1 Step 2
-            Sql("INSERT INTO KHKMandanten(Mandant,Jahr,Eigenschaft,Wert) VALUES (1,0,@p0,@p1)", pairs(i), pairs(i + 1))
-        Next
+        Sql(Mandant, "DELETE FROM KHKMandanten WHERE Eigenschaft IN (71101,71121,71122,71136,71137,71360,71365,72200,72201,72202,72203,72204) OR Eigenschaft BETWEEN 73010 AND 73016")
     End Sub
 
     Private Shared Function Run(method As String, ParamArray args() As Object) As Object
@@ -81,22 +67,22 @@ Public Class OrderTests
 
     ''' <summary>The order as the import leaves it in the add-on's tables.</summary>
     Private Sub Imported(id As Integer, number As Integer)
-        Sql("INSERT INTO jaldetoWebshopBelege(Mandant,ID,OrderID,Erzeugt) VALUES (1,@p0,@p1,0)", number, id)
-        Sql("INSERT INTO jaldetoWebshopBelegePositionen(Mandant,ID,DetailID,Position,Bestellnummer,AuspraegungID) VALUES (1,@p0,@p1,1,'A100',0),(1,@p0,@p2,2,'A200',0)", number, id * 10 + 1, id * 10 + 2)
+        Sql(Mandant, "INSERT INTO jaldetoWebshopBelege(Mandant,ID,OrderID,Erzeugt) VALUES (1,@p0,@p1,0)", number, id)
+        Sql(Mandant, "INSERT INTO jaldetoWebshopBelegePositionen(Mandant,ID,DetailID,Position,Bestellnummer,AuspraegungID) VALUES (1,@p0,@p1,1,'A100',0),(1,@p0,@p2,2,'A200',0)", number, id * 10 + 1, id * 10 + 2)
     End Sub
 
     ''' <summary>An ERP document of the order with positions A100 x2 and A200 x1 (fully delivered).</summary>
     Private Sub Document(belId As Integer, kennzeichen As String, number As Integer, Optional referenz As Integer = 0, Optional storno As Integer = 0)
-        Sql("INSERT INTO KHKVKBelege(Mandant,BelID,Belegkennzeichen,Kto,USER_jaldetoWebshopBestellID,ReferenzBelID,USER_jaldetoWebshopStatusStorno,USER_Trackingcode) VALUES (1,@p0,@p1,'D10000',@p2,@p3,@p4,@p5)",
+        Sql(Mandant, "INSERT INTO KHKVKBelege(Mandant,BelID,Belegkennzeichen,Kto,USER_jaldetoWebshopBestellID,ReferenzBelID,USER_jaldetoWebshopStatusStorno,USER_Trackingcode) VALUES (1,@p0,@p1,'D10000',@p2,@p3,@p4,@p5)",
             belId, kennzeichen, number, referenz, storno, "TRK-" & belId)
-        Sql("INSERT INTO KHKVKVorgaengePositionen(Mandant,VorPosID,Artikelnummer,GGBestellt,GGGeliefert) VALUES (1,@p0,'A100',2,2),(1,@p1,'A200',1,1) ON CONFLICT DO NOTHING", number * 10 + 1, number * 10 + 2)
-        Sql("INSERT INTO KHKVKBelegePositionen(Mandant,BelPosID,BelID,VorPosID,Position,Positionstyp,Artikelnummer,Menge) VALUES (1,@p0,@p1,@p2,1,1,'A100',2),(1,@p4,@p1,@p3,2,1,'A200',1)",
+        Sql(Mandant, "INSERT INTO KHKVKVorgaengePositionen(Mandant,VorPosID,Artikelnummer,GGBestellt,GGGeliefert) VALUES (1,@p0,'A100',2,2),(1,@p1,'A200',1,1) ON CONFLICT DO NOTHING", number * 10 + 1, number * 10 + 2)
+        Sql(Mandant, "INSERT INTO KHKVKBelegePositionen(Mandant,BelPosID,BelID,VorPosID,Position,Positionstyp,Artikelnummer,Menge) VALUES (1,@p0,@p1,@p2,1,1,'A100',2),(1,@p4,@p1,@p3,2,1,'A200',1)",
             belId * 10, belId, number * 10 + 1, number * 10 + 2, belId * 10 + 1)
     End Sub
 
     <Fact>
     Public Sub ReadOrdersImportsEveryOpenOrder()
-        Settings(73010, "1", 71121, "-1", 71122, "D10000", 72200, "-1")
+        Settings(Mandant, 73010, "1", 71121, "-1", 71122, "D10000", 72200, "-1")
         PutOrder(601, 30001, change:=Sub(o) o("paypalPlusPaymentInstruction") = JObject.Parse("{'reference_number':'PP-1','instruction_type':'PAY_UPON_INVOICE','bank_name':'Bank','account_holder_name':'PayPal','international_bank_account_number':'DE12','bank_identifier_code':'BIC1','amount_value':'59.90','amount_currency':'EUR','payment_due_date':'2024-06-24'}"))
         PutOrder(602, 30002)
 
@@ -122,7 +108,7 @@ Public Class OrderTests
 
     <Fact>
     Public Sub OrderWithAFieldOverItsLimitIsRefused()
-        Settings(73010, "1")
+        Settings(Mandant, 73010, "1")
         PutOrder(603, 30003, New String("F"c, 51))
 
         Using dialogs As New Dialogs
@@ -135,7 +121,7 @@ Public Class OrderTests
 
     <Fact>
     Public Sub ReadOrdersServiceCreatesTheErpOrder()
-        Settings(73010, "1", 71136, "-1", 71137, "D10000")
+        Settings(Mandant, 73010, "1", 71136, "-1", 71137, "D10000")
         PutOrder(604, 30004)
         Call New ShopwareConnector().InitMandantNET(Mandant, False)
 
@@ -149,7 +135,7 @@ Public Class OrderTests
 
     <Fact>
     Public Sub HighestPropertyWithTheValueGivesTheState()
-        Settings(73011, "1", 73014, "1")
+        Settings(Mandant, 73011, "1", 73014, "1")
         PutOrder(605, 30005)
 
         Run("ReadOrdersService")
@@ -159,9 +145,9 @@ Public Class OrderTests
 
     <Fact>
     Public Sub CustomerAlreadyMappedKeepsItsAssignment()
-        Settings(71121, "-1", 71122, "D10000")
-        Sql("INSERT INTO jaldetoWebshopDummykunden(Mandant,Zeichen,Kto) VALUES (1,'Nord','D20000')")
-        Sql("INSERT INTO jaldetoWebshopKunden(ID,Mandant,Kto,customerid,Zahlungsart) VALUES (1,1,'D20000',77,5)")
+        Settings(Mandant, 71121, "-1", 71122, "D10000")
+        Sql(Mandant, "INSERT INTO jaldetoWebshopDummykunden(Mandant,Zeichen,Kto) VALUES (1,'Nord','D20000')")
+        Sql(Mandant, "INSERT INTO jaldetoWebshopKunden(ID,Mandant,Kto,customerid,Zahlungsart) VALUES (1,1,'D20000',77,5)")
         PutOrder(606, 30006, "Nordwerk GmbH")
 
         Run("ReadOrdersService")
@@ -216,7 +202,7 @@ Public Class OrderTests
 
     <Fact>
     Public Sub BillsafeBankDataIsStored()
-        Settings(72201, Gateway & "/billsafe", 72202, "M1", 72203, "L1", 72204, "Signatur")
+        Settings(Mandant, 72201, Gateway & "/billsafe", 72202, "M1", 72203, "L1", 72204, "Signatur")
         Admin("/admin/billsafe", "{""transactionId"":4713,""merchant_id"":""M1"",""merchant_license"":""L1"",""recipient"":""Billsafe GmbH"",""iban"":""DE02120300000000202051"",""bic"":""BYLADEM1001"",""bankName"":""DKB"",""amount"":""59.90"",""reference"":""BS-4713""}")
 
         Run("SetBillsafe", 30009, 4713)
@@ -226,13 +212,13 @@ Public Class OrderTests
 
     <Fact>
     Public Sub UpdateOrdersSendsTheDeliveryOfTheErpDocuments()
-        Settings(71101, "USER_Trackingcode", 71360, "-1", 71365, "-1", 73016, "VSL")
+        Settings(Mandant, 71101, "USER_Trackingcode", 71360, "-1", 71365, "-1", 73016, "VSL")
         PutOrder(610, 30010)
         Imported(610, 30010)
         Document(1001, "VVA", 30010)
         Document(1002, "VSL", 30010, 1001)
-        Sql("INSERT INTO KHKVKBelegePositionenSerienNr VALUES (1,10020,'S1'),(1,10020,'S2')")
-        Sql("INSERT INTO jaldetoWebshopBelegeService(Mandant,BelID,OrderNo,Updated,Anlage) VALUES (1,1002,30010,0,-1)")
+        Sql(Mandant, "INSERT INTO KHKVKBelegePositionenSerienNr VALUES (1,10020,'S1'),(1,10020,'S2')")
+        Sql(Mandant, "INSERT INTO jaldetoWebshopBelegeService(Mandant,BelID,OrderNo,Updated,Anlage) VALUES (1,1002,30010,0,-1)")
 
         Run("UpdateOrders")
 
@@ -243,11 +229,11 @@ Public Class OrderTests
 
     <Fact>
     Public Sub CancelledDocumentSendsStatus4()
-        Settings(73011, "2")
+        Settings(Mandant, 73011, "2")
         PutOrder(611, 30011)
         Imported(611, 30011)
         Document(1101, "VVA", 30011, storno:=-1)
-        Sql("INSERT INTO jaldetoWebshopBelegeService(Mandant,BelID,OrderNo,Updated,Anlage) VALUES (1,1101,30011,0,-1)")
+        Sql(Mandant, "INSERT INTO jaldetoWebshopBelegeService(Mandant,BelID,OrderNo,Updated,Anlage) VALUES (1,1101,30011,0,-1)")
 
         Run("UpdateBestellungen")
 

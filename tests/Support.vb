@@ -27,6 +27,21 @@ Public Module Support
         Return ApplicationEngine.CreateSession(database, ApplicationToken.Abf, Nothing, Nothing).CreateMandant(1S)
     End Function
 
+    Public Sub Sql(mandant As Mandant, text As String, ParamArray values() As Object)
+        Dim cmd = mandant.MainDevice.GenericConnection.CreateSqlStringCommand(text)
+        For i = 0 To values.Length - 1
+            cmd.AppendInParameter("p" & i, GetType(Object), values(i))
+        Next
+        cmd.ExecuteNonQuery()
+    End Sub
+
+    ''' <summary>Writes Mandant settings: pairs of property number and value.</summary>
+    Public Sub Settings(mandant As Mandant, ParamArray pairs() As Object)
+        For i = 0 To pairs.Length - 1 Step 2
+            Sql(mandant, "INSERT INTO KHKMandanten(Mandant,Jahr,Eigenschaft,Wert) VALUES (1,0,@p0,@p1)", pairs(i), pairs(i + 1))
+        Next
+    End Sub
+
     Public Function Admin(path As String, Optional json As String = Nothing) As String
         Using client As New WebClient With {.Encoding = Text.Encoding.UTF8}
             client.Headers(HttpRequestHeader.ContentType) = "application/json"
