@@ -42,16 +42,23 @@ Public Class frmImportProperties
                     ConversionHelper.ToDBBoolean(JsonItem(dictGroup, "comparable")), ConversionHelper.ToInt32(JsonItem(dictGroup, "sortmode")))
             Next
 
-            Dim oRecordset As New GenericRecordset(_mandant.MainDevice)
-            oRecordset.Open("SELECT Artikelnummer, ShopwareID FROM jaldetoWebshopArtikel WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND ShopwareID>0")
-            ProgressBar.Maximum = Math.Max(oRecordset.RecordCount, 1)
+            Dim oCommand As IGenericCommand = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("SELECT Artikelnummer, ShopwareID FROM jaldetoWebshopArtikel WHERE Mandant=@p0 AND WebshopID=@p1 AND ShopwareID>0")
+            oCommand.AppendInParameter("p0", GetType(Integer), _mandant.Id)
+            oCommand.AppendInParameter("p1", GetType(Integer), WebshopID)
+            Dim aArticles As New List(Of String())
+            Using oReader As IGenericReader = oCommand.ExecuteReader()
+                Do While oReader.Read()
+                    aArticles.Add({oReader.GetString("Artikelnummer"), oReader.GetString("ShopwareID")})
+                Loop
+            End Using
+            ProgressBar.Maximum = Math.Max(aArticles.Count, 1)
             ProgressBar.Step = 1
-            Do Until oRecordset.EOF
+            For Each aArticle As String() In aArticles
                 i += 1
-                lblAnzahl.Text = "[" & i & " / " & oRecordset.RecordCount & "]"
+                lblAnzahl.Text = "[" & i & " / " & aArticles.Count & "]"
                 lblAnzahl.Visible = True
-                Dim sArtikelnummer As String = ConversionHelper.ToString(oRecordset("Artikelnummer"))
-                Dim dictArticle As Dictionary(Of String, Object) = oSerializer.Deserialize(Of Dictionary(Of String, Object))(oWebClient.DownloadString(sUrlCredentials & "&mode=51&id=" & oRecordset("ShopwareID")))("data")
+                Dim sArtikelnummer As String = aArticle(0)
+                Dim dictArticle As Dictionary(Of String, Object) = oSerializer.Deserialize(Of Dictionary(Of String, Object))(oWebClient.DownloadString(sUrlCredentials & "&mode=51&id=" & aArticle(1)))("data")
                 Dim iSetID As Integer = ConversionHelper.ToInt32(JsonItem(dictArticle, "filterGroupId"))
 
                 ExecuteSQL("UPDATE jaldetoWebshopArtikel SET ArtikeleigenschaftSetID=@p0 WHERE Mandant=@p1 AND WebshopID=@p2 AND Artikelnummer=@p3", iSetID, _mandant.Id, WebshopID, sArtikelnummer)
@@ -66,9 +73,7 @@ Public Class frmImportProperties
 
                 ProgressBar.PerformStep()
                 Me.Refresh()
-                oRecordset.MoveNext()
-            Loop
-            oRecordset.Close()
+            Next
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Fehler Import")
         End Try

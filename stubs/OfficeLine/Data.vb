@@ -85,6 +85,7 @@ Namespace Sagede.OfficeLine.Data
     Public Interface IGenericCommand
         Sub AppendInParameter(name As String, type As Type, value As Object)
         Function ExecuteNonQuery() As Integer
+        Function ExecuteReader() As IGenericReader
     End Interface
 
     Friend Class GenericCommand
@@ -101,6 +102,10 @@ Namespace Sagede.OfficeLine.Data
 
         Public Function ExecuteNonQuery() As Integer Implements IGenericCommand.ExecuteNonQuery
             Return _cmd.ExecuteNonQuery()
+        End Function
+
+        Public Function ExecuteReader() As IGenericReader Implements IGenericCommand.ExecuteReader
+            Return New GenericReader(_cmd.ExecuteReader())
         End Function
     End Class
 

@@ -154,32 +154,29 @@ Namespace Sagede.OfficeLine.Wawi.BelegEngine
         End Function
 
         Public Sub Load(belId As Integer)
-            Dim rs As New GenericRecordset(Mandant.MainDevice)
-            rs.Open("SELECT * FROM KHK" & Bereich & "Belege WHERE Mandant=" & Mandant.Id & " AND BelID=" & belId)
-            If rs.EOF Then Throw New InvalidOperationException("Beleg " & belId & " nicht vorhanden")
+            Dim head = Rows(Mandant, "SELECT * FROM KHK" & Bereich & "Belege WHERE Mandant=@p0 AND BelID=@p1", Mandant.Id, belId).FirstOrDefault()
+            If head Is Nothing Then Throw New InvalidOperationException("Beleg " & belId & " nicht vorhanden")
             Me.BelID = belId
-            Belegkennzeichen = ConversionHelper.ToString(rs("Belegkennzeichen"))
-            Kto = ConversionHelper.ToString(rs("Kto"))
-            HandleReferenzbeleg = ConversionHelper.ToInt32(rs("ReferenzBelID"))
+            Belegkennzeichen = ConversionHelper.ToString(head("Belegkennzeichen"))
+            Kto = ConversionHelper.ToString(head("Kto"))
+            HandleReferenzbeleg = ConversionHelper.ToInt32(head("ReferenzBelID"))
             Positionen.Clear()
-            rs.Open("SELECT P.*, V.GGBestellt, V.GGGeliefert FROM KHK" & Bereich & "BelegePositionen P LEFT JOIN KHKVKVorgaengePositionen V ON V.VorPosID=P.VorPosID WHERE P.Mandant=" & Mandant.Id & " AND P.BelID=" & belId & " ORDER BY P.Position")
-            Do Until rs.EOF
-                Positionen.Add(New BelegPosition(Me) With {.Handle = ConversionHelper.ToInt32(rs("BelPosID")), .VorgangspositionsHandle = ConversionHelper.ToInt32(rs("VorPosID")), .Position = ConversionHelper.ToInt32(rs("Position")),
-                    .Positionstyp = ConversionHelper.ToInt32(rs("Positionstyp")), .Artikelnummer = ConversionHelper.ToString(rs("Artikelnummer")), .AuspraegungID = ConversionHelper.ToInt32(rs("AuspraegungID")), .Menge = ConversionHelper.ToDecimal(rs("Menge")),
-                    .GleichgewichtsstatistikBestellt = ConversionHelper.ToDecimal(rs("GGBestellt")), .GleichgewichtsstatistikGeliefert = ConversionHelper.ToDecimal(rs("GGGeliefert"))})
-                rs.MoveNext()
-            Loop
+            For Each r In Rows(Mandant, "SELECT P.*, V.GGBestellt, V.GGGeliefert FROM KHK" & Bereich & "BelegePositionen P LEFT JOIN KHKVKVorgaengePositionen V ON V.VorPosID=P.VorPosID WHERE P.Mandant=@p0 AND P.BelID=@p1 ORDER BY P.Position", Mandant.Id, belId)
+                Positionen.Add(New BelegPosition(Me) With {.Handle = ConversionHelper.ToInt32(r("BelPosID")), .VorgangspositionsHandle = ConversionHelper.ToInt32(r("VorPosID")), .Position = ConversionHelper.ToInt32(r("Position")),
+                    .Positionstyp = ConversionHelper.ToInt32(r("Positionstyp")), .Artikelnummer = ConversionHelper.ToString(r("Artikelnummer")), .AuspraegungID = ConversionHelper.ToInt32(r("AuspraegungID")), .Menge = ConversionHelper.ToDecimal(r("Menge")),
+                    .GleichgewichtsstatistikBestellt = ConversionHelper.ToDecimal(r("GGBestellt")), .GleichgewichtsstatistikGeliefert = ConversionHelper.ToDecimal(r("GGGeliefert"))})
+            Next
             LoadRest()
         End Sub
 
         Public Function Delete() As Boolean
             Errors.Clear()
-            If New GenericDataLookup(Mandant.MainDevice).RowCount("KHKVKBelege", "Mandant=" & Mandant.Id & " AND ReferenzBelID=" & BelID) > 0 Then
+            If Rows(Mandant, "SELECT BelID FROM KHKVKBelege WHERE Mandant=@p0 AND ReferenzBelID=@p1", Mandant.Id, BelID).Count > 0 Then
                 Errors.Add(New BelegError With {.Description = "Beleg " & BelegnummerFormatiert & " hat Folgebelege"})
                 Return False
             End If
-            Mandant.MainDevice.GenericConnection.ExecuteNonQuery("DELETE FROM KHKVKBelegePositionen WHERE Mandant=" & Mandant.Id & " AND BelID=" & BelID)
-            Mandant.MainDevice.GenericConnection.ExecuteNonQuery("DELETE FROM KHKVKBelege WHERE Mandant=" & Mandant.Id & " AND BelID=" & BelID)
+            Rows(Mandant, "DELETE FROM KHKVKBelegePositionen WHERE Mandant=@p0 AND BelID=@p1", Mandant.Id, BelID)
+            Rows(Mandant, "DELETE FROM KHKVKBelege WHERE Mandant=@p0 AND BelID=@p1", Mandant.Id, BelID)
             Return True
         End Function
     End Class
