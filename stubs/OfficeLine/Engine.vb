@@ -91,7 +91,7 @@ Namespace Sagede.OfficeLine.Engine
         End Sub
 
         Public Function GetValue(id As Integer) As Object
-            Dim value = New GenericDataLookup(_mandant.MainDevice).GetString("Wert", "KHKMandanten", "Mandant=" & _mandant.Id & " AND Jahr=0 AND Eigenschaft=" & id)
+            Dim value = Convert.ToString(Rows(_mandant, "SELECT Wert FROM KHKMandanten WHERE Mandant=@p0 AND Jahr=0 AND Eigenschaft=@p1", _mandant.Id, id).FirstOrDefault()?("Wert"))
             Return If(String.IsNullOrEmpty(value), Nothing, value)
         End Function
     End Class

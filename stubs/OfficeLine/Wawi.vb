@@ -122,8 +122,8 @@ Namespace Sagede.OfficeLine.Wawi.BelegEngine
 
         Public Function Validate() As Boolean
             Errors.Clear()
-            If String.IsNullOrEmpty(Kto) OrElse New GenericDataLookup(Mandant.MainDevice).RowCount("KHKKontokorrent", "Mandant=" & Mandant.Id & " AND Kto='" & Replace(Kto, "'", "''") & "'") = 0 Then Errors.Add(New BelegError With {.Description = "Konto '" & Kto & "' ist nicht vorhanden"})
-            For Each p In Positionen.Where(Function(x) New GenericDataLookup(Mandant.MainDevice).RowCount("KHKArtikel", "Mandant=" & Mandant.Id & " AND Artikelnummer='" & Replace(x.Artikelnummer, "'", "''") & "'") = 0)
+            If String.IsNullOrEmpty(Kto) OrElse Rows(Mandant, "SELECT Kto FROM KHKKontokorrent WHERE Mandant=@p0 AND Kto=@p1", Mandant.Id, Kto).Count = 0 Then Errors.Add(New BelegError With {.Description = "Konto '" & Kto & "' ist nicht vorhanden"})
+            For Each p In Positionen.Where(Function(x) Rows(Mandant, "SELECT Artikelnummer FROM KHKArtikel WHERE Mandant=@p0 AND Artikelnummer=@p1", Mandant.Id, x.Artikelnummer).Count = 0)
                 Errors.Add(New BelegError With {.Description = "Artikel '" & p.Artikelnummer & "' ist nicht vorhanden"})
             Next
             Return Errors.Count = 0
@@ -227,11 +227,11 @@ Namespace Sagede.OfficeLine.Wawi.BelegEngine
         End Sub
 
         Public Sub RefreshArtikelpreis()
-            Dim m = _beleg.Mandant, lookup As New GenericDataLookup(m.MainDevice)
-            Dim konto = "Mandant=" & m.Id & " AND Kto='" & Replace(_beleg.Kto, "'", "''") & "'"
-            Dim liste = lookup.GetInt32("Preisliste", "KHKKontokorrent", konto)
-            Einzelpreis = lookup.GetDecimal("Einzelpreis", "KHKPreislistenArtikel", "Mandant=" & m.Id & " AND ListeID=" & liste & " AND AbMenge=0 AND AuspraegungID=" & AuspraegungID & " AND Artikelnummer='" & Replace(Artikelnummer, "'", "''") & "'")
-            Rabatt = lookup.GetDecimal("Rabattsatz", "KHKKontokorrent", konto)
+            Dim m = _beleg.Mandant
+            Dim konto = Rows(m, "SELECT Preisliste, Rabattsatz FROM KHKKontokorrent WHERE Mandant=@p0 AND Kto=@p1", m.Id, _beleg.Kto).FirstOrDefault()
+            Dim preis = Rows(m, "SELECT Einzelpreis FROM KHKPreislistenArtikel WHERE Mandant=@p0 AND ListeID=@p1 AND AbMenge=0 AND AuspraegungID=@p2 AND Artikelnummer=@p3", m.Id, ConversionHelper.ToInt32(konto?("Preisliste")), AuspraegungID, Artikelnummer).FirstOrDefault()
+            Einzelpreis = ConversionHelper.ToDecimal(preis?("Einzelpreis"))
+            Rabatt = ConversionHelper.ToDecimal(konto?("Rabattsatz"))
         End Sub
     End Class
 End Namespace
@@ -241,7 +241,7 @@ Namespace Sagede.OfficeLine.Wawi.LagerEngine.BasicFunctions
         ''' <summary>Stock at a date: the given stock plus the planned movements (KHKDispoArtikel)
         ''' due by then.</summary>
         Public Function GetLagerMengen(mandant As Mandant, artikelnummer As String, auspraegungId As Integer, kw As Integer, datum As Date, mitBestellungen As Boolean, mitAuftraegen As Boolean, mitProduktion As Boolean, menge1 As Decimal, menge2 As Decimal, lagerbestand As Decimal) As Decimal
-            Return lagerbestand + New GenericDataLookup(mandant.MainDevice).Sum("Menge", "KHKDispoArtikel", "Mandant=" & mandant.Id & " AND AuspraegungID=" & auspraegungId & " AND Artikelnummer='" & Replace(artikelnummer, "'", "''") & "' AND Liefertermin<='" & datum.ToString("yyyy-MM-dd") & "'")
+            Return lagerbestand + ConversionHelper.ToDecimal(Rows(mandant, "SELECT SUM(Menge) AS Menge FROM KHKDispoArtikel WHERE Mandant=@p0 AND AuspraegungID=@p1 AND Artikelnummer=@p2 AND Liefertermin<=@p3", mandant.Id, auspraegungId, artikelnummer, datum.Date)(0)("Menge"))
         End Function
     End Module
 End Namespace
@@ -300,7 +300,7 @@ Namespace Sagede.OfficeLine.Engine
 
         Public Function Kurs(mandantId As Short, periode As Integer, art As WaehrungEnums) As Decimal
             If Not Mandant.WaehrungsManager.IsFremdwaehrung(Wkz, periode) Then Return 1D
-            Dim value = New GenericDataLookup(Mandant.MainDevice).GetDecimal("Kurs", "KHKWaehrungen", "Mandant=" & mandantId & " AND Wkz='" & Replace(Wkz, "'", "''") & "'")
+            Dim value = ConversionHelper.ToDecimal(Rows(Mandant, "SELECT Kurs FROM KHKWaehrungen WHERE Mandant=@p0 AND Wkz=@p1", mandantId, Wkz).FirstOrDefault()?("Kurs"))
             If value = 0 Then Throw New InvalidOperationException("Kein Kurs für " & Wkz)
             Return value
         End Function
