@@ -56,25 +56,21 @@ Public Class ArticleTests
         End Using
     End Function
 
-    Private Shared Sub Exec(sql As String)
-        Mandant.MainDevice.GenericConnection.ExecuteNonQuery(sql)
-    End Sub
-
     Private Shared Sub SetProperty(id As Integer, value As String)
-        Exec("DELETE FROM khkmandanten WHERE Mandant=1 AND Eigenschaft=" & id)
-        Exec("INSERT INTO khkmandanten (Mandant,Jahr,Eigenschaft,Wert) VALUES (1,0," & id & ",'" & value & "')")
+        Sql(Mandant, "DELETE FROM khkmandanten WHERE Mandant=1 AND Eigenschaft=" & id)
+        Sql(Mandant, "INSERT INTO khkmandanten (Mandant,Jahr,Eigenschaft,Wert) VALUES (1,0," & id & ",'" & value & "')")
     End Sub
 
     ''' <summary>An article "Tisch" in web shop 1 (category 3, 100.00 on the net list, 5 in stock on
     ''' place 1).</summary>
     Private Shared Function NewArticle(Optional steuerklasse As Integer = 1) As String
         Dim nr = "T" & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpper()
-        Exec("INSERT INTO khkartikel (Mandant,Artikelnummer,Bezeichnung1,Bezeichnung2,Steuerklasse) VALUES (1,'" & nr & "','Tisch','Eiche'," & steuerklasse & ")")
-        Exec("INSERT INTO khkartikelvarianten (Mandant,Artikelnummer,AuspraegungID) VALUES (1,'" & nr & "',0)")
-        Exec("INSERT INTO khklagerplatzbestaende (Mandant,PlatzID,Artikelnummer,AuspraegungID,Bestand) VALUES (1,1,'" & nr & "',0,5)")
-        Exec("INSERT INTO khkpreislistenartikel VALUES (1,1,'" & nr & "',0,0,100)")
-        Exec("INSERT INTO jaldetowebshopartikel (Mandant,WebshopID,Artikelnummer,IstSichtbar,Preisuebertragung,Mengeneinheit) VALUES (1,1,'" & nr & "',-1,-1,'Stk')")
-        Exec("INSERT INTO jaldetowebshopartikelnode VALUES (1,1,'" & nr & "',3)")
+        Sql(Mandant, "INSERT INTO khkartikel (Mandant,Artikelnummer,Bezeichnung1,Bezeichnung2,Steuerklasse) VALUES (1,'" & nr & "','Tisch','Eiche'," & steuerklasse & ")")
+        Sql(Mandant, "INSERT INTO khkartikelvarianten (Mandant,Artikelnummer,AuspraegungID) VALUES (1,'" & nr & "',0)")
+        Sql(Mandant, "INSERT INTO khklagerplatzbestaende (Mandant,PlatzID,Artikelnummer,AuspraegungID,Bestand) VALUES (1,1,'" & nr & "',0,5)")
+        Sql(Mandant, "INSERT INTO khkpreislistenartikel VALUES (1,1,'" & nr & "',0,0,100)")
+        Sql(Mandant, "INSERT INTO jaldetowebshopartikel (Mandant,WebshopID,Artikelnummer,IstSichtbar,Preisuebertragung,Mengeneinheit) VALUES (1,1,'" & nr & "',-1,-1,'Stk')")
+        Sql(Mandant, "INSERT INTO jaldetowebshopartikelnode VALUES (1,1,'" & nr & "',3)")
         Return nr
     End Function
 
@@ -82,11 +78,11 @@ Public Class ArticleTests
     ''' Blau/S 13 active in the shop, Blau/M 14 not.</summary>
     Private Shared Function NewVariantArticle() As String
         Dim nr = NewArticle(2)
-        Exec("UPDATE khkartikel SET Variante='FG' WHERE Artikelnummer='" & nr & "'")
+        Sql(Mandant, "UPDATE khkartikel SET Variante='FG' WHERE Artikelnummer='" & nr & "'")
         For id = 11 To 14
-            Exec("INSERT INTO khkartikelvarianten (Mandant,Artikelnummer,AuspraegungID) VALUES (1,'" & nr & "'," & id & ")")
-            Exec("INSERT INTO khkpreislistenartikel VALUES (1,1,'" & nr & "'," & id & ",0," & id + 10 & ")")
-            Exec("INSERT INTO jaldetowebshopartikelvarianten (Mandant,WebshopID,Artikelnummer,AuspraegungID,Aktiv,Vorauswahl) VALUES (1,1,'" & nr & "'," & id & "," & If(id < 14, -1, 0) & "," & If(id = 11, -1, 0) & ")")
+            Sql(Mandant, "INSERT INTO khkartikelvarianten (Mandant,Artikelnummer,AuspraegungID) VALUES (1,'" & nr & "'," & id & ")")
+            Sql(Mandant, "INSERT INTO khkpreislistenartikel VALUES (1,1,'" & nr & "'," & id & ",0," & id + 10 & ")")
+            Sql(Mandant, "INSERT INTO jaldetowebshopartikelvarianten (Mandant,WebshopID,Artikelnummer,AuspraegungID,Aktiv,Vorauswahl) VALUES (1,1,'" & nr & "'," & id & "," & If(id < 14, -1, 0) & "," & If(id = 11, -1, 0) & ")")
         Next
         Return nr
     End Function
@@ -116,8 +112,8 @@ Public Class ArticleTests
             File.WriteAllText("/tmp/shopware-articles/" & nr & ext, "Inhalt " & nr)
             If onServer Then File.Copy("/tmp/shopware-articles/" & nr & ext, Ftp & "media/" & nr & ext, True)
         Next
-        Exec("INSERT INTO jaldetowebshopimages (Mandant,WebshopID,Artikelnummer,AuspraegungID,BildID,Bild,Titel,Position) VALUES (1,1,'" & nr & "',0,1,'\tmp\shopware-articles\" & nr & ".jpg','vorne',1)")
-        Exec("INSERT INTO jaldetowebshopdownloads (Mandant,WebshopID,Artikelnummer,AuspraegungID,PDFID,PDF,Titel,Position) VALUES (1,1,'" & nr & "',0,1,'\tmp\shopware-articles\" & nr & ".pdf','Anleitung',1)")
+        Sql(Mandant, "INSERT INTO jaldetowebshopimages (Mandant,WebshopID,Artikelnummer,AuspraegungID,BildID,Bild,Titel,Position) VALUES (1,1,'" & nr & "',0,1,'\tmp\shopware-articles\" & nr & ".jpg','vorne',1)")
+        Sql(Mandant, "INSERT INTO jaldetowebshopdownloads (Mandant,WebshopID,Artikelnummer,AuspraegungID,PDFID,PDF,Titel,Position) VALUES (1,1,'" & nr & "',0,1,'\tmp\shopware-articles\" & nr & ".pdf','Anleitung',1)")
     End Sub
 
     <Fact>
@@ -153,14 +149,14 @@ Public Class ArticleTests
     <Fact>
     Public Sub ArticleCarriesTranslationsLinksAccessoriesSimilarArticlesAndProperties()
         Dim nr = NewArticle()
-        Exec("INSERT INTO khkgruppen VALUES (0,2,'E','Englisch')")
-        Exec("INSERT INTO jaldetowebshopsprachen VALUES (1,'Englisch',2)")
-        Exec("INSERT INTO khkartikelbezeichnung VALUES (1,'" & nr & "','E','Table','oak')")
-        Exec("INSERT INTO jaldetowebshopartikellinks VALUES (1,1,'" & nr & "','Hersteller','http://tisch.example')")
-        Exec("INSERT INTO jaldetowebshopartikelzubehoer VALUES (1,1,'" & nr & "',501,'Z1')")
-        Exec("INSERT INTO jaldetowebshopartikelaehnlicheartikel VALUES (1,1,'" & nr & "',502,'Z2')")
-        Exec("UPDATE jaldetowebshopartikel SET ArtikeleigenschaftSetID=7 WHERE Artikelnummer='" & nr & "'")
-        Exec("INSERT INTO jaldetowebshopartikeleigenschaftenoptionsvalues VALUES (1,7,1,'" & nr & "','Material',1,'Holz')")
+        Sql(Mandant, "INSERT INTO khkgruppen VALUES (0,2,'E','Englisch')")
+        Sql(Mandant, "INSERT INTO jaldetowebshopsprachen VALUES (1,'Englisch',2)")
+        Sql(Mandant, "INSERT INTO khkartikelbezeichnung VALUES (1,'" & nr & "','E','Table','oak')")
+        Sql(Mandant, "INSERT INTO jaldetowebshopartikellinks VALUES (1,1,'" & nr & "','Hersteller','http://tisch.example')")
+        Sql(Mandant, "INSERT INTO jaldetowebshopartikelzubehoer VALUES (1,1,'" & nr & "',501,'Z1')")
+        Sql(Mandant, "INSERT INTO jaldetowebshopartikelaehnlicheartikel VALUES (1,1,'" & nr & "',502,'Z2')")
+        Sql(Mandant, "UPDATE jaldetowebshopartikel SET ArtikeleigenschaftSetID=7 WHERE Artikelnummer='" & nr & "'")
+        Sql(Mandant, "INSERT INTO jaldetowebshopartikeleigenschaftenoptionsvalues VALUES (1,7,1,'" & nr & "','Material',1,'Holz')")
 
         Run("AddArticle", 1, nr)
 
@@ -174,9 +170,9 @@ Public Class ArticleTests
     Public Sub AccessoriesComeFromTheErpOnlyWithTheCrossSellingPermission()
         Dim withPermission = NewArticle(), without = NewArticle()
         For Each nr In {withPermission, without}
-            Exec("INSERT INTO khkartikelzubehoer VALUES (1,'" & nr & "','Z" & nr & "')")
-            Exec("INSERT INTO jaldetowebshopartikel (Mandant,WebshopID,Artikelnummer,ShopwareID) VALUES (1,1,'Z" & nr & "',601)")
-            Exec("INSERT INTO jaldetowebshopartikelzubehoer VALUES (1,1,'" & nr & "',602,'X')")
+            Sql(Mandant, "INSERT INTO khkartikelzubehoer VALUES (1,'" & nr & "','Z" & nr & "')")
+            Sql(Mandant, "INSERT INTO jaldetowebshopartikel (Mandant,WebshopID,Artikelnummer,ShopwareID) VALUES (1,1,'Z" & nr & "',601)")
+            Sql(Mandant, "INSERT INTO jaldetowebshopartikelzubehoer VALUES (1,1,'" & nr & "',602,'X')")
         Next
         SetProperty(71102, "-2")
         Try
@@ -209,7 +205,7 @@ Public Class ArticleTests
     <Fact>
     Public Sub MissingImageFileFailsTheArticleAndClearsItsLocalRows()
         Dim nr = NewArticle()
-        Exec("INSERT INTO jaldetowebshopimages (Mandant,WebshopID,Artikelnummer,AuspraegungID,BildID,Bild,Position) VALUES (1,1,'" & nr & "',0,1,'\tmp\fehlt\" & nr & ".jpg',1)")
+        Sql(Mandant, "INSERT INTO jaldetowebshopimages (Mandant,WebshopID,Artikelnummer,AuspraegungID,BildID,Bild,Position) VALUES (1,1,'" & nr & "',0,1,'\tmp\fehlt\" & nr & ".jpg',1)")
         SetProperty(71088, "-1")
         Try
             Assert.Equal({"Der Artikel " & nr & " konnte nicht angelegt werden!" & vbCrLf & vbCrLf & "Das Bild ist auf dem Server nicht vorhanden!"}, Boxes({}, "AddArticle", 1, nr))
@@ -226,7 +222,7 @@ Public Class ArticleTests
     <Fact>
     Public Sub PriceGroupsConvertNetAndGrossAndKeepTheTiers()
         Dim nr = NewArticle()
-        Exec("INSERT INTO khkpreislistenartikel VALUES (1,1,'" & nr & "',0,10,90),(1,2,'" & nr & "',0,0,238)")
+        Sql(Mandant, "INSERT INTO khkpreislistenartikel VALUES (1,1,'" & nr & "',0,10,90),(1,2,'" & nr & "',0,0,238)")
 
         Run("AddArticle", 1, nr)
 
@@ -250,8 +246,8 @@ Public Class ArticleTests
     Public Sub UpdateArticleChangesTheShopArticle()
         Dim nr = NewArticle()
         Run("AddArticle", 1, nr)
-        Exec("UPDATE khkartikel SET Bezeichnung1='Esstisch' WHERE Artikelnummer='" & nr & "'")
-        Exec("UPDATE khkpreislistenartikel SET Einzelpreis=200 WHERE Artikelnummer='" & nr & "'")
+        Sql(Mandant, "UPDATE khkartikel SET Bezeichnung1='Esstisch' WHERE Artikelnummer='" & nr & "'")
+        Sql(Mandant, "UPDATE khkpreislistenartikel SET Einzelpreis=200 WHERE Artikelnummer='" & nr & "'")
 
         Run("UpdateArticle", 1, nr)
 
@@ -263,7 +259,7 @@ Public Class ArticleTests
     <Fact>
     Public Sub UpdateArticleForTheDocumentCallbackWritesItsErrorToTheFile()
         Dim nr = NewArticle()
-        Exec("UPDATE jaldetowebshopartikel SET ShopwareID=999999 WHERE Artikelnummer='" & nr & "'")
+        Sql(Mandant, "UPDATE jaldetowebshopartikel SET ShopwareID=999999 WHERE Artikelnummer='" & nr & "'")
         Dim file = CStr(Mandant.PropertyManager.GetValue(71067)) & "Fehler_Artikel" & nr & ".txt"
 
         Run("UpdateArticle", 1, nr, False, False, False, True)
@@ -297,7 +293,7 @@ Public Class ArticleTests
         For Each nr In {withMedia, withoutMedia}
             Run("AddArticle", 1, nr)
             mediaIds.Add(CInt(JObject.Parse(Admin("/admin/media", "{""name"":""" & nr & """,""extension"":""jpg""}"))("data")(0)))
-            Exec("INSERT INTO jaldetowebshopimages (Mandant,WebshopID,Artikelnummer,BildID,Position,MediaID) VALUES (1,1,'" & nr & "',1,1," & mediaIds.Last() & ")")
+            Sql(Mandant, "INSERT INTO jaldetowebshopimages (Mandant,WebshopID,Artikelnummer,BildID,Position,MediaID) VALUES (1,1,'" & nr & "',1,1," & mediaIds.Last() & ")")
         Next
         Dim ids = {ShopwareID(withMedia), ShopwareID(withoutMedia)}
 
@@ -325,15 +321,15 @@ Public Class ArticleTests
     <Fact>
     Public Sub UpdateUserAttrCopiesMappedUserFieldsIntoTheWebArticle()
         Dim nr = NewArticle()
-        Exec("UPDATE khkartikel SET USER_WebshopName='Esstisch Eiche', USER_jaldetoWebshopLieferzeit='2T' WHERE Artikelnummer='" & nr & "'")
-        Exec("INSERT INTO usysclassfields VALUES ('KHKArtikel','USER_jaldetoWebshopLieferzeit','Lieferzeiten',2)")
-        Exec("INSERT INTO usysuserdefinedgroups VALUES (900,'Lieferzeiten')")
-        Exec("INSERT INTO khkgruppen VALUES (1,900,'2T','2 Tage')")
-        Exec("INSERT INTO jaldetowebshopuserfelder VALUES (2,1,'USER_WebshopName'),(2,3,'USER_jaldetoWebshopLieferzeit')")
+        Sql(Mandant, "UPDATE khkartikel SET USER_WebshopName='Esstisch Eiche', USER_jaldetoWebshopLieferzeit='2T' WHERE Artikelnummer='" & nr & "'")
+        Sql(Mandant, "INSERT INTO usysclassfields VALUES ('KHKArtikel','USER_jaldetoWebshopLieferzeit','Lieferzeiten',2)")
+        Sql(Mandant, "INSERT INTO usysuserdefinedgroups VALUES (900,'Lieferzeiten')")
+        Sql(Mandant, "INSERT INTO khkgruppen VALUES (1,900,'2T','2 Tage')")
+        Sql(Mandant, "INSERT INTO jaldetowebshopuserfelder VALUES (2,1,'USER_WebshopName'),(2,3,'USER_jaldetoWebshopLieferzeit')")
         Try
             Run("UpdateUSERAttr", nr, 1)
         Finally
-            Exec("DELETE FROM jaldetowebshopuserfelder")
+            Sql(Mandant, "DELETE FROM jaldetowebshopuserfelder")
         End Try
 
         Assert.Equal("Esstisch Eiche|2 Tage", Lookup.GetString("Freitextfeld1 || '|' || Attr3", "jaldetoWebshopArtikel", "Artikelnummer='" & nr & "'"))

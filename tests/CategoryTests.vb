@@ -14,7 +14,7 @@ Public Class CategoryTests
 
     Public Sub New()
         ShopCategory(R, 1, "Shop " & R)
-        Exec("DELETE FROM jaldetoWebshopKategorien; DELETE FROM jaldetoWebshopArtikelKategorien; DELETE FROM KHKTan;" &
+        Sql(Mandant, "DELETE FROM jaldetoWebshopKategorien; DELETE FROM jaldetoWebshopArtikelKategorien; DELETE FROM KHKTan;" &
              "INSERT INTO KHKTan(Mandant,Tabelle,Tan) VALUES(1,'jaldetoWebshopKategorien',0); UPDATE jaldetoWebshop SET KatID=" & R)
     End Sub
 
@@ -27,10 +27,6 @@ Public Class CategoryTests
         Return Host.Invoke(Mandant, "Meltedor.ShopwareConnector.ShopwareConnector", method, args)
     End Function
 
-    Private Shared Sub Exec(sql As String)
-        Mandant.MainDevice.GenericConnection.ExecuteNonQuery(sql)
-    End Sub
-
     Private Shared Sub ShopCategory(id As Integer, parentId As Integer, name As String, Optional position As Integer = 0)
         Admin("/admin/categories", New JObject From {{"id", id}, {"parentId", parentId}, {"name", name}, {"position", position}, {"active", 1}}.ToString())
     End Sub
@@ -40,20 +36,20 @@ Public Class CategoryTests
     End Function
 
     Private Sub LocalCategories(ParamArray rows As String())
-        Exec("INSERT INTO jaldetoWebshopKategorien(Mandant,WebshopID,KatID,VaterKatID,KategorienName,Position,Active) VALUES " &
+        Sql(Mandant, "INSERT INTO jaldetoWebshopKategorien(Mandant,WebshopID,KatID,VaterKatID,KategorienName,Position,Active) VALUES " &
              String.Join(",", rows.Select(Function(r) "(1,1," & r & ",-1)")))
     End Sub
 
     <Fact>
     Public Sub CategoryIsAddedChangedAndRemovedUnderItsKatID()
         LocalCategories($"{R + 1},NULL,'Werkzeug',1", $"{R + 2},{R + 1},'Hammer',2")
-        Exec($"INSERT INTO jaldetoWebshopArtikelKategorien VALUES (1,1,'A1',{R + 2},'Hammer'),(1,1,'A2',{R + 1},'Werkzeug')")
+        Sql(Mandant, $"INSERT INTO jaldetoWebshopArtikelKategorien VALUES (1,1,'A1',{R + 2},'Hammer'),(1,1,'A2',{R + 1},'Werkzeug')")
 
         Run("AddCategory", R + 1, R, 1)
         Run("AddCategory", R + 2, R, 1)
         Assert.Equal({R, R + 1}, {CInt(InShop(R + 1)("parentId")), CInt(InShop(R + 2)("parentId"))})
 
-        Exec($"UPDATE jaldetoWebshopKategorien SET KategorienName='Hämmer & Co', Active=0 WHERE KatID={R + 2}")
+        Sql(Mandant, $"UPDATE jaldetoWebshopKategorien SET KategorienName='Hämmer & Co', Active=0 WHERE KatID={R + 2}")
         Run("UpdateCategory", R + 2, R)
         Assert.Equal("Hämmer & Co|0", InShop(R + 2)("name").ToString() & "|" & InShop(R + 2)("active").ToString())
 
@@ -79,11 +75,11 @@ Public Class CategoryTests
         LocalCategories($"{R + 1},NULL,'Werkzeug',1")
         For Each prop In {71089, 71090}
             Dim value = Lookup.GetString("Wert", "KHKMandanten", "Eigenschaft=" & prop)
-            Exec("UPDATE KHKMandanten SET Wert='' WHERE Eigenschaft=" & prop)
+            Sql(Mandant, "UPDATE KHKMandanten SET Wert='' WHERE Eigenschaft=" & prop)
             Try
                 Run("AddCategory", R + 1, R, 1)
             Finally
-                Exec($"UPDATE KHKMandanten SET Wert='{value}' WHERE Eigenschaft={prop}")
+                Sql(Mandant, $"UPDATE KHKMandanten SET Wert='{value}' WHERE Eigenschaft={prop}")
             End Try
         Next
 
@@ -94,7 +90,7 @@ Public Class CategoryTests
 
     <Fact>
     Public Sub DeleteOfAnUnknownCategoryKeepsTheLinks()
-        Exec($"INSERT INTO jaldetoWebshopArtikelKategorien VALUES (1,1,'A1',{R + 9},'Fehlt')")
+        Sql(Mandant, $"INSERT INTO jaldetoWebshopArtikelKategorien VALUES (1,1,'A1',{R + 9},'Fehlt')")
 
         Run("DeleteCategory", R + 9)
         Assert.Equal({"Die Kategorie wurde nicht gelöscht!"}, Boxes.Seen)
@@ -145,7 +141,7 @@ Public Class CategoryTests
     Public Sub CategoryPositionsComeFromTheShop()
         ShopCategory(R + 1, R, "Garten", 7)
         LocalCategories($"{R + 1},NULL,'Garten',1")
-        Exec("UPDATE jaldetoWebshopKategorien SET ImportPosition=-1")
+        Sql(Mandant, "UPDATE jaldetoWebshopKategorien SET ImportPosition=-1")
 
         Run("ImportCategoryPositions", 1)
         Assert.Empty(Boxes.Seen)

@@ -17,10 +17,6 @@ Public Class ConnectorTests
         Return c
     End Function
 
-    Private Shared Sub Exec(sql As String)
-        Mandant.MainDevice.GenericConnection.ExecuteNonQuery(sql)
-    End Sub
-
     Private Shared Function ShopItem(collection As String, name As String) As JObject
         Return JArray.Parse(Admin("/admin/" & collection)).OfType(Of JObject).Last(Function(o) CStr(o("name")) = name)
     End Function
@@ -39,7 +35,7 @@ Public Class ConnectorTests
     Public Sub ImportSuppliersUpdatesKnownAndAddsNew()
         Dim known = Seed("manufacturers", "{""name"":""Südwerk"",""link"":""http://sued.example""}")
         Dim added = Seed("manufacturers", "{""name"":""Westwerk""}")
-        Exec("INSERT INTO jaldetoWebshopHersteller(HerstellerID,Name,Mandant,Kto,Matchcode,Link) VALUES(" & known & ",'Alt',1,'70001','ALT','')")
+        Sql(Mandant, "INSERT INTO jaldetoWebshopHersteller(HerstellerID,Name,Mandant,Kto,Matchcode,Link) VALUES(" & known & ",'Alt',1,'70001','ALT','')")
 
         Using dialogs As New Dialogs
             Connector().ImportSupplier()
@@ -54,7 +50,7 @@ Public Class ConnectorTests
     Public Sub ImportPropertiesTakesGroupsAndArticleValues()
         Dim groupId = Seed("propertyGroups", "{""name"":""Material"",""position"":""2"",""comparable"":""1"",""sortmode"":""3""}")
         Dim articleId = Seed("articles", "{""name"":""Tisch"",""mainDetail"":{""number"":""T-1""},""filterGroupId"":""" & groupId & """,""propertyValues"":[{""option"":{""name"":""Holz"",""filterable"":""1""},""value"":""Eiche""}]}")
-        Exec("INSERT INTO jaldetoWebshopArtikel(Mandant,WebshopID,Artikelnummer,ShopwareID) VALUES(1,1,'T-1'," & articleId & ")")
+        Sql(Mandant, "INSERT INTO jaldetoWebshopArtikel(Mandant,WebshopID,Artikelnummer,ShopwareID) VALUES(1,1,'T-1'," & articleId & ")")
 
         Using dialogs As New Dialogs
             Connector().ImportProperties(1)
@@ -69,7 +65,7 @@ Public Class ConnectorTests
     <Fact>
     Public Sub UpdateInstockSendsStockAndStampsUpload()
         Dim articleId = Seed("articles", "{""name"":""Lampe"",""mainDetail"":{""number"":""L-1"",""inStock"":0}}")
-        Exec("INSERT INTO KHKArtikel(Mandant,Artikelnummer) VALUES(1,'L-1'); INSERT INTO KHKArtikelVarianten(Mandant,Artikelnummer,AuspraegungID,Lagerbestand) VALUES(1,'L-1',0,12);" &
+        Sql(Mandant, "INSERT INTO KHKArtikel(Mandant,Artikelnummer) VALUES(1,'L-1'); INSERT INTO KHKArtikelVarianten(Mandant,Artikelnummer,AuspraegungID,Lagerbestand) VALUES(1,'L-1',0,12);" &
              "INSERT INTO KHKLagerplatzbestaende(Mandant,PlatzID,Artikelnummer,Bestand) VALUES(1,1,'L-1',7);" &
              "INSERT INTO jaldetoWebshopArtikel(Mandant,WebshopID,Artikelnummer,ShopwareID) VALUES(1,1,'L-1'," & articleId & ")")
 
@@ -84,7 +80,7 @@ Public Class ConnectorTests
 
     <Fact>
     Public Sub ServiceSettingsSavesTheEditedRows()
-        Exec("INSERT INTO jaldetoWebshopService VALUES (1,'Lagerbestände','07:00 Uhr','20:00 Uhr',10,3,0),(2,'UpdateArtikel','22:00 Uhr',NULL,NULL,3,-1)")
+        Sql(Mandant, "INSERT INTO jaldetoWebshopService VALUES (1,'Lagerbestände','07:00 Uhr','20:00 Uhr',10,3,0),(2,'UpdateArtikel','22:00 Uhr',NULL,NULL,3,-1)")
         Dim edit As Threading.TimerCallback = Sub(state)
                                                   Dim f = Windows.Forms.Application.OpenForms.OfType(Of frmServiceSettings).Single()
                                                   f.BeginInvoke(Sub()

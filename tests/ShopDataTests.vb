@@ -19,10 +19,6 @@ Public Class ShopDataTests
         Return Host.Invoke(Mandant, "Meltedor.ShopwareConnector.ShopwareConnector", method, args)
     End Function
 
-    Private Shared Sub Exec(sql As String)
-        Mandant.MainDevice.GenericConnection.ExecuteNonQuery(sql)
-    End Sub
-
     Private Shared Function Seed(collection As String, json As String) As Integer
         Return CInt(JObject.Parse(Admin("/admin/" & collection, json))("data")(0))
     End Function
@@ -34,7 +30,7 @@ Public Class ShopDataTests
     <Fact>
     Public Sub SupplierIsChangedAndRemovedInShopAndTable()
         Dim id = Seed("suppliers", "{""name"":""Nordwerk"",""link"":""""}")
-        Exec($"INSERT INTO jaldetoWebshopHersteller(HerstellerID,Name,Mandant,Matchcode) VALUES({id},'Nordwerk',1,'NORD')")
+        Sql(Mandant, $"INSERT INTO jaldetoWebshopHersteller(HerstellerID,Name,Mandant,Matchcode) VALUES({id},'Nordwerk',1,'NORD')")
 
         Run("UpdateSupplier", "Nordwerk & Söhne", "http://nord.example", id)
         Assert.Equal("Nordwerk & Söhne|http://nord.example", InShop("suppliers", id)("name").ToString() & "|" & InShop("suppliers", id)("link").ToString())
@@ -46,7 +42,7 @@ Public Class ShopDataTests
 
     <Fact>
     Public Sub DeleteOfAnUnknownSupplierKeepsTheRowAndShowsTheReply()
-        Exec("INSERT INTO jaldetoWebshopHersteller(HerstellerID,Name,Mandant) VALUES(999999,'Fehlt',1)")
+        Sql(Mandant, "INSERT INTO jaldetoWebshopHersteller(HerstellerID,Name,Mandant) VALUES(999999,'Fehlt',1)")
 
         Run("DeleteSupplier", 999999)
         Assert.StartsWith("<h1>No Success</h1>", Assert.Single(Boxes.Seen))
@@ -58,7 +54,7 @@ Public Class ShopDataTests
     Public Sub ImportUnitsTakesTheShopsUnits()
         Dim known = Seed("units", "{""name"":""Stück"",""unit"":""Stk""}")
         Dim added = Seed("units", "{""name"":""Liter"",""unit"":""l""}")
-        Exec($"INSERT INTO jaldetoWebshopEinheiten(EinheitID,Mengeneinheit,UnitID,UnitBez,SprachID) VALUES(7,'ST',{known},'alt',1)")
+        Sql(Mandant, $"INSERT INTO jaldetoWebshopEinheiten(EinheitID,Mengeneinheit,UnitID,UnitBez,SprachID) VALUES(7,'ST',{known},'alt',1)")
 
         Run("ImportUnits")
         Assert.Empty(Boxes.Seen)
@@ -69,12 +65,12 @@ Public Class ShopDataTests
 
     <Fact>
     Public Sub PropertyGroupsFollowTheSetTable()
-        Exec("INSERT INTO jaldetoWebshopArtikelEigenschaftenSets(ID,name,position,comparable,sortmode,imShop) VALUES(-1,'Farbe',1,-1,0,0)")
+        Sql(Mandant, "INSERT INTO jaldetoWebshopArtikelEigenschaftenSets(ID,name,position,comparable,sortmode,imShop) VALUES(-1,'Farbe',1,-1,0,0)")
         Run("Create_EigenschaftenSets")
         Dim id = Lookup.GetInt32("ID", "jaldetoWebshopArtikelEigenschaftenSets", "name='Farbe' AND imShop=-1")
         Assert.Equal("Farbe", InShop("propertyGroups", id)("name").ToString())
 
-        Exec($"UPDATE jaldetoWebshopArtikelEigenschaftenSets SET name='Farben', position=4 WHERE ID={id}; INSERT INTO jaldetoWebshopArtikelEigenschaftenOptionsValues VALUES(1,{id},1,'A1','Rot',1,'rot')")
+        Sql(Mandant, $"UPDATE jaldetoWebshopArtikelEigenschaftenSets SET name='Farben', position=4 WHERE ID={id}; INSERT INTO jaldetoWebshopArtikelEigenschaftenOptionsValues VALUES(1,{id},1,'A1','Rot',1,'rot')")
         Run("Update_EigenschaftenSets")
         Assert.Equal("Farben|4", InShop("propertyGroups", id)("name").ToString() & "|" & InShop("propertyGroups", id)("position").ToString())
 
@@ -85,12 +81,12 @@ Public Class ShopDataTests
 
     <Fact>
     Public Sub CustomerGroupsFollowTheGroupTable()
-        Exec("INSERT INTO jaldetoWebshopKundengruppen(Mandant,Kuerzel,KundengruppeShop,PreislistenID,BruttoNetto,Rabatt) VALUES(1,'H','Händler',2,'Netto',5)")
+        Sql(Mandant, "INSERT INTO jaldetoWebshopKundengruppen(Mandant,Kuerzel,KundengruppeShop,PreislistenID,BruttoNetto,Rabatt) VALUES(1,'H','Händler',2,'Netto',5)")
         Run("CreateKundengruppe", "H")
         Dim id = Lookup.GetInt32("CustomerGroupID", "jaldetoWebshopKundengruppen", "Kuerzel='H'")
         Assert.Equal("H|Händler|0|1|5", String.Join("|", {"key", "name", "tax", "mode", "discount"}.Select(Function(k) InShop("customerGroups", id)(k).ToString())))
 
-        Exec("UPDATE jaldetoWebshopKundengruppen SET KundengruppeShop='Großhandel', BruttoNetto='Brutto' WHERE Kuerzel='H'")
+        Sql(Mandant, "UPDATE jaldetoWebshopKundengruppen SET KundengruppeShop='Großhandel', BruttoNetto='Brutto' WHERE Kuerzel='H'")
         Run("UpdateKundengruppe", "H", id)
         Assert.Equal("Großhandel|1", InShop("customerGroups", id)("name").ToString() & "|" & InShop("customerGroups", id)("tax").ToString())
 
@@ -99,7 +95,7 @@ Public Class ShopDataTests
     End Sub
 
     Private Sub WebshopCustomer(adresse As Integer, kto As String, email As String)
-        Exec("INSERT INTO KHKMandanten(Mandant,Jahr,Eigenschaft,Wert) SELECT 1,0,p,v FROM (VALUES (71336,'-1'),(71337,'-1'),(71338,'-1'),(71339,'-1'),(71340,'-1'),(71334,'-1')) s(p,v) ON CONFLICT DO NOTHING;" &
+        Sql(Mandant, "INSERT INTO KHKMandanten(Mandant,Jahr,Eigenschaft,Wert) SELECT 1,0,p,v FROM (VALUES (71336,'-1'),(71337,'-1'),(71338,'-1'),(71339,'-1'),(71340,'-1'),(71334,'-1')) s(p,v) ON CONFLICT DO NOTHING;" &
              $"INSERT INTO KHKAdressen(Mandant,Adresse,Anrede,Name1,LieferStrasse,LieferPLZ,LieferOrt,LieferLand,Telefon,EMail) VALUES(1,{adresse},'Herr','Max Muster','Hauptstr. 5','12345','Berlin','AT','030 123',{If(email Is Nothing, "NULL", $"'{email}'")});" &
              $"INSERT INTO KHKKontokorrent(Mandant,Kto,Adresse,USER_jaldetoWebshopKunde) VALUES(1,'{kto}',{adresse},-1);" &
              $"INSERT INTO jaldetoWebshopKunden(ID,Mandant,Kto,customerid,Zahlungsart,KDGruppe) VALUES({adresse},1,'{kto}',0,0,'H')")
@@ -114,7 +110,7 @@ Public Class ShopDataTests
         Dim id = Lookup.GetInt32("customerid", "jaldetoWebshopKunden", "Kto='D10000'")
         Assert.Equal("max@example.org|H|3|Berlin|23", String.Join("|", {"email", "groupKey", "paymentId", "billing.city", "billing.country"}.Select(Function(k) InShop("customers", id).SelectToken(k).ToString())))
 
-        Exec("UPDATE KHKAdressen SET LieferOrt='Hamburg' WHERE Adresse=500")
+        Sql(Mandant, "UPDATE KHKAdressen SET LieferOrt='Hamburg' WHERE Adresse=500")
         Run("Kunden", 500, "D10000", 3)
         Assert.Equal("Hamburg", InShop("customers", id).SelectToken("shipping.city").ToString())
         Assert.Equal(3, Lookup.GetInt32("Zahlungsart", "jaldetoWebshopKunden", "Kto='D10000'"))
@@ -150,7 +146,7 @@ Public Class ShopDataTests
     Public Sub LogTextLandsInTheLogFolder()
         Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "shopdata-log-" & Guid.NewGuid().ToString("N")) & "/"
         IO.Directory.CreateDirectory(folder)
-        Exec($"UPDATE KHKMandanten SET Wert='{folder}' WHERE Eigenschaft=71067")
+        Sql(Mandant, $"UPDATE KHKMandanten SET Wert='{folder}' WHERE Eigenschaft=71067")
 
         Run("StartTextinFile", "Protokoll.txt")
         Run("TextinFile", "Artikel A1 übertragen", "Protokoll.txt")
