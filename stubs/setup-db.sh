@@ -53,7 +53,15 @@ INSERT INTO khkmandanten (Mandant, Jahr, Eigenschaft, Wert) VALUES
     (1, 0, 71121, '/api/'),
     (1, 0, 71135, '0'),
     (1, 0, 71357, '0'),
-    (1, 0, 71358, '0');
+    (1, 0, 71358, '0'),
+    (1, 0, 71125, '-1'),
+    (1, 0, 71138, '0'),
+    (1, 0, 71103, '0'),
+    (1, 0, 72201, 'http://127.0.0.1:' || :'gw' || '/billsafe');
+-- The article upload's switches (name, texts, tax, prices, ...: Utils.MandantProperties) all on.
+INSERT INTO khkmandanten (Mandant, Jahr, Eigenschaft, Wert) SELECT 1, 0, e, '-1' FROM generate_series(71402, 71436) e;
+-- The licence rows as the add-on's installation leaves them; Lizenz_abrufen writes their values.
+INSERT INTO khkgruppen (Mandant, Typ, Gruppe, Bezeichnung) VALUES (1, 50100, 'Funktionen', ''), (1, 50100, 'Lizenz', '');
 INSERT INTO jaldetowebshop (Mandant, WebshopID, ShopID, KatID, Lagerauswahl) VALUES (1, 1, 1, 3, '1');
 EOF
 echo "database $DB ready (socket /var/run/postgresql, user $ME, gateway 127.0.0.1:$GW, ftp 127.0.0.1:$FTP)"

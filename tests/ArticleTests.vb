@@ -13,21 +13,19 @@ Public Class ArticleTests
     Private Shared ReadOnly Mandant As Mandant = Prepare()
     Private ReadOnly Lookup As New GenericDataLookup(Mandant.MainDevice)
 
-    ''' <summary>Upload switches (71402-71436 on), tax, price lists for the groups EK (gross) and H
-    ''' (net), the variant FG, media links on the FTP server, and the licence row the article jobs read: the
-    ''' licence call is refused and stores its refusal there.</summary>
+    ''' <summary>Tax, price lists for the groups EK (gross) and H (net), the variant FG, media links on
+    ''' the FTP server; the upload switches and the licence rows come from the setup, and the refused
+    ''' licence call stores its refusal in the row the article jobs read.</summary>
     Private Shared Function Prepare() As Mandant
         Dim m = FreshMandant("articles")
         Dim media = "ftp://127.0.0.1:" & FtpPort & "/media/"
-        For Each statement In {"INSERT INTO khkmandanten (Mandant,Jahr,Eigenschaft,Wert) SELECT 1,0,e,'-1' FROM generate_series(71402,71436) e",
-                "INSERT INTO khkmandanten (Mandant,Jahr,Eigenschaft,Wert) VALUES (1,0,71125,'-1'),(1,0,71138,'0'),(1,0,71103,'0'),(1,0,71307,'-1'),(1,0,71309,'-1'),(1,0,71368,'-1'),(1,0,71102,'0'),(1,0,71438,'" & media & "'),(1,0,71439,'" & media & "')",
+        For Each statement In {"INSERT INTO khkmandanten (Mandant,Jahr,Eigenschaft,Wert) VALUES (1,0,71307,'-1'),(1,0,71309,'-1'),(1,0,71368,'-1'),(1,0,71102,'0'),(1,0,71438,'" & media & "'),(1,0,71439,'" & media & "')",
                 "INSERT INTO khksteuerklassen VALUES (1,'*',2),(2,'*',3),(3,'*',4)",
                 "INSERT INTO khksteuertabelle (Steuercode,Land,Steuersatz,AltBuchenAuf,GueltigAb) VALUES (2,'*',19,NULL,NULL),(3,'*',7,NULL,NULL),(4,'*',16,2,now()+interval '30 days')",
                 "INSERT INTO khkpreislisten VALUES (1,1,0,0),(1,2,0,-1)",
                 "INSERT INTO khkvarianten VALUES (1,'FG',2,'Farbe','Größe')",
                 "INSERT INTO khkvariantenauspraegungen VALUES (1,11,'FG','Rot','S'),(1,12,'FG','Rot','M'),(1,13,'FG','Blau','S'),(1,14,'FG','Blau','M')",
-                "INSERT INTO jaldetowebshopkundengruppen (Mandant,Kuerzel,PreislistenID,BruttoNetto) VALUES (1,'EK',1,'Brutto'),(1,'H',2,'Netto')",
-                "INSERT INTO khkgruppen VALUES (1,50100,'Funktionen',''),(1,50100,'Lizenz','')"}
+                "INSERT INTO jaldetowebshopkundengruppen (Mandant,Kuerzel,PreislistenID,BruttoNetto) VALUES (1,'EK',1,'Brutto'),(1,'H',2,'Netto')"}
             m.MainDevice.GenericConnection.ExecuteNonQuery(statement)
         Next
         Using New Dialogs

@@ -94,6 +94,7 @@ Public Class BulkJobsTests
 
     <Fact>
     Public Sub UpdatePricesSendsMainAndVariantPricesOfATree()
+        Setting(71125, "0")
         Sql("INSERT INTO jaldetoWebshopKategorien(Mandant,WebshopID,KatID,VaterKatID) VALUES(1,1,10,3),(1,1,11,10)")
         Sql("INSERT INTO jaldetoWebshopKundengruppen(Mandant,Kuerzel,PreislistenID,BruttoNetto) VALUES(1,'EK',1,'Brutto')")
         Sql("INSERT INTO KHKPreislisten(Mandant,ID,IstBruttopreis) VALUES(1,1,-1)")
@@ -117,9 +118,6 @@ Public Class BulkJobsTests
 
     <Fact>
     Public Sub UpdateInstockSendsStockAndStampsTheUpload()
-        Setting(71125, "-1")
-        Setting(71135, "0")
-        Setting(71138, "0")
         Sql("UPDATE jaldetoWebshop SET Lagerauswahl='0'")
         Dim id = ShopArticle("{""mainDetail"":{""number"":""S1"",""inStock"":0}}")
         Article("S1", 7, id)

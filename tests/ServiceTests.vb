@@ -136,9 +136,7 @@ Public Class ServiceTests
         Sql(m, "INSERT INTO KHKArtikel (Mandant, Artikelnummer, Bezeichnung1, USER_jaldetoWebshopArtikelInsert) VALUES (1, 'A-1', 'Becher', -1);" &
                "INSERT INTO KHKArtikelVarianten (Mandant, Artikelnummer, AuspraegungID) VALUES (1, 'A-1', 0);" &
                "INSERT INTO jaldetoWebshopArtikel (Mandant, WebshopID, Artikelnummer) VALUES (1, 1, 'A-1');" &
-               "INSERT INTO jaldetoWebshopArtikelNode (Mandant, WebshopID, Artikelnummer, KatID) VALUES (1, 1, 'A-1', 3);" &
-               "INSERT INTO KHKGruppen (Mandant, Typ, Gruppe) VALUES (1, 50100, 'Funktionen');" &
-               "INSERT INTO KHKMandanten (Mandant, Jahr, Eigenschaft, Wert) VALUES (1, 0, " & CInt(Meltedor.Billsafe.Connector.Utils.MandantProperties.ArtikelIstBezeichnungSchrift) & ", '-1')")
+               "INSERT INTO jaldetoWebshopArtikelNode (Mandant, WebshopID, Artikelnummer, KatID) VALUES (1, 1, 'A-1', 3)")
 
         Using New Dialogs
             ' The connector's licence update, refused here, writes the licence entry the article calls look for.

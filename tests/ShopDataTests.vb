@@ -168,7 +168,7 @@ Public Class ShopDataTests
         Assert.Equal("", Run("ServerDate"))
 
         Assert.Equal({1, 0}, {ShopwareConnector.bLager, ShopwareConnector.bBestellstatus})
-        Assert.Equal(0, Lookup.GetInt32("COUNT(*)", "KHKGruppen", "Typ=50100"))
+        Assert.Equal("", Lookup.GetString("Bezeichnung", "KHKGruppen", "Typ=50100 AND Gruppe='Lizenz'"))
     End Sub
 
     <Fact>
