@@ -128,6 +128,23 @@ Public Class ArticleTests
     End Sub
 
     <Fact>
+    Public Sub HostMakesSeveralCallsOnOneObject()
+        Dim nr = "NIX" & Guid.NewGuid().ToString("N").Substring(0, 6), output As New StringWriter, before = Console.Out
+        Using dialogs As New Dialogs
+            dialogs.Answers.Enqueue(DialogResult.OK)
+            dialogs.Answers.Enqueue(DialogResult.No)
+            Console.SetOut(output)
+            Try
+                Host.Main({"articles", "1", Connector, "AddArticle", "1", nr, "--", "FailArticle"})
+            Finally
+                Console.SetOut(before)
+            End Try
+        End Using
+
+        Assert.Equal(nr, output.ToString().Trim())
+    End Sub
+
+    <Fact>
     Public Sub VariantArticleGetsConfiguratorAndVariantNumbers()
         Dim nr = NewVariantArticle()
 
