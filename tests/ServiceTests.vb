@@ -118,6 +118,24 @@ Public Class ServiceTests
         Assert.Equal(7, ShopStock(id))
     End Sub
 
+    ''' <summary>The service's timers write and read on one Mandant from several threads at once.</summary>
+    <Fact>
+    Public Sub CommandsOfSeveralThreadsOnOneMandantAllComplete()
+        Dim m = FreshMandant("svc_threads")
+        Dim session As New cMandant("svc_threads", Environment.UserName, "", 1)
+        Dim workers = Enumerable.Range(1, 4).Select(Function(t) Threading.Tasks.Task.Run(
+            Sub()
+                For i = 1 To 25
+                    session.InsertLog("Thread", t & "/" & i)
+                    Log(session.Mandant)
+                Next
+            End Sub)).ToArray()
+
+        Threading.Tasks.Task.WaitAll(workers)
+
+        Assert.Equal(100, Log(m).Where(Function(r) r.StartsWith("Thread: ")).Count())
+    End Sub
+
     <Fact>
     Public Sub ArticleUpdateRunsOncePerDay()
         Dim m = FreshMandant("svc_daily")

@@ -33,26 +33,34 @@ Namespace Sagede.OfficeLine.Data
         ReadOnly Property Connection As NpgsqlConnection
     End Interface
 
+    ''' <summary>A connection of its own for each thread that uses it: Npgsql runs one command at a
+    ''' time on a connection, and a service's timers run their commands from several threads at once.</summary>
     Public Class GenericConnection
         Implements IGenericConnection
-        Private ReadOnly _connection As NpgsqlConnection
+        Private ReadOnly _connection As Threading.ThreadLocal(Of NpgsqlConnection)
 
         Public Sub New(connectionString As String)
-            _connection = New NpgsqlConnection(connectionString)
-            _connection.Open()
-            Using cmd As New NpgsqlCommand("SET DateStyle='German, DMY'", _connection)
-                cmd.ExecuteNonQuery()
-            End Using
+            _connection = New Threading.ThreadLocal(Of NpgsqlConnection)(
+                Function()
+                    Dim connection As New NpgsqlConnection(connectionString)
+                    connection.Open()
+                    Using cmd As New NpgsqlCommand("SET DateStyle='German, DMY'", connection)
+                        cmd.ExecuteNonQuery()
+                    End Using
+                    Return connection
+                End Function)
+            ' This thread's connection opens now, so that a wrong database or login fails here.
+            Dim opened = _connection.Value
         End Sub
 
         Public ReadOnly Property Connection As NpgsqlConnection Implements IGenericConnection.Connection
             Get
-                Return _connection
+                Return _connection.Value
             End Get
         End Property
 
         Friend Function Command(sql As String) As NpgsqlCommand
-            Return New NpgsqlCommand(SqlDialect.Rewrite(sql), _connection)
+            Return New NpgsqlCommand(SqlDialect.Rewrite(sql), Connection)
         End Function
 
         Public Function ExecuteNonQuery(sql As String) As Integer Implements IGenericConnection.ExecuteNonQuery
