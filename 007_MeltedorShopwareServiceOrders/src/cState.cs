@@ -170,7 +170,7 @@ namespace Meltedor.ShopwareServiceOrders
                     {
                         if (oPos.Positionstyp == Positionstyp.Artikelposition)
                         {
-                            dcMenge = oPos.Menge;
+                            dcMenge = dcMenge + oPos.Menge;
                             iPosBestellt = iPosBestellt + 1;
                         }
                     }
@@ -179,7 +179,7 @@ namespace Meltedor.ShopwareServiceOrders
                     {
                         if (oPos.Positionstyp == Positionstyp.Artikelposition)
                         {
-                            dcMengeBestell = oPos.Menge;
+                            dcMengeBestell = dcMengeBestell + oPos.Menge;
                             iPosBestelltg = iPosBestelltg + 1;
                         }
                     }
@@ -353,7 +353,7 @@ namespace Meltedor.ShopwareServiceOrders
                     {
                         if (oPos.Positionstyp == Positionstyp.Artikelposition)
                         {
-                            dcMenge = oPos.Menge;
+                            dcMenge = dcMenge + oPos.Menge;
                             iPosBestellt = iPosBestellt + 1;
                         }
                     }
@@ -362,7 +362,7 @@ namespace Meltedor.ShopwareServiceOrders
                     {
                         if (oPos.Positionstyp == Positionstyp.Artikelposition)
                         {
-                            dcMengeBestell = oPos.Menge;
+                            dcMengeBestell = dcMengeBestell + oPos.Menge;
                             iPosBestelltg = iPosBestelltg + 1;
                         }
                     }
@@ -411,7 +411,7 @@ namespace Meltedor.ShopwareServiceOrders
                                     while (reader.Read())
                                     {
                                         iC = iC + 1;
-                                        sJsonUpdateString = GetUpdateString(sJsonUpdateString, iPosID, false, iCount, 2);
+                                        sJsonUpdateString = GetUpdateString("", Core.Tools.ConversionHelper.ToInt32(reader.GetValue("DetailID")), false, iCount, 2);
                                         if (sJsonUpdateString != "")
                                         {
                                             sUpdateString = sUpdateString + ",\"" + (iCount + iC).ToString() + "\":" + sJsonUpdateString;
@@ -431,13 +431,13 @@ namespace Meltedor.ShopwareServiceOrders
                 {
                     IArray = new int[1];
                     sUpdateString = "";
+                    iCount = 0;
                     foreach (BelegPosition oPos in oBeleg.Positionen)
                     {
                         string sQuery = string.Format("SELECT GGBestellt, GGGeliefert, GGBerechnet FROM KHKVKVorgaengePositionen WHERE Mandant ={0} AND VorPosID ={1}", poMandant.Id, oPos.VorgangspositionsHandle);
 
                         iPosID = poMandant.MainDevice.GenericConnection.Lookup.GetInt32("DetailID", "jaldetoWebshopBelegePositionen", string.Format("Mandant={0} AND ID={1} AND Bestellnummer='{2}' AND AuspraegungID={3}", poMandant.Id, iOrderNo, SqlText(oPos.Artikelnummer), oPos.AuspraegungsHandle));
 
-                        iCount = 0;
                         using (IGenericReader reader = poMandant.MainDevice.GenericConnection.ExecuteReader(sQuery))
                         {
                             if (reader.Read())
@@ -468,39 +468,39 @@ namespace Meltedor.ShopwareServiceOrders
                             }
                             iCount = iCount + 1;
                         }
-                        if (Core.Tools.ConversionHelper.ToInt32(poMandant.PropertyManager.GetValue(71360)).Equals(-1))
+                    }
+                    if (Core.Tools.ConversionHelper.ToInt32(poMandant.PropertyManager.GetValue(71360)).Equals(-1))
+                    {
+                        if (IArray[0] > 0)
                         {
-                            if (IArray[0] > 0)
+                            for (int i = 0; i < iCount; i++)
                             {
-                                for (int i = 0; i < iCount; i++)
+                                if (sIDS == "")
                                 {
-                                    if (sIDS == "")
-                                    {
-                                        sIDS = Core.Tools.ConversionHelper.ToString(IArray[i]);
-                                    }
-                                    else
-                                    {
-                                        sIDS = sIDS + "," + Core.Tools.ConversionHelper.ToString(IArray[i]);
-                                    }
+                                    sIDS = Core.Tools.ConversionHelper.ToString(IArray[i]);
                                 }
-
-                                int iC = 0;
-                                sQuery = string.Format("SELECT DetailID FROM jaldetoWebshopBelegePositionen WHERE ID={0} AND DetailID NOT IN({1})", iOrderNo, sIDS);
-                                using (IGenericReader reader = poMandant.MainDevice.GenericConnection.ExecuteReader(sQuery))
+                                else
                                 {
-                                    while (reader.Read())
+                                    sIDS = sIDS + "," + Core.Tools.ConversionHelper.ToString(IArray[i]);
+                                }
+                            }
+
+                            int iC = 0;
+                            string sQuery = string.Format("SELECT DetailID FROM jaldetoWebshopBelegePositionen WHERE ID={0} AND DetailID NOT IN({1})", iOrderNo, sIDS);
+                            using (IGenericReader reader = poMandant.MainDevice.GenericConnection.ExecuteReader(sQuery))
+                            {
+                                while (reader.Read())
+                                {
+                                    iC = iC + 1;
+                                    sJsonUpdateString = GetUpdateString("", Core.Tools.ConversionHelper.ToInt32(reader.GetValue("DetailID")), false, iCount, 2);
+                                    if (sJsonUpdateString != "")
                                     {
-                                        iC = iC + 1;
-                                        sJsonUpdateString = GetUpdateString(sJsonUpdateString, iPosID, false, iCount, 2);
-                                        if (sJsonUpdateString != "")
-                                        {
-                                            sUpdateString = sUpdateString + ",\"" + (iCount + iC).ToString() + "\":" + sJsonUpdateString;
-                                        }
+                                        sUpdateString = sUpdateString + ",\"" + (iCount + iC).ToString() + "\":" + sJsonUpdateString;
                                     }
                                 }
                             }
-                        oConn.SetPosShipped("{\"details\":{\"detail\":" + sUpdateString + "}}", iOrderID, true);
                         }
+                        oConn.SetPosShipped("{\"details\":{\"detail\":" + sUpdateString + "}}", iOrderID, true);
                     }
                 }
 
