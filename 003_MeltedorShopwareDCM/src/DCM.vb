@@ -327,7 +327,7 @@ Public Class DCM
                             ds2 = New GenericRecordset(_mandant.MainDevice)
                             ds2.Open(sSql2, True)
                             Do Until ds2.EOF
-                                Updatestring = GetUpdateStringSerienNr(Updatestring, CType(ds2.Item("DetailID"), Integer), sSelect, i2, 2)
+                                Updatestring = GetUpdateStringSerienNr("", CType(ds2.Item("DetailID"), Integer), sSelect, i2, 2)
                                 If Updatestring <> "" Then UpdatestringMain = UpdatestringMain & "," & """" & i2 & """:" & Updatestring
                                 ds2.MoveNext()
                             Loop
@@ -971,7 +971,7 @@ Public Class DCM
                                         ds = New GenericRecordset(_mandant.MainDevice)
                                         ds.Open(sSql2, True)
                                         Do Until ds.EOF
-                                            UpdateStringMain = GetUpdateString(UpdateStringMain, CType(ds.Item("DetailID"), Integer), False, i, 2)
+                                            UpdateStringMain = GetUpdateString("", CType(ds.Item("DetailID"), Integer), False, i, 2)
                                             If UpdateStringMain <> "" Then UpdateString = UpdateString & "," & """" & i & """:" & UpdateStringMain
 
                                             ds.MoveNext()
@@ -1045,7 +1045,7 @@ Public Class DCM
                                 ds = New GenericRecordset(_mandant.MainDevice)
                                 ds.Open(sSql2, True)
                                 Do Until ds.EOF
-                                    UpdateStringMain = GetUpdateString(UpdateStringMain, CType(ds.Item("DetailID"), Integer), False, i, 2)
+                                    UpdateStringMain = GetUpdateString("", CType(ds.Item("DetailID"), Integer), False, i, 2)
                                     If UpdateStringMain <> "" Then UpdateString = UpdateString & "," & """" & i & """:" & UpdateStringMain
 
                                     ds.MoveNext()
