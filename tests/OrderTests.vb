@@ -228,6 +228,23 @@ Public Class OrderTests
     End Sub
 
     <Fact>
+    Public Sub UpdateOrdersSendsAShortFirstLineAsPartialDelivery()
+        Settings(Mandant, 71360, "-1", 73015, "6", 73016, "VSL")
+        PutOrder(612, 30012)
+        Imported(612, 30012)
+        Document(1201, "VVA", 30012)
+        Document(1202, "VSL", 30012, 1201)
+        Sql(Mandant, "UPDATE KHKVKBelegePositionen SET Menge=1 WHERE BelID=1202 AND Artikelnummer='A100'")
+        Sql(Mandant, "UPDATE KHKVKVorgaengePositionen SET GGGeliefert=1 WHERE VorPosID=300121")
+        Sql(Mandant, "INSERT INTO jaldetoWebshopBelegeService(Mandant,BelID,OrderNo,Updated,Anlage) VALUES (1,1202,30012,0,-1)")
+
+        Run("UpdateBestellungen")
+
+        Dim order = ShopOrder(612)
+        Assert.Equal("6|0|1", String.Join("|", order("orderStatusId"), order("details")(0)("shipped"), order("details")(1)("shipped")))
+    End Sub
+
+    <Fact>
     Public Sub CancelledDocumentSendsStatus4()
         Settings(Mandant, 73011, "2")
         PutOrder(611, 30011)
