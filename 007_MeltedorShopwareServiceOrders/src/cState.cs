@@ -143,9 +143,9 @@ namespace Meltedor.ShopwareServiceOrders
             Beleg oRefBeleg;
             Beleg oBeleg;
             decimal dcMenge = 0;
-            decimal dcMengeBestell = 0;
+            decimal dcMengeGeliefert = 0;
             int iPosBestellt = 0;
-            int iPosBestelltg = 0;
+            int iPosGeliefert = 0;
             bool bIgnoreBestStatus = false;
             
             try
@@ -179,13 +179,13 @@ namespace Meltedor.ShopwareServiceOrders
                     {
                         if (oPos.Positionstyp == Positionstyp.Artikelposition)
                         {
-                            dcMengeBestell = dcMengeBestell + oPos.Menge;
-                            iPosBestelltg = iPosBestelltg + 1;
+                            dcMengeGeliefert = dcMengeGeliefert + oPos.Menge;
+                            iPosGeliefert = iPosGeliefert + 1;
                         }
                     }
 
                     //wenn Aritkelposition bzw Menge ungleich ist dan wurde der Auftrag nicht komplett geliefert
-                    if (iPosBestellt > iPosBestelltg || dcMenge > dcMengeBestell)
+                    if (iPosBestellt > iPosGeliefert || dcMenge > dcMengeGeliefert)
                     {
                         iState = GetState(poMandant, "6");
 
@@ -321,9 +321,9 @@ namespace Meltedor.ShopwareServiceOrders
             int iCount = 0;
             bool bIsShipped = false;
             decimal dcMenge = 0;
-            decimal dcMengeBestell = 0;
+            decimal dcMengeGeliefert = 0;
             int iPosBestellt = 0;
-            int iPosBestelltg = 0;
+            int iPosGeliefert = 0;
             int[] IArray = new int[1];
             bool bTeilgeliefert = false;
 
@@ -362,13 +362,13 @@ namespace Meltedor.ShopwareServiceOrders
                     {
                         if (oPos.Positionstyp == Positionstyp.Artikelposition)
                         {
-                            dcMengeBestell = dcMengeBestell + oPos.Menge;
-                            iPosBestelltg = iPosBestelltg + 1;
+                            dcMengeGeliefert = dcMengeGeliefert + oPos.Menge;
+                            iPosGeliefert = iPosGeliefert + 1;
                         }
                     }
 
                     //wenn Aritkelposition bzw Menge ungleich ist dan wurde der Auftrag nicht komplett geliefert
-                    if (iPosBestellt > iPosBestelltg || dcMenge > dcMengeBestell)
+                    if (iPosBestellt > iPosGeliefert || dcMenge > dcMengeGeliefert)
                     {
                         //GGGeliefert wird der Global Eigenschaft gesetzt wird der gesamte Beleg so gesetzt, Auftrag wurde vollständig geliefert
                         if (Core.Tools.ConversionHelper.ToInt32(poMandant.PropertyManager.GetValue(71360)).Equals(-1))
