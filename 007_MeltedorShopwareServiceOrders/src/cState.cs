@@ -38,7 +38,7 @@ namespace Meltedor.ShopwareServiceOrders
                     if (Core.Tools.ConversionHelper.ToBoolean(poMandant.MainDevice.GenericConnection.Lookup.GetBoolean("USER_jaldetoWebshopStatusStorno", "KHKVKBelege", string.Format("Mandant={0} AND BelID={1}",
                         poMandant.Id, piBelID))))
                     {
-                        oConn.UpdateOrderByOrderNumber(iOrderNo, 4, true);
+                        oConn.UpdateOrderByOrderNumber(iOrderNo, Convert.ToInt16(State.StateStorniert), true);
                     }
                     else
                     {
@@ -46,7 +46,7 @@ namespace Meltedor.ShopwareServiceOrders
                         switch (piBelegwirkung)
                         {
                             //Wenn eine Kundenbestellung gespeichert wird, den entsprechenden Status aus der Konfiguration laden   
-                            case 1:
+                            case (int)BelegWirkung.Bestellt:
                                 iState = GetState(poMandant, "2");
                                 if (!iState.Equals(Convert.ToInt16(State.StateOhne)))
                                 {
@@ -56,12 +56,12 @@ namespace Meltedor.ShopwareServiceOrders
                                 break;
 
                             //prüft den Lieferstatus des Auftrages
-                            case 2:
+                            case (int)BelegWirkung.Geliefert:
                                 GGGeliefert(poMandant, piBelID, oConn);
                                 break;
 
                             //unvollständig geliefert
-                            case 3:
+                            case (int)BelegWirkung.Berechnet:
                                 iState = GetState(poMandant, "4");
                                 if (!iState.Equals(Convert.ToInt16(State.StateOhne)))
                                 {
@@ -219,7 +219,7 @@ namespace Meltedor.ShopwareServiceOrders
                     }
                     else
                     {
-                        poConn.UpdateOrderByOrderNumber(iOrderNo, 7, true);
+                        poConn.UpdateOrderByOrderNumber(iOrderNo, Convert.ToInt16(State.StateKomplettAusgeliefert), true);
                     }
                 }
 
