@@ -153,7 +153,7 @@ namespace Meltedor.ShopwareServiceOrders
                 //Bestellungsnummer holen
                 iOrderNo = Core.Tools.ConversionHelper.ToInt32(poMandant.MainDevice.GenericConnection.Lookup.GetInt32("USER_jaldetoWebshopBestellID", "KHKVKBelege", string.Format("Mandant={0} AND BelID={1}", poMandant.Id, piBelID)));
                 //OrderID holen
-                iOrderID = iOrderID = Core.Tools.ConversionHelper.ToInt32(poMandant.MainDevice.GenericConnection.Lookup.GetInt32("OrderID", "jaldetoWebshopBelege", string.Format("Mandant={0} AND ID={1}", poMandant.Id, iOrderNo)));
+                iOrderID = Core.Tools.ConversionHelper.ToInt32(poMandant.MainDevice.GenericConnection.Lookup.GetInt32("OrderID", "jaldetoWebshopBelege", string.Format("Mandant={0} AND ID={1}", poMandant.Id, iOrderNo)));
 
                 //Beleg anlegen
                 oBeleg = new Beleg(poMandant, Erfassungsart.NormaleVerkaufsabrechnung);
@@ -336,7 +336,7 @@ namespace Meltedor.ShopwareServiceOrders
                 //Bestellungsnummer holen
                 iOrderNo = Core.Tools.ConversionHelper.ToInt32(poMandant.MainDevice.GenericConnection.Lookup.GetInt32("USER_jaldetoWebshopBestellID", "KHKVKBelege", string.Format("Mandant={0} AND BelID={1}", poMandant.Id, piBelID)));
                 //OrderID holen
-                iOrderID = iOrderID = Core.Tools.ConversionHelper.ToInt32(poMandant.MainDevice.GenericConnection.Lookup.GetInt32("OrderID", "jaldetoWebshopBelege", string.Format("Mandant={0} AND ID={1}", poMandant.Id, iOrderNo)));
+                iOrderID = Core.Tools.ConversionHelper.ToInt32(poMandant.MainDevice.GenericConnection.Lookup.GetInt32("OrderID", "jaldetoWebshopBelege", string.Format("Mandant={0} AND ID={1}", poMandant.Id, iOrderNo)));
 
                 //Beleg anlegen
                 oBeleg = new Beleg(poMandant, Erfassungsart.NormaleVerkaufsabrechnung);
