@@ -142,9 +142,9 @@ Public Class MeltedorShopwareService
 
     Private Shared Sub OnTimedEventService(source As Object, e As Timers.ElapsedEventArgs)
 
-        Dim RetVal = False
+        Dim bBestellungenNeuInit = False
 
-        Dim iThreadStatus = 0
+        Dim iWarteSekunden = 0
 
         TimerService.Enabled = False
 
@@ -193,20 +193,20 @@ Public Class MeltedorShopwareService
                 ' After that the flag is cleared and the reinit goes on regardless.
                 Do While bLagerIsRunning = True
                     Call Threading.Thread.Sleep(1000)
-                    iThreadStatus += 1
-                    Call oMandant.InsertLog("Timer", "New INIT | Timer Lager is running - " & iThreadStatus)
-                    If iThreadStatus = 20 Then
+                    iWarteSekunden += 1
+                    Call oMandant.InsertLog("Timer", "New INIT | Timer Lager is running - " & iWarteSekunden)
+                    If iWarteSekunden = 20 Then
                         bLagerIsRunning = False
                     End If
                 Loop
 
-                iThreadStatus = 0
+                iWarteSekunden = 0
 
                 Do While bBestellungenIsRunning = True
                     Call Threading.Thread.Sleep(1000)
-                    iThreadStatus += 1
-                    Call oMandant.InsertLog("Timer", "New INIT | Timer Bestellungen is running - " & iThreadStatus)
-                    If iThreadStatus = 20 Then
+                    iWarteSekunden += 1
+                    Call oMandant.InsertLog("Timer", "New INIT | Timer Bestellungen is running - " & iWarteSekunden)
+                    If iWarteSekunden = 20 Then
                         bBestellungenIsRunning = False
                     End If
                 Loop
@@ -291,7 +291,7 @@ Public Class MeltedorShopwareService
                 TimerBestellungen = New Threading.Timer(CallbackBestellungen, TimerInfoBestellungen, -1, -1)
                 TimerBestellungen.Change(10000, 10000)
 
-                RetVal = True
+                bBestellungenNeuInit = True
 
             Catch ex As Exception
                 oMandant.InsertLog("Timer", "New INIT Bestellungen " & ex.Message)
@@ -302,10 +302,10 @@ Public Class MeltedorShopwareService
             End Try
         End If
 
-        ' RetVal is True only when the order reinit succeeded in this tick.
-        If RetVal = False Then
+        ' bBestellungenNeuInit is True only when the order reinit succeeded in this tick.
+        If bBestellungenNeuInit = False Then
             ' The same watchdog for stock levels, reset by Lagerbestaende. It is skipped in a tick
-            ' where the order branch already rebuilt everything (RetVal True), so one tick never
+            ' where the order branch already rebuilt everything (bBestellungenNeuInit True), so one tick never
             ' rebuilds twice.
             If iCountLager > 10 Then 'ca. 5 Minuten
 
@@ -410,7 +410,7 @@ Public Class MeltedorShopwareService
     End Sub
 
     Private Shared Sub UpdateArtikel(Optional ByVal bStart As Boolean = False)
-        Dim bazar As Boolean = False
+        Dim bBereitsGelaufen As Boolean = False
         Dim oRecord As IGenericRecordset
         Dim sSql As String
 
@@ -446,7 +446,7 @@ Public Class MeltedorShopwareService
                 ' the last run is still ahead. Example: last run Monday at 14:00, then on Tuesday
                 ' it starts no earlier than 14:00.
                 If (dtArtikelUpdateTime >= System.DateTime.Now.TimeOfDay) Or (dArtikelUpdateDay = Now.Date) Then
-                    bazar = True
+                    bBereitsGelaufen = True
                     GoTo Durchlauf0_Ende
                 End If
             End If
@@ -568,14 +568,14 @@ Durchlauf0_Ende:
         ' jobs.
         If bStart = False Then
             oLogin = Nothing
-            If bazar = False Then
+            If bBereitsGelaufen = False Then
             End If
             oLizenz = Nothing
         End If
 
     End Sub
     Private Shared Sub InsertArtikel(Optional ByVal bStart As Boolean = False)
-        Dim bazar As Boolean = False
+        Dim bBereitsGelaufen As Boolean = False
         Dim oRecord As IGenericRecordset
         Dim sSql As String
 
@@ -711,7 +711,7 @@ Durchlauf0_Ende:
         oArtikel = Nothing
         If bStart = False Then
             oLogin = Nothing
-            If bazar = False Then
+            If bBereitsGelaufen = False Then
             End If
             oLizenz = Nothing
         End If
@@ -719,7 +719,7 @@ Durchlauf0_Ende:
     End Sub
 
     Private Shared Sub Lagerbestaende(Optional ByVal bStart As Boolean = False)
-        Dim bazar As Boolean = False
+        Dim bBereitsGelaufen As Boolean = False
         Dim oRecord As IGenericRecordset
         Dim sSql As String
         Dim iTimer As Integer
@@ -835,14 +835,14 @@ Ruhemodus:
 
         If bStart = False Then
             oLogin = Nothing
-            If bazar = False Then
+            If bBereitsGelaufen = False Then
             End If
             oLizenz = Nothing
         End If
 
     End Sub
     Private Shared Sub ImportBestellungen(Optional ByVal bStart As Boolean = False)
-        Dim bazar As Boolean = False
+        Dim bBereitsGelaufen As Boolean = False
         Dim oRecord As IGenericRecordset
         Dim sSql As String
         Dim iTimer As Integer
@@ -956,7 +956,7 @@ Ruhemodus:
 
         If bStart = False Then
             oLogin = Nothing
-            If bazar = False Then
+            If bBereitsGelaufen = False Then
             End If
             oLizenz = Nothing
         End If
