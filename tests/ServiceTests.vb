@@ -68,7 +68,7 @@ Public Class ServiceTests
         service.GetField("oMandant", flags).SetValue(Nothing, session)
         service.GetField("oLizenz", flags).SetValue(Nothing, licence)
         For Each name In {"TimerLager", "TimerArtikel", "TimerBestellungen"}
-            service.GetField(name, flags).SetValue(Nothing, New Threading.Timer(Sub(state) Return, Nothing, -1, -1))
+            service.GetField(name, flags).SetValue(Nothing, New Threading.Timer(Sub(state) Return, Nothing, Threading.Timeout.Infinite, Threading.Timeout.Infinite))
         Next
         service.GetMethod(job, flags).Invoke(Nothing, {False})
     End Sub

@@ -98,17 +98,17 @@ Public Class MeltedorShopwareService
         oMandant.InsertLog("Service", "Start")
 
         CallbackLager = New Threading.TimerCallback(AddressOf OnTimedEventLager)
-        ' The timer is created disabled (-1, -1) and armed only after the assignment. Its first
+        ' The timer is created disabled (Timeout.Infinite) and armed only after the assignment. Its first
         ' callback, 60 s later, then finds TimerLager set.
-        TimerLager = New Threading.Timer(CallbackLager, TimerInfoLager, -1, -1)
+        TimerLager = New Threading.Timer(CallbackLager, TimerInfoLager, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
         TimerLager.Change(60000, 60000)
 
         CallbackArtikel = New Threading.TimerCallback(AddressOf OnTimedEventArtikel)
-        TimerArtikel = New Threading.Timer(CallbackArtikel, TimerInfoArtikel, -1, -1)
+        TimerArtikel = New Threading.Timer(CallbackArtikel, TimerInfoArtikel, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
         TimerArtikel.Change(60000, 60000)
 
         CallbackBestellungen = New Threading.TimerCallback(AddressOf OnTimedEventBestellungen)
-        TimerBestellungen = New Threading.Timer(CallbackBestellungen, TimerInfoBestellungen, -1, -1)
+        TimerBestellungen = New Threading.Timer(CallbackBestellungen, TimerInfoBestellungen, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
         TimerBestellungen.Change(60000, 60000)
 
         AddHandler TimerService.Elapsed, AddressOf OnTimedEventService
@@ -221,17 +221,17 @@ Public Class MeltedorShopwareService
 
                 'Timer Ende
                 CallbackLager = New Threading.TimerCallback(AddressOf OnTimedEventLager)
-                TimerLager = New Threading.Timer(CallbackLager, TimerInfoLager, -1, -1)
+                TimerLager = New Threading.Timer(CallbackLager, TimerInfoLager, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
                 ' After a reinit the first run comes 10 s later and then every 10 s. Each job
                 ' re-arms its own timer from the database on its first pass.
                 TimerLager.Change(10000, 10000)
 
                 CallbackArtikel = New Threading.TimerCallback(AddressOf OnTimedEventArtikel)
-                TimerArtikel = New Threading.Timer(CallbackArtikel, TimerInfoArtikel, -1, -1)
+                TimerArtikel = New Threading.Timer(CallbackArtikel, TimerInfoArtikel, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
                 TimerArtikel.Change(10000, 10000)
 
                 CallbackBestellungen = New Threading.TimerCallback(AddressOf OnTimedEventBestellungen)
-                TimerBestellungen = New Threading.Timer(CallbackBestellungen, TimerInfoBestellungen, -1, -1)
+                TimerBestellungen = New Threading.Timer(CallbackBestellungen, TimerInfoBestellungen, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
                 TimerBestellungen.Change(10000, 10000)
 
 
@@ -241,11 +241,11 @@ Public Class MeltedorShopwareService
 
             Catch ex As Exception
                 ' After a failed reinit the three timers are replaced with instances created
-                ' disabled (-1, -1). The jobs stay idle until a later reinit succeeds.
+                ' disabled (Timeout.Infinite). The jobs stay idle until a later reinit succeeds.
                 oMandant.InsertLog("Timer", ex.Message)
-                TimerArtikel = New Threading.Timer(CallbackLager, TimerInfoLager, -1, -1)
-                TimerBestellungen = New Threading.Timer(CallbackLager, TimerInfoLager, -1, -1)
-                TimerLager = New Threading.Timer(CallbackLager, TimerInfoLager, -1, -1)
+                TimerArtikel = New Threading.Timer(CallbackLager, TimerInfoLager, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
+                TimerBestellungen = New Threading.Timer(CallbackLager, TimerInfoLager, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
+                TimerLager = New Threading.Timer(CallbackLager, TimerInfoLager, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
 
             End Try
         End If
@@ -280,24 +280,24 @@ Public Class MeltedorShopwareService
 
                 'Timer Ende
                 CallbackLager = New Threading.TimerCallback(AddressOf OnTimedEventLager)
-                TimerLager = New Threading.Timer(CallbackLager, TimerInfoLager, -1, -1)
+                TimerLager = New Threading.Timer(CallbackLager, TimerInfoLager, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
                 TimerLager.Change(10000, 10000)
 
                 CallbackArtikel = New Threading.TimerCallback(AddressOf OnTimedEventArtikel)
-                TimerArtikel = New Threading.Timer(CallbackArtikel, TimerInfoArtikel, -1, -1)
+                TimerArtikel = New Threading.Timer(CallbackArtikel, TimerInfoArtikel, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
                 TimerArtikel.Change(10000, 10000)
 
                 CallbackBestellungen = New Threading.TimerCallback(AddressOf OnTimedEventBestellungen)
-                TimerBestellungen = New Threading.Timer(CallbackBestellungen, TimerInfoBestellungen, -1, -1)
+                TimerBestellungen = New Threading.Timer(CallbackBestellungen, TimerInfoBestellungen, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
                 TimerBestellungen.Change(10000, 10000)
 
                 bBestellungenNeuInit = True
 
             Catch ex As Exception
                 oMandant.InsertLog("Timer", "New INIT Bestellungen " & ex.Message)
-                TimerArtikel = New Threading.Timer(CallbackLager, TimerInfoLager, -1, -1)
-                TimerBestellungen = New Threading.Timer(CallbackLager, TimerInfoLager, -1, -1)
-                TimerLager = New Threading.Timer(CallbackLager, TimerInfoLager, -1, -1)
+                TimerArtikel = New Threading.Timer(CallbackLager, TimerInfoLager, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
+                TimerBestellungen = New Threading.Timer(CallbackLager, TimerInfoLager, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
+                TimerLager = New Threading.Timer(CallbackLager, TimerInfoLager, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
 
             End Try
         End If
@@ -334,22 +334,22 @@ Public Class MeltedorShopwareService
 
                     'Timer Ende
                     CallbackLager = New Threading.TimerCallback(AddressOf OnTimedEventLager)
-                    TimerLager = New Threading.Timer(CallbackLager, TimerInfoLager, -1, -1)
+                    TimerLager = New Threading.Timer(CallbackLager, TimerInfoLager, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
                     TimerLager.Change(10000, 10000)
 
                     CallbackArtikel = New Threading.TimerCallback(AddressOf OnTimedEventArtikel)
-                    TimerArtikel = New Threading.Timer(CallbackArtikel, TimerInfoArtikel, -1, -1)
+                    TimerArtikel = New Threading.Timer(CallbackArtikel, TimerInfoArtikel, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
                     TimerArtikel.Change(10000, 10000)
 
                     CallbackBestellungen = New Threading.TimerCallback(AddressOf OnTimedEventBestellungen)
-                    TimerBestellungen = New Threading.Timer(CallbackBestellungen, TimerInfoBestellungen, -1, -1)
+                    TimerBestellungen = New Threading.Timer(CallbackBestellungen, TimerInfoBestellungen, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
                     TimerBestellungen.Change(10000, 10000)
 
                 Catch ex As Exception
                     oMandant.InsertLog("Timer", "New INIT Lager " & ex.Message)
-                    TimerArtikel = New Threading.Timer(CallbackLager, TimerInfoLager, -1, -1)
-                    TimerBestellungen = New Threading.Timer(CallbackLager, TimerInfoLager, -1, -1)
-                    TimerLager = New Threading.Timer(CallbackLager, TimerInfoLager, -1, -1)
+                    TimerArtikel = New Threading.Timer(CallbackLager, TimerInfoLager, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
+                    TimerBestellungen = New Threading.Timer(CallbackLager, TimerInfoLager, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
+                    TimerLager = New Threading.Timer(CallbackLager, TimerInfoLager, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
 
                 End Try
             End If
