@@ -1,4 +1,4 @@
-' Connector jobs (issue 9) called as the host calls them: bulk article, price and stock updates, imports
+' Connector jobs called as the host calls them: bulk article, price and stock updates, imports
 ' from the shop and the settings XML. Each test has its own fresh Mandant; shop articles get numbers of
 ' their own, since the gateway stand-in's store is shared.
 Imports System.Windows.Forms
