@@ -13,11 +13,11 @@ Module UpdateInstockService
     ''' log tables or to files.
     ''' </summary>
     Public Sub IUpdateInstockService()
-        Dim strAPI As Integer
-        Dim dPrice As Decimal
-        Dim strWebClient As String
+        Dim iArticleID As Integer
+        Dim dLagerbestand As Decimal
+        Dim strUrl As String
         Dim strResponse As String
-        Dim iShopwareID As Integer
+        Dim iWebshopID As Integer
         Dim dtRadio As Date
         Dim iRadioKW As Integer
         Dim dtDispoVon As Date
@@ -43,12 +43,12 @@ Module UpdateInstockService
         Dim rsUpdate As Sagede.OfficeLine.Data.IGenericRecordset
         Dim basics As OLSysTool81.BasicFunctions = New OLSysTool81.BasicFunctions
         Dim dtFunks As OLSysTool81.DateFunctions = New OLSysTool81.DateFunctions
-        Dim bKleinsterWert As Boolean = False
+        Dim bIstVariante As Boolean = False
         Dim sArticleNrParent As String
         Dim iCountArtikel As Integer = 0
         Dim sArtikelnummerStueckliste As String
         Dim sStueckliste As String
-        Dim bObCheck As Boolean = False
+        Dim bStuecklisteGefunden As Boolean = False
         Dim sLager As String = ""
         Try
 
@@ -117,10 +117,10 @@ Module UpdateInstockService
 
             While Not rs.Eof
                 ' These resets sit above setDataRowValue, so a jump back for a parent BOM keeps
-                ' bKleinsterWert from the previous pass. Within a pass it is only ever set to
+                ' bIstVariante from the previous pass. Within a pass it is only ever set to
                 ' True.
-                bKleinsterWert = False
-                bObCheck = False
+                bIstVariante = False
+                bStuecklisteGefunden = False
                 sArtikelnummerStueckliste = ConversionHelper.ToString(rs("Artikelnummer"))
 ' Re-entered through GoTo for each parent BOM. On every pass sArtikelnummerStueckliste names the
 ' article to push, while AuspraegungID still comes from rs.
@@ -137,30 +137,30 @@ setDataRowValue:
                     If Not rsUpdate.Eof Then
                         ' First the article is tried as a shop article of its own: its WebshopID,
                         ' then its ShopwareID for that shop.
-                        iShopwareID = ConversionHelper.ToInt32(glkpLookup.GetInt32("WebshopID", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(sArtikelnummerStueckliste) & "'"))
-                        strAPI = ConversionHelper.ToInt32(glkpLookup.GetInt32("ShopwareID", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(sArtikelnummerStueckliste) & "'"))
+                        iWebshopID = ConversionHelper.ToInt32(glkpLookup.GetInt32("WebshopID", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(sArtikelnummerStueckliste) & "'"))
+                        iArticleID = ConversionHelper.ToInt32(glkpLookup.GetInt32("ShopwareID", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(sArtikelnummerStueckliste) & "'"))
 
 
                         ' A zero from either lookup means the article has no direct mapping. It is
                         ' then treated as a variant child, and the parent's ShopwareID is used.
-                        If iShopwareID = 0 Or strAPI = 0 Then
-                            iShopwareID = ConversionHelper.ToInt32(glkpLookup.GetInt32("WebshopID", "jaldetoWebshopArtikelVariantenChildren", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(sArtikelnummerStueckliste) & "'"))
+                        If iWebshopID = 0 Or iArticleID = 0 Then
+                            iWebshopID = ConversionHelper.ToInt32(glkpLookup.GetInt32("WebshopID", "jaldetoWebshopArtikelVariantenChildren", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(sArtikelnummerStueckliste) & "'"))
                             sArticleNrParent = ConversionHelper.ToString(glkpLookup.GetString("VaterArtikelnummer", "jaldetoWebshopArtikelVariantenChildren", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(sArtikelnummerStueckliste) & "'"))
 
-                            strAPI = ConversionHelper.ToInt32(glkpLookup.GetInt32("ShopwareID", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(sArticleNrParent) & "'"))
+                            iArticleID = ConversionHelper.ToInt32(glkpLookup.GetInt32("ShopwareID", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(sArticleNrParent) & "'"))
                             sArticleNrParent = ""
 
 
                             ' Without a mapping in either table nothing is sent. The jump goes
                             ' straight to closing rsUpdate, and the BOM climb below still runs.
-                            If iShopwareID = 0 Or strAPI = 0 Then
+                            If iWebshopID = 0 Or iArticleID = 0 Then
                                 GoTo setNextDataRowValue
                             End If
                         End If
 
                         ' This is the location selection of the shop the article belongs to, which
                         ' can differ from the one the stored procedure used above.
-                        sLager = ConversionHelper.ToString(_mandant.MainDevice.GenericConnection.Lookup.GetString("Lagerauswahl", "jaldetoWebshop", "Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & ""))
+                        sLager = ConversionHelper.ToString(_mandant.MainDevice.GenericConnection.Lookup.GetString("Lagerauswahl", "jaldetoWebshop", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & ""))
 
                         ' get_InstockService and get_StuecklistenLagerbestandService read
                         ' ShopwareConnector.sLager, not this local. The local hides any
@@ -173,24 +173,23 @@ setDataRowValue:
                         ' counts here. A stored 1 takes the Else branch.
                         If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71125)) = True Then
                             If ConversionHelper.ToInt32(rsUpdate("AuspraegungID")) > 0 Then
-                                bKleinsterWert = True
+                                bIstVariante = True
                             End If
                         Else
                             ' Without 71125 set to -1, an article counts as a variant when it is
                             ' listed as a child in jaldetoWebshopArtikelVariantenChildren for this
                             ' shop.
-                            If ConversionHelper.ToString(glkpLookup.GetString("VaterArtikelnummer", "jaldetoWebshopArtikelVariantenChildren", "Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(sArtikelnummerStueckliste) & "'")) <> "" Then
-                                bKleinsterWert = True
+                            If ConversionHelper.ToString(glkpLookup.GetString("VaterArtikelnummer", "jaldetoWebshopArtikelVariantenChildren", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(sArtikelnummerStueckliste) & "'")) <> "" Then
+                                bIstVariante = True
                             End If
                         End If
 
-                        ' dPrice holds the stock quantity to send, not a price.
-                        dPrice = get_InstockService(rsUpdate, iShopwareID)
+                        dLagerbestand = get_InstockService(rsUpdate, iWebshopID)
 
 
-                        ' Variant payloads go into a variants array of articles/strAPI, while all
+                        ' Variant payloads go into a variants array of articles/iArticleID, while all
                         ' other articles update mainDetail further down.
-                        If bKleinsterWert = True Then
+                        If bIstVariante = True Then
                             If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71125)) = True Then
                                 If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71135)) = 0 Then
                                     ' 71138 picks the visibility rule. 0 sends stock only. -1 also
@@ -201,66 +200,66 @@ setDataRowValue:
                                     If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
                                         ' The variant number is Artikelnummer and AuspraegungID
                                         ' joined by an underscore, so A100 with 3 becomes A100_3.
-                                        strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """" & "}]" & Chr(125) & ""
+                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}]" & Chr(125) & ""
 
                                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
-                                        If dPrice > 0 Then
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """,""active"":1" & "}]" & Chr(125) & ""
+                                        If dLagerbestand > 0 Then
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":1" & "}]" & Chr(125) & ""
                                             ' IstSichtbar mirrors the active flag in the payload:
                                             ' -1 for visible, 0 for hidden. The row is written
                                             ' before the request goes out, so it holds the
                                             ' intended state even when the shop call fails.
-                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         Else
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """,""active"":0" & "}]" & Chr(125) & ""
-                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":0" & "}]" & Chr(125) & ""
+                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         End If
                                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
                                         ' When get_LookupAbverkauf does not return True,
                                         ' visibility is left alone and only stock is sent.
-                                        If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iShopwareID) = True Then
-                                            If dPrice > 0 Then
-                                                strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """,""active"":1" & "}]" & Chr(125) & ""
-                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                        If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
+                                            If dLagerbestand > 0 Then
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":1" & "}]" & Chr(125) & ""
+                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             Else
-                                                strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """,""active"":0" & "}]" & Chr(125) & ""
-                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":0" & "}]" & Chr(125) & ""
+                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             End If
                                         Else
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """" & "}]" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}]" & Chr(125) & ""
                                         End If
                                     End If
                                 Else
                                     If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
-                                        strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """" & "}]" & Chr(125) & ""
+                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}]" & Chr(125) & ""
 
                                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
-                                        If dPrice > 0 Then
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """,""active"":1" & "}]" & Chr(125) & ""
-                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                        If dLagerbestand > 0 Then
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":1" & "}]" & Chr(125) & ""
+                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         Else
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """,""active"":0" & "}]" & Chr(125) & ""
-                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":0" & "}]" & Chr(125) & ""
+                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         End If
                                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                        If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iShopwareID) = True Then
-                                            If dPrice > 0 Then
-                                                strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """,""active"":1" & "}]" & Chr(125) & ""
-                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                        If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
+                                            If dLagerbestand > 0 Then
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":1" & "}]" & Chr(125) & ""
+                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             Else
-                                                strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """,""active"":0" & "}]" & Chr(125) & ""
-                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":0" & "}]" & Chr(125) & ""
+                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             End If
                                         Else
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """" & "}]" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}]" & Chr(125) & ""
                                         End If
                                     End If
                                 End If
@@ -270,60 +269,60 @@ setDataRowValue:
                                         ' Articles listed in jaldetoWebshopArtikelVariantenChildren go
                                         ' out under their plain Artikelnummer, without the
                                         ' AuspraegungID suffix.
-                                        strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """" & "}]" & Chr(125) & ""
+                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}]" & Chr(125) & ""
 
                                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
-                                        If dPrice > 0 Then
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """,""active"":1" & "}]" & Chr(125) & ""
-                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                        If dLagerbestand > 0 Then
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":1" & "}]" & Chr(125) & ""
+                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         Else
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """,""active"":0" & "}]" & Chr(125) & ""
-                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":0" & "}]" & Chr(125) & ""
+                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         End If
                                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                        If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iShopwareID) = True Then
-                                            If dPrice > 0 Then
-                                                strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """,""active"":1" & "}]" & Chr(125) & ""
-                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                        If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
+                                            If dLagerbestand > 0 Then
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":1" & "}]" & Chr(125) & ""
+                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             Else
-                                                strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """,""active"":0" & "}]" & Chr(125) & ""
-                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":0" & "}]" & Chr(125) & ""
+                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             End If
                                         Else
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """" & "}]" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}]" & Chr(125) & ""
                                         End If
                                     End If
                                 Else
                                     If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
-                                        strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """" & "}]" & Chr(125) & ""
+                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}]" & Chr(125) & ""
 
                                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
-                                        If dPrice > 0 Then
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """,""active"":1" & "}]" & Chr(125) & ""
-                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                        If dLagerbestand > 0 Then
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":1" & "}]" & Chr(125) & ""
+                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         Else
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """,""active"":0" & "}]" & Chr(125) & ""
-                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":0" & "}]" & Chr(125) & ""
+                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         End If
                                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                        If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iShopwareID) = True Then
-                                            If dPrice > 0 Then
-                                                strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """,""active"":1" & "}]" & Chr(125) & ""
-                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                        If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
+                                            If dLagerbestand > 0 Then
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":1" & "}]" & Chr(125) & ""
+                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             Else
-                                                strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """,""active"":0" & "}]" & Chr(125) & ""
-                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":0" & "}]" & Chr(125) & ""
+                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             End If
                                         Else
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """" & "}]" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}]" & Chr(125) & ""
                                         End If
                                     End If
                                 End If
@@ -335,33 +334,33 @@ setDataRowValue:
                                     ' For a stock of 5 the payload is
                                     ' {"mainDetail":{"instock":"5"}}. The stock travels as a JSON
                                     ' string.
-                                    strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """" & "}" & Chr(125) & ""
+                                    strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}" & Chr(125) & ""
 
                                 ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
-                                    If dPrice > 0 Then
+                                    If dLagerbestand > 0 Then
                                         ' The active flag precedes mainDetail, as in
                                         ' {"active":1,"mainDetail":{"instock":"5"}}.
-                                        strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & "" & """active"":1," & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """" & "}" & Chr(125) & ""
-                                        sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & "" & """active"":1," & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}" & Chr(125) & ""
+                                        sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                         _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                     Else
-                                        strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & "" & """active"":0," & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """" & "}" & Chr(125) & ""
-                                        sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & "" & """active"":0," & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}" & Chr(125) & ""
+                                        sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                         _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                     End If
                                 ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                    If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iShopwareID) = True Then
-                                        If dPrice > 0 Then
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & "" & """active"":1," & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """" & "}" & Chr(125) & ""
-                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                    If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
+                                        If dLagerbestand > 0 Then
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & "" & """active"":1," & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}" & Chr(125) & ""
+                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         Else
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & "" & """active"":0," & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """" & "}" & Chr(125) & ""
-                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & "" & """active"":0," & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}" & Chr(125) & ""
+                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         End If
                                     Else
-                                        strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dPrice) & """" & "}" & Chr(125) & ""
+                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}" & Chr(125) & ""
                                     End If
                                 End If
                             Else
@@ -370,82 +369,82 @@ setDataRowValue:
                                     ' getDispoBestand with AuspraegungID 0 and the dates set
                                     ' before the loop. Otherwise ArticleValues.Instock
                                     ' supplies it.
-                                    If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
-                                        dPrice = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
-                                        strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
+                                    If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
+                                        dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
+                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                     Else
-                                        dPrice = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iShopwareID))
+                                        dLagerbestand = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iWebshopID))
 
-                                        strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
+                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                     End If
                                 ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
-                                    ' Visibility is decided on dPrice as returned by
+                                    ' Visibility is decided on dLagerbestand as returned by
                                     ' get_InstockService. The instock sent is recomputed below, so
                                     ' the two values come from different calls.
-                                    If dPrice > 0 Then
-                                        If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
-                                            dPrice = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """active"":1," & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
-                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                    If dLagerbestand > 0 Then
+                                        If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
+                                            dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """active"":1," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
+                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         Else
-                                            dPrice = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iShopwareID))
+                                            dLagerbestand = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iWebshopID))
 
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """active"":1," & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
-                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """active"":1," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
+                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         End If
                                     Else
-                                        If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
-                                            dPrice = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """active"":0," & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
-                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                        If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
+                                            dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """active"":0," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
+                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         Else
-                                            dPrice = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iShopwareID))
+                                            dLagerbestand = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iWebshopID))
 
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """active"":0," & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
-                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """active"":0," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
+                                            sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         End If
                                     End If
                                 ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                    If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iShopwareID) = True Then
-                                        If dPrice > 0 Then
-                                            If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
-                                                dPrice = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
-                                                strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """active"":1," & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
-                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                    If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
+                                        If dLagerbestand > 0 Then
+                                            If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
+                                                dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """active"":1," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
+                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             Else
-                                                dPrice = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iShopwareID))
+                                                dLagerbestand = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iWebshopID))
 
-                                                strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """active"":1," & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
-                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """active"":1," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
+                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             End If
                                         Else
-                                            If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
-                                                dPrice = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
-                                                strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """active"":0," & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
-                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                            If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
+                                                dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """active"":0," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
+                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             Else
-                                                dPrice = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iShopwareID))
+                                                dLagerbestand = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iWebshopID))
 
-                                                strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """active"":0," & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
-                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """active"":0," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
+                                                sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             End If
                                         End If
                                     Else
-                                        If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
-                                            dPrice = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
+                                        If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
+                                            dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                         Else
-                                            dPrice = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iShopwareID))
+                                            dLagerbestand = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iWebshopID))
 
-                                            strWebClient = credentials & "&mode=15&id=articles/" & strAPI & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dPrice & """" & "}" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                         End If
                                     End If
                                 End If
@@ -454,7 +453,7 @@ setDataRowValue:
 
                         ' This inner Try keeps a failed request from stopping the loop.
                         Try
-                            strResponse = wc.DownloadString(strWebClient)
+                            strResponse = wc.DownloadString(strUrl)
                             ' Success is a substring test on the raw response, and any body
                             ' without {"success":true is logged as a failure. HTTP errors raised
                             ' by DownloadString go to the Catch below instead.
@@ -465,25 +464,25 @@ setDataRowValue:
                                     ' Mid drops the credentials prefix, so the log only holds the
                                     ' mode, id and data part of the request. With a 40-character
                                     ' credentials string, logging starts at character 41.
-                                    sqlQuery = "INSERT INTO jaldetoWebshopServiceLog(Event,Zeitpunkt,Message) VALUES ('Lagerbestand','" & Date.Now & "','UPDATE Artikelnummer: " & SqlText(rs("Artikelnummer")) & vbCrLf & SqlText(strResponse) & vbCrLf & SqlText(Mid(strWebClient, Len(credentials) + 1)) & "')"
+                                    sqlQuery = "INSERT INTO jaldetoWebshopServiceLog(Event,Zeitpunkt,Message) VALUES ('Lagerbestand','" & Date.Now & "','UPDATE Artikelnummer: " & SqlText(rs("Artikelnummer")) & vbCrLf & SqlText(strResponse) & vbCrLf & SqlText(Mid(strUrl, Len(credentials) + 1)) & "')"
                                     _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                 Else
-                                    WriteServiceLog(sPathServiceLog, "Lagerbestand", "UPDATE Artikelnummer: " & rs("Artikelnummer") & vbCrLf & strResponse & vbCrLf & Mid(strWebClient, Len(credentials) + 1) & "")
+                                    WriteServiceLog(sPathServiceLog, "Lagerbestand", "UPDATE Artikelnummer: " & rs("Artikelnummer") & vbCrLf & strResponse & vbCrLf & Mid(strUrl, Len(credentials) + 1) & "")
                                 End If
 
                                 If bSQLLog = True Then
-                                    sqlQuery = "INSERT INTO jaldetoWebshopServiceLogDetail(Event,Zeitpunkt,Message) VALUES ('Lagerbestand','" & Date.Now & "','Artikelnummer: " & SqlText(rs("Artikelnummer")) & vbCrLf & SqlText(Mid(strWebClient, Len(credentials) + 1)) & vbCrLf & SqlText(strResponse) & "')"
+                                    sqlQuery = "INSERT INTO jaldetoWebshopServiceLogDetail(Event,Zeitpunkt,Message) VALUES ('Lagerbestand','" & Date.Now & "','Artikelnummer: " & SqlText(rs("Artikelnummer")) & vbCrLf & SqlText(Mid(strUrl, Len(credentials) + 1)) & vbCrLf & SqlText(strResponse) & "')"
                                     _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                 Else
-                                    WriteServiceLog(sPathServiceLogDetail, "Lagerbestand", "Artikelnummer: " & rs("Artikelnummer") & vbCrLf & Mid(strWebClient, Len(credentials) + 1) & vbCrLf & strResponse & "")
+                                    WriteServiceLog(sPathServiceLogDetail, "Lagerbestand", "Artikelnummer: " & rs("Artikelnummer") & vbCrLf & Mid(strUrl, Len(credentials) + 1) & vbCrLf & strResponse & "")
                                 End If
                                 ' The stock that was sent is compared whether the shop accepted it
                                 ' or not.
-                                VergleichLagerbestand(CStr(rsUpdate("Artikelnummer")), CInt(rsUpdate("AuspraegungID")), strAPI, dPrice)
+                                VergleichLagerbestand(CStr(rsUpdate("Artikelnummer")), CInt(rsUpdate("AuspraegungID")), iArticleID, dLagerbestand)
                             Else
                                 ' Only accepted updates count toward the total logged at the end.
                                 iCountArtikel += 1
-                                VergleichLagerbestand(CStr(rsUpdate("Artikelnummer")), CInt(rsUpdate("AuspraegungID")), strAPI, dPrice)
+                                VergleichLagerbestand(CStr(rsUpdate("Artikelnummer")), CInt(rsUpdate("AuspraegungID")), iArticleID, dLagerbestand)
                             End If
                         Catch ex As Exception
                             If bSQLLog = True Then
@@ -491,7 +490,7 @@ setDataRowValue:
                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                             Else
                                 WriteServiceLog(sPathServiceLog, "Lagerbestand", "UPDATE Artikelnummer: " & rs("Artikelnummer") & vbCrLf & ex.Message & "")
-                                VergleichLagerbestand(CStr(rsUpdate("Artikelnummer")), CInt(rsUpdate("AuspraegungID")), strAPI, dPrice)
+                                VergleichLagerbestand(CStr(rsUpdate("Artikelnummer")), CInt(rsUpdate("AuspraegungID")), iArticleID, dLagerbestand)
                             End If
                         End Try
 setNextDataRowValue:
@@ -504,15 +503,15 @@ setNextDataRowValue:
                         _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                     Else
                         WriteServiceLog(sPathServiceLog, "Lagerbestand", "Ermittlung Lagerbestand Artikelnummer: " & rs("Artikelnummer") & vbCrLf & ex.Message & "")
-                        VergleichLagerbestand(CStr(rs("Artikelnummer")), CInt(rs("AuspraegungID")), strAPI, dPrice)
+                        VergleichLagerbestand(CStr(rs("Artikelnummer")), CInt(rs("AuspraegungID")), iArticleID, dLagerbestand)
                     End If
                 End Try
 
-                ' With 71125 at 0, bObCheck stays False, so no BOM climb happens in this mode.
+                ' With 71125 at 0, bStuecklisteGefunden stays False, so no BOM climb happens in this mode.
                 If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71125)) = 0 Then
                     sArticleNrParent = ConversionHelper.ToString(glkpLookup.GetString("VaterArtikelnummer", "jaldetoWebshopArtikelVariantenChildren", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(sArtikelnummerStueckliste) & "'"))
-                    iShopwareID = ConversionHelper.ToInt32(glkpLookup.GetInt32("WebshopID", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(sArticleNrParent) & "'"))
-                    strAPI = ConversionHelper.ToInt32(glkpLookup.GetInt32("ShopwareID", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iShopwareID & " AND Artikelnummer='" & SqlText(sArticleNrParent) & "'"))
+                    iWebshopID = ConversionHelper.ToInt32(glkpLookup.GetInt32("WebshopID", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(sArticleNrParent) & "'"))
+                    iArticleID = ConversionHelper.ToInt32(glkpLookup.GetInt32("ShopwareID", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(sArticleNrParent) & "'"))
                 Else
                     ' GetString yields a single Stueckliste, so only one parent BOM is followed
                     ' per level. The match also requires the AuspraegungID of the diff row.
@@ -520,13 +519,13 @@ setNextDataRowValue:
 
                     If sStueckliste <> "" Then
                         sArtikelnummerStueckliste = sStueckliste
-                        bObCheck = True
+                        bStuecklisteGefunden = True
                     Else
-                        bObCheck = False
+                        bStuecklisteGefunden = False
                     End If
                 End If
 
-                If bObCheck = True Then
+                If bStuecklisteGefunden = True Then
                     ' This climbs one BOM level. The parent BOM found above is processed with the
                     ' same diff row and its AuspraegungID, and rs only advances once no further
                     ' BOM lists the current article. A change to a component therefore also pushes
