@@ -162,7 +162,7 @@ Module CreateKunde
                             End If
                         End If
                     End If
-                    dict.Add("company:1", ReplaceZeichen(ConversionHelper.ToString(ConversionHelper.ToString(_Adresse.Name1)), False, True))
+                    dict.Add("company:1", ReplaceZeichen(ConversionHelper.ToString(_Adresse.Name1), False, True))
                     If Not bAnrede Then
                         ' Name2 is split at its first space. "Max Otto Mustermann" gives firstName
                         ' "Max" and lastName "Otto Mustermann". Without a space, all of Name2
@@ -521,7 +521,7 @@ Module CreateKunde
                         End If
                     End If
                 End If
-                dict.Add("company:1", ReplaceZeichen(ConversionHelper.ToString(ConversionHelper.ToString(_Adresse.Name1)), False, True))
+                dict.Add("company:1", ReplaceZeichen(ConversionHelper.ToString(_Adresse.Name1), False, True))
                 If Not bAnrede Then
                     position = InStr(ConversionHelper.ToString(_Adresse.Name2), " ")
                     If position <> 0 Then
@@ -929,7 +929,7 @@ Module CreateKunde
                     End If
 
                 End If
-                dict.Add("company:1", ReplaceZeichen(ConversionHelper.ToString(ConversionHelper.ToString(_AbwAdresse.Name1)), False, True))
+                dict.Add("company:1", ReplaceZeichen(ConversionHelper.ToString(_AbwAdresse.Name1), False, True))
                 If Not bAnrede Then
                     position = InStr(ConversionHelper.ToString(_AbwAdresse.Name2), " ")
                     If position <> 0 Then
@@ -1273,7 +1273,6 @@ Module CreateKunde
             ' caller.
             sReply = MyWebClient.DownloadString(vURL)
 
-            Dim json As String = sReply
             Dim doc As New XmlDocument()
             Dim xmlNodeList As XmlNodeList
             Dim xmlNode As XmlElement = doc.CreateElement("RootNode")
@@ -1283,7 +1282,7 @@ Module CreateKunde
                 ' <data> element. The first one whose iso child equals Land supplies the id. An
                 ' element missing iso or id throws, which ends the search. A parse failure, no
                 ' match, or an id of 0 all fall back to 2.
-                doc = JsonConvert.DeserializeXmlNode(json, "RootNode")
+                doc = JsonConvert.DeserializeXmlNode(sReply, "RootNode")
 
                 Try
                     xmlNodeList = doc.GetElementsByTagName("data")

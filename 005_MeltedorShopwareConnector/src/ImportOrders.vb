@@ -93,7 +93,6 @@ Module ImportOrders
 
         Dim payment_status As String
         Dim strSql As String
-        Dim xml_text As String = result
         Try
             ' JavaScriptSerializer yields nested dictionaries, read here through late binding. A
             ' missing key throws and ends in the Catch, which returns False.
@@ -598,9 +597,6 @@ Module ImportOrders
                 ' loop is caught by the inner Catch, which deletes the header and positions again.
                 rs1.Update()
 
-                xml_note = _
-               xml.SelectSingleNode("RootNode")("data")("details")
-
                 xml_listNode = _
            xml_node.SelectNodes("details")
                 Dim iICount As Integer = 1
@@ -707,11 +703,6 @@ Module ImportOrders
                     rs2("Attribute1") = ConversionHelper.ToString(xml_note("attribute")("attribute1").InnerText, True)
                     rs2("Attribute2") = ConversionHelper.ToString(xml_note("attribute")("attribute2").InnerText, True)
                     rs2("Attribute3") = ConversionHelper.ToString(xml_note("attribute")("attribute3").InnerText, True)
-
-                    ' Reassigning the loop variable does not change the iteration, which is driven
-                    ' by the enumerator of xml_listNode.
-                    xml_note = _
-           xml.SelectSingleNode("RootNode")("data")("details")
 
                     rs2("Bestellnummer") = JaldeToStr & sBestnum
                     rs2.Update()
@@ -859,7 +850,6 @@ ErrorHandling:
         End If
 
 
-        Dim xml_text As String = result
         Dim xmlDoc As New XmlDocument
         Dim xmlRoot As XmlElement = xmlDoc.CreateElement("RootNode")
 
@@ -867,7 +857,7 @@ ErrorHandling:
 
             ' The JSON response is converted to XML under RootNode and saved as Orders.xml.
             ' GetIDsOpenOrders then reads it back from that file.
-            xmlDoc = JsonConvert.DeserializeXmlNode(xml_text, "RootNode")
+            xmlDoc = JsonConvert.DeserializeXmlNode(result, "RootNode")
             xmlDoc.Save(Convert.ToString(_mandant.PropertyManager.GetValue(71067)) & "Orders.xml")
             GetIDsOpenOrders(OrderIDs, bService)
         Catch ex As Exception
@@ -882,7 +872,7 @@ ErrorHandling:
     End Sub
 
     ' Prozedur GetIDsOpenOrders: Einlesen der IDs aller Bestellungen aus der Datei "Orders.xml"
-    Sub GetIDsOpenOrders(ByRef xml_text As String(), Optional ByVal bService As Boolean = False)
+    Sub GetIDsOpenOrders(ByRef OrderIDs As String(), Optional ByVal bService As Boolean = False)
         Dim sFile As String
         Dim xml As XmlDocument
         Dim xml_node As XmlNode
@@ -906,8 +896,8 @@ ErrorHandling:
                 If xml_node.FirstChild.Name = "id" Then
                     ' Grows the caller's array by one per order, so its final length equals the
                     ' number of IDs found.
-                    ReDim Preserve xml_text(iCount)
-                    xml_text(iCount) = xml_node.FirstChild.InnerText
+                    ReDim Preserve OrderIDs(iCount)
+                    OrderIDs(iCount) = xml_node.FirstChild.InnerText
                     iCount += 1
                 End If
 
@@ -917,7 +907,7 @@ ErrorHandling:
             ' With no orders the array is sized to one element holding Nothing. IReadOrders reads
             ' that as "no new orders".
             If iCount = 0 Then
-                ReDim Preserve xml_text(iCount)
+                ReDim Preserve OrderIDs(iCount)
             End If
         Catch ex As Exception
             If bService = False Then
@@ -958,7 +948,6 @@ ErrorHandling:
 		' The download is outside the Try, so a network error propagates to the caller. The caller
 		' in ImportOrder2 swallows it.
 		result = webClient.DownloadString(strUrlGesamt)
-		Dim xml_text As String = result
 		Dim xmlDoc As New XmlDocument
 		Dim xml_states As XmlNodeList
 		Dim xmlRoot As XmlElement = xmlDoc.CreateElement("RootNode")
@@ -967,7 +956,7 @@ ErrorHandling:
 
 			' The countries/{id} response is converted to XML so the states can be searched by tag
 			' name.
-			xmlDoc = JsonConvert.DeserializeXmlNode(xml_text, "RootNode")
+			xmlDoc = JsonConvert.DeserializeXmlNode(result, "RootNode")
 
 
 			Try

@@ -88,7 +88,7 @@ Module ImportOrdersService
         Dim i As Integer = 0
         Dim n As Integer = 0
         Dim iVorbelege As Integer = 0
-        Dim iDeleteErrors As Integer = 0
+        Dim iGeloescht As Integer = 0
         Dim sSQL As String
         Dim tmpWert As String = ""
 
@@ -114,20 +114,19 @@ Module ImportOrdersService
                     ' fetches that single order as JSON.
                     strURL = strCredentials & "&mode=8&section=" & strSection
                     strContent = objWebClient.DownloadString(strURL)
-                    Dim strJson As String = strContent
                     Dim xmlOrder As New XmlDocument
                     Dim xmlRoot As XmlElement = xmlOrder.CreateElement("RootNode")
                     Try
                         ' The JSON is wrapped under RootNode because ImportOrder2 reads the
                         ' order as XML.
-                        xmlOrder = JsonConvert.DeserializeXmlNode(strJson, "RootNode")
+                        xmlOrder = JsonConvert.DeserializeXmlNode(strContent, "RootNode")
                         If ImportOrders.ImportOrder2(True, xmlOrder) Then
                             ' GetState(1) asks which state property holds the value 1. If none
                             ' does (10), the shop is not updated.
                             orderState = GetState(1)
                             ' CInt needs a numeric order ID; a non-numeric one throws here after
                             ' the import and is swallowed below, so n is not counted.
-                            If Not orderState = 10 Then Call UpdateOrders.IUpdateOrderByID(CInt(OrderIDs(i)), orderState)
+                            If Not orderState = State.StateOhne Then Call UpdateOrders.IUpdateOrderByID(CInt(OrderIDs(i)), orderState)
                         End If
                         Threading.Thread.Sleep(100)
                         ' n counts orders that got through without an exception, including those
@@ -192,18 +191,18 @@ Module ImportOrdersService
                                 Else
                                     WriteServiceLog(sPathServiceLog, "Bestellungen", belegZweitbeleg.Errors(0).Description) : End If
                             Else
-                                ' iDeleteErrors counts successful deletions and is logged as the
+                                ' iGeloescht counts successful deletions and is logged as the
                                 ' number deleted.
-                                iDeleteErrors += 1
+                                iGeloescht += 1
                             End If
                             rs.MoveNext()
                         End While
                         belegZweitbeleg = Nothing
                         If bSQLLog Then
-                            sSQL = "INSERT INTO jaldetoWebshopServiceLog(Event,Zeitpunkt,Message) VALUES('Bestellungen','" & Now & "','Anzahl gelöschte Vorbelege: " & iDeleteErrors & "')"
+                            sSQL = "INSERT INTO jaldetoWebshopServiceLog(Event,Zeitpunkt,Message) VALUES('Bestellungen','" & Now & "','Anzahl gelöschte Vorbelege: " & iGeloescht & "')"
                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sSQL)
                         Else
-                            WriteServiceLog(sPathServiceLog, "Bestellungen", "Anzahl gelöschte Vorbelege: " & iDeleteErrors)
+                            WriteServiceLog(sPathServiceLog, "Bestellungen", "Anzahl gelöschte Vorbelege: " & iGeloescht)
                         End If
                     End If
                 Catch ex As Exception

@@ -45,12 +45,11 @@ Public Class frmGetCategories
 
         Body = (myClient.DownloadString(URL))
 
-        Dim txtJson As String = Body
         ' Text as XML
         Dim node As XmlDocument = New XmlDocument
 
         Dim root As XmlElement = node.CreateElement("RootNode")
-        node = JsonConvert.DeserializeXmlNode(txtJson, "RootNode")
+        node = JsonConvert.DeserializeXmlNode(Body, "RootNode")
 
         node.Save(Convert.ToString(ShopwareConnector._mandant.PropertyManager.GetValue(71067)) & "Categories.xml")
         ProgressBar.Step = 1
@@ -82,14 +81,13 @@ Public Class frmGetCategories
 
                 Body = (myClient.DownloadString(URL))
 
-                Dim txtJson2 As String = Body
                 ' Text as XML
                 Dim node2 As XmlDocument = New XmlDocument
 
                 Dim root2 As XmlElement = node.CreateElement("RootNode")
 
                 Try
-                    node2 = JsonConvert.DeserializeXmlNode(txtJson2, "RootNode")
+                    node2 = JsonConvert.DeserializeXmlNode(Body, "RootNode")
 
                     node2.Save(Convert.ToString(ShopwareConnector._mandant.PropertyManager.GetValue(71067)) & "Category.xml")
                     AddCategories.UpdateCategory(lpRS)
@@ -121,14 +119,13 @@ Public Class frmGetCategories
 
                         Body = (myClient.DownloadString(URL))
 
-                        Dim txtJson3 As String = Body
                         ' Text as XML
                         Dim node3 As XmlDocument = New XmlDocument
 
                         Dim root3 As XmlElement = node.CreateElement("RootNode")
 
                         Try
-                            node3 = JsonConvert.DeserializeXmlNode(txtJson3, "RootNode")
+                            node3 = JsonConvert.DeserializeXmlNode(Body, "RootNode")
 
                             node3.Save(Convert.ToString(ShopwareConnector._mandant.PropertyManager.GetValue(71067)) & "Category.xml")
                             AddCategories.ImportCategories(node3)

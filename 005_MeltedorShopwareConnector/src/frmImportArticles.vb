@@ -92,13 +92,12 @@ Public Class frmImportArticles
         End Select
 
         'XML speichern
-        Dim jsonDataText As String = responsebody
         Dim doc As XmlDocument = New XmlDocument()
         Dim root As XmlElement = doc.CreateElement("RootNode")
         Try
             ' The list is stored as XML and ReadArticles reloads it from the same path, so the
             ' file name here and there must match.
-            doc = JsonConvert.DeserializeXmlNode(jsonDataText, "RootNode")
+            doc = JsonConvert.DeserializeXmlNode(responsebody, "RootNode")
             doc.Save(System.Convert.ToString(_mandant.PropertyManager.GetValue(71067)) & "Articles.xml")
 
 
@@ -169,7 +168,7 @@ Public Class frmImportArticles
         TextinTextFile("importierte Artikel:" & vbCrLf & sArtikelImportiert, "Artikel.txt")
         EndeFehlerTextFile("Artikel.txt")
         'Import Artikel beendet
-        MsgBox(iImportiert & " Artikel wurde(n) importiert!" & vbCrLf & vbCrLf & iAnlegen & " Artikel muss/müssen in der Office Line angelegt werden!" & vbCrLf & iFehler + iVorhanden & " Artikel wurde(n) nicht importiert!" & vbCrLf & vbCrLf & "Weitere Informationen stehen in der Datei unter:" & vbCrLf & _mandant.PropertyManager.GetValue(71067) & "Artikel.txt", 64, "Abgleich - Artikel")
+        MsgBox(iImportiert & " Artikel wurde(n) importiert!" & vbCrLf & vbCrLf & iAnlegen & " Artikel muss/müssen in der Office Line angelegt werden!" & vbCrLf & iFehler + iVorhanden & " Artikel wurde(n) nicht importiert!" & vbCrLf & vbCrLf & "Weitere Informationen stehen in der Datei unter:" & vbCrLf & _mandant.PropertyManager.GetValue(71067) & "Artikel.txt", MsgBoxStyle.Information, "Abgleich - Artikel")
 
         Close()
 
@@ -178,7 +177,7 @@ Public Class frmImportArticles
     ''' <summary>
     ''' xmlDoc.Load is outside the Try, so a missing file throws to the caller.
     ''' </summary>
-    Private Sub ReadArticles(ByRef xml_text As String())
+    Private Sub ReadArticles(ByRef IDs As String())
         Dim xmlPath As String = System.Convert.ToString(_mandant.PropertyManager.GetValue(71067)) & "Articles.xml"
         Dim xmlDoc As New XmlDocument
         xmlDoc.Load(xmlPath)
@@ -194,16 +193,16 @@ Public Class frmImportArticles
                 ' first property of each list entry. An empty element has no FirstChild, throws,
                 ' and ends up in the Catch below.
                 If xmlNode1.FirstChild.Name = "id" Then
-                    ReDim Preserve xml_text(j)
-                    xml_text(j) = xmlNode1.FirstChild.InnerText
+                    ReDim Preserve IDs(j)
+                    IDs(j) = xmlNode1.FirstChild.InnerText
                     j += 1
                 End If
             Next xmlNode1
             ' With no id at all the array is left with one Nothing slot, so the caller can still
             ' index 0; that slot is shown as [0 / 0].
-            If j = 0 Then ReDim Preserve xml_text(j)
+            If j = 0 Then ReDim Preserve IDs(j)
         Catch ex As Exception
-            MsgBox("Knoten in der XML-Datei nicht gefunden", 16, "Articles.xml")
+            MsgBox("Knoten in der XML-Datei nicht gefunden", MsgBoxStyle.Critical, "Articles.xml")
         End Try
 
     End Sub
@@ -219,7 +218,7 @@ Public Class frmImportArticles
         Dim ArtikelNr, sSQL As String
         Dim jaldetoRecset As IGenericRecordset
         Dim j As Integer = 0
-        Dim sNode, sNode2 As String
+        Dim sNode, sFehlertext As String
 
         'Artikelnummer Kontrolle
         ArtikelNr = dictArticle("data")("mainDetail")("number")
@@ -331,17 +330,17 @@ Public Class frmImportArticles
                 jaldetoRecset("Preisuebertragung") = -1
                 ' This update runs at once on its own command, before the recordset is saved, and
                 ' none of the rollback paths below reset USER_WebshopName.
-                Dim name As String = "UPDATE KHKArtikel SET USER_WebshopName = @webshopName WHERE Mandant = @mandant AND Artikelnummer = @artikelnummer"
-                Dim webshopName As IGenericCommand = DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.CreateSqlStringCommand(name)
+                Dim sSQLWebshopName As String = "UPDATE KHKArtikel SET USER_WebshopName = @webshopName WHERE Mandant = @mandant AND Artikelnummer = @artikelnummer"
+                Dim cmdWebshopName As IGenericCommand = DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.CreateSqlStringCommand(sSQLWebshopName)
 
-                webshopName.AppendInParameter("mandant", _mandant.Id.[GetType](), _mandant.Id)
-                webshopName.AppendInParameter("artikelnummer", ArtikelNr.[GetType](), ArtikelNr)
+                cmdWebshopName.AppendInParameter("mandant", _mandant.Id.[GetType](), _mandant.Id)
+                cmdWebshopName.AppendInParameter("artikelnummer", ArtikelNr.[GetType](), ArtikelNr)
                 ' The parameter type comes from the runtime value, so a null shop name makes
                 ' GetType throw; the Catch then counts an error and no jaldetoWebshopArtikel row is
                 ' written.
-                webshopName.AppendInParameter("webshopName", dictArticle("data")("name").[GetType](), dictArticle("data")("name"))
+                cmdWebshopName.AppendInParameter("webshopName", dictArticle("data")("name").[GetType](), dictArticle("data")("name"))
 
-                webshopName.ExecuteNonQuery()
+                cmdWebshopName.ExecuteNonQuery()
 
                 If bAttr Then
                     'Attribute (Freitextfelder)
@@ -392,7 +391,7 @@ Public Class frmImportArticles
                     Try
                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                     Catch ex As Exception
-                        sNode2 = ex.Message
+                        sFehlertext = ex.Message
                         ' The err label removes only the jaldetoWebshopArtikel row.
                         GoTo err
                     End Try
@@ -439,7 +438,7 @@ Public Class frmImportArticles
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sNode)
                                     Catch ex As Exception
-                                        sNode2 = ex.Message
+                                        sFehlertext = ex.Message
                                         GoTo err
                                     End Try
                                 End If
@@ -451,17 +450,17 @@ Public Class frmImportArticles
                         For i = 0 To AnzahlKat - 1
                             KatID = ConversionHelper.ToInt32(CObj(dictArticle("data")("categories")(i))("id"))
                             'Kontrolle ob Main Category oder First Category
-                            If ConversionHelper.ToInt32(KatID) <> 0 Then
+                            If KatID <> 0 Then
                                 If j = 0 Then
                                     jaldetoRecset("KatID") = KatID
                                 Else
-                                    sSQL = "INSERT INTO jaldetoWebshopArtikelKategorien(Artikelnummer,Mandant,WebshopID,KatID,KategorienName) VALUES('" & sArtikelNrSql & "'," & _mandant.Id & "," & WebshopID & "," & ConversionHelper.ToInt32(KatID) & ",'" & Replace(ConversionHelper.ToString(lookup.GetString("KategorienName", "jaldetoWebshopKategorien", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND KatID=" & KatID & "")), "'", "''") & "')"
-                                    sNode = "INSERT INTO jaldetoWebshopArtikelNode(KatID,Artikelnummer,Mandant,WebshopID) VALUES(" & ConversionHelper.ToInt32(KatID) & ",'" & sArtikelNrSql & "'," & _mandant.Id & "," & WebshopID & ")"
+                                    sSQL = "INSERT INTO jaldetoWebshopArtikelKategorien(Artikelnummer,Mandant,WebshopID,KatID,KategorienName) VALUES('" & sArtikelNrSql & "'," & _mandant.Id & "," & WebshopID & "," & KatID & ",'" & Replace(ConversionHelper.ToString(lookup.GetString("KategorienName", "jaldetoWebshopKategorien", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND KatID=" & KatID & "")), "'", "''") & "')"
+                                    sNode = "INSERT INTO jaldetoWebshopArtikelNode(KatID,Artikelnummer,Mandant,WebshopID) VALUES(" & KatID & ",'" & sArtikelNrSql & "'," & _mandant.Id & "," & WebshopID & ")"
                                     Try
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sNode)
                                     Catch ex As Exception
-                                        sNode2 = ex.Message
+                                        sFehlertext = ex.Message
                                         GoTo err
                                     End Try
                                 End If
@@ -579,13 +578,13 @@ Public Class frmImportArticles
         End If
 
         Exit Sub
-' Reached only by GoTo from a failed link or category insert; sNode2 holds that message.
+' Reached only by GoTo from a failed link or category insert; sFehlertext holds that message.
 err:
         iFehler = iFehler + 1
         If sArtikelFehler = "" Then
-            sArtikelFehler = ArtikelNr & ": " & sNode2
+            sArtikelFehler = ArtikelNr & ": " & sFehlertext
         Else
-            sArtikelFehler = sArtikelFehler & vbCrLf & ArtikelNr & ": " & sNode2
+            sArtikelFehler = sArtikelFehler & vbCrLf & ArtikelNr & ": " & sFehlertext
         End If
         jaldetoRecset = Nothing
         'Rückabwicklung

@@ -28,7 +28,7 @@ Public Class frmImportCategoryPositions
         Dim sUrl, sData, sKatID, sSQL, sUrlCredentials As String
         Dim oSerializer As JavaScriptSerializer = New JavaScriptSerializer()
         Dim aKatIDs() As String
-        Dim strXML As String
+        Dim strSQLUpdate As String
         Dim oRecordset As IGenericRecordset
         Dim oConnection As IGenericConnection = CType(_Mandant.MainDevice, GenericDevice).GenericConnection
         Dim oLookup As New GenericDataLookup(oConnection)
@@ -41,15 +41,13 @@ Public Class frmImportCategoryPositions
         ' Open the web page.
         sData = oWebClient.DownloadString(sUrl)
 
-        Dim xml_text As String = sData
-
         ' Get the names.
         Dim xmlDoc As New System.Xml.XmlDocument
         Dim xmlRootNode As System.Xml.XmlElement = xmlDoc.CreateElement("RootNode")
 
         ' There is no error handling here. A download or conversion failure leaves this method and
         ' the form stays open.
-        xmlDoc = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(xml_text, "RootNode")
+        xmlDoc = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(sData, "RootNode")
         xmlDoc.Save(Convert.ToString(_Mandant.PropertyManager.GetValue(71067)) + "Categories.xml")
 
         ProgressBar.Step = 1
@@ -94,8 +92,8 @@ Public Class frmImportCategoryPositions
                     oRecordset.Item("Position") = ConversionHelper.ToDecimal(dictCategory("data")("position"))
                     oRecordset.Update()
 
-                    strXML = "UPDATE jaldetoWebshopKategorien SET ImportPosition = 0 WHERE Mandant=" & _Mandant.Id & " AND WebshopID = " & WebshopID & " AND KatID=" & oRecordset.Item("KatID") & ""
-                    CType(_Mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strXML)
+                    strSQLUpdate = "UPDATE jaldetoWebshopKategorien SET ImportPosition = 0 WHERE Mandant=" & _Mandant.Id & " AND WebshopID = " & WebshopID & " AND KatID=" & oRecordset.Item("KatID") & ""
+                    CType(_Mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strSQLUpdate)
 
                 Catch ex As Exception
                 End Try
@@ -114,8 +112,8 @@ Public Class frmImportCategoryPositions
         Loop
 
         ' This is reached only if every category was processed without an exception.
-        strXML = "UPDATE KHKTan SET Tan=" + CStr(AddCategories.get_MaxKatID()) + " WHERE Mandant=" & _Mandant.Id & " AND Tabelle='jaldetoWebshopKategorien'"
-        CType(_Mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strXML)
+        strSQLUpdate = "UPDATE KHKTan SET Tan=" + CStr(AddCategories.get_MaxKatID()) + " WHERE Mandant=" & _Mandant.Id & " AND Tabelle='jaldetoWebshopKategorien'"
+        CType(_Mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strSQLUpdate)
         Me.Close()
     End Sub
 

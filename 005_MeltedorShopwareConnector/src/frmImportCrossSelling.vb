@@ -18,7 +18,7 @@ Public Class frmImportCrossSelling
         WebshopID = PWebshopID
     End Sub
 
-    Private Sub frmImportProperties_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmImportCrossSelling_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Timer.Start()
     End Sub
 
@@ -29,11 +29,11 @@ Public Class frmImportCrossSelling
     Private Sub Timer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Timer.Tick
         If i = 0 Then
             Timer.Stop()
-            IImportProperties()
+            IImportCrossSelling()
         End If
     End Sub
 
-    Private Sub IImportProperties()
+    Private Sub IImportCrossSelling()
         Dim oWebClient As New System.Net.WebClient
         Dim sUrl, sData, sUrlCredentials As String
         Dim iCounter As Integer = 0
@@ -56,14 +56,12 @@ Public Class frmImportCrossSelling
         ' Open the web page.
         sData = oWebClient.DownloadString(sUrl)
 
-        Dim xml_text As String = sData
-
         ' Get the names.
         Dim xmlDoc As New System.Xml.XmlDocument
         Dim xmlRootNode As System.Xml.XmlElement = xmlDoc.CreateElement("RootNode")
 
         Try
-            xmlDoc = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(xml_text, "RootNode")
+            xmlDoc = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(sData, "RootNode")
             xmlDoc.Save(Convert.ToString(_Mandant.PropertyManager.GetValue(71067)) + "Articles.xml")
             ' The file must already be saved at this point, because ReadArticles loads it from
             ' disk.
@@ -144,7 +142,7 @@ Public Class frmImportCrossSelling
     ''' Fills the array with the first child's text of each RootNode child whose first child is
     ''' named "id". If there are none, the array holds one empty entry, so its Length is at least 1.
     ''' </summary>
-    Private Sub ReadArticles(ByRef xml_text As String())
+    Private Sub ReadArticles(ByRef IDs As String())
         ' Read the names from an XML file into an array.
         Dim strFilePath As String
         Dim xml_doc As System.Xml.XmlDocument
@@ -167,13 +165,13 @@ Public Class frmImportCrossSelling
             For Each obj In nodes
                 parent_node = obj
                 If parent_node.FirstChild.Name = "id" Then
-                    ReDim Preserve xml_text(i)
-                    xml_text(i) = parent_node.FirstChild.InnerText
+                    ReDim Preserve IDs(i)
+                    IDs(i) = parent_node.FirstChild.InnerText
                     i = i + 1
                 End If
             Next obj
             ' Only an empty result is padded, to exactly one element.
-            If i = 0 Then ReDim Preserve xml_text(i)
+            If i = 0 Then ReDim Preserve IDs(i)
         Catch ex As Exception
             MsgBox("Knoten in der XML-Datei nicht gefunden", MsgBoxStyle.Critical, "Articles.xml")
         End Try

@@ -22,7 +22,7 @@ Public Class frmImportOrders
     ''' <summary>
     ''' Starting from the timer tick lets the form appear before the blocking loop runs.
     ''' </summary>
-    Private Sub frmUpdateOrders_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmImportOrders_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Timer.Start()
     End Sub
 
@@ -68,7 +68,7 @@ Public Class frmImportOrders
         End If
 
         rs.Close()
-        Return 10
+        Return State.StateOhne
     End Function
 
     Public Sub IReadOrders()
@@ -110,13 +110,12 @@ Public Class frmImportOrders
             RestQuery = webClient.DownloadString(ConnectionParameter)
 
             Dim orderState As State
-            Dim _jsonString As String = RestQuery
             Dim doc As New Xml.XmlDocument()
             Dim root As Xml.XmlElement
             root = doc.CreateElement("RootNode")
 
             Try
-                doc = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(_jsonString, "RootNode")
+                doc = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(RestQuery, "RootNode")
                 If ImportOrders.ImportOrder2(False, doc) Then
                     ' The integer 1 becomes the string "1", so every loaded order gets the same
                     ' state.

@@ -40,7 +40,7 @@ Partial Public Class frmUpdateArticles
         Dim rs As IGenericRecordset
         Dim Client As WebClient = New WebClient
         Dim response As String
-        Dim result As String
+        Dim Credentials As String
         Dim ErrString() As String
         Dim ErrArtikelNummer() As String
         Dim ErrArtikelData() As String
@@ -51,10 +51,10 @@ Partial Public Class frmUpdateArticles
         ' so after two failures it is 1.
         intfehler = -1
 
-        ' An empty result ends the update before any query runs. In CSV mode the result is also
-        ' the start of every request URL.
-        result = GetCredentials()
-        If result = "" Then
+        ' An empty Credentials ends the update before any query runs. In CSV mode Credentials is
+        ' also the start of every request URL.
+        Credentials = GetCredentials()
+        If Credentials = "" Then
             Exit Sub
         End If
 
@@ -77,27 +77,27 @@ Partial Public Class frmUpdateArticles
             lblAnzahl.Visible = True
 
             Call IUpdateUSERAttr(ConversionHelper.ToString(rs("Artikelnummer")), WebshopID)
-            Dim sheID As Integer = ConversionHelper.ToInt32(rs("ShopwareID"))
+            Dim iShopwareID As Integer = ConversionHelper.ToInt32(rs("ShopwareID"))
             ' Without a shop ID the whole run stops here. The remaining articles are skipped and
             ' no error log is offered.
-            If sheID = 0 Then
+            If iShopwareID = 0 Then
                 MsgBox("Der Artikel " & rs("Artikelnummer") & " konnte nicht ermittelt werden!", MsgBoxStyle.Exclamation, "Fehler bei Aktualisierung")
                 Exit Sub
             End If
 
 
-            Dim so As String
+            Dim sRequest As String
             If WithMedia = True Then
 
-                Call DeleteMedia.iDeleteMediaIdByArticle(sheID, WebshopID, Nothing, Nothing)
+                Call DeleteMedia.iDeleteMediaIdByArticle(iShopwareID, WebshopID, Nothing, Nothing)
 
                 ' Comparing an integer with True matches only -1.
                 If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71307)) = True Then
-                    Call DeleteMedia.iDeleteImagesfromArticle(sheID)
+                    Call DeleteMedia.iDeleteImagesfromArticle(iShopwareID)
                 End If
 
                 If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71309)) = True Then
-                    Call DeleteMedia.iDeleteDownloadsfromArticle(sheID)
+                    Call DeleteMedia.iDeleteDownloadsfromArticle(iShopwareID)
                 End If
 
                 If MediaUpload = True Then
@@ -105,7 +105,7 @@ Partial Public Class frmUpdateArticles
                 End If
 
                 ' This condition holds for any value below -1.
-                If _mandant.PropertyManager.GetValue(71088) < -1 Or _mandant.PropertyManager.GetValue(71088) = -4 Or _mandant.PropertyManager.GetValue(71088) = -4 Then
+                If _mandant.PropertyManager.GetValue(71088) < -1 Or _mandant.PropertyManager.GetValue(71088) = -4 Then
 
                     Dim genDevice As IGenericConnection = CType(_mandant.MainDevice, GenericDevice).GenericConnection
                     Dim genLookup As GenericDataLookup = New GenericDataLookup(genDevice)
@@ -129,15 +129,15 @@ Partial Public Class frmUpdateArticles
                     End If
                 End If
 
-                ' In CSV mode the data travels in the query string of a GET request. Otherwise so
-                ' holds the body for a PUT.
+                ' In CSV mode the data travels in the query string of a GET request. Otherwise
+                ' sRequest holds the body for a PUT.
                 If _mandant.PropertyManager.GetValue(71103) = 0 Then
                     'Aktualisierung als CSV-Datei
-                    so = result & "&mode=15&id=articles/" & sheID & "&data=" & AddArticles.add_Article(WebshopID, ConversionHelper.ToString(rs("Artikelnummer")), True, True, Nothing, True)
+                    sRequest = Credentials & "&mode=15&id=articles/" & iShopwareID & "&data=" & AddArticles.add_Article(WebshopID, ConversionHelper.ToString(rs("Artikelnummer")), True, True, Nothing, True)
 
                 Else
                     'Aktualisierung über REST-API
-                    so = AddArticles.add_Article(WebshopID, ConversionHelper.ToString(rs("Artikelnummer")), True, True, Nothing, True)
+                    sRequest = AddArticles.add_Article(WebshopID, ConversionHelper.ToString(rs("Artikelnummer")), True, True, Nothing, True)
 
                 End If
 
@@ -146,11 +146,11 @@ Partial Public Class frmUpdateArticles
 
                 If _mandant.PropertyManager.GetValue(71103) = 0 Then
                     'Aktualisierung als CSV-Datei
-                    so = result & "&mode=15&id=articles/" & sheID & "&data=" & AddArticles.add_Article(WebshopID, ConversionHelper.ToString(rs("Artikelnummer")), Nothing, Nothing, Nothing, True)
+                    sRequest = Credentials & "&mode=15&id=articles/" & iShopwareID & "&data=" & AddArticles.add_Article(WebshopID, ConversionHelper.ToString(rs("Artikelnummer")), Nothing, Nothing, Nothing, True)
 
                 Else
                     'Aktualisierung über REST-API
-                    so = AddArticles.add_Article(WebshopID, ConversionHelper.ToString(rs("Artikelnummer")), Nothing, Nothing, Nothing, True)
+                    sRequest = AddArticles.add_Article(WebshopID, ConversionHelper.ToString(rs("Artikelnummer")), Nothing, Nothing, Nothing, True)
 
                 End If
             End If
@@ -158,11 +158,11 @@ Partial Public Class frmUpdateArticles
             Try
                 If _mandant.PropertyManager.GetValue(71103) = 0 Then
                     'über CSV-Datei
-                    response = Client.DownloadString(so)
+                    response = Client.DownloadString(sRequest)
 
                 Else
                     'über REST-API
-                    response = NETRequest(so, "PUT", sheID, Nothing)
+                    response = NETRequest(sRequest, "PUT", iShopwareID, Nothing)
 
                 End If
 
@@ -182,7 +182,7 @@ Partial Public Class frmUpdateArticles
                 ErrArtikelNummer(intfehler) = ConversionHelper.ToString(rs("Artikelnummer"))
                 ErrString(intfehler) = response
                 ' The data that was sent is kept so the log can show it next to the shop's reply.
-                ErrArtikelData(intfehler) = ConversionHelper.ToString(so)
+                ErrArtikelData(intfehler) = ConversionHelper.ToString(sRequest)
             End If
 
             ProgressBar.PerformStep()

@@ -12,7 +12,7 @@ Public Class frmUpdateArticlesByKatId
     Public WebshopID As Integer
     Public KatId As Integer
     Public WithMedia As Boolean
-    Private z As Integer = 0
+    Private iTiefe As Integer = 0
     Dim Kats As New List(Of Integer)
     Private Sub frmUpdateArticlesByKatId_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' The update starts from the timer rather than from Load, so it runs only after loading
@@ -22,21 +22,22 @@ Public Class frmUpdateArticlesByKatId
 
 
     ''' <summary>
-    ''' Recursive; Kat = 0 keeps the KatId set by the caller. z counts how deep the nesting is, and
-    ''' only the outermost call (z back to 0) shows the success message and closes the form.
+    ''' Recursive; Kat = 0 keeps the KatId set by the caller. iTiefe counts how deep the nesting
+    ''' is, and only the outermost call (iTiefe back to 0) shows the success message and closes
+    ''' the form.
     ''' Failures are collected per call, so every level that had failures shows its own prompt.
     ''' </summary>
     Public Sub IUpdateArticles(Optional Kat As Integer = 0)
-        Dim Sql, HTMLPage, Text, EAN, ErrorArray(), Errors(), ExpURL() As String
+        Dim Sql, HTMLPage, Text, EAN, ErrArtikelNummer(), Errors(), ExpURL() As String
         Dim rs, rs2 As Sagede.OfficeLine.Data.IGenericRecordset
         Dim CMD, Credentials As String
         Dim client As New System.Net.WebClient
-        ' Fehler is the index of the last recorded failure; -1 means none. ErrorArray, Errors and
-        ' ExpURL are kept the same length.
+        ' Fehler is the index of the last recorded failure; -1 means none. ErrArtikelNummer, Errors
+        ' and ExpURL are kept the same length.
         Dim Fehler As Integer = -1
         Credentials = GetCredentials()
         If Credentials = "" Then Exit Sub
-        Me.z = Me.z + 1
+        Me.iTiefe = Me.iTiefe + 1
         If Kat <> 0 Then KatId = Kat
         Sql = "SELECT * FROM jaldetoWebshopKategorien WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & Me.WebshopID & " AND VaterkatID=" & KatId & ""
         rs2 = New GenericRecordset(_mandant.MainDevice)
@@ -80,7 +81,7 @@ Public Class frmUpdateArticlesByKatId
                     If ArticleID = 0 Then
                         MsgBox("Der Artikel " & rs.Item("Artikelnummer") & " konnte nicht ermittelt werden!", MsgBoxStyle.Exclamation, "Fehler bei Aktualisierung")
                         ' Leaves this call at once: the remaining articles and subcategories at
-                        ' this level are not processed, and z is not decremented.
+                        ' this level are not processed, and iTiefe is not decremented.
                         Exit Sub
                     End If
                     If Me.WithMedia = True Then
@@ -149,10 +150,10 @@ Public Class frmUpdateArticlesByKatId
                     ' failure.
                     If HTMLPage.Contains("""success"":false") = True Or HTMLPage.Contains("success") = False Then
                         Fehler = Fehler + 1
-                        ReDim Preserve ErrorArray(Fehler)
+                        ReDim Preserve ErrArtikelNummer(Fehler)
                         ReDim Preserve Errors(Fehler)
                         ReDim Preserve ExpURL(Fehler)
-                        ErrorArray(Fehler) = ConversionHelper.ToString(rs.Item("Artikelnummer"))
+                        ErrArtikelNummer(Fehler) = ConversionHelper.ToString(rs.Item("Artikelnummer"))
                         Errors(Fehler) = HTMLPage
                         ExpURL(Fehler) = ConversionHelper.ToString(CMD)
                     End If
@@ -160,11 +161,11 @@ Public Class frmUpdateArticlesByKatId
 
 
                     Fehler = Fehler + 1
-                    ReDim Preserve ErrorArray(Fehler)
+                    ReDim Preserve ErrArtikelNummer(Fehler)
                     ReDim Preserve Errors(Fehler)
                     ReDim Preserve ExpURL(Fehler)
 
-                    ErrorArray(Fehler) = ConversionHelper.ToString(rs.Item("Artikelnummer"))
+                    ErrArtikelNummer(Fehler) = ConversionHelper.ToString(rs.Item("Artikelnummer"))
                     Errors(Fehler) = ex.Message
                     ExpURL(Fehler) = ""
 
@@ -190,9 +191,9 @@ Beenden:
         rs2.Close()
 
 
-        Me.z = Me.z - 1
+        Me.iTiefe = Me.iTiefe - 1
         If Fehler = -1 Then
-            If z = 0 Then
+            If iTiefe = 0 Then
                 MsgBox("Die Artikel wurden aktualisiert!", MsgBoxStyle.Information, "Aktualisierung Artikel")
                 Me.Close()
             End If
@@ -204,7 +205,7 @@ Beenden:
                     AnfangTextFile("Fehler_KatAktualisierung.txt")
                     ' Fehler is the last index, so the range is inclusive.
                     For i As Integer = 0 To Fehler
-                        TextinTextFile(ErrorArray(i) & vbNewLine & vbNewLine & "Übergabe:" & vbNewLine & ExpURL(i) & vbNewLine & vbNewLine & "Rückgabe:" & vbNewLine & Errors(i), "Fehler_KatAktualisierung.txt")
+                        TextinTextFile(ErrArtikelNummer(i) & vbNewLine & vbNewLine & "Übergabe:" & vbNewLine & ExpURL(i) & vbNewLine & vbNewLine & "Rückgabe:" & vbNewLine & Errors(i), "Fehler_KatAktualisierung.txt")
                     Next
                     ' Opens the error file with the program associated with .txt files.
                     System.Diagnostics.Process.Start(_mandant.PropertyManager.GetValue(71067) & "Fehler_KatAktualisierung" & ".txt")

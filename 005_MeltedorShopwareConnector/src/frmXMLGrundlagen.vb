@@ -83,7 +83,7 @@ Public Class frmXMLGrundlagen
 
         i = 1
         Dim counter As Integer
-        Dim l As Boolean
+        Dim bAttributBekannt As Boolean
         Dim Datei As String = Pfad
 
         ' From here on any error jumps to errhandler, which closes the form and shows the error
@@ -108,120 +108,120 @@ Public Class frmXMLGrundlagen
         Do While (MyXmlTextReader2.Read())
             Select Case MyXmlTextReader2.NodeType
                 Case XmlNodeType.Element
-                    ' l is reset for every attribute, so once the whole file has been read it only
-                    ' tells whether the very last attribute in the file has one of the names
-                    ' listed here. A file with no attributes at all leaves it False and is
+                    ' bAttributBekannt is reset for every attribute, so once the whole file has been
+                    ' read it only tells whether the very last attribute in the file has one of the
+                    ' names listed here. A file with no attributes at all leaves it False and is
                     ' rejected.
                     Do While (MyXmlTextReader2.MoveToNextAttribute())
-                        l = False
+                        bAttributBekannt = False
                         '*****Grundlage*****
                         Select Case MyXmlTextReader2.Name
 
                             'Bezeichnung
                             Case "Bezeichnung"
-                                l = True
+                                bAttributBekannt = True
                             Case "Eigenschaft"
-                                l = True
+                                bAttributBekannt = True
                             Case "Wert"
-                                l = True
+                                bAttributBekannt = True
 
                                 'ArtikelEigenschaftsets
                             Case "nameArtikel"
-                                l = True
+                                bAttributBekannt = True
                             Case "position"
-                                l = True
+                                bAttributBekannt = True
                             Case "comparable"
-                                l = True
+                                bAttributBekannt = True
                             Case "sortmode"
-                                l = True
+                                bAttributBekannt = True
                             Case "imShop"
-                                l = True
+                                bAttributBekannt = True
                             Case "IDArtikel"
-                                l = True
+                                bAttributBekannt = True
 
                                 'Auswertungskennzeichen
                             Case "Schluessel"
-                                l = True
+                                bAttributBekannt = True
                             Case "ShopID"
-                                l = True
+                                bAttributBekannt = True
 
                                 'DummyKunden
                             Case "Zeichen"
-                                l = True
+                                bAttributBekannt = True
                             Case "KtoDummy"
-                                l = True
+                                bAttributBekannt = True
                             Case "MandantDummy"
-                                l = True
+                                bAttributBekannt = True
                             Case "MatchcodeDummy"
-                                l = True
+                                bAttributBekannt = True
 
                                 'Preiseinheiten bearbeiten
                             Case "EinheitID"
-                                l = True
+                                bAttributBekannt = True
                             Case "Mengeneinheit"
-                                l = True
+                                bAttributBekannt = True
                             Case "UnitID"
-                                l = True
+                                bAttributBekannt = True
                             Case "UnitBez"
-                                l = True
+                                bAttributBekannt = True
                             Case "SprachIDEinheit"
-                                l = True
+                                bAttributBekannt = True
 
                                 'Hersteller bearbeiten
                             Case "HerstellerID"
-                                l = True
+                                bAttributBekannt = True
                             Case "NameHersteller"
-                                l = True
+                                bAttributBekannt = True
                             Case "MandantHersteller"
-                                l = True
+                                bAttributBekannt = True
                             Case "KtoHersteller"
-                                l = True
+                                bAttributBekannt = True
                             Case "MatchcodeHersteller"
-                                l = True
+                                bAttributBekannt = True
                             Case "Link"
-                                l = True
+                                bAttributBekannt = True
 
                                 'Kundenanlage
                             Case "IDMuster"
-                                l = True
+                                bAttributBekannt = True
                             Case "KtoMuster"
-                                l = True
+                                bAttributBekannt = True
                             Case "MatchcodeMuster"
-                                l = True
+                                bAttributBekannt = True
                             Case "Laenderkennung"
-                                l = True
+                                bAttributBekannt = True
                             Case "Standard"
-                                l = True
+                                bAttributBekannt = True
                             Case "Laenderkuerzel"
-                                l = True
+                                bAttributBekannt = True
                             Case "Shopgruppe"
-                                l = True
+                                bAttributBekannt = True
 
                                 'Subshopzuordnung
                             Case "Sprache"
-                                l = True
+                                bAttributBekannt = True
                             Case "SprachIDSprache"
-                                l = True
+                                bAttributBekannt = True
                             Case "MandantSprache"
-                                l = True
+                                bAttributBekannt = True
 
                                 'Versandabgleich
                             Case "VersandartWebshop"
-                                l = True
+                                bAttributBekannt = True
                             Case "Versandart"
-                                l = True
+                                bAttributBekannt = True
 
                                 'Zahlungsabgleich
                             Case "ZahlungsartWebshop"
-                                l = True
+                                bAttributBekannt = True
                             Case "ZKD"
-                                l = True
+                                bAttributBekannt = True
                             Case "VersandartZahlung"
-                                l = True
+                                bAttributBekannt = True
                             Case "Lieferbedingung"
-                                l = True
+                                bAttributBekannt = True
                             Case "Sachkonto"
-                                l = True
+                                bAttributBekannt = True
                         End Select
                     Loop
                     ' counter counts every element that is read, with or without attributes,
@@ -232,7 +232,7 @@ Public Class frmXMLGrundlagen
         Loop
 
         ' Returns before any table is touched; only the backup has been written at this point.
-        If l = False Then
+        If bAttributBekannt = False Then
             MsgBox("Die Struktur der XML-Datei scheint fehlerhaft zu sein!", vbInformation, "Strukturfehler")
             Me.Close()
             Exit Sub
@@ -382,7 +382,7 @@ Public Class frmXMLGrundlagen
                         ' Every variable here declared with = "" is set back to empty for each
                         ' element, so an attribute missing from an entry reaches the SQL as an
                         ' empty string.
-                        Dim nodBezeichnung As String = ""
+                        Dim nodeBezeichnung As String = ""
                         Dim nodeEigenschaft As String = ""
                         Dim nodeWert As String = ""
 
@@ -447,7 +447,7 @@ Public Class frmXMLGrundlagen
                         Do While (MyXmlTextReader.MoveToNextAttribute())
                             Select Case MyXmlTextReader.Name
                                 Case "Bezeichnung"
-                                    nodBezeichnung = ConversionHelper.ToString(MyXmlTextReader.Value)
+                                    nodeBezeichnung = ConversionHelper.ToString(MyXmlTextReader.Value)
                                 Case "Eigenschaft"
                                     nodeEigenschaft = ConversionHelper.ToString(MyXmlTextReader.Value)
                                 Case "Wert"
@@ -563,7 +563,7 @@ Public Class frmXMLGrundlagen
                         ' applied to KHKMandanten only. An entry whose table is missing falls
                         ' through the remaining branches and, lacking their key attributes, is
                         ' skipped without a progress step.
-                        If Not nodBezeichnung = "" Or Not nodeEigenschaft = "" Then
+                        If Not nodeBezeichnung = "" Or Not nodeEigenschaft = "" Then
 
                             ' Eigenschaft is compared as quoted text, in the form the export wrote
                             ' it.
@@ -813,7 +813,7 @@ errhandler:
             jaldetoWebshopAuswertungskennzeichen = False
         End If
 
-        Dim jaldetoWebShopDummkunden As Boolean
+        Dim jaldetoWebshopDummykunden As Boolean
         Sql = "SELECT * FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME='jaldetoWebshopDummykunden'"
         MyRecordSet = New GenericRecordset(_mandant.MainDevice)
         MyRecordSet.Open(Sql, 0)
@@ -824,10 +824,10 @@ errhandler:
             counter = counter + MyRecordSet.RecordCount
             MyRecordSet.Close()
             MyRecordSet = Nothing
-            jaldetoWebShopDummkunden = True
+            jaldetoWebshopDummykunden = True
         Else
             MsgBox("Die Tabelle jaldetoWebshopDummykunden ist in der Datenbank nicht vorhanden.", vbInformation, "Dummykunden-Konfiguration")
-            jaldetoWebShopDummkunden = False
+            jaldetoWebshopDummykunden = False
         End If
 
         Dim jaldetoWebshopEinheiten As Boolean
@@ -1052,7 +1052,7 @@ errhandler:
             'Zuodnung Auswertungskennzeichen
 
             'Dummykunden
-            If jaldetoWebShopDummkunden = True Then
+            If jaldetoWebshopDummykunden = True Then
 
                 ' Only the current Mandant's rows are written, matching the delete in Import. The
                 ' same applies to Hersteller and Sprachen.

@@ -15,7 +15,7 @@ Public Class frmXMLImport
         XMLFile = PXMLFile
     End Sub
 
-    Private Sub frmUpdateOrders_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub frmXMLImport_Load(sender As Object, e As EventArgs) Handles Me.Load
         ' The timer delays the import until the dialog is shown, and Timer_Tick stops it so the
         ' import runs once.
         Timer.Start()
@@ -46,10 +46,10 @@ Public Class frmXMLImport
         Dim subvarArticlesNode As Xml.XmlNode
         Dim RelatedNode As Xml.XmlNode
         Dim SimilarNode As Xml.XmlNode
-        Dim stValueMandant As String
-        Dim strArtikelID As Integer
+        Dim strVerknuepfterArtikel As String
+        Dim intArtikelID As Integer
         Dim strArtikelnummer As String
-        Dim struPDATE As String
+        Dim strUpdate As String
         Dim strArtikel As String
         Dim intWebshopID As Integer
 
@@ -71,11 +71,11 @@ Public Class frmXMLImport
             For Each ArticleNode In varArticles
                 ' Assigning InnerText to an Integer converts it, so non-numeric text raises and
                 ' only a number reaches the SQL.
-                strArtikelID = ArticleNode.Item("mainDetail").Item("articleId").InnerText
+                intArtikelID = ArticleNode.Item("mainDetail").Item("articleId").InnerText
                 strArtikelnummer = ArticleNode.Item("mainDetail").Item("number").InnerText
                 ' The update matches the article number in every shop of the client.
-                struPDATE = "UPDATE jaldetoWebshopArtikel SET ShopwareID=" & strArtikelID & " WHERE Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(strArtikelnummer) & "'"
-                CType(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(struPDATE)
+                strUpdate = "UPDATE jaldetoWebshopArtikel SET ShopwareID=" & intArtikelID & " WHERE Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(strArtikelnummer) & "'"
+                CType(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strUpdate)
                 ProgressBar.PerformStep()
                 ProgressBar.Refresh()
                 Me.Refresh()
@@ -93,19 +93,19 @@ Public Class frmXMLImport
                 RelatedNode = ArticleNode.SelectSingleNode("related")
                 subvarArticles = RelatedNode.SelectNodes("related")
                 For Each subvarArticlesNode In subvarArticles
-                    strArtikelID = subvarArticlesNode.Item("id").InnerText
+                    intArtikelID = subvarArticlesNode.Item("id").InnerText
                     strArtikelnummer = ArticleNode.Item("mainDetail").Item("number").InnerText
                     ' The linked article is found by the ShopwareID written in the first pass, so
                     ' that pass must run before this one.
-                    stValueMandant = ConversionHelper.ToString(lookup.GetString("Artikelnummer", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND ShopwareID=" & strArtikelID & ""))
-                    intWebshopID = ConversionHelper.ToInt32(lookup.GetInt32("WebshopID", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND ShopwareID=" & strArtikelID & ""))
+                    strVerknuepfterArtikel = ConversionHelper.ToString(lookup.GetString("Artikelnummer", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND ShopwareID=" & intArtikelID & ""))
+                    intWebshopID = ConversionHelper.ToInt32(lookup.GetInt32("WebshopID", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND ShopwareID=" & intArtikelID & ""))
                     ' Insert first. If that fails, the existing link row gets the new ShopwareID.
                     ' If the update also fails, the whole import ends.
                     Try
-                        strArtikel = "INSERT INTO jaldetoWebshopArtikelZubehoer([Mandant],[WebshopID],[Artikelnummer],[ShopwareID],[Artikel]) VALUES(" & _mandant.Id & "," & intWebshopID & ",'" & SqlText(strArtikelnummer) & "'," & strArtikelID & ",'" & SqlText(stValueMandant) & "')"
+                        strArtikel = "INSERT INTO jaldetoWebshopArtikelZubehoer([Mandant],[WebshopID],[Artikelnummer],[ShopwareID],[Artikel]) VALUES(" & _mandant.Id & "," & intWebshopID & ",'" & SqlText(strArtikelnummer) & "'," & intArtikelID & ",'" & SqlText(strVerknuepfterArtikel) & "')"
                         CType(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strArtikel)
                     Catch ex As Exception
-                        strArtikel = "UPDATE jaldetoWebshopArtikelZubehoer SET ShopwareID=" & strArtikelID & " WHERE Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(strArtikelnummer) & "' AND Artikel='" & SqlText(stValueMandant) & "'"
+                        strArtikel = "UPDATE jaldetoWebshopArtikelZubehoer SET ShopwareID=" & intArtikelID & " WHERE Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(strArtikelnummer) & "' AND Artikel='" & SqlText(strVerknuepfterArtikel) & "'"
                         CType(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strArtikel)
                     End Try
                 Next
@@ -127,15 +127,15 @@ Public Class frmXMLImport
                 SimilarNode = ArticleNode.SelectSingleNode("similar")
                 subvarArticles = SimilarNode.SelectNodes("similar")
                 For Each subvarArticlesNode In subvarArticles
-                    strArtikelID = subvarArticlesNode.Item("id").InnerText
+                    intArtikelID = subvarArticlesNode.Item("id").InnerText
                     strArtikelnummer = ArticleNode.Item("mainDetail").Item("number").InnerText
-                    stValueMandant = ConversionHelper.ToString(lookup.GetString("Artikelnummer", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND ShopwareID=" & strArtikelID & ""))
-                    intWebshopID = ConversionHelper.ToInt32(lookup.GetInt32("WebshopID", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND ShopwareID=" & strArtikelID & ""))
+                    strVerknuepfterArtikel = ConversionHelper.ToString(lookup.GetString("Artikelnummer", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND ShopwareID=" & intArtikelID & ""))
+                    intWebshopID = ConversionHelper.ToInt32(lookup.GetInt32("WebshopID", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND ShopwareID=" & intArtikelID & ""))
                     Try
-                        strArtikel = "INSERT INTO jaldetoWebshopArtikelaehnlicheArtikel([Mandant],[WebshopID],[Artikelnummer],[ShopwareID],[Artikel]) VALUES(" & _mandant.Id & "," & intWebshopID & ",'" & SqlText(strArtikelnummer) & "'," & strArtikelID & ",'" & SqlText(stValueMandant) & "')"
+                        strArtikel = "INSERT INTO jaldetoWebshopArtikelaehnlicheArtikel([Mandant],[WebshopID],[Artikelnummer],[ShopwareID],[Artikel]) VALUES(" & _mandant.Id & "," & intWebshopID & ",'" & SqlText(strArtikelnummer) & "'," & intArtikelID & ",'" & SqlText(strVerknuepfterArtikel) & "')"
                         CType(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strArtikel)
                     Catch ex As Exception
-                        strArtikel = "UPDATE jaldetoWebshopArtikelaehnlicheArtikel SET ShopwareID=" & strArtikelID & " WHERE Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(strArtikelnummer) & "' AND Artikel='" & SqlText(stValueMandant) & "'"
+                        strArtikel = "UPDATE jaldetoWebshopArtikelaehnlicheArtikel SET ShopwareID=" & intArtikelID & " WHERE Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(strArtikelnummer) & "' AND Artikel='" & SqlText(strVerknuepfterArtikel) & "'"
                         CType(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strArtikel)
                     End Try
                 Next
