@@ -192,9 +192,9 @@ Module AddArticles
         Dim bAttributes As Boolean = False
         Dim Properties As String
         Dim Preis As Boolean
-        ' The string "false" converts to False. The flag is passed by reference into the variant
-        ' and mainDetail builders, which set it to True when stock is above 0.
-        Dim bActive As Boolean = "false"
+        ' The flag is passed by reference into the variant and mainDetail builders, which set it
+        ' to True when stock is above 0.
+        Dim bActive As Boolean = False
         '------------------------------------------------
         SQL = "SELECT jaldetoWebshopArtikel.*, KHKArtikel.*, KHKArtikelVarianten.ABCKlasse, KHKArtikelVarianten.AuspraegungID, KHKArtikelVarianten.EANNummer, KHKArtikelVarianten.Gewicht, KHKArtikelVarianten.GewichtLME, KHKArtikelVarianten.HatZubehoer, KHKArtikelVarianten.Hauptlieferant, KHKArtikelVarianten.LagerbestandOhneDispo, KHKArtikelVarianten.LagerbestandVerfuegbar, KHKArtikelVarianten.Meldebestand, KHKArtikelVarianten.Wiederbeschaffungszeit, KHKArtikelVarianten.Lagerbestand, KHKArtikelVarianten.MittlererEK, KHKArtikelVarianten.LetzterEK, KHKArtikelVarianten.KalkulatorischerEK " & _
                      "from jaldetoWebshopArtikel " & _
@@ -282,10 +282,10 @@ Module AddArticles
             dict.Add("added:1", ArticleValues.Added(rs))
         End If
         ' LagTyp decides how "active" is found, and nothing is sent unless ArtikelAktiv is -1.
-        ' With 0 the value comes from get_Active. With -1 an article without variants is active
+        ' With 0 the value comes from Active. With -1 an article without variants is active
         ' only when its main stock is above 0. With -2 the same stock rule applies, but only while
-        ' get_LookupAbverkauf returns True for the article; otherwise get_Active decides. Articles
-        ' with variants use get_Active in every mode.
+        ' LookupAbverkauf returns True for the article; otherwise Active decides. Articles
+        ' with variants use Active in every mode.
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.LagTyp)) = 0 Then
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.ArtikelAktiv)) = -1 Then
                 dict.Add("active:2", ArticleValues.Active(rs))
@@ -312,7 +312,7 @@ Module AddArticles
             End If
         ElseIf ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.LagTyp)) = -2 Then
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.ArtikelAktiv)) = -1 Then
-                If get_LookupAbverkauf(rs("Artikelnummer"), WebshopID) = True Then
+                If LookupAbverkauf(rs("Artikelnummer"), WebshopID) = True Then
                     If bAttributes = False Then
                         If bActive = True Then
                             dict.Add("active:2", 1)
@@ -434,7 +434,7 @@ Module AddArticles
         Dim values As String()
         Dim JSON As String = ""
         Dim sb As New System.Text.StringBuilder
-        Dim iLaenge As Integer
+        Dim iZeile As Integer
         Dim i As Integer
         Dim rs2 As IGenericRecordset
         Dim SQL As String
@@ -460,7 +460,7 @@ Module AddArticles
             rs2.Open(SQL)
         End If
         '----------------------------------------------------
-        iLaenge = 0
+        iZeile = 0
         Do Until rs2.EOF = True
             ' Declared inside the loop with Nothing, the value starts at 0 for every variant.
             Dim VarInstock As Decimal = Nothing
@@ -469,7 +469,7 @@ Module AddArticles
             dict.Add("isMain:1", ArticleValues.isMain(rs2, WebshopID))
             dict.Add("number:1", ArticleValues.VarNumber(rs2))
 
-            VarInstock = ArticleValues.get_InstockVar(rs2)
+            VarInstock = ArticleValues.InstockVar(rs2)
             ' bLagerbestand was reset above, so this test always runs and the flag reflects only
             ' the current variant's stock.
             If bLagerbestand = False Then
@@ -497,7 +497,7 @@ Module AddArticles
             End If
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.LagTyp)) = 0 Then
                 ' When LagTyp is not 0, including -2, a variant is active only when its own stock
-                ' is above 0. Unlike add_varOVM, get_LookupAbverkauf is not consulted here.
+                ' is above 0. Unlike add_varOVM, LookupAbverkauf is not consulted here.
                 dict.Add("active:1", CStr(ConversionHelper.ToInt32(ArticleValues.Active(rs2))))
             Else
                 If bLagerbestand = True Then
@@ -550,7 +550,7 @@ Module AddArticles
             ' Objects are joined by position. The first opens with "{", each later one is preceded
             ' by "},{", and the last closes with "}". This relies on RecordCount matching the rows
             ' read: three rows give {..},{..},{..}.
-            If iLaenge = 0 Then
+            If iZeile = 0 Then
                 JSON &= "{"
             End If
             For Each key In dict.Keys
@@ -571,12 +571,12 @@ Module AddArticles
             ' This cuts the comma of the last type 1, 2 or 5 entry. Type 5 is written the same way
             ' as type 2.
             JSON = Left(JSON, Len(JSON) - 1)
-            If iLaenge <> rs2.RecordCount - 1 Then
+            If iZeile <> rs2.RecordCount - 1 Then
                 JSON &= "},{"
             Else
                 JSON &= "}"
             End If
-            iLaenge = iLaenge + 1
+            iZeile = iZeile + 1
             rs2.MoveNext()
         Loop
         rs2.Close()
@@ -591,7 +591,7 @@ Module AddArticles
         End If
         rs2 = New GenericRecordset(ShopwareConnector._mandant.MainDevice)
         rs2.Open(SQL)
-        iLaenge = 0
+        iZeile = 0
         i = 0
         Dim connection As IGenericConnection = ShopwareConnector._mandant.MainDevice.GenericConnection
         Dim lookup As GenericDataLookup = New GenericDataLookup(connection)
@@ -634,7 +634,7 @@ Module AddArticles
             End If
             ' The filler objects start with ",{" so they follow the active ones. Their closing
             ' uses the RecordCount of this second recordset.
-            If iLaenge = 0 Then
+            If iZeile = 0 Then
                 JSON &= ",{"
             End If
             For Each key In dict.Keys
@@ -651,12 +651,12 @@ Module AddArticles
                 End Select
             Next
             JSON = Left(JSON, Len(JSON) - 1)
-            If iLaenge <> rs2.RecordCount - 1 Then
+            If iZeile <> rs2.RecordCount - 1 Then
                 JSON &= "},{"
             Else
                 JSON &= "}"
             End If
-            iLaenge = iLaenge + 1
+            iZeile = iZeile + 1
             rs2.MoveNext()
         Loop
 
@@ -675,15 +675,15 @@ Module AddArticles
         Dim values As String()
         Dim JSON As String = ""
         Dim sb As New System.Text.StringBuilder
-        Dim iLaenge As Integer
+        Dim iZeile As Integer
         Dim i As Integer
-        Dim k As Decimal
+        Dim VarInstock As Decimal
         Dim sVater As String
         Dim iVarSet As Integer
         Dim rs3 As GenericRecordset
         Dim SQL As String
         Dim tempiLaenge As Integer = 0
-        iLaenge = 0
+        iZeile = 0
         ' The configurator builders left rs at its end. Rewinding lets the first child supply the
         ' parent number and VariantenSet used for the filler variants.
         rs.MoveFirst()
@@ -693,8 +693,7 @@ Module AddArticles
         Dim lookup As GenericDataLookup = New GenericDataLookup(connection)
         Do Until rs.EOF = True
             bLagerbestand = False
-            k = Nothing
-            k = ArticleValues.InstockVarOVM(rs, WebshopID)
+            VarInstock = ArticleValues.InstockVarOVM(rs, WebshopID)
             dict.Clear()
             dict.Add("isMain:1", ArticleValues.isMainOVM(rs))
             If ConversionHelper.ToInt32(rs("AuspraegungID")) <> 0 Then
@@ -714,14 +713,14 @@ Module AddArticles
                 dict.Add("instock:1", ArticleValues.InstockVarOVM(rs, WebshopID))
             End If
             ' The text has the form "Variante: Rot | XL".
-            dict.Add("additionaltext:1", ConversionHelper.ToString("Variante: " & ReplaceZeichen(rs("Variantentext"), False, False) & " | " & ReplaceZeichen(ConversionHelper.ToString(rs("Variantentext2")), False, False)))
+            dict.Add("additionaltext:1", "Variante: " & ReplaceZeichen(rs("Variantentext"), False, False) & " | " & ReplaceZeichen(ConversionHelper.ToString(rs("Variantentext2")), False, False))
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.VersandkostenFrei)) = -1 Then
                 dict.Add("shippingFree:5", ArticleValues.ShippingFree(rs))
             End If
-            ' k holds the stock read at the top of the loop. bLagerbestand was reset there, so the
+            ' VarInstock holds the stock read at the top of the loop. bLagerbestand was reset there, so the
             ' state applies to this child only.
             If bLagerbestand = False Then
-                If k > 0 Then
+                If VarInstock > 0 Then
                     bLagerbestand = True
                 Else
                     bLagerbestand = False
@@ -736,9 +735,9 @@ Module AddArticles
                     dict.Add("active:1", "0")
                 End If
             ElseIf ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.LagTyp)) = -2 Then
-                ' For -2, the stock rule applies only when get_LookupAbverkauf returns True for
-                ' the child; otherwise get_ActiveOVM decides.
-                If get_LookupAbverkauf(rs("Artikelnummer"), WebshopID) = True Then
+                ' For -2, the stock rule applies only when LookupAbverkauf returns True for
+                ' the child; otherwise ActiveOVM decides.
+                If LookupAbverkauf(rs("Artikelnummer"), WebshopID) = True Then
                     If bLagerbestand = True Then
                         dict.Add("active:1", 1)
                     Else
@@ -780,7 +779,7 @@ Module AddArticles
             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.UebergabeAttribute)) = -1 Then
                 dict.Add("attribute:2", add_attributes(rs))
             End If
-            If iLaenge = 0 Then
+            If iZeile = 0 Then
                 JSON &= "{"
             End If
             For Each key In dict.Keys
@@ -799,21 +798,21 @@ Module AddArticles
                 End Select
             Next
             JSON = Left(JSON, Len(JSON) - 1)
-            If iLaenge <> rs.RecordCount - 1 Then
+            If iZeile <> rs.RecordCount - 1 Then
                 JSON &= "},{"
             Else
                 JSON &= "}"
             End If
-            iLaenge = iLaenge + 1
+            iZeile = iZeile + 1
             rs.MoveNext()
         Loop
         ' Rebuilds tswiWebshopVariantenOVM for this connection from the parent's option pairs that
         ' have no active child.
-        SetTempVariantenOVM(ConversionHelper.ToString(sVater), WebshopID, ConversionHelper.ToInt32(iVarSet))
+        SetTempVariantenOVM(sVater, WebshopID, iVarSet)
         SQL = "SELECT * FROM tswiWebshopVariantenOVM WHERE Option1 IN (SELECT Option1 FROM tswiWebshopVariantenOVM WHERE Aktiv=1) AND Option2 IN (SELECT Option2 FROM tswiWebshopVariantenOVM WHERE Aktiv=1) AND Aktiv=0 AND ConnID=" & iConnID & ""
         rs3 = New GenericRecordset(ShopwareConnector._mandant.MainDevice)
         rs3.Open(SQL)
-        iLaenge = 0
+        iZeile = 0
         ' rs is at its end after the loop. Rewinding makes add_prices below read the first child's
         ' prices for every filler variant.
         rs.MoveFirst()
@@ -822,7 +821,7 @@ Module AddArticles
             dict.Add("isMain:1", "0")
             'Set the special articlenumber
             If ConversionHelper.ToString(lookup.GetString("Artikelnummer", "jaldetoWebshopArtikelVariantenChildren", "Mandant=" & ShopwareConnector._mandant.Id & " AND WebshopID=" & WebshopID & " AND VaterArtikelnummer='" & SqlText(sVater) & "' AND Variantentext='" & SqlText(rs3("Option1")) & "' AND Variantentext2='" & SqlText(rs3("Option2")) & "'")) = "" Then
-                dict.Add("number:1", ConversionHelper.ToString(sVater) & "_" & ConversionHelper.ToString(rs3("ID")))
+                dict.Add("number:1", sVater & "_" & ConversionHelper.ToString(rs3("ID")))
             Else
                 dict.Add("number:1", ConversionHelper.ToString(lookup.GetString("Artikelnummer", "jaldetoWebshopArtikelVariantenChildren", "Mandant=" & ShopwareConnector._mandant.Id & " AND WebshopID=" & WebshopID & " AND VaterArtikelnummer='" & SqlText(sVater) & "' AND Variantentext='" & SqlText(rs3("Option1")) & "' AND Variantentext2='" & SqlText(rs3("Option2")) & "'")))
             End If
@@ -840,7 +839,7 @@ Module AddArticles
             If Preis = True And ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.Preisuebertragung_Variante)) = -1 Then
                 dict.Add("prices:2", add_prices(rs))
             End If
-            If iLaenge = 0 Then
+            If iZeile = 0 Then
                 JSON &= ",{"
             End If
             For Each key In dict.Keys
@@ -857,12 +856,12 @@ Module AddArticles
                 End Select
             Next
             JSON = Left(JSON, Len(JSON) - 1)
-            If iLaenge <> rs3.RecordCount - 1 Then
+            If iZeile <> rs3.RecordCount - 1 Then
                 JSON &= "},{"
             Else
                 JSON &= "}"
             End If
-            iLaenge = iLaenge + 1
+            iZeile = iZeile + 1
             rs3.MoveNext()
         Loop
         rs3.Close()
@@ -887,7 +886,7 @@ Module AddArticles
     ''' <summary>
     ''' Fills tswiWebshopVariantenOVM with every pair of distinct Variantentext and Variantentext2
     ''' among the parent's active children for which no active child exists in this shop. Rows are
-    ''' keyed by iConnID, and iConID numbers them from 1 in each call.
+    ''' keyed by iConnID, and iLfdNr numbers them from 1 in each call.
     ''' </summary>
     Public Sub SetTempVariantenOVM(ByVal sVaterArtikelnummer As String, ByVal iWebshopID As Integer, ByVal iVarSet As Integer)
         Dim SQL As String
@@ -895,7 +894,7 @@ Module AddArticles
         Dim rs2 As GenericRecordset
         Dim bStatus As Boolean
         Dim sVar As String
-        Dim iConID As Integer = 0
+        Dim iLfdNr As Integer = 0
         Dim sAusp1 As String
         Dim sAusp2 As String
 
@@ -927,9 +926,9 @@ Module AddArticles
                 ' every row written here has Aktiv 0.
                 bStatus = (ConversionHelper.ToInt32(lookup.GetInt32("Aktiv", "jaldetoWebshopArtikelVariantenChildren", "Mandant=" & ShopwareConnector._mandant.Id & " AND WebshopID=" & iWebshopID & " AND VaterArtikelnummer='" & SqlText(sVaterArtikelnummer) & "' AND Variantentext='" & SqlText(rs("Variante")) & "' AND Variantentext2='" & SqlText(rs2("Variante")) & "'")) <> 0)
                 If bStatus = False Then
-                    iConID = iConID + 1
+                    iLfdNr = iLfdNr + 1
                     SQL = "INSERT INTO tswiWebshopVariantenOVM(ConnID, ID, Variante, VarianteID, Auspraegung1, Auspraegung2, Option1, Option2, Aktiv) " & _
-                          "VALUES(" & iConnID & "," & iConID & ",'" & SqlText(sVar) & "'," & iVarSet & ",'" & SqlText(sAusp1) & "','" & SqlText(sAusp2) & "','" & SqlText(rs("Variante")) & "','" & SqlText(rs2("Variante")) & "'," & ConversionHelper.ToInt32(bStatus) & ")"
+                          "VALUES(" & iConnID & "," & iLfdNr & ",'" & SqlText(sVar) & "'," & iVarSet & ",'" & SqlText(sAusp1) & "','" & SqlText(sAusp2) & "','" & SqlText(rs("Variante")) & "','" & SqlText(rs2("Variante")) & "'," & ConversionHelper.ToInt32(bStatus) & ")"
                     _mandant.MainDevice.GenericConnection.ExecuteNonQuery(SQL)
                 End If
                 rs2.MoveNext()
@@ -1051,7 +1050,7 @@ Module AddArticles
         For Each key In dict.Keys
             values = Split(key, ":")
             type = CInt(values(1))
-            Select Case CInt(values(1))
+            Select Case type
                 Case 4
                     JSON = sb.Append("""" & values(0) & """:" & dict(key).ToString).ToString()
             End Select
@@ -1073,7 +1072,7 @@ Module AddArticles
         For Each key In dict.Keys
             values = Split(key, ":")
             type = CInt(values(1))
-            Select Case CInt(values(1))
+            Select Case type
                 Case 4
                     JSON = sb.Append("""" & values(0) & """:" & dict(key).ToString).ToString()
             End Select
@@ -1268,30 +1267,30 @@ Module AddArticles
         ReDim Optionsbezeichnung(0)
         ReDim Optionsbezeichnung2(0)
         If iIndex = 2 Then rs.MoveFirst()
-        Dim itemp As Integer = 0
-        Dim iTemp2 As Integer = 0
+        Dim iAnzOptionen As Integer = 0
+        Dim iAnzOptionen2 As Integer = 0
         Do Until rs.EOF = True
             If iAnzahl = 1 Then
                 If System.Linq.Enumerable.Contains(Optionsbezeichnung, ConversionHelper.ToString(ReplaceZeichen(rs.Item("Variantentext"), False, False))) = False Then
                     OptName = ReplaceZeichen(rs.Item("Variantentext"), False, False)
-                    ReDim Preserve Optionsbezeichnung(itemp)
-                    Optionsbezeichnung(itemp) = OptName
-                    itemp = itemp + 1
+                    ReDim Preserve Optionsbezeichnung(iAnzOptionen)
+                    Optionsbezeichnung(iAnzOptionen) = OptName
+                    iAnzOptionen = iAnzOptionen + 1
                 End If
             Else
                 If iIndex = 1 Then
                     If System.Linq.Enumerable.Contains(Optionsbezeichnung, ConversionHelper.ToString(ReplaceZeichen(rs.Item("Variantentext"), False, False))) = False Then
                         OptName = ReplaceZeichen(rs.Item("Variantentext"), False, False)
-                        ReDim Preserve Optionsbezeichnung(itemp)
-                        Optionsbezeichnung(itemp) = OptName
-                        itemp = itemp + 1
+                        ReDim Preserve Optionsbezeichnung(iAnzOptionen)
+                        Optionsbezeichnung(iAnzOptionen) = OptName
+                        iAnzOptionen = iAnzOptionen + 1
                     End If
                 Else
                     If System.Linq.Enumerable.Contains(Optionsbezeichnung2, ConversionHelper.ToString(ReplaceZeichen(rs.Item("Variantentext2"), False, False))) = False Then
                         OptName2 = ReplaceZeichen(rs.Item("Variantentext2"), False, False)
-                        ReDim Preserve Optionsbezeichnung2(iTemp2)
-                        Optionsbezeichnung2(iTemp2) = OptName2
-                        iTemp2 = iTemp2 + 1
+                        ReDim Preserve Optionsbezeichnung2(iAnzOptionen2)
+                        Optionsbezeichnung2(iAnzOptionen2) = OptName2
+                        iAnzOptionen2 = iAnzOptionen2 + 1
                     End If
                 End If
             End If
@@ -1422,7 +1421,7 @@ Module AddArticles
         For Each key In dict.Keys
             values = Split(key, ":")
             type = CInt(values(1))
-            Select Case CInt(values(1))
+            Select Case type
                 Case 1
                     JSON = sb.Append("""" & values(0) & """:" & """" & dict(key).ToString & """" & ",").ToString()
                 Case 2
@@ -1453,7 +1452,7 @@ Module AddArticles
         For Each key In dict.Keys
             values = Split(key, ":")
             type = CInt(values(1))
-            Select Case CInt(values(1))
+            Select Case type
                 Case 4
                     JSON = sb.Append("""" & values(0) & """:" & dict(key).ToString).ToString()
             End Select
@@ -1536,7 +1535,7 @@ Module AddArticles
         Dim sb As New System.Text.StringBuilder
         Dim SQL As String
         Dim von As Integer
-        Dim i As Integer
+        Dim iBis As Integer
         Dim einzelpreis As Decimal
         Dim steuer As Decimal
         Dim sonderpreis As Decimal
@@ -1634,7 +1633,7 @@ Module AddArticles
                             ' and Pseudopreis follow the same rule.
                             If BruttoNetto = "Netto" Then
                                 If bBrutto = True Then
-                                    einzelpreis = ConversionHelper.ToDecimal(einzelpreis) / ((100 + ArticleValues.Steuersatz(rs)) / 100)
+                                    einzelpreis = einzelpreis / ((100 + ArticleValues.Steuersatz(rs)) / 100)
                                     sonderpreis = ConversionHelper.ToDecimal(rs("Sonderpreis")) / ((100 + ArticleValues.Steuersatz(rs)) / 100)
                                     pseudoPreis = ConversionHelper.ToDecimal(rs("Pseudopreis")) / ((100 + ArticleValues.Steuersatz(rs)) / 100)
                                 Else
@@ -1648,8 +1647,8 @@ Module AddArticles
                                     sonderpreis = ConversionHelper.ToDecimal(rs("Sonderpreis"))
                                     pseudoPreis = ConversionHelper.ToDecimal(rs("Pseudopreis"))
                                 Else
-                                    steuer = ConversionHelper.ToDecimal(einzelpreis) * ArticleValues.Steuersatz(rs) / 100
-                                    einzelpreis = ConversionHelper.ToDecimal(einzelpreis) + steuer
+                                    steuer = einzelpreis * ArticleValues.Steuersatz(rs) / 100
+                                    einzelpreis = einzelpreis + steuer
                                     steuer = ConversionHelper.ToDecimal(rs("Sonderpreis")) * ArticleValues.Steuersatz(rs) / 100
                                     sonderpreis = ConversionHelper.ToDecimal(rs("Sonderpreis")) + steuer
                                     steuer = ConversionHelper.ToDecimal(rs("Pseudopreis")) * ArticleValues.Steuersatz(rs) / 100
@@ -1719,7 +1718,7 @@ Module AddArticles
                             If str <> "" Then
                                 str = sb.Append(",").ToString()
                             End If
-                            str = sb.Append(add_price(Group, von, einzelpreis, ConversionHelper.ToDecimal(sonderpreis), 0, CStr(rs2.Item("AbMenge") - 1), VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, rabatt, ConversionHelper.ToDecimal(pseudoPreis))).ToString()
+                            str = sb.Append(add_price(Group, von, einzelpreis, sonderpreis, 0, CStr(rs2.Item("AbMenge") - 1), VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, rabatt, pseudoPreis)).ToString()
                         End If
                         rs2.MoveNext()
                         ' Only the first row is checked here. The cursor is rewound below.
@@ -1841,16 +1840,16 @@ Module AddArticles
             End If
             'Sonderpreis Handling!
             If Not rs2.EOF Then
-                i = CInt(rs2.Item("AbMenge"))
+                iBis = CInt(rs2.Item("AbMenge"))
                 If ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.PreisgruppeBerechnen) = -1 Then
                     ' Here any non-zero factor divides the upper bound, while the start quantity
                     ' is divided only for a factor above 1. The result is rounded half to even in
                     ' the same way.
                     If ConversionHelper.ToDecimal(rs("UmrechnungsfaktorGP")) <> 0 Then
-                        i = CInt(i / ConversionHelper.ToDecimal(rs("UmrechnungsfaktorGP")))
+                        iBis = CInt(iBis / ConversionHelper.ToDecimal(rs("UmrechnungsfaktorGP")))
                     End If
                 End If
-                i = i - 1
+                iBis = iBis - 1
             End If
             If ShopwareConnector._mandant.PropertyManager.GetValue(MandantProperties.PreisgruppeBerechnen) = -1 Then
                 If ConversionHelper.ToInt16(rs("UmrechnungsfaktorGP")) > 1 Then
@@ -1865,18 +1864,18 @@ Module AddArticles
             If VergleichslisteID <> 0 Then
                 If PreisGruppen.Contains(Group) = False Then
                     If rs2.EOF Then
-                        str = sb.Append(add_price(Group, von, einzelpreis, ConversionHelper.ToDecimal(sonderpreis), 0, "beliebig", VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, 0, pseudoPreis)).ToString()
+                        str = sb.Append(add_price(Group, von, einzelpreis, sonderpreis, 0, "beliebig", VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, 0, pseudoPreis)).ToString()
                     Else
-                        str = sb.Append(add_price(Group, von, einzelpreis, ConversionHelper.ToDecimal(sonderpreis), 0, CStr(i), VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, 0, pseudoPreis)).ToString()
+                        str = sb.Append(add_price(Group, von, einzelpreis, sonderpreis, 0, CStr(iBis), VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, 0, pseudoPreis)).ToString()
                     End If
                     PreisGruppen = PreisGruppen & Group & ";"
                 End If
             Else
                 ' The last tier has no upper bound and is sent as "beliebig".
                 If rs2.EOF Then
-                    str = sb.Append(add_price(Group, von, einzelpreis, ConversionHelper.ToDecimal(sonderpreis), 0, "beliebig", VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, rabatt, pseudoPreis)).ToString()
+                    str = sb.Append(add_price(Group, von, einzelpreis, sonderpreis, 0, "beliebig", VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, rabatt, pseudoPreis)).ToString()
                 Else
-                    str = sb.Append(add_price(Group, von, einzelpreis, ConversionHelper.ToDecimal(sonderpreis), 0, CStr(i), VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, rabatt, pseudoPreis)).ToString()
+                    str = sb.Append(add_price(Group, von, einzelpreis, sonderpreis, 0, CStr(iBis), VergleichslisteID, CInt(rs("AuspraegungID")), ArticleValues.Steuersatz(rs), BruttoNetto, bBrutto, CStr(rs("Artikelnummer")), BruttoNetto2, rabatt, pseudoPreis)).ToString()
                 End If
             End If
         Loop
@@ -1899,7 +1898,7 @@ Module AddArticles
         Dim values As String()
         Dim JSON As String
         Dim sb As New System.Text.StringBuilder
-        Dim RabattWert As Decimal
+        Dim steuer As Decimal
 
         Dim connection As IGenericConnection = ShopwareConnector._mandant.MainDevice.GenericConnection
         Dim lookup As GenericDataLookup = New GenericDataLookup(connection)
@@ -1931,8 +1930,8 @@ Module AddArticles
                     Brutto = ConversionHelper.ToDBBoolean(lookup.GetBoolean("IstBruttopreis", "KHKPreislisten", "Mandant =" & ShopwareConnector._mandant.Id & " AND ID =" & VergleichspreislisteID & ""))
                     If BruttoNetto2 = "Netto" Then
                         If Brutto = True Then
-                            pseudoPrice = ConversionHelper.ToDecimal(pseudoPrice) / ((100 + Steuersatz) / 100)
-                            RealPseudopreis = ConversionHelper.ToDecimal(RealPseudopreis) / ((100 + Steuersatz) / 100)
+                            pseudoPrice = pseudoPrice / ((100 + Steuersatz) / 100)
+                            RealPseudopreis = RealPseudopreis / ((100 + Steuersatz) / 100)
                         Else
                             pseudoPrice = ConversionHelper.ToDecimal(pseudoPrice)
                             RealPseudopreis = ConversionHelper.ToDecimal(RealPseudopreis)
@@ -1942,12 +1941,12 @@ Module AddArticles
                             pseudoPrice = ConversionHelper.ToDecimal(pseudoPrice)
                             RealPseudopreis = ConversionHelper.ToDecimal(RealPseudopreis)
                         Else
-                            ' RabattWert holds the tax amount in this step: 100.00 at 19 % adds
+                            ' steuer holds the tax amount in this step: 100.00 at 19 % adds
                             ' 19.00.
-                            RabattWert = ConversionHelper.ToDecimal(pseudoPrice) * Steuersatz / 100
-                            pseudoPrice = ConversionHelper.ToDecimal(pseudoPrice) + RabattWert
-                            RabattWert = ConversionHelper.ToDecimal(RealPseudopreis) * Steuersatz / 100
-                            RealPseudopreis = ConversionHelper.ToDecimal(RealPseudopreis) + RabattWert
+                            steuer = pseudoPrice * Steuersatz / 100
+                            pseudoPrice = pseudoPrice + steuer
+                            steuer = RealPseudopreis * Steuersatz / 100
+                            RealPseudopreis = RealPseudopreis + steuer
                         End If
                     End If
                     If pseudoPrice = price Then 'Preis gleich dann weiterspringen....

@@ -39,20 +39,20 @@ Module AddCategories
             Exit Sub
         End If
 
-        Dim dblVaterKatID = Core.Tools.ConversionHelper.ToInt32(rsKategorienJTL.Item("VaterKatID"))
+        Dim iVaterKatID = Core.Tools.ConversionHelper.ToInt32(rsKategorienJTL.Item("VaterKatID"))
 
         ' A VaterKatID of 0 or null marks a top-level category, which is hung under the shop's
         ' root category KatIdShop.
-        If dblVaterKatID = 0 Then
-            dblVaterKatID = KatIdShop
+        If iVaterKatID = 0 Then
+            iVaterKatID = KatIdShop
         End If
 
         ' Setting 71088 picks the payload format: -1 sends mode=1 with key=value pairs, and values
         ' below -1 send mode=25 with JSON.
         If _mandant.PropertyManager.GetValue(71088) = -1 Then
-            url = userAndPass & "&mode=1&data=" & add_Category(CInt(catId), CInt(dblVaterKatID), CStr(rsKategorienJTL.Item("KategorienName")), CInt(rsKategorienJTL.Item("Position")), rsKategorienJTL.Item("MetaDescription"), rsKategorienJTL.Item("MetaKeywords"), rsKategorienJTL.Item("cmsHeadline"), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("Beschreibung")), CStr(rsKategorienJTL.Item("Template")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("Active")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("Darstellungswechsel")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("blog")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("TopN")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("FilterG")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("FilterA")))
+            url = userAndPass & "&mode=1&data=" & add_Category(CInt(catId), CInt(iVaterKatID), CStr(rsKategorienJTL.Item("KategorienName")), CInt(rsKategorienJTL.Item("Position")), rsKategorienJTL.Item("MetaDescription"), rsKategorienJTL.Item("MetaKeywords"), rsKategorienJTL.Item("cmsHeadline"), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("Beschreibung")), CStr(rsKategorienJTL.Item("Template")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("Active")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("Darstellungswechsel")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("blog")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("TopN")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("FilterG")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("FilterA")))
         ElseIf _mandant.PropertyManager.GetValue(71088) < -1 Then
-            url = userAndPass & "&mode=25&data=" & add_Category(CInt(catId), CInt(dblVaterKatID), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("KategorienName")), Core.Tools.ConversionHelper.ToInt32(rsKategorienJTL.Item("Position")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("MetaDescription")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("MetaKeywords")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("cmsHeadline")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("Beschreibung")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("Template")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("Active")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("Darstellungswechsel")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("blog")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("TopN")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("FilterG")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("FilterA")))
+            url = userAndPass & "&mode=25&data=" & add_Category(CInt(catId), CInt(iVaterKatID), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("KategorienName")), Core.Tools.ConversionHelper.ToInt32(rsKategorienJTL.Item("Position")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("MetaDescription")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("MetaKeywords")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("cmsHeadline")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("Beschreibung")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("Template")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("Active")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("Darstellungswechsel")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("blog")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("TopN")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("FilterG")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("FilterA")))
         End If
 
         Response = WC.DownloadString(url)
@@ -252,7 +252,7 @@ Module AddCategories
         rs_plattform_ID.Open(sql_plattform_ID, False)
 
         Dim maxCategoryID As Integer
-        Dim KatID As Integer
+        Dim iOffset As Integer
 
         Dim sql_maxKatID As String = "SELECT TOP 1 MAX(KatID) as KatIDMax FROM jaldetoWebshopKategorien GROUP BY KatID,WebshopID,Mandant HAVING  WebShopID=" & WebshopID & " AND Mandant=" & _mandant.Id & " ORDER BY KatID DESC"
         Dim rs_maxKatID As IGenericRecordset = New GenericRecordset(_mandant.MainDevice)
@@ -263,20 +263,20 @@ Module AddCategories
 
         ' New IDs are max plus 1, 2, 3, and so on. For example, with a highest source KatID of 120
         ' and three categories, the copies get 121, 122 and 123.
-        KatID = 1
+        iOffset = 1
 
         Try
             While rs_plattform_ID.EOF = False
                 ' The copied row must exist before IAddCategory runs, because IAddCategory reads
                 ' it and exits silently when the row is missing.
-                AddSubshopCategory(Core.Tools.ConversionHelper.ToInt32(maxCategoryID + KatID), WebshopID, Core.Tools.ConversionHelper.ToInt32(rs_plattform_ID.Item("KatID")), newWebshopID)
-                IAddCategory(Core.Tools.ConversionHelper.ToInt32(maxCategoryID + KatID), StammKat, newWebshopID)
+                AddSubshopCategory(Core.Tools.ConversionHelper.ToInt32(maxCategoryID + iOffset), WebshopID, Core.Tools.ConversionHelper.ToInt32(rs_plattform_ID.Item("KatID")), newWebshopID)
+                IAddCategory(Core.Tools.ConversionHelper.ToInt32(maxCategoryID + iOffset), StammKat, newWebshopID)
                 ' The KHKTan counter for jaldetoWebshopKategorien is moved to each ID as it is
                 ' assigned, so it always matches the last copied category.
-                sql_plattform_ID = "UPDATE KHKTan SET Tan=" & Core.Tools.ConversionHelper.ToInt32(maxCategoryID + KatID) & " WHERE Tabelle='jaldetoWebshopKategorien'"
+                sql_plattform_ID = "UPDATE KHKTan SET Tan=" & Core.Tools.ConversionHelper.ToInt32(maxCategoryID + iOffset) & " WHERE Tabelle='jaldetoWebshopKategorien'"
                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sql_plattform_ID)
                 rs_plattform_ID.MoveNext()
-                KatID += 1
+                iOffset += 1
             End While
         Catch ex As Exception
             ' Any failure stops the loop at that category; copies made before it stay in place.

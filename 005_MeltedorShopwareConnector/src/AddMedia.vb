@@ -58,8 +58,7 @@ Module AddMedia
         Try
             Dim objserializer As New System.Web.Script.Serialization.JavaScriptSerializer()
             Dim dctData As Dictionary(Of String, Object) = objserializer.Deserialize(Of Dictionary(Of String, Object))(response)
-            Dim mediaPath As String = dctData("data")("path")
-            Return mediaPath
+            Return dctData("data")("path")
         Catch ex As Exception
             ' Unparsable responses or a missing path return an empty string, with no message.
             Return String.Empty

@@ -205,7 +205,7 @@ Partial Module ArticleValues
     ''' </summary>
     Public Sub Create_Artikeleigenschaften_Sets()
 
-        Dim wClientc As New System.Net.WebClient()
+        Dim wClient As New System.Net.WebClient()
         Dim Result As String
         Dim uristring As String
 
@@ -230,14 +230,14 @@ Partial Module ArticleValues
             ' Any failure, whether from the request or from a response without data.id, is
             ' ignored. The row keeps imShop=0 and is sent again on the next run.
             Try
-                Result = wClientc.DownloadString(uristring)
-                Dim Erfolg As Integer
+                Result = wClient.DownloadString(uristring)
+                Dim propertyGroupID As Integer
                 Dim jss As New JavaScriptSerializer()
                 Dim dict As Dictionary(Of String, Object) = jss.Deserialize(Of Dictionary(Of String, Object))(Result)
                 ' The shop answers with JSON whose data.id holds the new property group ID.
-                Erfolg = dict("data")("id")
+                propertyGroupID = dict("data")("id")
 
-                SetpropertyGroupID_imShop(Erfolg, rs("name"))
+                SetpropertyGroupID_imShop(propertyGroupID, rs("name"))
             Catch ex As Exception
             End Try
             rs.MoveNext()
@@ -251,7 +251,7 @@ Partial Module ArticleValues
     ''' </summary>
     Public Sub Update_Artikeleigenschaften_Sets()
 
-        Dim wClientc As New System.Net.WebClient()
+        Dim wClient As New System.Net.WebClient()
         Dim Result As String
         Dim uristring As String
 
@@ -271,7 +271,7 @@ Partial Module ArticleValues
             ' erstellen der Uri zum ausführen
             uristring = credentials + "&mode=34&id=" & rs("ID") & "&data=" & add_properties(rs)
             Try
-                Result = wClientc.DownloadString(uristring)
+                Result = wClient.DownloadString(uristring)
             Catch ex As Exception
             End Try
             rs.MoveNext()
@@ -342,7 +342,7 @@ Partial Module ArticleValues
     ''' </summary>
     Public Sub Delete_Artikeleigenschaften_Sets(ID As Integer)
 
-        Dim wClientc As New System.Net.WebClient()
+        Dim wClient As New System.Net.WebClient()
         Dim Result As String
         Dim uristring As String
         Dim Query As String
@@ -354,7 +354,7 @@ Partial Module ArticleValues
         ' erstellen der Uri zum ausführen
         uristring = credentials + "&mode=33&data=" & ID
         Try
-            Result = wClientc.DownloadString(uristring)
+            Result = wClient.DownloadString(uristring)
         Catch ex As Exception
         End Try
 

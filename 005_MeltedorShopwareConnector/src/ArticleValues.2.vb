@@ -114,15 +114,15 @@ Partial Module ArticleValues
                             ' entry gets no leading comma.
                             If Relations = String.Empty Then
                                 If Zusatz2 = "" Then
-                                    Relations = "{""name"":""" & Tools.ReplaceZeichen(ConversionHelper.ToString(Zusatz1), False, False) & """}"
+                                    Relations = "{""name"":""" & Tools.ReplaceZeichen(Zusatz1, False, False) & """}"
                                 Else
-                                    Relations = "{""name"":""" & Tools.ReplaceZeichen(ConversionHelper.ToString(Zusatz1), False, False) & """}" & "," & "{" & """" & "name" & """" & ":" & """" & Tools.ReplaceZeichen(ConversionHelper.ToString(Zusatz2), False, False) & """" & "}"
+                                    Relations = "{""name"":""" & Tools.ReplaceZeichen(Zusatz1, False, False) & """}" & "," & "{" & """" & "name" & """" & ":" & """" & Tools.ReplaceZeichen(Zusatz2, False, False) & """" & "}"
                                 End If
                             Else
                                 If Zusatz2 = "" Then
-                                    Relations = Relations & ",{""name"":""" & Tools.ReplaceZeichen(ConversionHelper.ToString(Zusatz1), False, False) & """}"
+                                    Relations = Relations & ",{""name"":""" & Tools.ReplaceZeichen(Zusatz1, False, False) & """}"
                                 Else
-                                    Relations = Relations & ",{""name"":""" & Tools.ReplaceZeichen(ConversionHelper.ToString(Zusatz1), False, False) & """}" & "," & "{" & """" & "name" & """" & ":" & """" & Tools.ReplaceZeichen(ConversionHelper.ToString(Zusatz2), False, False) & """" & "}"
+                                    Relations = Relations & ",{""name"":""" & Tools.ReplaceZeichen(Zusatz1, False, False) & """}" & "," & "{" & """" & "name" & """" & ":" & """" & Tools.ReplaceZeichen(Zusatz2, False, False) & """" & "}"
                                 End If
                             End If
                         End If
@@ -149,10 +149,10 @@ Partial Module ArticleValues
     Public ReadOnly Property MaxID() As Integer
         Get
             Dim rsMaxID As IGenericRecordset
-            Dim Max_ID = ("SELECT Max(AuspraegungID) as MaxID FROM KHKVariantenAuspraegungen " & _
+            Dim sSQL = ("SELECT Max(AuspraegungID) as MaxID FROM KHKVariantenAuspraegungen " & _
                                 "WHERE Mandant=" & _mandant.Id) & ""
             rsMaxID = New GenericRecordset(_mandant.MainDevice)
-            rsMaxID.Open(Max_ID, False)
+            rsMaxID.Open(sSQL, False)
             If Not rsMaxID.EOF Then
                 Return rsMaxID("MaxID") + 1
             Else

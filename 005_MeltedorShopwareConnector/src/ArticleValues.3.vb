@@ -70,15 +70,15 @@ Partial Module ArticleValues
                         ' sLager is placed unquoted into IN (...), so it must hold a
                         ' comma-separated list of numeric place IDs. The value "0" means all
                         ' places, and then the article's Lagerbestand field is used instead.
-                        Dim gLToCheck As GenericRecordset
-                        gLToCheck = New GenericRecordset(_mandant.MainDevice)
+                        Dim rsLager As GenericRecordset
+                        rsLager = New GenericRecordset(_mandant.MainDevice)
                         ' AuspraegungID=0 restricts the sum to the article without variant.
-                        gLToCheck.Open("SELECT SUM(Bestand) AS Bestand FROM KHKLagerplatzbestaende " &
+                        rsLager.Open("SELECT SUM(Bestand) AS Bestand FROM KHKLagerplatzbestaende " &
                                         "WHERE Mandant=" & _mandant.Id & " AND PlatzID IN (" & sLager & ") AND AuspraegungID=0 AND Artikelnummer='" & Replace(ConversionHelper.ToString(rs("Artikelnummer")), "'", "''") & "'", False)
 
-                        If Not gLToCheck.EOF Then
+                        If Not rsLager.EOF Then
 
-                            lBestand = ConversionHelper.ToDecimal(gLToCheck("Bestand"))
+                            lBestand = ConversionHelper.ToDecimal(rsLager("Bestand"))
 
                             ' Bezugsgröße Einkaufspreis anzeigen
                             If _mandant.PropertyManager.GetValue(PropertyMapping.Unterhaltungselektronik.BelegmengeEinkaufspreis) = -1 Then
@@ -202,7 +202,7 @@ Partial Module ArticleValues
                             For i As Integer = 0 To iCount
                                 ReDim Preserve lSLBestand(i)
                                 iStuecklistentyp = ConversionHelper.ToInt32(glkp.GetInt32("Stuecklistentyp", "KHKArtikel",
-                                               "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(sElement(i)), "'", "''") & "'"))
+                                               "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(sElement(i), "'", "''") & "'"))
 
                                 If iStuecklistentyp = 0 Then
                                     ' Lagerbestand ermitteln
@@ -259,7 +259,7 @@ Partial Module ArticleValues
                                 Dim iStuecklistentyp As Integer
 
                                 iStuecklistentyp = ConversionHelper.ToInt32(glkp.GetInt32("Stuecklistentyp", "KHKArtikel",
-                                               "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(sElement(i)), "'", "''") & "'"))
+                                               "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(sElement(i), "'", "''") & "'"))
                                 If iStuecklistentyp = 0 Then
                                     ' The stock of the component variant is summed only over the
                                     ' chosen storage places.
@@ -310,7 +310,7 @@ Partial Module ArticleValues
                             Dim iStuecklistentyp As Integer
 
                             iStuecklistentyp = ConversionHelper.ToInt32(glkp.GetInt32("Stuecklistentyp", "KHKArtikel",
-                                               "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(sElement(i)), "'", "''") & "'"))
+                                               "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(sElement(i), "'", "''") & "'"))
                             If iStuecklistentyp = 0 Then
                                 ' Zukünftigen Bestand an Hand Lieferdatum berechnen
                                 If _

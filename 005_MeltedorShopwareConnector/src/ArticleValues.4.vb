@@ -35,7 +35,7 @@ Partial Friend Module ArticleValues
             Return 0
         End If
 
-        Dim iArtikel() As String = Nothing
+        Dim sArtikel() As String = Nothing
         Dim iVariante() As Integer = Nothing
         Dim lMengeSt() As Decimal = Nothing
         ' After the loop index is count-1; the loop runs at least once because EOF was checked
@@ -44,10 +44,10 @@ Partial Friend Module ArticleValues
 
         Do Until rsStuecklistenartikel.EOF
             index = index + 1
-            ReDim Preserve iArtikel(index)
+            ReDim Preserve sArtikel(index)
             ReDim Preserve iVariante(index)
             ReDim Preserve lMengeSt(index)
-            iArtikel(index) = ConversionHelper.ToString(rsStuecklistenartikel("Element"))
+            sArtikel(index) = ConversionHelper.ToString(rsStuecklistenartikel("Element"))
             iVariante(index) = ConversionHelper.ToInt32(rsStuecklistenartikel("AuspraegungID"))
             lMengeSt(index) = ConversionHelper.ToDecimal(rsStuecklistenartikel("Menge"))
 
@@ -63,15 +63,15 @@ Partial Friend Module ArticleValues
                 ReDim Preserve verfuegbar(i)
                 ' Type 0 is read as a plain article. Any other type recurses with the same mode,
                 ' so a nested list is limited by its own scarcest component.
-                If ConversionHelper.ToInt32(oGenericDataLookup.GetInt32("Stuecklistentyp", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(iArtikel(i)), "'", "''") & "'")) = 0 Then
-                    verfuegbar(i) = ConversionHelper.ToDecimal(oGenericDataLookup.GetDecimal("Lagerbestand", "KHKArtikelVarianten", "Mandant=" & _mandant.Id & " AND AuspraegungID=" & iVariante(i) & " AND Artikelnummer='" & Replace(iArtikel(i), "'", "''") & "'"))
+                If ConversionHelper.ToInt32(oGenericDataLookup.GetInt32("Stuecklistentyp", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(sArtikel(i), "'", "''") & "'")) = 0 Then
+                    verfuegbar(i) = ConversionHelper.ToDecimal(oGenericDataLookup.GetDecimal("Lagerbestand", "KHKArtikelVarianten", "Mandant=" & _mandant.Id & " AND AuspraegungID=" & iVariante(i) & " AND Artikelnummer='" & Replace(sArtikel(i), "'", "''") & "'"))
                     ' When the base unit differs from the stock unit, stock is multiplied by the
                     ' factor: 5 in stock units with factor 12 gives 60 base units.
-                    If ConversionHelper.ToString(oGenericDataLookup.GetString("Basismengeneinheit", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(iArtikel(i), "'", "''") & "'")) <> ConversionHelper.ToString(oGenericDataLookup.GetString("Lagermengeneinheit", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(iArtikel(i), "'", "''") & "'")) Then
-                        verfuegbar(i) = verfuegbar(i) * ConversionHelper.ToDecimal(oGenericDataLookup.GetDecimal("UmrechnungsFaktorLME", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(iArtikel(i), "'", "''") & "'"))
+                    If ConversionHelper.ToString(oGenericDataLookup.GetString("Basismengeneinheit", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(sArtikel(i), "'", "''") & "'")) <> ConversionHelper.ToString(oGenericDataLookup.GetString("Lagermengeneinheit", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(sArtikel(i), "'", "''") & "'")) Then
+                        verfuegbar(i) = verfuegbar(i) * ConversionHelper.ToDecimal(oGenericDataLookup.GetDecimal("UmrechnungsFaktorLME", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(sArtikel(i), "'", "''") & "'"))
                     End If
                 Else
-                    verfuegbar(i) = get_StuecklistenLagerbestand(iWebshopID, 1, iArtikel(i))
+                    verfuegbar(i) = get_StuecklistenLagerbestand(iWebshopID, 1, sArtikel(i))
                 End If
                 ' Turns component stock into sets: 60 on hand at 4 per set gives 15. Fractions are
                 ' kept here, unlike mode 3.
@@ -89,14 +89,14 @@ Partial Friend Module ArticleValues
             Dim i As Integer
             For i = 0 To index
                 ReDim Preserve physisch(i)
-                If ConversionHelper.ToInt32(oGenericDataLookup.GetInt32("Stuecklistentyp", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(iArtikel(i)), "'", "''") & "'")) = 0 Then
+                If ConversionHelper.ToInt32(oGenericDataLookup.GetInt32("Stuecklistentyp", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(sArtikel(i), "'", "''") & "'")) = 0 Then
                     ' Only the warehouse places listed in sLager are summed.
-                    physisch(i) = ConversionHelper.ToDecimal(oGenericDataLookup.Sum("Bestand", "KHKLagerplatzbestaende", "Mandant=" & _mandant.Id & " AND PlatzID IN (" & sLager & ") AND AuspraegungID=" & iVariante(i) & " AND Artikelnummer='" & Replace(iArtikel(i), "'", "''") & "'"))
-                    If ConversionHelper.ToString(oGenericDataLookup.GetString("Basismengeneinheit", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(iArtikel(i), "'", "''") & "'")) <> ConversionHelper.ToString(oGenericDataLookup.GetString("Lagermengeneinheit", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(iArtikel(i), "'", "''") & "'")) Then
-                        physisch(i) = physisch(i) * ConversionHelper.ToDecimal(oGenericDataLookup.GetDecimal("UmrechnungsFaktorLME", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(iArtikel(i), "'", "''") & "'"))
+                    physisch(i) = ConversionHelper.ToDecimal(oGenericDataLookup.Sum("Bestand", "KHKLagerplatzbestaende", "Mandant=" & _mandant.Id & " AND PlatzID IN (" & sLager & ") AND AuspraegungID=" & iVariante(i) & " AND Artikelnummer='" & Replace(sArtikel(i), "'", "''") & "'"))
+                    If ConversionHelper.ToString(oGenericDataLookup.GetString("Basismengeneinheit", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(sArtikel(i), "'", "''") & "'")) <> ConversionHelper.ToString(oGenericDataLookup.GetString("Lagermengeneinheit", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(sArtikel(i), "'", "''") & "'")) Then
+                        physisch(i) = physisch(i) * ConversionHelper.ToDecimal(oGenericDataLookup.GetDecimal("UmrechnungsFaktorLME", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(sArtikel(i), "'", "''") & "'"))
                     End If
                 Else
-                    physisch(i) = get_StuecklistenLagerbestand(iWebshopID, 2, iArtikel(i))
+                    physisch(i) = get_StuecklistenLagerbestand(iWebshopID, 2, sArtikel(i))
                 End If
                 physisch(i) = physisch(i) / lMengeSt(i)
             Next i
@@ -108,31 +108,31 @@ Partial Friend Module ArticleValues
 
         ElseIf iMode = 3 Then '--- Dispo
             Dim lDispo() As Decimal = Nothing
-            Dim physisch() As Decimal = Nothing
+            Dim dispoSaetze() As Decimal = Nothing
             Dim i As Integer
             For i = 0 To index
                 ReDim Preserve lDispo(i)
-                If ConversionHelper.ToInt32(oGenericDataLookup.GetInt32("Stuecklistentyp", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(iArtikel(i)), "'", "''") & "'")) = 0 Then
-                    Dim dtTemp As Date
-                    Dim iTemp As Integer
-                    Dim dtTempST As Date
-                    Dim dtTempWT As Date
+                If ConversionHelper.ToInt32(oGenericDataLookup.GetInt32("Stuecklistentyp", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(sArtikel(i), "'", "''") & "'")) = 0 Then
+                    Dim dtLieferdatum As Date
+                    Dim iKWDate As Integer
+                    Dim dtDateFrom As Date
+                    Dim dtDateUntil As Date
                     ' Only when all three settings are 0 are the dates the application date
                     ' itself; otherwise each setting is added to dtAppDate as a day offset.
                     If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)) = 0 And ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)) = 0 And ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)) = 0 Then
-                        dtTemp = dtAppDate
-                        iTemp = iAppDateKW
-                        dtTempST = dtAppDate
-                        dtTempWT = dtAppDate
+                        dtLieferdatum = dtAppDate
+                        iKWDate = iAppDateKW
+                        dtDateFrom = dtAppDate
+                        dtDateUntil = dtAppDate
                     Else
-                        dtTemp = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
-                        iTemp = CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dtTemp, CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
-                        dtTempST = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
-                        dtTempWT = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
+                        dtLieferdatum = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
+                        iKWDate = CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dtLieferdatum, CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
+                        dtDateFrom = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
+                        dtDateUntil = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
                     End If
-                    lDispo(i) = getDispoBestand(iArtikel(i), iVariante(i), dtTemp, dtTempST, dtTempWT)
+                    lDispo(i) = getDispoBestand(sArtikel(i), iVariante(i), dtLieferdatum, dtDateFrom, dtDateUntil)
                 Else
-                    lDispo(i) = get_StuecklistenLagerbestand(iWebshopID, 3, iArtikel(i))
+                    lDispo(i) = get_StuecklistenLagerbestand(iWebshopID, 3, sArtikel(i))
                 End If
                 ' Any component with no planned stock makes the whole list 0 before any division.
                 If lDispo(i) <= 0 Then
@@ -140,17 +140,17 @@ Partial Friend Module ArticleValues
                 End If
             Next i
             For i = 0 To index
-                ReDim Preserve physisch(i)
-                physisch(i) = lDispo(i) / lMengeSt(i)
+                ReDim Preserve dispoSaetze(i)
+                dispoSaetze(i) = lDispo(i) / lMengeSt(i)
                 ' Less than one full set from any component gives 0: 3 on hand at 4 per set is
                 ' 0.75, so 0. Values of 1 or more keep their fractions.
-                If physisch(i) < 1 Then
+                If dispoSaetze(i) < 1 Then
                     Return 0
                 End If
             Next i
-            Dim minDispo As Decimal = physisch(0)
+            Dim minDispo As Decimal = dispoSaetze(0)
             For i = 0 To index
-                If physisch(i) < minDispo Then minDispo = physisch(i)
+                If dispoSaetze(i) < minDispo Then minDispo = dispoSaetze(i)
             Next i
             Return minDispo
         End If
@@ -159,7 +159,7 @@ Partial Friend Module ArticleValues
     ''' <summary>
     ''' Stock for one variant row: stock figures when setting 71135 is "0", planned stock otherwise.
     ''' </summary>
-    Public Function get_InstockVar(ByVal rs As IGenericRecordset) As Decimal
+    Public Function InstockVar(ByVal rs As IGenericRecordset) As Decimal
         Dim lBestand As Decimal = 0
 
         If _mandant.PropertyManager.GetValue(71135) = "0" Then
@@ -180,23 +180,23 @@ Partial Friend Module ArticleValues
                 Return lBestand
             End If
         Else
-            Dim dtTemp As Date
-            Dim iTemp As Integer
-            Dim dtTempST As Date
-            Dim dtTempWT As Date
+            Dim dtLieferdatum As Date
+            Dim iKWDate As Integer
+            Dim dtDateFrom As Date
+            Dim dtDateUntil As Date
             If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)) = 0 And ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)) = 0 And ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)) = 0 Then
-                dtTemp = dtAppDate
-                iTemp = iAppDateKW
-                dtTempST = dtAppDate
-                dtTempWT = dtAppDate
+                dtLieferdatum = dtAppDate
+                iKWDate = iAppDateKW
+                dtDateFrom = dtAppDate
+                dtDateUntil = dtAppDate
             Else
                 ' Each date is dtAppDate moved by its own setting in days.
-                dtTemp = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
-                iTemp = CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dtTemp, CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
-                dtTempST = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
-                dtTempWT = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
+                dtLieferdatum = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
+                iKWDate = CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dtLieferdatum, CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
+                dtDateFrom = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
+                dtDateUntil = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
             End If
-            lBestand = getDispoBestand(CStr(rs("Artikelnummer")), CInt(rs("AuspraegungID")), dtTemp, dtTempST, dtTempWT)
+            lBestand = getDispoBestand(CStr(rs("Artikelnummer")), CInt(rs("AuspraegungID")), dtLieferdatum, dtDateFrom, dtDateUntil)
             If _mandant.PropertyManager.GetValue(71144) = -1 Then
                 If ConversionHelper.ToDecimal(rs("UmrechnungsfaktorGP")) > 1 Then lBestand = lBestand / ConversionHelper.ToDecimal(rs("UmrechnungsfaktorGP"))
             End If

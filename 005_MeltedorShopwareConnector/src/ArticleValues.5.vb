@@ -29,57 +29,55 @@ Partial Module ArticleValues
             Dim VaterSTKLAusp() As Integer
             Dim VaterSTKLMenge() As Decimal
             Dim tCount As Integer
-            Dim f As Decimal
-            Dim OrderItemsLager() As Decimal
-            Dim OrderItemsDispo() As Decimal
+            Dim dBestand As Decimal
+            Dim lSLBestand() As Decimal
+            Dim lSLDispo() As Decimal
             Dim hMin As Decimal
             Dim tDateAppKalk As Date
             Dim tIntAppKalkKW As Integer
-            Dim dMin As DateTime
-            Dim TermDeliveryDate As Integer
+            Dim dtLieferdatum As DateTime
+            Dim iLieferKW As Integer
             Dim dtSDate As DateTime
             Dim dtEDate As DateTime
             Dim dtSTermDelivery As DateTime
             Dim dtETermDelivery As DateTime
 
-            Dim wawiDevice As Sagede.OfficeLine.Data.IGenericConnection
-            wawiDevice = DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection
-            Dim ListWawiDevice As New GenericDataLookup(wawiDevice)
+            Dim oGenericConnection As Sagede.OfficeLine.Data.IGenericConnection
+            oGenericConnection = DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection
+            Dim oGenericDataLookup As New GenericDataLookup(oGenericConnection)
 
-            f = Nothing
             ' A non-zero StueckBestandU for the parent article selects stock built from the parts
             ' list. Otherwise the article's own stock is used. The lookup key is
             ' VaterArtikelnummer, but the later queries use Artikelnummer.
-            If ConversionHelper.ToInt32(ListWawiDevice.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(rs("VaterArtikelnummer")), "'", "''") & "'")) = 0 Then
+            If ConversionHelper.ToInt32(oGenericDataLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(rs("VaterArtikelnummer")), "'", "''") & "'")) = 0 Then
                 If _mandant.PropertyManager.GetValue(71135) = "0" Then
                     If sLager = "0" Then
-                        f = ConversionHelper.ToDecimal(rs("Lagerbestand"))
+                        dBestand = ConversionHelper.ToDecimal(rs("Lagerbestand"))
                         ' The stock is divided by UmrechnungsfaktorGP only when property 71144 is
                         ' -1 and the factor exceeds 1. For example, 12 with factor 3 gives 4.
                         If _mandant.PropertyManager.GetValue(71144) = -1 Then
                             If ConversionHelper.ToInt16(rs("UmrechnungsfaktorGP")) > 1 Then
-                                f = f / ConversionHelper.ToInt16(rs("UmrechnungsfaktorGP"))
+                                dBestand = dBestand / ConversionHelper.ToInt16(rs("UmrechnungsfaktorGP"))
                             End If
                         End If
-                        Return f
+                        Return dBestand
                     Else
 
-                        Dim dtLager As IGenericRecordset
-                        Dim sSQL As String = "SELECT SUM(Bestand) AS Bestand FROM KHKLagerplatzbestaende WHERE Mandant=" & _mandant.Id & " AND PlatzID=" & _mandant.PropertyManager.GetValue(71093) & " AND AuspraegungID=0 AND Artikelnummer='" & Replace(ConversionHelper.ToString(rs.Item("Artikelnummer")), "'", "''") & "'"
+                        Dim rsLager As IGenericRecordset
                         ' sLager is placed unquoted inside IN (...), so it must be a
                         ' comma-separated list of numeric PlatzID values.
-                        sSQL = "SELECT SUM(Bestand) AS Bestand FROM KHKLagerplatzbestaende WHERE Mandant=" & _mandant.Id & " AND PlatzID IN (" & sLager & ") AND AuspraegungID=0 AND Artikelnummer='" & Replace(ConversionHelper.ToString(rs.Item("Artikelnummer")), "'", "''") & "'"
-                        dtLager = New GenericRecordset(DirectCast(_mandant.MainDevice, IGenericDevice))
-                        dtLager.Open(sSQL, False)
-                        If Not dtLager.EOF() Then
-                            f = ConversionHelper.ToDecimal(dtLager("Bestand"))
+                        Dim sSQL As String = "SELECT SUM(Bestand) AS Bestand FROM KHKLagerplatzbestaende WHERE Mandant=" & _mandant.Id & " AND PlatzID IN (" & sLager & ") AND AuspraegungID=0 AND Artikelnummer='" & Replace(ConversionHelper.ToString(rs.Item("Artikelnummer")), "'", "''") & "'"
+                        rsLager = New GenericRecordset(DirectCast(_mandant.MainDevice, IGenericDevice))
+                        rsLager.Open(sSQL, False)
+                        If Not rsLager.EOF() Then
+                            dBestand = ConversionHelper.ToDecimal(rsLager("Bestand"))
 
                             If _mandant.PropertyManager.GetValue(71144) = -1 Then
                                 If ConversionHelper.ToDecimal(rs.Item("UmrechnungsfaktorGP")) > 1 Then
-                                    f = f / ConversionHelper.ToDecimal(rs.Item("UmrechnungsfaktorGP"))
+                                    dBestand = dBestand / ConversionHelper.ToDecimal(rs.Item("UmrechnungsfaktorGP"))
                                 End If
                             End If
-                            Return f
+                            Return dBestand
                         Else
                             Return 0
                         End If
@@ -89,91 +87,91 @@ Partial Module ArticleValues
                     ' If all three day offsets are 0, the application date and iAppDateKW are used
                     ' as they are. Otherwise each offset is added in days to dtAppDate.
                     If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)) = 0 And ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)) = 0 And ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)) = 0 Then
-                        dMin = dtAppDate
-                        TermDeliveryDate = iAppDateKW
+                        dtLieferdatum = dtAppDate
+                        iLieferKW = iAppDateKW
                         dtSTermDelivery = dtAppDate
                         dtETermDelivery = dtAppDate
                     Else
-                        dMin = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
+                        dtLieferdatum = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
                         ' With FirstFullWeek and Monday, days before the first full
                         ' Monday-to-Sunday week of a year count as the last week of the previous
                         ' year.
-                        TermDeliveryDate = CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dMin, CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
+                        iLieferKW = CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dtLieferdatum, CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
                         dtSTermDelivery = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
                         dtETermDelivery = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
                     End If
                     ' For a single article, planned availability is always read for AuspraegungID
                     ' 0.
-                    f = getDispoBestand(CStr(rs.Item("Artikelnummer")), 0, dMin, dtSTermDelivery, dtETermDelivery)
+                    dBestand = getDispoBestand(CStr(rs.Item("Artikelnummer")), 0, dtLieferdatum, dtSTermDelivery, dtETermDelivery)
                     If _mandant.PropertyManager.GetValue(71144) = -1 Then
                         If ConversionHelper.ToDecimal(rs.Item("UmrechnungsfaktorGP")) > 1 Then
-                            f = f / ConversionHelper.ToDecimal(rs.Item("UmrechnungsfaktorGP"))
+                            dBestand = dBestand / ConversionHelper.ToDecimal(rs.Item("UmrechnungsfaktorGP"))
                         End If
                     End If
-                    Return f
+                    Return dBestand
                 End If
 
 
             Else
 
-                Dim dt As GenericRecordset
+                Dim rsStueckliste As GenericRecordset
                 Dim sSQL As String
                 Dim ListCount As Integer = -1
 
                 ' Lines with a quantity of zero or less are excluded. This keeps every later
                 ' division by Menge positive.
                 sSQL = "SELECT * FROM KHKArtikelStueckliste WHERE Mandant=" & _mandant.Id & " AND Stueckliste='" & Replace(ConversionHelper.ToString(rs.Item("Artikelnummer")), "'", "''") & "' AND Menge>0"
-                dt = New GenericRecordset(DirectCast(_mandant.MainDevice, IGenericDevice))
-                dt.Open(sSQL, False)
+                rsStueckliste = New GenericRecordset(DirectCast(_mandant.MainDevice, IGenericDevice))
+                rsStueckliste.Open(sSQL, False)
                 ' If there are no parts-list lines, the result is 0. This also guarantees that the
                 ' arrays below hold at least one element.
-                If dt.EOF Then
+                If rsStueckliste.EOF Then
                     Return 0
                 End If
 
-                Do While Not dt.EOF
+                Do While Not rsStueckliste.EOF
                     ListCount += 1
                     ReDim Preserve VaterSTKL(ListCount)
                     ReDim Preserve VaterSTKLAusp(ListCount)
                     ReDim Preserve VaterSTKLMenge(ListCount)
-                    VaterSTKL(ListCount) = ConversionHelper.ToString(dt("Element"))
-                    VaterSTKLAusp(ListCount) = ConversionHelper.ToInt32(dt("AuspraegungID"))
-                    VaterSTKLMenge(ListCount) = ConversionHelper.ToDecimal(dt("Menge"))
-                    dt.MoveNext()
+                    VaterSTKL(ListCount) = ConversionHelper.ToString(rsStueckliste("Element"))
+                    VaterSTKLAusp(ListCount) = ConversionHelper.ToInt32(rsStueckliste("AuspraegungID"))
+                    VaterSTKLMenge(ListCount) = ConversionHelper.ToDecimal(rsStueckliste("Menge"))
+                    rsStueckliste.MoveNext()
                 Loop
-                dt.Close()
-                dt = Nothing
+                rsStueckliste.Close()
+                rsStueckliste = Nothing
 
                 If _mandant.PropertyManager.GetValue(71135) = "0" Then
                     If sLager = "0" Then
                         For tCount = 0 To ListCount
-                            ReDim Preserve OrderItemsLager(tCount)
+                            ReDim Preserve lSLBestand(tCount)
                             Dim sElement As String = Replace(VaterSTKL(tCount), "'", "''")
-                            If ConversionHelper.ToInt32(ListWawiDevice.GetInt32("Stuecklistentyp", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & ConversionHelper.ToString(sElement) & "'")) = 0 Then
-                                OrderItemsLager(tCount) = ConversionHelper.ToDecimal(ListWawiDevice.GetDecimal("Lagerbestand", "KHKArtikelVarianten", "Mandant=" & _mandant.Id & " AND AuspraegungID=" & VaterSTKLAusp(tCount) & " AND Artikelnummer='" & sElement & "'"))
+                            If ConversionHelper.ToInt32(oGenericDataLookup.GetInt32("Stuecklistentyp", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & ConversionHelper.ToString(sElement) & "'")) = 0 Then
+                                lSLBestand(tCount) = ConversionHelper.ToDecimal(oGenericDataLookup.GetDecimal("Lagerbestand", "KHKArtikelVarianten", "Mandant=" & _mandant.Id & " AND AuspraegungID=" & VaterSTKLAusp(tCount) & " AND Artikelnummer='" & sElement & "'"))
                                 ' Stock is scaled when the base and stock units differ. For
                                 ' example, 4 in stock with UmrechnungsFaktorLME 10 gives 40 before
                                 ' the division by Menge.
-                                If ConversionHelper.ToString(ListWawiDevice.GetString("Basismengeneinheit", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & sElement & "'")) <> ConversionHelper.ToString(ListWawiDevice.GetString("Lagermengeneinheit", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & sElement & "'")) Then
-                                    OrderItemsLager(tCount) = OrderItemsLager(tCount) * ConversionHelper.ToDecimal(ListWawiDevice.GetDecimal("UmrechnungsFaktorLME", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & sElement & "'"))
+                                If ConversionHelper.ToString(oGenericDataLookup.GetString("Basismengeneinheit", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & sElement & "'")) <> ConversionHelper.ToString(oGenericDataLookup.GetString("Lagermengeneinheit", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & sElement & "'")) Then
+                                    lSLBestand(tCount) = lSLBestand(tCount) * ConversionHelper.ToDecimal(oGenericDataLookup.GetDecimal("UmrechnungsFaktorLME", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & sElement & "'"))
                                 End If
                             Else
                                 ' A component that is itself a parts list is passed to
                                 ' StuecklistenLagerbestand. The mode argument matches this branch:
                                 ' 1 here, 2 for the warehouse list and 3 for planned availability.
-                                OrderItemsLager(tCount) = get_StuecklistenLagerbestand(WebshopID, 1, VaterSTKL(tCount))
+                                lSLBestand(tCount) = get_StuecklistenLagerbestand(WebshopID, 1, VaterSTKL(tCount))
                             End If
                             ' The result is the number of sets this component can supply. The
                             ' query keeps only Menge>0, so the divisor is always positive. For
                             ' example, stock 10 at quantity 2 gives 5 sets.
-                            OrderItemsLager(tCount) = OrderItemsLager(tCount) / VaterSTKLMenge(tCount)
+                            lSLBestand(tCount) = lSLBestand(tCount) / VaterSTKLMenge(tCount)
                         Next
                         ' ListCount is at least 0 here because an empty parts list already
                         ' returned, so element 0 always exists as the seed. For example,
                         ' components at 5 and 3 sets give hMin 3.
-                        hMin = OrderItemsLager(0)
+                        hMin = lSLBestand(0)
                         For tCount = 0 To ListCount
-                            If OrderItemsLager(tCount) < hMin Then hMin = OrderItemsLager(tCount)
+                            If lSLBestand(tCount) < hMin Then hMin = lSLBestand(tCount)
                         Next
                         ' This uses the same optional scaling as the single-article path. For
                         ' example, hMin 3 with UmrechnungsfaktorGP 4 returns 0.75, and factors of
@@ -186,21 +184,21 @@ Partial Module ArticleValues
                         Return hMin
                     Else
                         For tCount = 0 To ListCount
-                            ReDim Preserve OrderItemsLager(tCount)
+                            ReDim Preserve lSLBestand(tCount)
                             Dim sElement As String = Replace(VaterSTKL(tCount), "'", "''")
-                            If ConversionHelper.ToInt32(ListWawiDevice.GetInt32("Stuecklistentyp", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & ConversionHelper.ToString(sElement) & "'")) = 0 Then
-                                OrderItemsLager(tCount) = ConversionHelper.ToDecimal(ListWawiDevice.Sum("Bestand", "KHKLagerplatzbestaende", "Mandant=" & _mandant.Id & " AND PlatzID IN (" & sLager & ") AND AuspraegungID=" & VaterSTKLAusp(tCount) & " AND Artikelnummer='" & sElement & "'"))
-                                If ConversionHelper.ToString(ListWawiDevice.GetString("Basismengeneinheit", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & sElement & "'")) <> ConversionHelper.ToString(ListWawiDevice.GetString("Lagermengeneinheit", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & sElement & "'")) Then
-                                    OrderItemsLager(tCount) = OrderItemsLager(tCount) * ConversionHelper.ToDecimal(ListWawiDevice.GetDecimal("UmrechnungsFaktorLME", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & sElement & "'"))
+                            If ConversionHelper.ToInt32(oGenericDataLookup.GetInt32("Stuecklistentyp", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & ConversionHelper.ToString(sElement) & "'")) = 0 Then
+                                lSLBestand(tCount) = ConversionHelper.ToDecimal(oGenericDataLookup.Sum("Bestand", "KHKLagerplatzbestaende", "Mandant=" & _mandant.Id & " AND PlatzID IN (" & sLager & ") AND AuspraegungID=" & VaterSTKLAusp(tCount) & " AND Artikelnummer='" & sElement & "'"))
+                                If ConversionHelper.ToString(oGenericDataLookup.GetString("Basismengeneinheit", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & sElement & "'")) <> ConversionHelper.ToString(oGenericDataLookup.GetString("Lagermengeneinheit", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & sElement & "'")) Then
+                                    lSLBestand(tCount) = lSLBestand(tCount) * ConversionHelper.ToDecimal(oGenericDataLookup.GetDecimal("UmrechnungsFaktorLME", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & sElement & "'"))
                                 End If
                             Else
-                                OrderItemsLager(tCount) = get_StuecklistenLagerbestand(WebshopID, 2, VaterSTKL(tCount))
+                                lSLBestand(tCount) = get_StuecklistenLagerbestand(WebshopID, 2, VaterSTKL(tCount))
                             End If
-                            OrderItemsLager(tCount) = OrderItemsLager(tCount) / VaterSTKLMenge(tCount)
+                            lSLBestand(tCount) = lSLBestand(tCount) / VaterSTKLMenge(tCount)
                         Next
-                        hMin = OrderItemsLager(0)
+                        hMin = lSLBestand(0)
                         For tCount = 0 To ListCount
-                            If OrderItemsLager(tCount) < hMin Then hMin = OrderItemsLager(tCount)
+                            If lSLBestand(tCount) < hMin Then hMin = lSLBestand(tCount)
                         Next
                         If _mandant.PropertyManager.GetValue(71144) = -1 Then
                             If ConversionHelper.ToDecimal(rs.Item("UmrechnungsfaktorGP")) > 1 Then
@@ -211,9 +209,9 @@ Partial Module ArticleValues
                     End If
                 Else
                     For tCount = 0 To ListCount
-                        ReDim Preserve OrderItemsDispo(tCount)
+                        ReDim Preserve lSLDispo(tCount)
                         Dim sElement As String = Replace(VaterSTKL(tCount), "'", "''")
-                        If ConversionHelper.ToInt32(ListWawiDevice.GetInt32("Stuecklistentyp", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & ConversionHelper.ToString(sElement) & "'")) = 0 Then
+                        If ConversionHelper.ToInt32(oGenericDataLookup.GetInt32("Stuecklistentyp", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & ConversionHelper.ToString(sElement) & "'")) = 0 Then
                             If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)) = 0 And ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)) = 0 And ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)) = 0 Then
                                 tDateAppKalk = dtAppDate
                                 tIntAppKalkKW = iAppDateKW
@@ -225,32 +223,32 @@ Partial Module ArticleValues
                                 dtSDate = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
                                 dtEDate = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
                             End If
-                            OrderItemsDispo(tCount) = getDispoBestand(VaterSTKL(tCount), VaterSTKLAusp(tCount), tDateAppKalk, dtSDate, dtEDate)
+                            lSLDispo(tCount) = getDispoBestand(VaterSTKL(tCount), VaterSTKLAusp(tCount), tDateAppKalk, dtSDate, dtEDate)
                         Else
 
-                            OrderItemsDispo(tCount) = get_StuecklistenLagerbestand(WebshopID, 3, VaterSTKL(tCount))
+                            lSLDispo(tCount) = get_StuecklistenLagerbestand(WebshopID, 3, VaterSTKL(tCount))
                         End If
                         ' The planned-availability path stops at the first component with zero or
                         ' negative available stock and returns 0 before any division. Components
                         ' after it are never queried.
-                        If OrderItemsDispo(tCount) <= 0 Then
+                        If lSLDispo(tCount) <= 0 Then
                             Return 0
                         End If
                     Next
                     For tCount = 0 To ListCount
-                        ReDim Preserve OrderItemsLager(tCount)
-                        OrderItemsLager(tCount) = OrderItemsDispo(tCount) / VaterSTKLMenge(tCount)
+                        ReDim Preserve lSLBestand(tCount)
+                        lSLBestand(tCount) = lSLDispo(tCount) / VaterSTKLMenge(tCount)
                         ' A component that covers one set or fewer makes the whole result 0. For
                         ' example, 3 available at quantity 3 gives a ratio of 1 and so returns 0,
                         ' while the Lagerbestand paths would return 1.
-                        If OrderItemsLager(tCount) <= 1 Then
+                        If lSLBestand(tCount) <= 1 Then
                             Return 0
                         End If
                     Next
 
-                    hMin = OrderItemsLager(0)
+                    hMin = lSLBestand(0)
                     For tCount = 0 To ListCount
-                        If OrderItemsLager(tCount) < hMin Then hMin = OrderItemsLager(tCount)
+                        If lSLBestand(tCount) < hMin Then hMin = lSLBestand(tCount)
                     Next
                     If _mandant.PropertyManager.GetValue(71144) = -1 Then
                         If ConversionHelper.ToDecimal(rs.Item("UmrechnungsfaktorGP")) > 1 Then

@@ -36,7 +36,7 @@ Partial Module ArticleValues
         Get
             ' The connection is used only by the lookup branch below.
             Dim Connection As IGenericConnection = DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection
-            Dim f As New GenericDataLookup(Connection)
+            Dim genericLookup As New GenericDataLookup(Connection)
             If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71071)) = 0 Then
                 ' An empty Mengeneinheit falls back to Verkaufsmengeneinheit.
                 If ConversionHelper.ToString(rs("Mengeneinheit")) = "" Then
@@ -49,9 +49,9 @@ Partial Module ArticleValues
                     ' Single quotes are doubled so the unit code stays inside the SQL string
                     ' literal. The unit's Bezeichnung from KHKGruppen is returned instead of its
                     ' code.
-                    Return ConversionHelper.ToString(f.GetString("Bezeichnung", "KHKGruppen", "Mandant = " & _mandant.Id & " AND Typ=40001 AND Gruppe='" & ConversionHelper.ToString(rs("Verkaufsmengeneinheit")).Replace("'", "''") & "'"))
+                    Return ConversionHelper.ToString(genericLookup.GetString("Bezeichnung", "KHKGruppen", "Mandant = " & _mandant.Id & " AND Typ=40001 AND Gruppe='" & ConversionHelper.ToString(rs("Verkaufsmengeneinheit")).Replace("'", "''") & "'"))
                 Else
-                    Return ConversionHelper.ToString(f.GetString("Bezeichnung", "KHKGruppen", "Mandant = " & _mandant.Id & " AND Typ=40001 AND Gruppe='" & ConversionHelper.ToString(rs("Mengeneinheit")).Replace("'", "''") & "'"))
+                    Return ConversionHelper.ToString(genericLookup.GetString("Bezeichnung", "KHKGruppen", "Mandant = " & _mandant.Id & " AND Typ=40001 AND Gruppe='" & ConversionHelper.ToString(rs("Mengeneinheit")).Replace("'", "''") & "'"))
                 End If
             End If
         End Get

@@ -17,11 +17,11 @@ Partial Module ArticleValues
         Get
 
             Dim sSQL As String
-            Dim rsArr As IGenericRecordset
+            Dim rsVariante As IGenericRecordset
             Dim rsAttrBez As IGenericRecordset
 
             Dim sAttrName As String
-            Dim sAttrInhalt As String
+            Dim sUserFeld As String
 
 
             ' --für dynamische AttributeName, unsere Feldnamen
@@ -31,26 +31,26 @@ Partial Module ArticleValues
             Dim Counter As Integer = 0
 
             sSQL = "SELECT * FROM KHKArtikelVarianten WHERE Mandant =" & _mandant.Id & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(rs("Artikelnummer")), "'", "''") & "' AND AuspraegungID=" & rs("AuspraegungID") & ""
-            rsArr = New GenericRecordset(_mandant.MainDevice)
-            rsArr.Open(sSQL)
+            rsVariante = New GenericRecordset(_mandant.MainDevice)
+            rsVariante.Open(sSQL)
 
             sSQL = "SELECT * FROM jaldetoWebshopUserFelder WHERE Type=3"
             rsAttrBez = New GenericRecordset(_mandant.MainDevice)
             rsAttrBez.Open(sSQL)
 
-            Dim sAttrInhalt1 As String
-            Dim strCurrentrr As String
+            Dim sAttrWert As String
+            Dim strCurrentAttr As String
 
             While Not rsAttrBez.EOF
                 Counter += 1
                 Try
-                    sAttrInhalt1 = ""
-                    sAttrInhalt = ConversionHelper.ToString(rsAttrBez("USER_Feld"))
+                    sAttrWert = ""
+                    sUserFeld = ConversionHelper.ToString(rsAttrBez("USER_Feld"))
 
                     ' An empty column value is sent as an empty string, so the key is still
                     ' present.
-                    If ConversionHelper.ToString(rsArr(sAttrInhalt)) <> "" Then
-                        sAttrInhalt1 = ConversionHelper.ToString(rsArr(sAttrInhalt))
+                    If ConversionHelper.ToString(rsVariante(sUserFeld)) <> "" Then
+                        sAttrWert = ConversionHelper.ToString(rsVariante(sUserFeld))
 
                     End If
 
@@ -66,14 +66,14 @@ Partial Module ArticleValues
                 ' RecordCount. Three fields give "attr1":"a","attr2":"b","attr3":"c".
                 If Counter = rsAttrBez.RecordCount Then
 
-                    strCurrentrr = Tools.ReplaceZeichen(ConversionHelper.ToString(sAttrInhalt1), False, False)
-                    attributes = jsonArr.Append("""attr" & rsAttrBez("Attribut") & """" & ":" & """" & strCurrentrr & """").ToString
+                    strCurrentAttr = Tools.ReplaceZeichen(sAttrWert, False, False)
+                    attributes = jsonArr.Append("""attr" & rsAttrBez("Attribut") & """" & ":" & """" & strCurrentAttr & """").ToString
 
                 Else
 
-                    strCurrentrr = Tools.ReplaceZeichen(ConversionHelper.ToString(sAttrInhalt1), False, False)
+                    strCurrentAttr = Tools.ReplaceZeichen(sAttrWert, False, False)
 
-                    attributes = jsonArr.Append("""attr" & rsAttrBez("Attribut") & """" & ":" & """" & strCurrentrr & """" & ",").ToString
+                    attributes = jsonArr.Append("""attr" & rsAttrBez("Attribut") & """" & ":" & """" & strCurrentAttr & """" & ",").ToString
 
                 End If
 
@@ -82,7 +82,7 @@ Weiter:
             End While
 
             rsAttrBez.Close()
-            rsArr.Close()
+            rsVariante.Close()
             Return "{" & attributes & "}"
 
         End Get
@@ -97,7 +97,7 @@ Weiter:
         Get
 
             Dim cn As IGenericConnection
-            Dim l As GenericDataLookup
+            Dim lookup As GenericDataLookup
 
             Dim Liste As New List(Of String)
             Dim iAuspraegungen As Integer
@@ -106,17 +106,17 @@ Weiter:
 
             cn = DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection
 
-            l = New GenericDataLookup(cn)
+            lookup = New GenericDataLookup(cn)
 
-            iAuspraegungen = ConversionHelper.ToInt32(l.GetInt32("Auspraegungen", "KHKVarianten", "Mandant=" & _mandant.Id & " AND Variante='" & Tools.ReplaceHochkomma(rs("Variante")) & "'"))
+            iAuspraegungen = ConversionHelper.ToInt32(lookup.GetInt32("Auspraegungen", "KHKVarianten", "Mandant=" & _mandant.Id & " AND Variante='" & Tools.ReplaceHochkomma(rs("Variante")) & "'"))
             If iAuspraegungen > 1 Then
-                strVark1 = ConversionHelper.ToString(l.GetString("BezAuspraegung1", "KHKVarianten", "Mandant=" & _mandant.Id & " AND Variante='" & Tools.ReplaceHochkomma(rs("Variante")) & "'"))
+                strVark1 = ConversionHelper.ToString(lookup.GetString("BezAuspraegung1", "KHKVarianten", "Mandant=" & _mandant.Id & " AND Variante='" & Tools.ReplaceHochkomma(rs("Variante")) & "'"))
                 Liste.Add(strVark1)
 
-                strVark2 = ConversionHelper.ToString(l.GetString("BezAuspraegung2", "KHKVarianten", "Mandant=" & _mandant.Id & " AND Variante='" & Tools.ReplaceHochkomma(rs("Variante")) & "'"))
+                strVark2 = ConversionHelper.ToString(lookup.GetString("BezAuspraegung2", "KHKVarianten", "Mandant=" & _mandant.Id & " AND Variante='" & Tools.ReplaceHochkomma(rs("Variante")) & "'"))
                 Liste.Add(strVark2)
             Else
-                strVark1 = ConversionHelper.ToString(l.GetString("BezAuspraegung1", "KHKVarianten", "Mandant=" & _mandant.Id & " AND Variante='" & Tools.ReplaceHochkomma(rs("Variante")) & "'"))
+                strVark1 = ConversionHelper.ToString(lookup.GetString("BezAuspraegung1", "KHKVarianten", "Mandant=" & _mandant.Id & " AND Variante='" & Tools.ReplaceHochkomma(rs("Variante")) & "'"))
                 Liste.Add(strVark1)
 
             End If
@@ -239,13 +239,13 @@ Weiter:
         Dim sSQL As String
 
         Dim cn As IGenericConnection
-        Dim l As GenericDataLookup
+        Dim lookup As GenericDataLookup
 
         Dim i As Integer
 
         cn = DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection
 
-        l = New GenericDataLookup(cn)
+        lookup = New GenericDataLookup(cn)
 
         ' This clears the whole work table, not just this article's rows, so it only ever holds
         ' the combinations of the last article passed in.
@@ -261,7 +261,7 @@ Weiter:
 
         ' The article's Variante is looked up first. If the article has no variant, or that
         ' variant has no dimensions, the loop does not run and the table stays empty.
-        sSQL = "SELECT Variante, Auspraegungen FROM KHKVarianten WHERE Mandant =" & _mandant.Id & " AND Auspraegungen>0 AND Variante='" & Tools.ReplaceHochkomma(l.GetString("Variante", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(sArtikel, "'", "''") & "'")) & "'"
+        sSQL = "SELECT Variante, Auspraegungen FROM KHKVarianten WHERE Mandant =" & _mandant.Id & " AND Auspraegungen>0 AND Variante='" & Tools.ReplaceHochkomma(lookup.GetString("Variante", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(sArtikel, "'", "''") & "'")) & "'"
         rspVar = New GenericRecordset(_mandant.MainDevice)
         rspVar.Open(sSQL)
         ' IDs run on from 1 across all loops, so they are unique within the table.
@@ -291,7 +291,7 @@ Weiter:
                         " KHKArtikelVarianten.Mandant = KHKVariantenAuspraegungen.Mandant AND KHKVarianten.Mandant = KHKVariantenAuspraegungen.Mandant LEFT OUTER JOIN" &
                         " KHKPreislistenArtikel ON KHKArtikelVarianten.Artikelnummer = KHKPreislistenArtikel.Artikelnummer AND KHKArtikelVarianten.Mandant = KHKPreislistenArtikel.Mandant AND" &
                         " KHKArtikelVarianten.AuspraegungID = KHKPreislistenArtikel.AuspraegungID" &
-                        " WHERE KHKPreislistenArtikel.ListeID IN (" & l.GetInt32("PreislistenID", "jaldetoWebshopKundengruppen", "Mandant=" & _mandant.Id & " and Kuerzel='EK'") & "," & l.GetInt32("Basisliste", "KHKPreislisten", "Mandant=" & _mandant.Id & " and ID=" & l.GetInt32("PreislistenID", "jaldetoWebshopKundengruppen", "Mandant=" & _mandant.Id & " and Kuerzel='EK'") & "") & ") AND (KHKArtikel.Artikelnummer = '" & Replace(sArtikel, "'", "''") & "') AND (KHKArtikel.Mandant = " & _mandant.Id & ")" &
+                        " WHERE KHKPreislistenArtikel.ListeID IN (" & lookup.GetInt32("PreislistenID", "jaldetoWebshopKundengruppen", "Mandant=" & _mandant.Id & " and Kuerzel='EK'") & "," & lookup.GetInt32("Basisliste", "KHKPreislisten", "Mandant=" & _mandant.Id & " and ID=" & lookup.GetInt32("PreislistenID", "jaldetoWebshopKundengruppen", "Mandant=" & _mandant.Id & " and Kuerzel='EK'") & "") & ") AND (KHKArtikel.Artikelnummer = '" & Replace(sArtikel, "'", "''") & "') AND (KHKArtikel.Mandant = " & _mandant.Id & ")" &
                         " GROUP BY KHKVarianten.Variante, KHKVarianten.BezAuspraegung2, KHKVariantenAuspraegungen.Auspraegung2"
 
 
@@ -311,9 +311,9 @@ Weiter:
                     ' comparing with NULL would find no AuspraegungID.
                     If IsDBNull(rspoptEx("Auspraegung2")) Then
 
-                        rspVarArt("Aktiv") = l.GetBoolean("Aktiv", "jaldetoWebshopArtikelVarianten", "Mandant=" & _mandant.Id & " AND WebShopID=" & lWebshopID & " AND Artikelnummer='" & Replace(sArtikel, "'", "''") & "' AND AuspraegungID=" & l.GetInt32("AuspraegungID", "KHKVariantenAuspraegungen", "Mandant=" & _mandant.Id & " AND Auspraegung1='" & Tools.ReplaceHochkomma(rspOpt("Auspraegung1")) & "' AND Auspraegung2 is NULL AND Variante='" & Tools.ReplaceHochkomma(rspVar("Variante")) & "'"))
+                        rspVarArt("Aktiv") = lookup.GetBoolean("Aktiv", "jaldetoWebshopArtikelVarianten", "Mandant=" & _mandant.Id & " AND WebShopID=" & lWebshopID & " AND Artikelnummer='" & Replace(sArtikel, "'", "''") & "' AND AuspraegungID=" & lookup.GetInt32("AuspraegungID", "KHKVariantenAuspraegungen", "Mandant=" & _mandant.Id & " AND Auspraegung1='" & Tools.ReplaceHochkomma(rspOpt("Auspraegung1")) & "' AND Auspraegung2 is NULL AND Variante='" & Tools.ReplaceHochkomma(rspVar("Variante")) & "'"))
                     Else
-                        rspVarArt("Aktiv") = l.GetBoolean("Aktiv", "jaldetoWebshopArtikelVarianten", "Mandant=" & _mandant.Id & " AND WebShopID=" & lWebshopID & " AND Artikelnummer='" & Replace(sArtikel, "'", "''") & "' AND AuspraegungID=" & l.GetInt32("AuspraegungID", "KHKVariantenAuspraegungen", "Mandant=" & _mandant.Id & " AND Auspraegung1='" & Tools.ReplaceHochkomma(rspOpt("Auspraegung1")) & "' AND Auspraegung2='" & Tools.ReplaceHochkomma(rspoptEx("Auspraegung2")) & "' AND Variante='" & Tools.ReplaceHochkomma(rspVar("Variante")) & "'"))
+                        rspVarArt("Aktiv") = lookup.GetBoolean("Aktiv", "jaldetoWebshopArtikelVarianten", "Mandant=" & _mandant.Id & " AND WebShopID=" & lWebshopID & " AND Artikelnummer='" & Replace(sArtikel, "'", "''") & "' AND AuspraegungID=" & lookup.GetInt32("AuspraegungID", "KHKVariantenAuspraegungen", "Mandant=" & _mandant.Id & " AND Auspraegung1='" & Tools.ReplaceHochkomma(rspOpt("Auspraegung1")) & "' AND Auspraegung2='" & Tools.ReplaceHochkomma(rspoptEx("Auspraegung2")) & "' AND Variante='" & Tools.ReplaceHochkomma(rspVar("Variante")) & "'"))
 
                     End If
                     rspVarArt.Update()

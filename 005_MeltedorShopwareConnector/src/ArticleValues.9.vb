@@ -34,7 +34,6 @@ Partial Friend Module ArticleValues
             If translationRS.EOF Then
 
                 ' Hauptsprache
-                language = ""
                 language = LK.GetString("Bezeichnung", "KHKGruppen", "Mandant=0 AND Typ=2 AND Gruppe='D'")
                 If language = "Deutsch" And Not LK.GetInt32("SprachID", "jaldetoWebshopSprachen", "Sprache='" & SqlEscape(language) & "'") = 1 Then
                     translationvalues.Clear()
@@ -58,7 +57,6 @@ mainuse_longdes:
             Else
 
                 ' Hauptsprache 2018.1
-                language = ""
                 language = LK.GetString("Bezeichnung", "KHKGruppen", "Mandant=0 AND Typ=2 AND Gruppe='D'")
                 ' Translation rows exist, so the main language, if it qualifies, is written first
                 ' and the loop then handles the rows.
@@ -80,7 +78,6 @@ mainuse_longdes2:
 nextlanguage:
                 MainUse = False
                 While Not translationRS.EOF
-                    language = ""
                     language = LK.GetString("Bezeichnung", "KHKGruppen", "Mandant=0 AND Typ=2 AND Gruppe='" & SqlEscape(translationRS("Sprache")) & "'")
 
                     ' Languages with no group name or with shop ID 0 are skipped, and so is shop
@@ -220,46 +217,46 @@ Leave_Loop:
     ''' </summary>
     Public ReadOnly Property links(rs As IGenericRecordset, WebshopID As Integer) 'json coded translation elements
         Get
-            Dim translationvalues As New Dictionary(Of String, String)
+            Dim linkvalues As New Dictionary(Of String, String)
             Dim formattedvalues() As String
             Dim output As String = ""
             Dim builder As New StringBuilder
-            Dim translationQuery As String
-            Dim translationRS, LinkoderSupplier As IGenericRecordset
+            Dim linksQuery As String
+            Dim linksRS, HerstellerRS As IGenericRecordset
             Dim counter As Integer = 0
 
 
-            translationQuery = "SELECT * FROM jaldetoWebshopArtikelLinks WHERE Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlEscape(rs("Artikelnummer")) & "' AND WebshopID=" & WebshopID & ""
-            translationRS = New GenericRecordset(_mandant.MainDevice)
-            translationRS.Open(translationQuery)
+            linksQuery = "SELECT * FROM jaldetoWebshopArtikelLinks WHERE Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlEscape(rs("Artikelnummer")) & "' AND WebshopID=" & WebshopID & ""
+            linksRS = New GenericRecordset(_mandant.MainDevice)
+            linksRS.Open(linksQuery)
 
-            translationvalues.Clear()
+            linkvalues.Clear()
 
             ' The manufacturer link is considered only when the supplier differs from setting
             ' 71023.
             If SupplierId(rs) <> _mandant.PropertyManager.GetValue(71023) Then
 
-                translationQuery = "SELECT HerstellerID, Link FROM jaldetoWebshopHersteller WHERE Mandant=" & _mandant.Id & " AND HerstellerID=" & SupplierId(rs) & ""
-                LinkoderSupplier = New GenericRecordset(_mandant.MainDevice)
-                LinkoderSupplier.Open(translationQuery)
+                linksQuery = "SELECT HerstellerID, Link FROM jaldetoWebshopHersteller WHERE Mandant=" & _mandant.Id & " AND HerstellerID=" & SupplierId(rs) & ""
+                HerstellerRS = New GenericRecordset(_mandant.MainDevice)
+                HerstellerRS.Open(linksQuery)
 
                 ' A manufacturer object is written only when the manufacturer row exists and has a
                 ' non-empty link; its name is the fixed text Hersteller-Link.
-                If Not LinkoderSupplier.EOF = True And Not ConversionHelper.ToString(LinkoderSupplier("Link")) = "" Then
-                    translationvalues.Add("name:1", "Hersteller-Link")
-                    translationvalues.Add("link:3", ConversionHelper.ToString(ReplaceZeichen(CStr(LinkoderSupplier("Link")), False, False)))
+                If Not HerstellerRS.EOF = True And Not ConversionHelper.ToString(HerstellerRS("Link")) = "" Then
+                    linkvalues.Add("name:1", "Hersteller-Link")
+                    linkvalues.Add("link:3", ConversionHelper.ToString(ReplaceZeichen(CStr(HerstellerRS("Link")), False, False)))
 
-                    For Each translationValue In translationvalues.Keys
-                        formattedvalues = Split(translationValue, ":")
+                    For Each linkValue In linkvalues.Keys
+                        formattedvalues = Split(linkValue, ":")
                         Select Case CInt(formattedvalues(1))
                             Case 1
-                                If translationvalues.Item(translationValue) Is Nothing Then output = builder.Append("""" & formattedvalues(0) & """:""" & """" & ",").ToString Else output = builder.Append("""" & formattedvalues(0) & """:""" & translationvalues.Item(translationValue).ToString & """" & ",").ToString
+                                If linkvalues.Item(linkValue) Is Nothing Then output = builder.Append("""" & formattedvalues(0) & """:""" & """" & ",").ToString Else output = builder.Append("""" & formattedvalues(0) & """:""" & linkvalues.Item(linkValue).ToString & """" & ",").ToString
                             Case 2
-                                If translationvalues.Item(translationValue) Is Nothing Then output = builder.Append("""" & formattedvalues(0) & """:" & "" & ",").ToString Else output = builder.Append("""" & formattedvalues(0) & """:" & translationvalues.Item(translationValue).ToString & ",").ToString
+                                If linkvalues.Item(linkValue) Is Nothing Then output = builder.Append("""" & formattedvalues(0) & """:" & "" & ",").ToString Else output = builder.Append("""" & formattedvalues(0) & """:" & linkvalues.Item(linkValue).ToString & ",").ToString
                             Case 3
-                                If translationvalues.Item(translationValue) Is Nothing Then output = builder.Append("""" & formattedvalues(0) & """:""" & """").ToString Else output = builder.Append("""" & formattedvalues(0) & """:""" & translationvalues.Item(translationValue).ToString & """").ToString
+                                If linkvalues.Item(linkValue) Is Nothing Then output = builder.Append("""" & formattedvalues(0) & """:""" & """").ToString Else output = builder.Append("""" & formattedvalues(0) & """:""" & linkvalues.Item(linkValue).ToString & """").ToString
                             Case 4
-                                If translationvalues.Item(translationValue) Is Nothing Then output = builder.Append("""" & formattedvalues(0) & """:" & "").ToString Else output = builder.Append("""" & formattedvalues(0) & """:" & translationvalues.Item(translationValue).ToString).ToString
+                                If linkvalues.Item(linkValue) Is Nothing Then output = builder.Append("""" & formattedvalues(0) & """:" & "").ToString Else output = builder.Append("""" & formattedvalues(0) & """:" & linkvalues.Item(linkValue).ToString).ToString
                         End Select
                     Next
 
@@ -267,45 +264,45 @@ Leave_Loop:
 
                 ' A separator between the manufacturer object and the article links is appended
                 ' only when both are present.
-                If Not translationRS.EOF = True And Not ConversionHelper.ToString(LinkoderSupplier("Link")) = "" Then
+                If Not linksRS.EOF = True And Not ConversionHelper.ToString(HerstellerRS("Link")) = "" Then
                     output = builder.Append("},{").ToString
                 End If
 
-                LinkoderSupplier.Close()
+                HerstellerRS.Close()
 
             End If
 
-            translationvalues.Clear()
+            linkvalues.Clear()
 
-            While Not translationRS.EOF 'WHILE
+            While Not linksRS.EOF 'WHILE
 
-                translationvalues.Clear()
-                translationvalues.Add("name:1", ConversionHelper.ToString(translationRS("Name")))
-                translationvalues.Add("link:3", ConversionHelper.ToString(ReplaceZeichen(CStr(translationRS("Link")), False, False)))
+                linkvalues.Clear()
+                linkvalues.Add("name:1", ConversionHelper.ToString(linksRS("Name")))
+                linkvalues.Add("link:3", ConversionHelper.ToString(ReplaceZeichen(CStr(linksRS("Link")), False, False)))
 
-                For Each translationValue In translationvalues.Keys
-                    formattedvalues = Split(translationValue, ":")
+                For Each linkValue In linkvalues.Keys
+                    formattedvalues = Split(linkValue, ":")
                     Select Case CInt(formattedvalues(1))
                         Case 1
-                            If translationvalues.Item(translationValue) Is Nothing Then output = builder.Append("""" & formattedvalues(0) & """:""" & """" & ",").ToString Else output = builder.Append("""" & formattedvalues(0) & """:""" & translationvalues.Item(translationValue).ToString & """" & ",").ToString
+                            If linkvalues.Item(linkValue) Is Nothing Then output = builder.Append("""" & formattedvalues(0) & """:""" & """" & ",").ToString Else output = builder.Append("""" & formattedvalues(0) & """:""" & linkvalues.Item(linkValue).ToString & """" & ",").ToString
                         Case 2
-                            If translationvalues.Item(translationValue) Is Nothing Then output = builder.Append("""" & formattedvalues(0) & """:" & "" & ",").ToString Else output = builder.Append("""" & formattedvalues(0) & """:" & translationvalues.Item(translationValue).ToString & ",").ToString
+                            If linkvalues.Item(linkValue) Is Nothing Then output = builder.Append("""" & formattedvalues(0) & """:" & "" & ",").ToString Else output = builder.Append("""" & formattedvalues(0) & """:" & linkvalues.Item(linkValue).ToString & ",").ToString
                         Case 3
-                            If translationvalues.Item(translationValue) Is Nothing Then output = builder.Append("""" & formattedvalues(0) & """:""" & """").ToString Else output = builder.Append("""" & formattedvalues(0) & """:""" & translationvalues.Item(translationValue).ToString & """").ToString
+                            If linkvalues.Item(linkValue) Is Nothing Then output = builder.Append("""" & formattedvalues(0) & """:""" & """").ToString Else output = builder.Append("""" & formattedvalues(0) & """:""" & linkvalues.Item(linkValue).ToString & """").ToString
                         Case 4
-                            If translationvalues.Item(translationValue) Is Nothing Then output = builder.Append("""" & formattedvalues(0) & """:" & "").ToString Else output = builder.Append("""" & formattedvalues(0) & """:" & translationvalues.Item(translationValue).ToString).ToString
+                            If linkvalues.Item(linkValue) Is Nothing Then output = builder.Append("""" & formattedvalues(0) & """:" & "").ToString Else output = builder.Append("""" & formattedvalues(0) & """:" & linkvalues.Item(linkValue).ToString).ToString
                     End Select
                 Next
                 ' Every link except the last is followed by "},{", counted against RecordCount, so
                 ' the array closes without a trailing separator. Example: with 3 rows, separators
                 ' follow counter 0 and 1.
-                If Not counter = translationRS.RecordCount - 1 Then output = builder.Append("},{").ToString
+                If Not counter = linksRS.RecordCount - 1 Then output = builder.Append("},{").ToString
                 counter += 1
 
-                translationRS.MoveNext()
+                linksRS.MoveNext()
             End While
 
-            translationRS.Close()
+            linksRS.Close()
             Return If(output <> "", "[{" & output & "}]", "[]")
         End Get
     End Property

@@ -183,8 +183,8 @@ Partial Module ArticleValues
             Dim iGenericConnection As IGenericConnection = DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection
             Dim genericDataLookup As New GenericDataLookup(iGenericConnection)
             ' The 1 or 0 returned is converted implicitly to the String "1" or "0".
-            Dim iDBValue As Boolean = CBool(ConversionHelper.ToDBBoolean(genericDataLookup.GetBoolean("Vorauswahl", "jaldetoWebshopArtikelVarianten", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(rs("Artikelnummer")), "'", "''") & "' AND AuspraegungID=" & ConversionHelper.ToInt32(rs("AuspraegungID")) & "")))
-            If iDBValue Then
+            Dim bVorauswahl As Boolean = CBool(ConversionHelper.ToDBBoolean(genericDataLookup.GetBoolean("Vorauswahl", "jaldetoWebshopArtikelVarianten", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(rs("Artikelnummer")), "'", "''") & "' AND AuspraegungID=" & ConversionHelper.ToInt32(rs("AuspraegungID")) & "")))
+            If bVorauswahl Then
                 Return 1
             Else
                 Return 0
@@ -198,8 +198,8 @@ Partial Module ArticleValues
 
             ' Reads Vorauswahl straight from the record instead of looking up
             ' jaldetoWebshopArtikelVarianten.
-            Dim iDBValue As Boolean = ConversionHelper.ToBoolean(rs("Vorauswahl"))
-            If iDBValue Then
+            Dim bVorauswahl As Boolean = ConversionHelper.ToBoolean(rs("Vorauswahl"))
+            If bVorauswahl Then
                 Return 1
             Else
                 Return 0

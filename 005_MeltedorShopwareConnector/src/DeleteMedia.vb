@@ -28,13 +28,12 @@ Module DeleteMedia
     ''' list is used unless the local tables are chosen below.
     ''' </summary>
     Public Function iDeleteMediaIdByArticle(ByVal articleID As Integer, Optional ByVal WebshopID As Integer = 0, Optional ByVal Download As Boolean = False, Optional ByVal Medien As Boolean = False) As Boolean
-        Dim deleted As Boolean
         Dim RestQuery As String
-        Dim mediaId_Startbild As Integer
+        Dim mediaId As Integer
         Dim imageEntry As String
 
         ' Looks up the article number in jaldetoWebshopArtikel by Mandant, WebshopID and ShopwareID.
-        Dim Nummernkreis As New GenericDataLookup(CType(ShopwareConnector._mandant.MainDevice, GenericDevice).GenericConnection)
+        Dim oDataLookup As New GenericDataLookup(CType(ShopwareConnector._mandant.MainDevice, GenericDevice).GenericConnection)
 
         Dim webClient As New Net.WebClient
         Dim ConnectionString As String
@@ -49,9 +48,8 @@ Module DeleteMedia
         ' With WebshopID 0 a "No Success" reply is not checked and processing continues.
         If WebshopID <> 0 Then
             If RestQuery.Contains("No Success") Then
-                Tools.FehlerinTextFile(Nummernkreis.GetString("Artikelnummer", "jaldetoWebshopArtikel", "Mandant=" & ShopwareConnector._mandant.Id & " AND WebshopID=" & WebshopID & " AND ShopwareID=" & articleID & ""), articleDataParameter, RestQuery, "Fehler_ShopAktualisierung_Bilder.txt")
-                deleted = False
-                Return deleted
+                Tools.FehlerinTextFile(oDataLookup.GetString("Artikelnummer", "jaldetoWebshopArtikel", "Mandant=" & ShopwareConnector._mandant.Id & " AND WebshopID=" & WebshopID & " AND ShopwareID=" & articleID & ""), articleDataParameter, RestQuery, "Fehler_ShopAktualisierung_Bilder.txt")
+                Return False
             End If
         End If
 
@@ -60,7 +58,7 @@ Module DeleteMedia
 
             ' This branch takes media IDs from the local tables instead of the shop reply. Medien
             ' selects both tables; otherwise Download picks downloads, else images.
-            Dim ArtikelNr As String = ConversionHelper.ToString(Nummernkreis.GetString("Artikelnummer", "jaldetoWebshopArtikel", "Mandant=" & ShopwareConnector._mandant.Id & " AND WebshopID=" & WebshopID & " AND ShopwareID=" & articleID & ""))
+            Dim ArtikelNr As String = ConversionHelper.ToString(oDataLookup.GetString("Artikelnummer", "jaldetoWebshopArtikel", "Mandant=" & ShopwareConnector._mandant.Id & " AND WebshopID=" & WebshopID & " AND ShopwareID=" & articleID & ""))
 
             If Not Medien Then
                 If Not Download Then
@@ -146,17 +144,15 @@ Module DeleteMedia
             Catch ex As Exception
 
                 For i As Integer = 0 To maxImageCount - 1
-                    mediaId_Startbild = CInt(data("data")("images")(i & "")("mediaId"))
-                    iDeleteMediaIdByMediaId(mediaId_Startbild)
+                    mediaId = CInt(data("data")("images")(i & "")("mediaId"))
+                    iDeleteMediaIdByMediaId(mediaId)
                 Next
-                deleted = True
-                Return deleted
+                Return True
             End Try
         End If
 
         ' The local-table branch ends here with True, even when no table was read.
-        deleted = True
-        Return deleted
+        Return True
     End Function
 
     ''' <summary>

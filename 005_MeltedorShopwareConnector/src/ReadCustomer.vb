@@ -5,7 +5,6 @@ Imports System.Web.Script.Serialization
 
 Module ReadCustomer
     Public Function IReadCustomer(customerID As Integer) As String
-        Dim sCustNr As String
         Dim client = New WebClient()
         Dim json As String
         Dim URL As String
@@ -22,14 +21,12 @@ Module ReadCustomer
         Try
             Dim values = jss.Deserialize(Of Dictionary(Of String, Object))(json)
 
-            sCustNr = values.Item("data")("billing")("number").ToString
-            Return sCustNr
+            Return values.Item("data")("billing")("number").ToString
         Catch ex As Exception
             Return String.Empty
         End Try
     End Function
     Public Function IReadCustomerAttr(icustomerID As Integer, iAttr As Integer) As String
-        Dim sCustAttr As String
         Dim client = New WebClient()
         Dim json As String
         Dim URL As String
@@ -45,8 +42,7 @@ Module ReadCustomer
         Try
             Dim values = jss.Deserialize(Of Dictionary(Of String, Object))(json)
 
-            sCustAttr = values.Item("data")("attribute")("attr" & iAttr).ToString
-            Return sCustAttr
+            Return values.Item("data")("attribute")("attr" & iAttr).ToString
         Catch ex As Exception
             Return String.Empty
         End Try

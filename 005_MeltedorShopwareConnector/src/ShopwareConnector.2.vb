@@ -28,12 +28,12 @@ Public Class ShopwareConnector
 
         'appDate und appDateKW als globale Variablen
         If pdtAppDate <> Nothing Then
-            ShopwareConnector.dtAppDate = Sagede.Core.Tools.ConversionHelper.ToDateTime(pdtAppDate)
+            ShopwareConnector.dtAppDate = pdtAppDate
         Else
             ShopwareConnector.dtAppDate = Now.Date
         End If
-        If ConversionHelper.ToInt32(piAppDateKW) > 0 Then
-            ShopwareConnector.iAppDateKW = ConversionHelper.ToInt32(piAppDateKW)
+        If piAppDateKW > 0 Then
+            ShopwareConnector.iAppDateKW = piAppDateKW
         End If
 
 
@@ -56,7 +56,6 @@ Public Class ShopwareConnector
         sPathServiceLog = ConversionHelper.ToString(ShopwareConnector._mandant.PropertyManager.GetValue(71067)) & "Log.log"
         sPathServiceLogDetail = ConversionHelper.ToString(ShopwareConnector._mandant.PropertyManager.GetValue(71067)) & "LogDetail.log"
 
-        ShopwareConnector.bSQLLog = pbSQLLog
         ShopwareConnector.bSQLLog = False
     End Sub
 
@@ -491,10 +490,10 @@ Public Class ShopwareConnector
         ReadCustomerAttr = IReadCustomerAttr(iCustomerID, iAttr)
     End Function
     Sub ImportProperties(ByVal WebshopID As Integer)
-        Dim ifrmImportProperties As frmImportProperties
+        Dim fImportProperties As frmImportProperties
 
-        ifrmImportProperties = New frmImportProperties(WebshopID)
-        ifrmImportProperties.ShowDialog()
+        fImportProperties = New frmImportProperties(WebshopID)
+        fImportProperties.ShowDialog()
 
     End Sub
 

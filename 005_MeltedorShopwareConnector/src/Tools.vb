@@ -714,9 +714,9 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
         Dim strWebService As String
 
         If ArticleID = 0 Then
-            strWebService = Convert.ToString(ShopwareConnector._mandant.PropertyManager.GetValue(71091) & "/api/articles")
+            strWebService = ShopwareConnector._mandant.PropertyManager.GetValue(71091) & "/api/articles"
         Else
-            strWebService = Convert.ToString(ShopwareConnector._mandant.PropertyManager.GetValue(71091) & "/api/articles/" & ArticleID)
+            strWebService = ShopwareConnector._mandant.PropertyManager.GetValue(71091) & "/api/articles/" & ArticleID
         End If
 
         Dim request As HttpWebRequest = CType(WebRequest.Create(strWebService), HttpWebRequest)
@@ -735,8 +735,7 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
                 Dim response As WebResponse = request.GetResponse()
                 oStream = response.GetResponseStream()
                 Dim reader As New StreamReader(oStream)
-                Dim diagnostics As String = reader.ReadToEnd()
-                antwort = diagnostics
+                antwort = reader.ReadToEnd()
                 reader.Close()
             Catch expt As Exception
                 Return If(expt.Message.Contains("(500)"), "Artikel in Shop bereits vorhanden!", If(expt.Message.Contains("(400)"), "Fehlerhafter JSON-String!", expt.Message))
@@ -747,8 +746,7 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
                 Dim response As WebResponse = request.GetResponse()
                 Dim oStream As Stream = response.GetResponseStream()
                 Dim reader As New StreamReader(oStream)
-                Dim diagnostics As String = reader.ReadToEnd()
-                antwort = diagnostics
+                antwort = reader.ReadToEnd()
                 reader.Close()
             Catch expt As Exception
             End Try
@@ -812,10 +810,10 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
 
         Try
             Dim bytes() As Byte = System.IO.File.ReadAllBytes(Replace(CStr(ShopwareConnector._mandant.PropertyManager.GetValue(71105)), "\", "/") & Datei)
-            Dim strz As System.IO.Stream = request.GetRequestStream()
-            strz.Write(bytes, 0, bytes.Length)
-            strz.Close()
-            strz.Dispose()
+            Dim oStream As System.IO.Stream = request.GetRequestStream()
+            oStream.Write(bytes, 0, bytes.Length)
+            oStream.Close()
+            oStream.Dispose()
 
             Dim ftpResponse As System.Net.WebResponse = request.GetResponse()
 
@@ -971,10 +969,10 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
             Else
                 bytes = System.IO.File.ReadAllBytes(Replace(DateiPfad, "\", "/"))
             End If
-            Dim strz As System.IO.Stream = request.GetRequestStream()
-            strz.Write(bytes, 0, bytes.Length)
-            strz.Close()
-            strz.Dispose()
+            Dim oStream As System.IO.Stream = request.GetRequestStream()
+            oStream.Write(bytes, 0, bytes.Length)
+            oStream.Close()
+            oStream.Dispose()
 
             Dim ftpResponse As System.Net.WebResponse = request.GetResponse()
 
@@ -1010,10 +1008,10 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
             Else
                 bytes = System.IO.File.ReadAllBytes(Replace(DateiPfad, "\", "/"))
             End If
-            Dim strz As System.IO.Stream = request.GetRequestStream()
-            strz.Write(bytes, 0, bytes.Length)
-            strz.Close()
-            strz.Dispose()
+            Dim oStream As System.IO.Stream = request.GetRequestStream()
+            oStream.Write(bytes, 0, bytes.Length)
+            oStream.Close()
+            oStream.Dispose()
 
             Dim ftpResponse As System.Net.WebResponse = request.GetResponse()
 
@@ -1033,10 +1031,10 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
         Try
             Dim bytes() As Byte
             bytes = System.IO.File.ReadAllBytes(Replace(DateiPfad, "\", "/"))
-            Dim strz As System.IO.Stream = request.GetRequestStream()
-            strz.Write(bytes, 0, bytes.Length)
-            strz.Close()
-            strz.Dispose()
+            Dim oStream As System.IO.Stream = request.GetRequestStream()
+            oStream.Write(bytes, 0, bytes.Length)
+            oStream.Close()
+            oStream.Dispose()
 
             Dim ftpResponse As System.Net.WebResponse = request.GetResponse()
 
@@ -1049,18 +1047,18 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
         End Try
     End Function
 
-    Public Function get_LookupAbverkauf(ByVal sArtikelnummer As String, ByVal iWebshopID As Integer)
+    Public Function LookupAbverkauf(ByVal sArtikelnummer As String, ByVal iWebshopID As Integer)
         Dim oDatabase As IGenericConnection = CType(ShopwareConnector._mandant.MainDevice, GenericDevice).GenericConnection
         Dim oDataLookup As GenericDataLookup = New GenericDataLookup(oDatabase)
         Return ConversionHelper.ToBoolean(oDataLookup.GetBoolean("Abverkauf", "jaldetoWebshopArtikel", "Mandant=" & ShopwareConnector._mandant.Id & " AND Artikelnummer='" & ReplaceHochkomma(sArtikelnummer) & "' AND WebshopID=" & iWebshopID & ""))
     End Function
 
     Public Sub IUpdateUSERAttr(ByVal sArtikel As String, ByVal iWebshopID As Integer)
-        Dim a(19, 1) As String      'a(n,0)=Number; a(n,1)=Value
+        Dim aAttr(19, 1) As String  'aAttr(n,0)=USER_Feld; aAttr(n,1)=Value
         Dim iCount As Integer       'Counter
         Dim szSQL As String
         Dim rs As GenericRecordset
-        Dim iSubstr As Integer
+        Dim iIndex As Integer
         Dim iAttr As Integer
         Dim sAttributes As String = ""
         Dim bCombobox As Boolean = False
@@ -1074,9 +1072,9 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
         rs.Open(szSQL)
         Do Until rs.EOF
             bCombobox = False
-            a(CInt(rs("attribut") - 1), 0) = ConversionHelper.ToString(rs("USER_Feld"))
+            aAttr(CInt(rs("attribut") - 1), 0) = ConversionHelper.ToString(rs("USER_Feld"))
 
-            a(CInt(rs("attribut") - 1), 1) = ConversionHelper.ToString(oDataLookup.GetString(rs("USER_Feld"), "KHKArtikel", "Mandant=" & ShopwareConnector._mandant.Id & " AND Artikelnummer='" & ReplaceHochkomma(sArtikel) & "'"))
+            aAttr(CInt(rs("attribut") - 1), 1) = ConversionHelper.ToString(oDataLookup.GetString(rs("USER_Feld"), "KHKArtikel", "Mandant=" & ShopwareConnector._mandant.Id & " AND Artikelnummer='" & ReplaceHochkomma(sArtikel) & "'"))
 
             'Prüfen, ob Feld des Artikels mit Combobox verknüpft ist
             PropertyValue = ConversionHelper.ToString(oDataLookup.GetString("ComboBoxSource", "USysClassFields", "Field='" & ReplaceHochkomma(ConversionHelper.ToString(rs("USER_Feld"))) & "' AND ComboBoxMode=2"))
@@ -1086,7 +1084,7 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
 
             If bCombobox = True Then
                 ID = ConversionHelper.ToString(oDataLookup.GetString("ID", "USysUserdefinedGroups", "Property='" & ReplaceHochkomma(PropertyValue) & "'"))
-                a(CInt(rs("attribut") - 1), 1) = ConversionHelper.ToString(oDataLookup.GetString("Bezeichnung", "KHKGruppen", "Mandant=" & ShopwareConnector._mandant.Id & " AND Typ=" & ID & " AND Gruppe='" & ReplaceHochkomma(a(CInt(rs("attribut") - 1), 1)) & "'"))
+                aAttr(CInt(rs("attribut") - 1), 1) = ConversionHelper.ToString(oDataLookup.GetString("Bezeichnung", "KHKGruppen", "Mandant=" & ShopwareConnector._mandant.Id & " AND Typ=" & ID & " AND Gruppe='" & ReplaceHochkomma(aAttr(CInt(rs("attribut") - 1), 1)) & "'"))
             End If
 
             rs.MoveNext()
@@ -1095,26 +1093,26 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
         rs = Nothing
 
         iCount = 0
-        iSubstr = 0
+        iIndex = 0
 
         Do
-            If ConversionHelper.ToString(a(iSubstr, 0)) <> "" Then
+            If ConversionHelper.ToString(aAttr(iIndex, 0)) <> "" Then
                 If sAttributes = "" Then
-                    If iSubstr < 2 Then
-                        sAttributes = "Freitextfeld" & iSubstr + 1 & "='" & ReplaceHochkomma(ConversionHelper.ToString(a(iSubstr, 1))) & "'"
+                    If iIndex < 2 Then
+                        sAttributes = "Freitextfeld" & iIndex + 1 & "='" & ReplaceHochkomma(ConversionHelper.ToString(aAttr(iIndex, 1))) & "'"
                     Else
-                        sAttributes = "Attr" & iSubstr + 1 & "='" & ReplaceHochkomma(ConversionHelper.ToString(a(iSubstr, 1))) & "'"
+                        sAttributes = "Attr" & iIndex + 1 & "='" & ReplaceHochkomma(ConversionHelper.ToString(aAttr(iIndex, 1))) & "'"
                     End If
                 Else
-                    If iSubstr < 2 Then
-                        sAttributes = sAttributes & ",Freitextfeld" & iSubstr + 1 & "='" & ReplaceHochkomma(ConversionHelper.ToString(a(iSubstr, 1))) & "'"
+                    If iIndex < 2 Then
+                        sAttributes = sAttributes & ",Freitextfeld" & iIndex + 1 & "='" & ReplaceHochkomma(ConversionHelper.ToString(aAttr(iIndex, 1))) & "'"
                     Else
-                        sAttributes = sAttributes & ",Attr" & iSubstr + 1 & "='" & ReplaceHochkomma(ConversionHelper.ToString(a(iSubstr, 1))) & "'"
+                        sAttributes = sAttributes & ",Attr" & iIndex + 1 & "='" & ReplaceHochkomma(ConversionHelper.ToString(aAttr(iIndex, 1))) & "'"
                     End If
                 End If
             End If
-            iSubstr = iSubstr + 1
-        Loop While iSubstr <= 19
+            iIndex = iIndex + 1
+        Loop While iIndex <= 19
 
         If sAttributes <> "" Then
             szSQL = "UPDATE jaldetoWebshopArtikel SET " & sAttributes & " WHERE Mandant=" & ShopwareConnector._mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & ReplaceHochkomma(sArtikel) & "'"
@@ -1142,12 +1140,11 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
         dlString = szURL & "&mode=20&section=articles/" & iArticleID & ""
         dlResponse = myclient.DownloadString(dlString)
 
-        Dim reader As String = dlResponse
         Dim data As XmlDocument = New XmlDocument()
         Dim root As XmlElement = data.CreateElement("RootNode")
 
         Try
-            data = JsonConvert.DeserializeXmlNode(reader, "RootNode")
+            data = JsonConvert.DeserializeXmlNode(dlResponse, "RootNode")
 
             Dim mainNode As XmlNode = data.SelectSingleNode("RootNode").Item("data")
             DetailCnt = mainNode.SelectNodes("details").Count
@@ -1222,8 +1219,6 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
             rs.Open(szSQL)
             If Not rs.EOF Then
                 Dispomenge = Dispomenge + ConversionHelper.ToDecimal(rs("Dispomenge"))
-            Else
-                Dispomenge = Dispomenge + 0
             End If
             rs.Close()
         End If
@@ -1233,8 +1228,6 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
         rs.Open(szSQL)
         If Not rs.EOF Then
             Dispomenge = Dispomenge + ConversionHelper.ToDecimal(rs("Dispomenge"))
-        Else
-            Dispomenge = Dispomenge + 0
         End If
         rs.Close()
 
@@ -1267,8 +1260,6 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
 
         Try
             szURL = GetCredentials()
-            If szURL = "" Then
-            End If
 
             If iAuspraegungID > 0 Then
                 dlString = szURL & "&mode=20&section=variants/" & sArtikelnummer & "_" & iAuspraegungID & "?useNumberAsId=true"

@@ -78,7 +78,6 @@ Module UpdateArticles
         Catch ex As Exception
             ' downloadString is still Nothing here if the request itself threw before returning.
             If downloadString Is Nothing Then downloadString = ""
-            downloadString = Sagede.Core.Tools.ConversionHelper.ToString(downloadString)
             ' Details are written only when the response lacks "success" entirely or contains
             ' "success":false. Other exceptions just return False.
             If downloadString.Contains("""success"":false") Or Not (downloadString.Contains("success")) Then
@@ -119,7 +118,7 @@ Module UpdateArticles
     ''' (AuspraegungID=0) is read.
     ''' </summary>
     Public Sub IUpdateImages(ByVal WebshopID As Integer, ByVal Artikelnummer As String, Optional ByVal medien As Boolean = False)
-        Dim downloadString, Credentials, Url, Warengruppen As String
+        Dim downloadString, Credentials, Url, sBody As String
         Dim ImageArray As Dictionary(Of String, String)
         Dim strImgParts() As String
         Dim intPosition As Integer
@@ -189,8 +188,8 @@ Module UpdateArticles
         ' These request calls are outside the Try, so an exception from NETRequest or
         ' DownloadString reaches the caller instead of the message boxes below.
         If Sagede.Core.Tools.ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71103)) = -1 Then
-            Warengruppen = "{" & dsJSON & "}"
-            downloadString = NETRequest(Warengruppen, "PUT", ai, False)
+            sBody = "{" & dsJSON & "}"
+            downloadString = NETRequest(sBody, "PUT", ai, False)
         Else
             Url = Credentials & "&mode=15&id=articles/" & ai & "&data={" & dsJSON & "}"
             downloadString = webClient.DownloadString(Url)
@@ -223,7 +222,7 @@ Module UpdateArticles
     ''' regeneration follows.
     ''' </summary>
     Public Sub IUpdateDownloads(ByVal WebshopID As Integer, ByVal Artikelnummer As String, Optional ByVal medien As Boolean = False)
-        Dim downloadString, Credentials, Url, Warengruppen As String
+        Dim downloadString, Credentials, Url, sBody As String
         Dim ImageArray As Dictionary(Of String, String)
         Dim strImgParts() As String
         Dim intPosition As Integer
@@ -287,8 +286,8 @@ Module UpdateArticles
         If Credentials = "" Then Exit Sub
 
         If Sagede.Core.Tools.ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71103)) = -1 Then
-            Warengruppen = "{" & dsJSON & "}"
-            downloadString = NETRequest(Warengruppen, "PUT", ai, False)
+            sBody = "{" & dsJSON & "}"
+            downloadString = NETRequest(sBody, "PUT", ai, False)
         Else
             Url = Credentials & "&mode=15&id=articles/" & ai & "&data={" & dsJSON & "}"
             downloadString = webClient.DownloadString(Url)
@@ -313,7 +312,7 @@ Module UpdateArticles
     ''' medien=True, which suppresses the success message.
     ''' </summary>
     Public Sub IUpdateMedia(ByVal WebshopID As Integer, ByVal Artikelnummer As String, Optional ByVal medien As Boolean = False)
-        Dim downloadString, Credentials, Url, Warengruppen As String
+        Dim downloadString, Credentials, Url, sBody As String
         Dim ImageArray As Dictionary(Of String, String)
         Dim strImgParts() As String
         Dim intPosition As Integer
@@ -389,8 +388,8 @@ Module UpdateArticles
             If Credentials = "" Then Exit Sub
 
             If Sagede.Core.Tools.ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71103)) = -1 Then
-                Warengruppen = "{" & dsJSON & "}"
-                downloadString = NETRequest(Warengruppen, "PUT", ai, False)
+                sBody = "{" & dsJSON & "}"
+                downloadString = NETRequest(sBody, "PUT", ai, False)
             Else
                 Url = Credentials & "&mode=15&id=articles/" & ai & "&data={" & dsJSON & "}"
                 downloadString = webClient.DownloadString(Url)

@@ -180,13 +180,13 @@ Module UpdateCategories
                 dict.Add("hidefilter:3", 1)
             End If
 
-            Dim replace As Integer
+            Dim paraType As Integer
 
             For Each attr As String In dict.Keys
                 Dim arrCategory As String() = Microsoft.VisualBasic.Strings.Split(attr, ":")
                 ' Every key needs a numeric suffix after ":". Without one this line throws, and a
                 ' suffix other than 1 to 4 drops the pair without notice.
-                replace = CInt(arrCategory(1))
+                paraType = CInt(arrCategory(1))
 
                 Dim sVal As String
                 If dict(attr) Is Nothing Then
@@ -195,7 +195,7 @@ Module UpdateCategories
                     sVal = dict(attr).ToString
                 End If
 
-                Select Case replace
+                Select Case paraType
                     Case 1
                         sJsonString = SB.Append("""" & arrCategory(0) & """:""" & Sagede.Core.Tools.ConversionHelper.ToString(sVal) & """,").ToString
                     Case 2

@@ -27,7 +27,7 @@ Module UpdateInstockDCM
         Dim rs As IGenericRecordset = Nothing
         Dim wc As New WebClient
         Dim url As String = Nothing
-        Dim uploadedFileInfo As String
+        Dim sResponse As String
         Dim credentials As String
         Dim shopwareID As Integer
         Dim sqlUpdate As String
@@ -64,14 +64,14 @@ Module UpdateInstockDCM
 
                 InStock = InstockVarDCM(rs, sLager)
 
-                Dim dt As Date
-                Dim i As Integer
+                Dim dtAvailableFrom As Date
+                Dim iAvailableFromKW As Integer
                 If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)) = 0 Then
-                    dt = dtAppDate
-                    i = iAppDateKW
+                    dtAvailableFrom = dtAppDate
+                    iAvailableFromKW = iAppDateKW
                 Else
-                    dt = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
-                    i = CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dt, CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
+                    dtAvailableFrom = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
+                    iAvailableFromKW = CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dtAvailableFrom, CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
                 End If
 
                 ' 71135 only changes how InstockVarDCM works out the stock. The URL rules in both
@@ -83,15 +83,15 @@ Module UpdateInstockDCM
                     ' sent.
                     If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
                         'Standard
-                        url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & ConversionHelper.ToDecimal(InStock) & """}]}"
+                        url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & InStock & """}]}"
                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
                         'Normal (Instock = 0 >> Inactive)
-                        If ConversionHelper.ToDecimal(InStock) > 0 Then
+                        If InStock > 0 Then
                             ' The variant is addressed as Artikelnummer, underscore,
                             ' AuspraegungID, so article 4711 with AuspraegungID 3 gives 4711_3.
                             ' The stock is joined using the current culture, so 2.5 is written as
                             ' 2,5 under a German culture.
-                            url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & ConversionHelper.ToDecimal(InStock) & """,""active"":1}]}"
+                            url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & InStock & """,""active"":1}]}"
 
                             'Sichtbar? setzen
                             sqlUpdate = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(ConversionHelper.ToString((rs.Item("Artikelnummer")))) & "'"
@@ -102,7 +102,7 @@ Module UpdateInstockDCM
                         Else
                             ' A stock of 0 or below sets the variant to inactive. Only a value
                             ' strictly above 0 sets it to active.
-                            url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & ConversionHelper.ToDecimal(InStock) & """,""active"":0}]}"
+                            url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & InStock & """,""active"":0}]}"
 
                             'Sichtbar? setzen
                             sqlUpdate = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(ConversionHelper.ToString((rs.Item("Artikelnummer")))) & "'"
@@ -111,16 +111,16 @@ Module UpdateInstockDCM
 
                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
                         'Nur Abverkauf (Instock = 0 >> Inactive)
-                        If get_LookupAbverkauf(rs.Item("Artikelnummer"), iWebshopID) = True Then
+                        If LookupAbverkauf(rs.Item("Artikelnummer"), iWebshopID) = True Then
                             'Abverkauf
-                            If ConversionHelper.ToDecimal(InStock) > 0 Then
-                                url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & ConversionHelper.ToDecimal(InStock) & """,""active"":1}]}"
+                            If InStock > 0 Then
+                                url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & InStock & """,""active"":1}]}"
 
                                 'Sichtbar? setzen
                                 sqlUpdate = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(ConversionHelper.ToString((rs.Item("Artikelnummer")))) & "'"
                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlUpdate)
                             Else
-                                url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & ConversionHelper.ToDecimal(InStock) & """,""active"":0}]}"
+                                url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & InStock & """,""active"":0}]}"
 
                                 'Sichtbar? setzen
                                 sqlUpdate = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(ConversionHelper.ToString((rs.Item("Artikelnummer")))) & "'"
@@ -128,7 +128,7 @@ Module UpdateInstockDCM
                             End If
                         Else
                             'Lagerbestandsabhängig
-                            url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & ConversionHelper.ToDecimal(InStock) & """}]}"
+                            url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & InStock & """}]}"
                         End If
                     End If
 
@@ -136,17 +136,17 @@ Module UpdateInstockDCM
                 Else
                     If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
                         'Standard
-                        url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & ConversionHelper.ToDecimal(InStock) & """}]}"
+                        url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & InStock & """}]}"
                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
                         'Normal (Instock = 0 >> Inactive)
-                        If ConversionHelper.ToDecimal(InStock) > 0 Then
-                            url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & ConversionHelper.ToDecimal(InStock) & """,""active"":1}]}"
+                        If InStock > 0 Then
+                            url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & InStock & """,""active"":1}]}"
 
                             'Sichtbar? setzen
                             sqlUpdate = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(ConversionHelper.ToString((rs.Item("Artikelnummer")))) & "'"
                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlUpdate)
                         Else
-                            url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & ConversionHelper.ToDecimal(InStock) & """,""active"":0}]}"
+                            url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & InStock & """,""active"":0}]}"
 
                             'Sichtbar? setzen
                             sqlUpdate = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(ConversionHelper.ToString((rs.Item("Artikelnummer")))) & "'"
@@ -155,16 +155,16 @@ Module UpdateInstockDCM
 
                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
                         'Nur Abverkauf (Instock = 0 >> Inactive)
-                        If get_LookupAbverkauf(rs.Item("Artikelnummer"), iWebshopID) = True Then
+                        If LookupAbverkauf(rs.Item("Artikelnummer"), iWebshopID) = True Then
                             'Abverkauf
-                            If ConversionHelper.ToDecimal(InStock) > 0 Then
-                                url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & ConversionHelper.ToDecimal(InStock) & """,""active"":1}]}"
+                            If InStock > 0 Then
+                                url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & InStock & """,""active"":1}]}"
 
                                 'Sichtbar? setzen
                                 sqlUpdate = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(ConversionHelper.ToString((rs.Item("Artikelnummer")))) & "'"
                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlUpdate)
                             Else
-                                url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & ConversionHelper.ToDecimal(InStock) & """,""active"":0}]}"
+                                url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & InStock & """,""active"":0}]}"
 
                                 'Sichtbar? setzen
                                 sqlUpdate = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(ConversionHelper.ToString((rs.Item("Artikelnummer")))) & "'"
@@ -172,14 +172,14 @@ Module UpdateInstockDCM
                             End If
                         Else
                             'Lagerbestandsabhängig
-                            url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & ConversionHelper.ToDecimal(InStock) & """}]}"
+                            url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & InStock & """}]}"
                         End If
                     End If
                 End If
                 ' Any error from the web call is caught and dropped, so the caller gets no sign of
                 ' failure.
                 Try
-                    uploadedFileInfo = wc.DownloadString(url)
+                    sResponse = wc.DownloadString(url)
                 Catch ex As Exception
 
                 End Try
@@ -235,22 +235,21 @@ Module UpdateInstockDCM
                 End If
             Else
 
-                Dim dt As Date
-                Dim i As Integer
+                Dim dtAvailableFrom As Date
+                Dim iAvailableFromKW As Integer
                 ' 71146 is a day offset from dtAppDate, so 7 uses the date one week later. When it
                 ' is 0, iAppDateKW from IUpdateInstockDCM is used. Otherwise the week is worked
                 ' out with FirstFullWeek and Monday in the current calendar.
                 If _mandant.PropertyManager.GetValue(71146) = 0 Then
-                    dt = dtAppDate
-                    i = iAppDateKW
+                    dtAvailableFrom = dtAppDate
+                    iAvailableFromKW = iAppDateKW
                 Else
-                    dt = DateAdd("d", _mandant.PropertyManager.GetValue(71146), dtAppDate)
-                    i = CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dt, CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
+                    dtAvailableFrom = DateAdd("d", _mandant.PropertyManager.GetValue(71146), dtAppDate)
+                    iAvailableFromKW = CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dtAvailableFrom, CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
                 End If
 
-                Dim d As Decimal = GetLagerMengen(_mandant, rs.Item("Artikelnummer"), rs.Item("AuspraegungID"), i, dt, False, True, False, 0, 0, ConversionHelper.ToDecimal(rs.Item("Lagerbestand")))
                 'Instock als Lagerbestand heranziehen
-                InStock = d
+                InStock = GetLagerMengen(_mandant, rs.Item("Artikelnummer"), rs.Item("AuspraegungID"), iAvailableFromKW, dtAvailableFrom, False, True, False, 0, 0, ConversionHelper.ToDecimal(rs.Item("Lagerbestand")))
 
                 'Lagerbestand durch Umrechnungsfaktor GP??
                 If _mandant.PropertyManager.GetValue(71144) = True Then

@@ -18,10 +18,10 @@ Module UpdateInstockService
         Dim strUrl As String
         Dim strResponse As String
         Dim iWebshopID As Integer
-        Dim dtRadio As Date
-        Dim iRadioKW As Integer
-        Dim dtDispoVon As Date
-        Dim dtDispoBis As Date
+        Dim dtAvailableFrom As Date
+        Dim iAvailableFromKW As Integer
+        Dim dtShipmentTime As Date
+        Dim dtReleaseDate As Date
         Dim rs As Sagede.OfficeLine.Data.IGenericRecordset
         Dim sqlQuery As String
         ' One WebClient serves every request of the run.
@@ -95,18 +95,18 @@ Module UpdateInstockService
 
                 sqlQuery = "SELECT * FROM tswiWebshopLagerbestandDiffDispo"
                 ' Only when all three day offsets are 0 do all dates fall on today. Otherwise each
-                ' date is today plus its own offset; 71146 = 14 puts dtRadio two weeks ahead, and
+                ' date is today plus its own offset; 71146 = 14 puts dtAvailableFrom two weeks ahead, and
                 ' a zero offset in the Else branch still yields today.
                 If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)) = 0 And ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)) = 0 And ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)) = 0 Then
-                    dtRadio = dtAppDate
-                    iRadioKW = iAppDateKW
-                    dtDispoVon = dtAppDate
-                    dtDispoBis = dtAppDate
+                    dtAvailableFrom = dtAppDate
+                    iAvailableFromKW = iAppDateKW
+                    dtShipmentTime = dtAppDate
+                    dtReleaseDate = dtAppDate
                 Else
-                    dtRadio = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
-                    iRadioKW = Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dtRadio, Globalization.CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
-                    dtDispoVon = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
-                    dtDispoBis = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
+                    dtAvailableFrom = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
+                    iAvailableFromKW = Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dtAvailableFrom, Globalization.CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
+                    dtShipmentTime = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
+                    dtReleaseDate = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
                 End If
 
             End If
@@ -194,17 +194,17 @@ setDataRowValue:
                                 If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71135)) = 0 Then
                                     ' 71138 picks the visibility rule. 0 sends stock only. -1 also
                                     ' sets active from stock above zero and records IstSichtbar.
-                                    ' -2 does the same, but only when get_LookupAbverkauf returns
+                                    ' -2 does the same, but only when LookupAbverkauf returns
                                     ' True for the article. The same rule repeats in every branch
                                     ' below.
                                     If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
                                         ' The variant number is Artikelnummer and AuspraegungID
                                         ' joined by an underscore, so A100 with 3 becomes A100_3.
-                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}]" & Chr(125) & ""
+                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & dLagerbestand & """" & "}]" & Chr(125) & ""
 
                                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
                                         If dLagerbestand > 0 Then
-                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":1" & "}]" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & dLagerbestand & """,""active"":1" & "}]" & Chr(125) & ""
                                             ' IstSichtbar mirrors the active flag in the payload:
                                             ' -1 for visible, 0 for hidden. The row is written
                                             ' before the request goes out, so it holds the
@@ -212,54 +212,54 @@ setDataRowValue:
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         Else
-                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":0" & "}]" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & dLagerbestand & """,""active"":0" & "}]" & Chr(125) & ""
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         End If
                                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                        ' When get_LookupAbverkauf does not return True,
+                                        ' When LookupAbverkauf does not return True,
                                         ' visibility is left alone and only stock is sent.
-                                        If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
+                                        If LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
                                             If dLagerbestand > 0 Then
-                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":1" & "}]" & Chr(125) & ""
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & dLagerbestand & """,""active"":1" & "}]" & Chr(125) & ""
                                                 sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             Else
-                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":0" & "}]" & Chr(125) & ""
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & dLagerbestand & """,""active"":0" & "}]" & Chr(125) & ""
                                                 sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             End If
                                         Else
-                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}]" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & dLagerbestand & """" & "}]" & Chr(125) & ""
                                         End If
                                     End If
                                 Else
                                     If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
-                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}]" & Chr(125) & ""
+                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & dLagerbestand & """" & "}]" & Chr(125) & ""
 
                                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
                                         If dLagerbestand > 0 Then
-                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":1" & "}]" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & dLagerbestand & """,""active"":1" & "}]" & Chr(125) & ""
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         Else
-                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":0" & "}]" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & dLagerbestand & """,""active"":0" & "}]" & Chr(125) & ""
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         End If
                                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                        If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
+                                        If LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
                                             If dLagerbestand > 0 Then
-                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":1" & "}]" & Chr(125) & ""
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & dLagerbestand & """,""active"":1" & "}]" & Chr(125) & ""
                                                 sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             Else
-                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":0" & "}]" & Chr(125) & ""
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & dLagerbestand & """,""active"":0" & "}]" & Chr(125) & ""
                                                 sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             End If
                                         Else
-                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}]" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & "_" & ConversionHelper.ToString(rsUpdate("AuspraegungID")) & """,""instock"":""" & dLagerbestand & """" & "}]" & Chr(125) & ""
                                         End If
                                     End If
                                 End If
@@ -269,60 +269,60 @@ setDataRowValue:
                                         ' Articles listed in jaldetoWebshopArtikelVariantenChildren go
                                         ' out under their plain Artikelnummer, without the
                                         ' AuspraegungID suffix.
-                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}]" & Chr(125) & ""
+                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & dLagerbestand & """" & "}]" & Chr(125) & ""
 
                                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
                                         If dLagerbestand > 0 Then
-                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":1" & "}]" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & dLagerbestand & """,""active"":1" & "}]" & Chr(125) & ""
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         Else
-                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":0" & "}]" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & dLagerbestand & """,""active"":0" & "}]" & Chr(125) & ""
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         End If
                                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                        If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
+                                        If LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
                                             If dLagerbestand > 0 Then
-                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":1" & "}]" & Chr(125) & ""
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & dLagerbestand & """,""active"":1" & "}]" & Chr(125) & ""
                                                 sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             Else
-                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":0" & "}]" & Chr(125) & ""
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & dLagerbestand & """,""active"":0" & "}]" & Chr(125) & ""
                                                 sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             End If
                                         Else
-                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}]" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & dLagerbestand & """" & "}]" & Chr(125) & ""
                                         End If
                                     End If
                                 Else
                                     If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
-                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}]" & Chr(125) & ""
+                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & dLagerbestand & """" & "}]" & Chr(125) & ""
 
                                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
                                         If dLagerbestand > 0 Then
-                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":1" & "}]" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & dLagerbestand & """,""active"":1" & "}]" & Chr(125) & ""
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         Else
-                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":0" & "}]" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & dLagerbestand & """,""active"":0" & "}]" & Chr(125) & ""
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         End If
                                     ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                        If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
+                                        If LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
                                             If dLagerbestand > 0 Then
-                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":1" & "}]" & Chr(125) & ""
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & dLagerbestand & """,""active"":1" & "}]" & Chr(125) & ""
                                                 sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             Else
-                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """,""active"":0" & "}]" & Chr(125) & ""
+                                                strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & dLagerbestand & """,""active"":0" & "}]" & Chr(125) & ""
                                                 sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             End If
                                         Else
-                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}]" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """variants"":[{""number"":""" & ConversionHelper.ToString(rsUpdate("Artikelnummer")) & """,""instock"":""" & dLagerbestand & """" & "}]" & Chr(125) & ""
                                         End If
                                     End If
                                 End If
@@ -334,33 +334,33 @@ setDataRowValue:
                                     ' For a stock of 5 the payload is
                                     ' {"mainDetail":{"instock":"5"}}. The stock travels as a JSON
                                     ' string.
-                                    strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}" & Chr(125) & ""
+                                    strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
 
                                 ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
                                     If dLagerbestand > 0 Then
                                         ' The active flag precedes mainDetail, as in
                                         ' {"active":1,"mainDetail":{"instock":"5"}}.
-                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & "" & """active"":1," & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}" & Chr(125) & ""
+                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & "" & """active"":1," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                         sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                         _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                     Else
-                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & "" & """active"":0," & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}" & Chr(125) & ""
+                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & "" & """active"":0," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                         sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                         _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                     End If
                                 ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                    If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
+                                    If LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
                                         If dLagerbestand > 0 Then
-                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & "" & """active"":1," & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & "" & """active"":1," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         Else
-                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & "" & """active"":0," & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}" & Chr(125) & ""
+                                            strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & "" & """active"":0," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         End If
                                     Else
-                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(dLagerbestand) & """" & "}" & Chr(125) & ""
+                                        strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                     End If
                                 End If
                             Else
@@ -370,10 +370,10 @@ setDataRowValue:
                                     ' before the loop. Otherwise ArticleValues.Instock
                                     ' supplies it.
                                     If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
-                                        dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
+                                        dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)
                                         strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                     Else
-                                        dLagerbestand = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iWebshopID))
+                                        dLagerbestand = ArticleValues.Instock(rsUpdate, iWebshopID)
 
                                         strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                     End If
@@ -383,12 +383,12 @@ setDataRowValue:
                                     ' the two values come from different calls.
                                     If dLagerbestand > 0 Then
                                         If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
-                                            dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
+                                            dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)
                                             strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """active"":1," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         Else
-                                            dLagerbestand = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iWebshopID))
+                                            dLagerbestand = ArticleValues.Instock(rsUpdate, iWebshopID)
 
                                             strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """active"":1," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
@@ -396,12 +396,12 @@ setDataRowValue:
                                         End If
                                     Else
                                         If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
-                                            dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
+                                            dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)
                                             strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """active"":0," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                         Else
-                                            dLagerbestand = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iWebshopID))
+                                            dLagerbestand = ArticleValues.Instock(rsUpdate, iWebshopID)
 
                                             strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """active"":0," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                             sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
@@ -409,15 +409,15 @@ setDataRowValue:
                                         End If
                                     End If
                                 ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                    If get_LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
+                                    If LookupAbverkauf(CStr(rsUpdate("Artikelnummer")), iWebshopID) = True Then
                                         If dLagerbestand > 0 Then
                                             If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
-                                                dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
+                                                dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)
                                                 strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """active"":1," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                                 sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             Else
-                                                dLagerbestand = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iWebshopID))
+                                                dLagerbestand = ArticleValues.Instock(rsUpdate, iWebshopID)
 
                                                 strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """active"":1," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                                 sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
@@ -425,12 +425,12 @@ setDataRowValue:
                                             End If
                                         Else
                                             If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
-                                                dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
+                                                dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)
                                                 strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """active"":0," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                                 sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
                                                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sqlQuery)
                                             Else
-                                                dLagerbestand = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iWebshopID))
+                                                dLagerbestand = ArticleValues.Instock(rsUpdate, iWebshopID)
 
                                                 strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """active"":0," & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                                 sqlQuery = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'"
@@ -439,10 +439,10 @@ setDataRowValue:
                                         End If
                                     Else
                                         If ConversionHelper.ToInt32(glkpLookup.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & iWebshopID & " AND Artikelnummer='" & SqlText(rsUpdate("Artikelnummer")) & "'")) = 0 Then
-                                            dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtRadio, dtDispoVon, dtDispoBis)
+                                            dLagerbestand = getDispoBestand(CStr(rsUpdate("Artikelnummer")), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)
                                             strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                         Else
-                                            dLagerbestand = ConversionHelper.ToDecimal(ArticleValues.Instock(rsUpdate, iWebshopID))
+                                            dLagerbestand = ArticleValues.Instock(rsUpdate, iWebshopID)
 
                                             strUrl = credentials & "&mode=15&id=articles/" & iArticleID & "&data=" & Chr(123) & """mainDetail"":{""instock"":""" & dLagerbestand & """" & "}" & Chr(125) & ""
                                         End If
@@ -577,10 +577,10 @@ setNextDataRowValue:
         Dim laeufer3 As Integer
         Dim iAuspraegung() As Integer
         Dim glkpLookup As Sagede.OfficeLine.Data.GenericDataLookup
-        Dim date1 As Date
-        Dim int1 As Integer
-        Dim date2 As Date
-        Dim date3 As Date
+        Dim dtAvailableFrom As Date
+        Dim iAvailableFromKW As Integer
+        Dim dtShipmentTime As Date
+        Dim dtReleaseDate As Date
         Dim connection As Sagede.OfficeLine.Data.IGenericConnection
 
         Dim Bestand As Decimal = 0
@@ -628,17 +628,17 @@ setNextDataRowValue:
                 End If
             Else
                 If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)) = 0 Then
-                    date1 = dtAppDate
-                    int1 = iAppDateKW
+                    dtAvailableFrom = dtAppDate
+                    iAvailableFromKW = iAppDateKW
                 Else
-                    date1 = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
-                    int1 = Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(date1, Globalization.CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
-                    date2 = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
-                    date3 = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
+                    dtAvailableFrom = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
+                    iAvailableFromKW = Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dtAvailableFrom, Globalization.CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
+                    dtShipmentTime = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
+                    dtReleaseDate = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
                 End If
 
                 ' Forecast stock for this variant comes from getDispoBestand.
-                Bestand = getDispoBestand(CStr(rs("Artikelnummer")), CInt(rs("AuspraegungID")), date1, date2, date3)
+                Bestand = getDispoBestand(CStr(rs("Artikelnummer")), CInt(rs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate)
 
                 If _mandant.PropertyManager.GetValue(71144) = -1 Then
                     If ConversionHelper.ToDecimal(rs("UmrechnungsfaktorGP")) > 1 Then
@@ -765,16 +765,16 @@ setNextDataRowValue:
                     ReDim Preserve dDispoTemp(laeufer2)
                     If ConversionHelper.ToInt32(glkpLookup.GetInt32("Stuecklistentyp", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(sArtikelnummerStueckliste(laeufer2)) & "'")) = 0 Then
                         If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)) = 0 Then
-                            date1 = dtAppDate
-                            int1 = iAppDateKW
+                            dtAvailableFrom = dtAppDate
+                            iAvailableFromKW = iAppDateKW
                         Else
-                            date1 = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
-                            int1 = Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(date1, Globalization.CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
-                            date2 = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
-                            date3 = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
+                            dtAvailableFrom = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
+                            iAvailableFromKW = Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dtAvailableFrom, Globalization.CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
+                            dtShipmentTime = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
+                            dtReleaseDate = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
                         End If
 
-                        dDispoTemp(laeufer2) = getDispoBestand(sArtikelnummerStueckliste(laeufer2), iAuspraegung(laeufer2), date1, date2, date3)
+                        dDispoTemp(laeufer2) = getDispoBestand(sArtikelnummerStueckliste(laeufer2), iAuspraegung(laeufer2), dtAvailableFrom, dtShipmentTime, dtReleaseDate)
                     Else
                         dDispoTemp(laeufer2) = get_StuecklistenLagerbestandService(WebshopID, 3, sArtikelnummerStueckliste(laeufer2))
                     End If
@@ -832,10 +832,10 @@ setNextDataRowValue:
         Dim dDispoTemp() As Decimal
         Dim laeufer3 As Integer
         Dim iAuspraegung() As Integer
-        Dim date1 As Date
-        Dim int1 As Integer
-        Dim date2 As Date
-        Dim date3 As Date
+        Dim dtAvailableFrom As Date
+        Dim iAvailableFromKW As Integer
+        Dim dtShipmentTime As Date
+        Dim dtReleaseDate As Date
 
         laeufer3 = -1
 
@@ -926,16 +926,16 @@ setNextDataRowValue:
                 ReDim Preserve dDispoTemp(laeufer2)
                 If ConversionHelper.ToInt32(GLKP.GetInt32("Stuecklistentyp", "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(sArtikelnummerStueckliste(laeufer2)) & "'")) = 0 Then
                     If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)) = 0 Then
-                        date1 = dtAppDate
-                        int1 = iAppDateKW
+                        dtAvailableFrom = dtAppDate
+                        iAvailableFromKW = iAppDateKW
                     Else
-                        date1 = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
-                        int1 = Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(date1, Globalization.CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
-                        date2 = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
-                        date3 = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
+                        dtAvailableFrom = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
+                        iAvailableFromKW = Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dtAvailableFrom, Globalization.CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
+                        dtShipmentTime = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
+                        dtReleaseDate = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
                     End If
 
-                    dDispoTemp(laeufer2) = getDispoBestand(sArtikelnummerStueckliste(laeufer2), iAuspraegung(laeufer2), date1, date2, date3)
+                    dDispoTemp(laeufer2) = getDispoBestand(sArtikelnummerStueckliste(laeufer2), iAuspraegung(laeufer2), dtAvailableFrom, dtShipmentTime, dtReleaseDate)
                 Else
                     dDispoTemp(laeufer2) = get_StuecklistenLagerbestandService(iWebshopID, 3, sArtikelnummerStueckliste(laeufer2))
                 End If

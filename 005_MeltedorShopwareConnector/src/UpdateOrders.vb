@@ -29,9 +29,7 @@ Module UpdateOrders
         If cred = "" Then Exit Sub
 
         Try
-            Dim c_C_ClassMode As String = "orders/"
-
-            sUrl = cred & "&mode=9&section=" & c_C_ClassMode & OrderID & "&id=" & OrderStatusId & ""
+            sUrl = cred & "&mode=9&section=orders/" & OrderID & "&id=" & OrderStatusId & ""
             sResult = Client.DownloadString(sUrl)
             ' Characters 5 to 14 of the reply decide the outcome. Only the exact text "No Success"
             ' there counts as failure. Any other reply counts as success, including one shorter
@@ -57,9 +55,9 @@ Module UpdateOrders
         Dim sResult As String
         Dim sUrl As String
         Dim bPosted As Boolean
-        Dim cController As Sagede.OfficeLine.Data.IGenericConnection = ShopwareConnector._mandant.MainDevice.GenericConnection
-        Dim GDL As New Sagede.OfficeLine.Data.GenericDataLookup(cController)
-        Dim _oBestellID As Integer
+        Dim oConnection As Sagede.OfficeLine.Data.IGenericConnection = ShopwareConnector._mandant.MainDevice.GenericConnection
+        Dim GDL As New Sagede.OfficeLine.Data.GenericDataLookup(oConnection)
+        Dim iBestellID As Integer
 
         Dim cred As String = Meltedor.ShopwareConnector.Tools.GetCredentials
         If cred = "" Then Exit Sub
@@ -67,11 +65,9 @@ Module UpdateOrders
         Try
             ' The lookup is limited to the current Mandant, so the same document ID under another
             ' client is not matched.
-            _oBestellID = GDL.GetInt32("OrderID", "jaldetoWebshopBelege", "ID ='" & OrderNumber & "' AND Mandant=" & CInt(ShopwareConnector._mandant.Id) & "")
+            iBestellID = GDL.GetInt32("OrderID", "jaldetoWebshopBelege", "ID ='" & OrderNumber & "' AND Mandant=" & CInt(ShopwareConnector._mandant.Id) & "")
 
-            Dim c_C_ClassMode As String = "orders/"
-
-            sUrl = cred & "&mode=9&section=" & c_C_ClassMode & _oBestellID & "&id=" & OrderStatusId & ""
+            sUrl = cred & "&mode=9&section=orders/" & iBestellID & "&id=" & OrderStatusId & ""
             sResult = Client.DownloadString(sUrl)
             Select Case Mid(sResult, 5, 10)
                 Case "No Success"
@@ -98,21 +94,19 @@ Module UpdateOrders
         Dim sResult As String
         Dim sUrl As String
         Dim bPosted As Boolean
-        Dim cController As Sagede.OfficeLine.Data.IGenericConnection = ShopwareConnector._mandant.MainDevice.GenericConnection
-        Dim GDL As New Sagede.OfficeLine.Data.GenericDataLookup(cController)
-        Dim _oBestellID As Integer
+        Dim oConnection As Sagede.OfficeLine.Data.IGenericConnection = ShopwareConnector._mandant.MainDevice.GenericConnection
+        Dim GDL As New Sagede.OfficeLine.Data.GenericDataLookup(oConnection)
+        Dim iBestellID As Integer
 
         Dim cred As String = Meltedor.ShopwareConnector.Tools.GetCredentials
         If cred = "" Then Exit Sub
 
         Try
-            _oBestellID = GDL.GetInt32("OrderID", "jaldetoWebshopBelege", "ID ='" & OrderNumber & "' AND Mandant=" & CInt(ShopwareConnector._mandant.Id) & "")
-
-            Dim c_C_ClassMode As String = "orders/"
+            iBestellID = GDL.GetInt32("OrderID", "jaldetoWebshopBelege", "ID ='" & OrderNumber & "' AND Mandant=" & CInt(ShopwareConnector._mandant.Id) & "")
 
             ' Mode 97 carries the tracking code in the id parameter where other modes send a
             ' status id.
-            sUrl = cred & "&mode=97&section=" & c_C_ClassMode & _oBestellID & "&id=" & TrackingCode & ""
+            sUrl = cred & "&mode=97&section=orders/" & iBestellID & "&id=" & TrackingCode & ""
             sResult = Client.DownloadString(sUrl)
             Select Case Mid(sResult, 5, 10)
                 Case "No Success"

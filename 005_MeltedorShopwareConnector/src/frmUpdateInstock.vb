@@ -27,7 +27,7 @@ Partial Public Class frmUpdateInstock
         Dim sOut As String
         Dim sUrlAuth As String
         Dim sUrlInstock As String
-        Dim sXMLTmp As String
+        Dim sUrl As String
         Dim id As Integer
         Dim iCounter As Integer
         Dim oCon As IGenericConnection
@@ -327,12 +327,12 @@ Partial Public Class frmUpdateInstock
                             ' The JSON goes into the query string as it is. The quantity is turned
                             ' into text with the current culture, so under a German culture 12.5
                             ' travels as "12,5". It is sent as a JSON string, not a number.
-                            sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                            sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & instock & """}}"
                         ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
                             ' Zero and negative stock both count as out of stock and deactivate
                             ' the article.
-                            If ConversionHelper.ToDecimal(instock) > 0 Then
-                                sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                            If instock > 0 Then
+                                sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & instock & """}}"
                                 ' IstSichtbar uses -1 for visible and 0 for hidden, matching
                                 ' active 1 and 0 in the payload. Apostrophes in the article number
                                 ' are doubled, so A'1 is matched as 'A''1'.
@@ -342,29 +342,29 @@ Partial Public Class frmUpdateInstock
                                 ' shop never received.
                                 DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                             Else
-                                sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & instock & """}}"
                                 sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                 DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                             End If
                         ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
                             ' Only articles LookupAbverkauf accepts have their visibility
                             ' switched. The others receive stock alone.
-                            If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
-                                If ConversionHelper.ToDecimal(instock) > 0 Then
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                            If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                If instock > 0 Then
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & instock & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 Else
                                     ' An accepted article without stock is hidden in the shop and
                                     ' stored as 0 in IstSichtbar.
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & instock & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
                             Else
                                 ' For articles LookupAbverkauf rejects, IstSichtbar stays as it
                                 ' was and the payload has no active key.
-                                sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & instock & """}}"
                             End If
                         End If
 
@@ -374,23 +374,23 @@ Partial Public Class frmUpdateInstock
                             ' the base article (AuspraegungID 0) with the three dates computed
                             ' above. Any other value sends ArticleValues.Instock.
                             If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                             Else
-                                sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                             End If
                         ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
                             ' The active flag follows instock, while the quantity sent is computed
                             ' anew. The two can differ: instock 0 with a dispo stock of 5 sends 5
                             ' with active 0.
-                            If ConversionHelper.ToDecimal(instock) > 0 Then
+                            If instock > 0 Then
                                 If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 Else
                                     ' Here the quantity and instock come from the same
                                     ' ArticleValues.Instock call with the same arguments.
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
@@ -398,11 +398,11 @@ Partial Public Class frmUpdateInstock
                                 ' An out-of-stock article with StueckBestandU 0 is hidden while
                                 ' its dispo quantity is still sent.
                                 If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
@@ -410,24 +410,24 @@ Partial Public Class frmUpdateInstock
                         ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
                             ' Same LookupAbverkauf gate, combined with the StueckBestandU choice
                             ' of quantity.
-                            If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
-                                If ConversionHelper.ToDecimal(instock) > 0 Then
+                            If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                If instock > 0 Then
                                     If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     Else
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     End If
                                 Else
                                     If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     Else
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     End If
@@ -436,9 +436,9 @@ Partial Public Class frmUpdateInstock
                                 ' For rejected articles only the quantity goes out, chosen by
                                 ' StueckBestandU the same way as when property 71138 is 0.
                                 If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                                 End If
                             End If
                         End If
@@ -451,11 +451,11 @@ Partial Public Class frmUpdateInstock
 
                         If iMode = 2 Then
                             ' iMode 2 and property 71125 = -1 both lead here, so variant rows in
-                            ' this branch always use ArticleValues.get_InstockVar.
-                            instock = ArticleValues.get_InstockVar(oRs)
+                            ' this branch always use ArticleValues.InstockVar.
+                            instock = ArticleValues.InstockVar(oRs)
                         Else
                             If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71125)) = -1 Then
-                                instock = ArticleValues.get_InstockVar(oRs)
+                                instock = ArticleValues.InstockVar(oRs)
                             Else
                                 If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71135)) = 0 Then
                                     instock = ConversionHelper.ToDecimal(oRs("Lagerbestand"))
@@ -471,38 +471,38 @@ Partial Public Class frmUpdateInstock
                                 ' and AuspraegungID. Article 1000 with characteristic 7 becomes
                                 ' "1000_7", so the shop's variant numbers must follow that
                                 ' pattern.
-                                sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(instock) & """}]}"
+                                sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & instock & """}]}"
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
-                                If ConversionHelper.ToDecimal(instock) > 0 Then
+                                If instock > 0 Then
                                     ' The flag is stored on the parent article, not on the
                                     ' variant. With several variant rows per article, the last one
                                     ' processed decides IstSichtbar, and the sort order, where the
                                     ' query has one, fixes which row that is.
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(instock) & """,""active"":1}]}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & instock & """,""active"":1}]}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 Else
                                     ' A variant without stock sets the parent's IstSichtbar to 0,
                                     ' even when other variants of that parent still have stock.
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(instock) & """,""active"":0}]}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & instock & """,""active"":0}]}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
-                                    If ConversionHelper.ToDecimal(instock) > 0 Then
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(instock) & """,""active"":1}]}"
+                                If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                    If instock > 0 Then
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & instock & """,""active"":1}]}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     Else
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(instock) & """,""active"":0}]}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & instock & """,""active"":0}]}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     End If
                                 Else
                                     ' For a rejected article the variant entry carries no active
                                     ' key.
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(instock) & """}]}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & instock & """}]}"
                                 End If
                             End If
                         Else
@@ -511,32 +511,32 @@ Partial Public Class frmUpdateInstock
                                     ' Variant rows pass their own AuspraegungID to
                                     ' getDispoBestand, while the active flag still follows
                                     ' instock.
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), CInt(oRs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}]}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & getDispoBestand(oRs("Artikelnummer"), CInt(oRs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}]}"
                                 Else
                                     ' When StueckBestandU is non-zero, the variant quantity comes
                                     ' from ArticleValues.Instock, not from InstockVar.
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}]}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}]}"
                                 End If
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
-                                If ConversionHelper.ToDecimal(instock) > 0 Then
+                                If instock > 0 Then
                                     ' The parent's StueckBestandU, not a per-variant value,
                                     ' decides how the variant's quantity is computed.
                                     If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), CInt(oRs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """,""active"":1}]}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & getDispoBestand(oRs("Artikelnummer"), CInt(oRs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """,""active"":1}]}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     Else
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """,""active"":1}]}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """,""active"":1}]}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     End If
                                 Else
                                     If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), CInt(oRs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """,""active"":0}]}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & getDispoBestand(oRs("Artikelnummer"), CInt(oRs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """,""active"":0}]}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     Else
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """,""active"":0}]}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """,""active"":0}]}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     End If
@@ -544,33 +544,33 @@ Partial Public Class frmUpdateInstock
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
                                 ' The LookupAbverkauf result for the parent applies to every one
                                 ' of its variants.
-                                If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
-                                    If ConversionHelper.ToDecimal(instock) > 0 Then
+                                If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                    If instock > 0 Then
                                         If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                            sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), CInt(oRs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """,""active"":1}]}"
+                                            sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & getDispoBestand(oRs("Artikelnummer"), CInt(oRs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """,""active"":1}]}"
                                             sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                             DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                         Else
-                                            sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """,""active"":1}]}"
+                                            sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """,""active"":1}]}"
                                             sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                             DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                         End If
                                     Else
                                         If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                            sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), CInt(oRs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """,""active"":0}]}"
+                                            sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & getDispoBestand(oRs("Artikelnummer"), CInt(oRs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """,""active"":0}]}"
                                             sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                             DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                         Else
-                                            sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """,""active"":0}]}"
+                                            sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """,""active"":0}]}"
                                             sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                             DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                         End If
                                     End If
                                 Else
                                     If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), CInt(oRs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}]}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & getDispoBestand(oRs("Artikelnummer"), CInt(oRs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}]}"
                                     Else
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}]}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("Artikelnummer")) & "_" & ConversionHelper.ToString(oRs("AuspraegungID")) & """,""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}]}"
                                     End If
                                 End If
                             End If
@@ -595,30 +595,30 @@ Partial Public Class frmUpdateInstock
 
                         If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71135)) = 0 Then
                             If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
-                                sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & instock & """}}"
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
-                                If ConversionHelper.ToDecimal(instock) > 0 Then
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                If instock > 0 Then
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & instock & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & instock & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
-                                    If ConversionHelper.ToDecimal(instock) > 0 Then
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                    If instock > 0 Then
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & instock & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     Else
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & instock & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     End If
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & instock & """}}"
                                 End If
                             End If
                         Else
@@ -626,60 +626,60 @@ Partial Public Class frmUpdateInstock
                             ' sent while the active test uses instock.
                             If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
                                 If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                                 End If
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
-                                If ConversionHelper.ToDecimal(instock) > 0 Then
+                                If instock > 0 Then
                                     If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     Else
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     End If
                                 Else
                                     If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     Else
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     End If
                                 End If
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
-                                    If ConversionHelper.ToDecimal(instock) > 0 Then
+                                If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                    If instock > 0 Then
                                         If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                            sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                            sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                                             sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                             DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                         Else
-                                            sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                            sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                                             sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                             DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                         End If
                                     Else
                                         If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                            sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                            sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                                             sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                             DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                         Else
-                                            sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                            sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                                             sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                             DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                         End If
                                     End If
                                 Else
                                     If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                                     Else
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                                     End If
                                 End If
                             End If
@@ -703,7 +703,7 @@ Partial Public Class frmUpdateInstock
                         Else
 
                             If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71135)) = 0 Then
-                                instock = ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID))
+                                instock = ArticleValues.Instock(oRs, WebshopID)
                             Else
                                 instock = ArticleValues.Instock(oRs, WebshopID)
                             End If
@@ -715,89 +715,89 @@ Partial Public Class frmUpdateInstock
                     ' is ArticleValues.Instock, not the Lagerbestand column.
                     If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71135)) = 0 Then
                         If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
-                            sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                            sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & instock & """}}"
                         ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
-                            If ConversionHelper.ToDecimal(instock) > 0 Then
-                                sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                            If instock > 0 Then
+                                sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & instock & """}}"
                                 sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                 DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                             Else
-                                sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & instock & """}}"
                                 sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                 DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                             End If
                         ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                            If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
-                                If ConversionHelper.ToDecimal(instock) > 0 Then
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                            If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                If instock > 0 Then
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & instock & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & instock & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
                             Else
-                                sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & instock & """}}"
                             End If
                         End If
                     Else
                         If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
                             If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                             Else
-                                sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                             End If
                         ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
-                            If ConversionHelper.ToDecimal(instock) > 0 Then
+                            If instock > 0 Then
                                 If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
                             Else
                                 If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
                             End If
                         ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                            If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
-                                If ConversionHelper.ToDecimal(instock) > 0 Then
+                            If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                If instock > 0 Then
                                     If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     Else
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     End If
                                 Else
                                     If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     Else
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     End If
                                 End If
                             Else
                                 If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate) & """}}"
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID)) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ArticleValues.Instock(oRs, WebshopID) & """}}"
                                 End If
                             End If
                         End If
@@ -823,7 +823,7 @@ Partial Public Class frmUpdateInstock
                             End If
                         Else
                             If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71135)) = 0 Then
-                                instock = ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID))
+                                instock = ArticleValues.Instock(oRs, WebshopID)
                             Else
                                 instock = ArticleValues.Instock(oRs, WebshopID)
                             End If
@@ -838,10 +838,10 @@ Partial Public Class frmUpdateInstock
                             If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
                                 ' Children are addressed by their own article number, not by
                                 ' Artikelnummer_AuspraegungID.
-                                sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(instock) & """}]}"
+                                sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """}]}"
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
-                                If ConversionHelper.ToDecimal(instock) > 0 Then
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(instock) & """,""active"":1}]}"
+                                If instock > 0 Then
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """,""active"":1}]}"
                                     ' The flag again lands on the parent's jaldetoWebshopArtikel row,
                                     ' so the last child returned decides it. These queries sort
                                     ' only by the parent number, so the order among children is
@@ -849,25 +849,25 @@ Partial Public Class frmUpdateInstock
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(instock) & """,""active"":0}]}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """,""active"":0}]}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
                                 ' The LookupAbverkauf check uses the parent's number, so all
                                 ' children of one parent share its result.
-                                If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
-                                    If ConversionHelper.ToDecimal(instock) > 0 Then
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(instock) & """,""active"":1}]}"
+                                If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                    If instock > 0 Then
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """,""active"":1}]}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     Else
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(instock) & """,""active"":0}]}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """,""active"":0}]}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     End If
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & ConversionHelper.ToDecimal(instock) & """}]}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """}]}"
                                 End If
                             End If
 
@@ -877,37 +877,35 @@ Partial Public Class frmUpdateInstock
                             ' child's number and AuspraegungID; otherwise InstockVarOVM is used.
                             ' The visibility test below uses this recomputed value.
                             If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                instock = ConversionHelper.ToDecimal(getDispoBestand(oRs("VariantenArtikelnummer"), CInt(oRs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate))
+                                instock = getDispoBestand(oRs("VariantenArtikelnummer"), CInt(oRs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate)
                             Else
-                                instock = ConversionHelper.ToDecimal(ArticleValues.InstockVarOVM(oRs, WebshopID))
+                                instock = ArticleValues.InstockVarOVM(oRs, WebshopID)
                             End If
                             If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
-                                ' instock is a Decimal, so concatenation formats it with the
-                                ' current culture, the same as the explicit conversions elsewhere.
-                                sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """}]}"
+                                sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """}]}"
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
-                                If ConversionHelper.ToDecimal(instock) > 0 Then
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """,""active"":1}]}"
+                                If instock > 0 Then
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """,""active"":1}]}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """,""active"":0}]}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """,""active"":0}]}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
-                                    If ConversionHelper.ToDecimal(instock) > 0 Then
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """,""active"":1}]}"
+                                If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                    If instock > 0 Then
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """,""active"":1}]}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     Else
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """,""active"":0}]}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """,""active"":0}]}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     End If
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """}]}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(oRs("VariantenArtikelnummer")) & """,""instock"":""" & instock & """}]}"
                                 End If
                             End If
 
@@ -917,30 +915,30 @@ Partial Public Class frmUpdateInstock
                         ' computed above.
                         If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71135)) = 0 Then
                             If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
-                                sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & instock & """}}"
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
-                                If ConversionHelper.ToDecimal(instock) > 0 Then
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                If instock > 0 Then
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & instock & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & instock & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
-                                    If ConversionHelper.ToDecimal(instock) > 0 Then
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                    If instock > 0 Then
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & instock & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     Else
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & instock & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     End If
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & ConversionHelper.ToDecimal(instock) & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & instock & """}}"
                                 End If
                             End If
                         Else
@@ -948,35 +946,35 @@ Partial Public Class frmUpdateInstock
                             ' here. In the branches for articles without variants, the test uses
                             ' the earlier instock instead.
                             If ConversionHelper.ToInt32(oData.GetInt32("StueckBestandU", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'")) = 0 Then
-                                instock = ConversionHelper.ToDecimal(getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate))
+                                instock = getDispoBestand(oRs("Artikelnummer"), 0, dtAvailableFrom, dtShipmentTime, dtReleaseDate)
                             Else
-                                instock = ConversionHelper.ToDecimal(ArticleValues.Instock(oRs, WebshopID))
+                                instock = ArticleValues.Instock(oRs, WebshopID)
                             End If
                             If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
-                                sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & instock & """}}"
+                                sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & instock & """}}"
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -1 Then
                                 If instock > 0 Then
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & instock & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & instock & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & instock & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & instock & """}}"
                                     sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                     DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                 End If
                             ElseIf ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = -2 Then
-                                If get_LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
+                                If LookupAbverkauf(oRs("Artikelnummer"), WebshopID) = True Then
                                     If instock > 0 Then
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & instock & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":1,""mainDetail"":{""instock"":""" & instock & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=-1 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     Else
-                                        sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & instock & """}}"
+                                        sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""active"":0,""mainDetail"":{""instock"":""" & instock & """}}"
                                         sSQL = "UPDATE jaldetoWebshopArtikel SET IstSichtbar=0 WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(oRs("Artikelnummer")), "'", "''") & "'"
                                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                                     End If
                                 Else
-                                    sXMLTmp = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & instock & """}}"
+                                    sUrl = sUrlAuth & "&mode=15&id=articles/" & id & "&data={""mainDetail"":{""instock"":""" & instock & """}}"
                                 End If
                             End If
                         End If
@@ -988,7 +986,7 @@ Partial Public Class frmUpdateInstock
             ' The whole update travels as one GET request. A network failure or a non-success
             ' status raises a WebException that ends the run at this row. Earlier rows are already
             ' updated, and Uploaddatum is not written.
-            sOut = oClient.DownloadString(sXMLTmp)
+            sOut = oClient.DownloadString(sUrl)
             ' The loop never yields to the message queue, so the bar, the form and the label are
             ' repainted explicitly.
             ProgressBar.PerformStep()
@@ -1010,7 +1008,7 @@ Partial Public Class frmUpdateInstock
         ' The date is rendered in the current culture's format, so the database must accept that
         ' text. The stamp covers the whole webshop, even when the run was limited by category or
         ' storage place.
-        sSQL = "UPDATE jaldetoWebshop SET Uploaddatum='" & ConversionHelper.ToDateTime(Now) & "' WHERE WebshopID=" & WebshopID & " AND Mandant=" & _mandant.Id & ""
+        sSQL = "UPDATE jaldetoWebshop SET Uploaddatum='" & Now & "' WHERE WebshopID=" & WebshopID & " AND Mandant=" & _mandant.Id & ""
         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
         ' This is reached only when every row was sent without an early exit or exception.
         MsgBox("Die Lagerbestände wurden aktualisiert!", MsgBoxStyle.Information, "Aktualisierung Lagerbestände")

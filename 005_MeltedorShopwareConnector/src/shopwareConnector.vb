@@ -73,17 +73,17 @@ Module UpdateSupplier
         Dim Body As String
         Dim URL As String
         Dim myClient As New Net.WebClient
-        Dim strMandantProperty, sString As String
+        Dim strCredentials, sString As String
 
-        strMandantProperty = Tools.GetCredentials()
+        strCredentials = Tools.GetCredentials()
 
-        If strMandantProperty = "" Then
+        If strCredentials = "" Then
 
             Exit Sub
 
         End If
 
-        URL = strMandantProperty & "&mode=42" & "&id=" & SupplierID & "&data=" & CreateSupplier.add_Supplier(Name, Link)
+        URL = strCredentials & "&mode=42" & "&id=" & SupplierID & "&data=" & CreateSupplier.add_Supplier(Name, Link)
 
         Try
             Body = (myClient.DownloadString(URL))
@@ -106,16 +106,16 @@ Module CreateSupplier
         Dim Body As String = ""
         Dim URL As String
         Dim myClient As New Net.WebClient
-        Dim strMandantProperty, sString As String
+        Dim strCredentials, sString As String
 
-        strMandantProperty = Tools.GetCredentials()
-        If strMandantProperty = "" Then
+        strCredentials = Tools.GetCredentials()
+        If strCredentials = "" Then
 
             Exit Sub
 
         End If
 
-        URL = strMandantProperty & "&mode=40" & "&data=" & add_Supplier(Name, Link)
+        URL = strCredentials & "&mode=40" & "&data=" & add_Supplier(Name, Link)
 
         Try
             Body = (myClient.DownloadString(URL))
