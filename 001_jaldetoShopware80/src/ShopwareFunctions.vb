@@ -64,8 +64,8 @@ Public Class ShopwareFunctions
 #Region "Adress-, Kundenfunktionen"
     <ComVisible(True)> _
     Public Function CreateAdresse(ByVal Mandant As Sagede.OfficeLine.Interop80.Mandant, ByVal Matchcode As String, ByVal Anrede As String, ByVal Name1 As String, ByVal Name2 As String, ByVal LieferStrasse As String, ByVal LieferLand As String, ByVal LieferOrt As String, ByVal LieferPLZ As String, ByVal Telefon As String, ByVal Telefax As String, ByVal Email As String, ByVal Vorlagekunde As String, ByVal ShopCustomerNumber As String, ByVal bFirma As Boolean, ByVal sMemo As String) As Boolean
-        Dim eAdressenItem As New AdressenItem
-        Dim eAdressenItemVorlage As AdressenItem
+        Dim eItemVorlage As New AdressenItem
+        Dim eItem As AdressenItem
         _Mandant = Mandant.GetRealObject
         Dim eEntAdp As IEntityAdapter
 
@@ -80,64 +80,64 @@ Public Class ShopwareFunctions
         ' Mandant.
         iAdr = dg.GetInt32("Adresse", "KHKKontokorrent", "Mandant =" & _Mandant.Id & " AND Kto ='" & SqlText(Vorlagekunde) & "'")
         eEntAdp = _Mandant.MainDevice.Entities.Adapter
-        eAdressenItem = _Mandant.MainDevice.Entities.Adressen.GetItem(iAdr, _Mandant.Id)
-        eAdressenItemVorlage = _Mandant.MainDevice.Entities.Adressen.CreateItem
-        eAdressenItemVorlage.A1Besteuerung = eAdressenItem.A1Besteuerung
-        eAdressenItemVorlage.Abladestelle = eAdressenItem.Abladestelle
-        eAdressenItemVorlage.Aktiv = eAdressenItem.Aktiv
-        eAdressenItemVorlage.Anrede = Anrede
+        eItemVorlage = _Mandant.MainDevice.Entities.Adressen.GetItem(iAdr, _Mandant.Id)
+        eItem = _Mandant.MainDevice.Entities.Adressen.CreateItem
+        eItem.A1Besteuerung = eItemVorlage.A1Besteuerung
+        eItem.Abladestelle = eItemVorlage.Abladestelle
+        eItem.Aktiv = eItemVorlage.Aktiv
+        eItem.Anrede = Anrede
         If bFirma Then
-            eAdressenItemVorlage.Ansprache = "Sehr geehrte Damen und Herren"
+            eItem.Ansprache = "Sehr geehrte Damen und Herren"
         Else
             ' Only "Herr" and "Frau" give a personal salutation. Any other Anrede on a private
             ' customer leaves Ansprache as CreateItem set it.
             If Anrede = "Herr" Then
-                eAdressenItemVorlage.Ansprache = "Sehr geehrter Herr " & Name1
+                eItem.Ansprache = "Sehr geehrter Herr " & Name1
             ElseIf Anrede = "Frau" Then
-                eAdressenItemVorlage.Ansprache = "Sehr geehrte Frau " & Name1
+                eItem.Ansprache = "Sehr geehrte Frau " & Name1
             End If
         End If
 
         ' "Sehr geehrter Herr " is 19 characters and "Sehr geehrte Frau " is 18. So a Name1 longer
         ' than 31 or 32 characters falls back to the neutral salutation, keeping Ansprache within
         ' 50 characters.
-        If Len(eAdressenItemVorlage.Ansprache) > 50 Then
-            eAdressenItemVorlage.Ansprache = "Sehr geehrte Damen und Herren"
+        If Len(eItem.Ansprache) > 50 Then
+            eItem.Ansprache = "Sehr geehrte Damen und Herren"
         End If
-        eAdressenItemVorlage.Auswertungskennzeichen = eAdressenItem.Auswertungskennzeichen
-        eAdressenItemVorlage.EMail = Email
-        eAdressenItemVorlage.Erstkontakt = Now
-        eAdressenItemVorlage.Gruppe = eAdressenItem.Gruppe
-        eAdressenItemVorlage.Homepage = eAdressenItem.Homepage
-        eAdressenItemVorlage.Kategorie = eAdressenItem.Kategorie
-        eAdressenItemVorlage.LieferLand = ErmittleLand(LieferLand)
-        eAdressenItemVorlage.LieferOrt = LieferOrt
-        eAdressenItemVorlage.LieferPLZ = LieferPLZ
-        eAdressenItemVorlage.LieferStrasse = LieferStrasse
-        eAdressenItemVorlage.LieferZusatz = ""
-        eAdressenItemVorlage.Mandant = _Mandant.Id
-        eAdressenItemVorlage.Matchcode = Matchcode
+        eItem.Auswertungskennzeichen = eItemVorlage.Auswertungskennzeichen
+        eItem.EMail = Email
+        eItem.Erstkontakt = Now
+        eItem.Gruppe = eItemVorlage.Gruppe
+        eItem.Homepage = eItemVorlage.Homepage
+        eItem.Kategorie = eItemVorlage.Kategorie
+        eItem.LieferLand = ErmittleLand(LieferLand)
+        eItem.LieferOrt = LieferOrt
+        eItem.LieferPLZ = LieferPLZ
+        eItem.LieferStrasse = LieferStrasse
+        eItem.LieferZusatz = ""
+        eItem.Mandant = _Mandant.Id
+        eItem.Matchcode = Matchcode
         ' The shop memo is appended to the template memo on a new line. An empty memo copies the
         ' template memo unchanged.
         If sMemo = "" Then
-            eAdressenItemVorlage.Memo = eAdressenItem.Memo
+            eItem.Memo = eItemVorlage.Memo
         Else
-            eAdressenItemVorlage.Memo = eAdressenItem.Memo & vbCrLf & sMemo
+            eItem.Memo = eItemVorlage.Memo & vbCrLf & sMemo
         End If
 
-        eAdressenItemVorlage.Mobilfunk = ""
-        eAdressenItemVorlage.Name1 = Name1
-        eAdressenItemVorlage.Name2 = Name2
-        eAdressenItemVorlage.PostLand = ""
-        eAdressenItemVorlage.PostOrt = ""
-        eAdressenItemVorlage.PostPLZ = ""
-        eAdressenItemVorlage.PostStrasse = ""
-        eAdressenItemVorlage.PostZusatz = ""
-        eAdressenItemVorlage.Referenz = ""
-        eAdressenItemVorlage.Sprache = eAdressenItem.Sprache
-        eAdressenItemVorlage.Telefax = Telefax
-        eAdressenItemVorlage.Telefon = Telefon
-        eAdressenItemVorlage.Werkschluessel = eAdressenItem.Werkschluessel
+        eItem.Mobilfunk = ""
+        eItem.Name1 = Name1
+        eItem.Name2 = Name2
+        eItem.PostLand = ""
+        eItem.PostOrt = ""
+        eItem.PostPLZ = ""
+        eItem.PostStrasse = ""
+        eItem.PostZusatz = ""
+        eItem.Referenz = ""
+        eItem.Sprache = eItemVorlage.Sprache
+        eItem.Telefax = Telefax
+        eItem.Telefon = Telefon
+        eItem.Werkschluessel = eItemVorlage.Werkschluessel
         'UserFields
         Dim strSQL As String = "SELECT Field FROM USysClassFields WHERE Class='Adresse'"
         Dim ufRS As New GenericRecordset(CType(_Mandant.MainDevice, IGenericDevice))
@@ -145,19 +145,19 @@ Public Class ShopwareFunctions
         ' Each user field registered for class 'Adresse' is copied from the template. The field
         ' list comes from USysClassFields, not from the item.
         While Not (ufRS.EOF)
-            eAdressenItemVorlage.UserDefinedFields.Item(ConversionHelper.ToString(ufRS("Field"))).Value = eAdressenItem.UserDefinedFields.Item(ConversionHelper.ToString(ufRS("Field"))).Value
+            eItem.UserDefinedFields.Item(ConversionHelper.ToString(ufRS("Field"))).Value = eItemVorlage.UserDefinedFields.Item(ConversionHelper.ToString(ufRS("Field"))).Value
             ufRS.MoveNext()
         End While
         ufRS.Close()
         ufRS = Nothing
 
         Try
-            eAdressenItemVorlage.Save()
+            eItem.Save()
             ' The shop customer number is written with plain SQL after Save, because the new
             ' Adresse key exists only once the row has been saved.
             If _Mandant.PropertyManager.GetValue(71088) < 0 Then
                 Dim SQL As String
-                SQL = "UPDATE KHKAdressen SET USER__jaldetoShopCustomerNumber = '" & SqlText(ShopCustomerNumber) & "' WHERE Adresse =" & eAdressenItemVorlage.Adresse & " AND Mandant =" & _Mandant.Id
+                SQL = "UPDATE KHKAdressen SET USER__jaldetoShopCustomerNumber = '" & SqlText(ShopCustomerNumber) & "' WHERE Adresse =" & eItem.Adresse & " AND Mandant =" & _Mandant.Id
                 CType(_Mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(SQL)
             End If
 
@@ -165,7 +165,7 @@ Public Class ShopwareFunctions
             CreateAdresse = False
             Exit Function
         End Try
-        _AdressID = eAdressenItemVorlage.Adresse
+        _AdressID = eItem.Adresse
         CreateAdresse = True
     End Function
 
@@ -175,7 +175,6 @@ Public Class ShopwareFunctions
         ' below is the only standard one.
         strSQL = "UPDATE KHKBankverbindungenD SET ZahlungStandard = 0, LastschriftStandard = 0 WHERE Adresse = '" & Adresse & "'"
         CType(_Mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strSQL)
-        strSQL = ""
         ' WHERE 1=2 opens an empty recordset with the table's columns, which AddNew needs to
         ' append a row.
         strSQL = "SELECT * FROM KHKBankverbindungenD WHERE 1=2"
@@ -208,7 +207,6 @@ Public Class ShopwareFunctions
         Dim strSQL As String = ""
         strSQL = "UPDATE KHKBankverbindungenD SET ZahlungStandard = 0, LastschriftStandard = 0 WHERE Adresse = '" & Adresse & "'"
         CType(_Mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strSQL)
-        strSQL = ""
         strSQL = "SELECT * FROM KHKBankverbindungenD WHERE Adresse = '" & Adresse & "' AND IBAN = '" & SqlText(IBAN) & "' AND Swift = '" & SqlText(BIC) & "' AND Institut = '" & SqlText(Bankname) & "'"
         Dim pubRS As IGenericRecordset
         pubRS = New GenericRecordset(CType(_Mandant.MainDevice, IGenericDevice))
@@ -227,7 +225,6 @@ Public Class ShopwareFunctions
         Dim strSQL As String = ""
         strSQL = "UPDATE KHKBankverbindungenD SET ZahlungStandard = 0, LastschriftStandard = 0 WHERE Adresse = '" & Adresse & "'"
         CType(_Mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strSQL)
-        strSQL = ""
         strSQL = "SELECT * FROM KHKBankverbindungenD WHERE Adresse = '" & Adresse & "' AND Konto = '" & SqlText(Konto) & "' AND BLZ = '" & SqlText(BLZ) & "' AND Institut = '" & SqlText(Bankname) & "'"
         Dim pubRS As IGenericRecordset
         pubRS = New GenericRecordset(CType(_Mandant.MainDevice, IGenericDevice))
@@ -558,7 +555,6 @@ Public Class ShopwareFunctions
         If Not (pubRS.EOF) Then
             pubRS.Dispose()
         Else
-            strSQL = ""
             strSQL = "SELECT * FROM jaldetoWebshopKunden WHERE 1=2"
             pubRS = New GenericRecordset(CType(_Mandant.MainDevice, IGenericDevice))
             pubRS.Open(strSQL, False)
@@ -617,8 +613,8 @@ Public Class ShopwareFunctions
 
             ' With "." as the separator the second pattern would equal Artikel & ".*" and list the
             ' same files twice, so only the first listing is used.
-            If SetZeichen() <> "." Then
-                Dim fi2 As IO.FileInfo() = dirInfo.GetFiles(Artikel & SetZeichen() & "*")
+            If TrennzeichenErmitteln() <> "." Then
+                Dim fi2 As IO.FileInfo() = dirInfo.GetFiles(Artikel & TrennzeichenErmitteln() & "*")
                 ' ReDim Preserve on an array that is still Nothing just allocates it. With no
                 ' matching files the upper bound is -1, which gives an empty array, and the loop
                 ' below does nothing.
@@ -748,7 +744,6 @@ Public Class ShopwareFunctions
                         strSQL = "DELETE FROM jaldetoWebshopDownloads WHERE Titel='' AND Mandant = " & _Mandant.Id & " AND WebshopID = " & WebshopID
                 End Select
                 CType(_Mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strSQL)
-                strSQL = "SELECT * FROM jaldetoWebshopDownloads"
 
                 Try
                     For i = 0 To dirFiles.Length - 1
@@ -830,46 +825,46 @@ Public Class ShopwareFunctions
         End If
     End Function
     Public Function BildnameErmitteln(ByVal Bild As String) As String
-        Dim iAnz As Integer
+        Dim iPos As Integer
         ' With "_" as the separator, "4711_2.jpg" gives "4711". Without a separator, everything
         ' before the last dot is kept, so "4711.jpg" also gives "4711". With "." as the separator
         ' the first dot is used, so "4711.2.jpg" gives "4711".
-        iAnz = InStr(Bild, SetZeichen, CompareMethod.Text)
-        If iAnz <> 0 Then
-            BildnameErmitteln = Mid(Bild, 1, iAnz - 1)
+        iPos = InStr(Bild, TrennzeichenErmitteln, CompareMethod.Text)
+        If iPos <> 0 Then
+            BildnameErmitteln = Mid(Bild, 1, iPos - 1)
         Else
             'kein Trennzeichen im Dateinamen vorhanden, = einziges Bild
-            iAnz = InStrRev(Bild, ".", -1, CompareMethod.Binary)
-            BildnameErmitteln = Mid(Bild, 1, iAnz - 1)
+            iPos = InStrRev(Bild, ".", -1, CompareMethod.Binary)
+            BildnameErmitteln = Mid(Bild, 1, iPos - 1)
         End If
     End Function
     Public Function PDFnameErmitteln(ByVal PDF As String) As String
-        Dim iAnz As Integer
+        Dim iPos As Integer
         ' Same rule as BildnameErmitteln: "4711_1.pdf" and "4711.pdf" both give "4711" with "_" as
         ' the separator.
-        iAnz = InStr(PDF, SetZeichen, CompareMethod.Text)
-        If iAnz <> 0 Then
-            PDFnameErmitteln = Mid(PDF, 1, iAnz - 1)
+        iPos = InStr(PDF, TrennzeichenErmitteln, CompareMethod.Text)
+        If iPos <> 0 Then
+            PDFnameErmitteln = Mid(PDF, 1, iPos - 1)
         Else
             'kein Trennzeichen im Dateinamen vorhanden, = einziges PDF
-            iAnz = InStrRev(PDF, ".", -1, CompareMethod.Binary)
-            PDFnameErmitteln = Mid(PDF, 1, iAnz - 1)
+            iPos = InStrRev(PDF, ".", -1, CompareMethod.Binary)
+            PDFnameErmitteln = Mid(PDF, 1, iPos - 1)
         End If
     End Function
     Public Function BildpositionErmitteln(ByVal Bild As String, Optional ByVal WebshopID As Integer = 0, Optional ByVal Artikelnummer As String = "") As Long
-        Dim i, j, k As Integer
+        Dim iPos, iPos2, iLaenge As Integer
         Try
             ' The text between the separator (or the first dot) and the next dot only decides
             ' whether the file is appended; its value is never used as the position. With "_",
-            ' "4711_2.jpg" gives i=5, j=7, k=1 and "2" parses, so the position becomes
-            ' MaxBildPosition+1. "4711.jpg" gives j=0 and k=-6, so Mid throws and the catch runs.
-            i = InStr(Bild, SetZeichen, CompareMethod.Text)
-            If i = 0 Then
-                i = InStr(Bild, ".", CompareMethod.Text)
+            ' "4711_2.jpg" gives iPos=5, iPos2=7, iLaenge=1 and "2" parses, so the position becomes
+            ' MaxBildPosition+1. "4711.jpg" gives iPos2=0 and iLaenge=-6, so Mid throws and the catch runs.
+            iPos = InStr(Bild, TrennzeichenErmitteln, CompareMethod.Text)
+            If iPos = 0 Then
+                iPos = InStr(Bild, ".", CompareMethod.Text)
             End If
-            j = InStr(i + 1, Bild, ".", CompareMethod.Text)
-            k = j - i - 1
-            If CLng(Mid(Bild, i + 1, k)) + 1 Then
+            iPos2 = InStr(iPos + 1, Bild, ".", CompareMethod.Text)
+            iLaenge = iPos2 - iPos - 1
+            If CLng(Mid(Bild, iPos + 1, iLaenge)) + 1 Then
                 BildpositionErmitteln = MaxBildPosition(Artikelnummer, WebshopID) + 1
             End If
         Catch ex As Exception
@@ -906,15 +901,15 @@ Public Class ShopwareFunctions
         End If
     End Function
     Public Function PDFpositionErmitteln(ByVal PDF As String, Optional ByVal WebshopID As Integer = 0, Optional ByVal Artikelnummer As String = "") As Long
-        Dim i, j, k As Integer
+        Dim iPos, iPos2, iLaenge As Integer
         Try
-            i = InStr(PDF, SetZeichen, CompareMethod.Text)
-            If i = 0 Then
-                i = InStr(PDF, ".", CompareMethod.Text)
+            iPos = InStr(PDF, TrennzeichenErmitteln, CompareMethod.Text)
+            If iPos = 0 Then
+                iPos = InStr(PDF, ".", CompareMethod.Text)
             End If
-            j = InStr(i + 1, PDF, ".", CompareMethod.Text)
-            k = j - i - 1
-            If CLng(Mid(PDF, i + 1, k)) + 1 Then
+            iPos2 = InStr(iPos + 1, PDF, ".", CompareMethod.Text)
+            iLaenge = iPos2 - iPos - 1
+            If CLng(Mid(PDF, iPos + 1, iLaenge)) + 1 Then
                 PDFpositionErmitteln = MaxPDFPosition(Artikelnummer, WebshopID) + 1
             End If
         Catch ex As Exception
@@ -1003,18 +998,18 @@ Public Class ShopwareFunctions
     ''' Property 71095 chooses the separator between article number and sequence number in file
     ''' names. Values not listed fall back to ".".
     ''' </summary>
-    Private Function SetZeichen() As String
+    Private Function TrennzeichenErmitteln() As String
         Select Case CInt(_Mandant.PropertyManager.GetValue(71095))
             Case -1
-                SetZeichen = "_"
+                TrennzeichenErmitteln = "_"
             Case 0
-                SetZeichen = "."
+                TrennzeichenErmitteln = "."
             Case 1
-                SetZeichen = "#"
+                TrennzeichenErmitteln = "#"
             Case 2
-                SetZeichen = "-"
+                TrennzeichenErmitteln = "-"
             Case Else
-                SetZeichen = "."
+                TrennzeichenErmitteln = "."
         End Select
     End Function
     Private Function checkArtikel(ByVal Artikel As String) As Boolean
