@@ -180,9 +180,9 @@ Public Class DCM
 
         Dim sSql As String = ""
         Dim Seriennummer As String = ""
-        Dim sSelect As String = ""
-        Dim i As Integer = 0
-        Dim Bestellnummer As Integer = 0
+        Dim sSeriennummern As String = ""
+        Dim iBestellID As Integer = 0
+        Dim iOrderDetailID As Integer = 0
         Dim OrderID As Integer = 0
         Dim Updatestring As String = ""
         Dim UpdatestringMain As String = ""
@@ -190,7 +190,7 @@ Public Class DCM
         Dim iCount As Integer = 0
         Dim iDetailID(0) As Integer
         Dim sSql2 As String = ""
-        Dim iCount2 As String = ""
+        Dim sDetailIDs As String = ""
         Dim ds2 As IGenericRecordset
 
         Conn = CType(_mandant.MainDevice, GenericDevice).GenericConnection
@@ -254,18 +254,18 @@ Public Class DCM
                                 End If
                         End Select
 
-                        ' OrderID is the shop's order ID used in the request. i is the local ID
-                        ' that keys jaldetoWebshopBelegePositionen.
+                        ' OrderID is the shop's order ID used in the request. iBestellID is the
+                        ' local ID that keys jaldetoWebshopBelegePositionen.
                         OrderID = CType(DL.GetInt32("OrderID", "jaldetoWebshopBelege", "Mandant=" & _mandant.Id & " AND ID=" & CType(_beleg.UserProperty("USER_jaldetoWebshopBestellID"), Int32) & ""), Int32)
-                        i = CType(_beleg.UserProperty("USER_jaldetoWebshopBestellID"), Int32)
+                        iBestellID = CType(_beleg.UserProperty("USER_jaldetoWebshopBestellID"), Int32)
 
                         For Each p As BelegPosition In _beleg.Positionen
-                            sSelect = ""
+                            sSeriennummern = ""
                             Updatestring = ""
                             ' Only positions of type 1 are sent, and only when their article is
                             ' listed in jaldetoWebshopArtikel for this client. Apostrophes are doubled
                             ' for the SQL literal.
-                            If p.Positionstyp = 1 Then
+                            If p.Positionstyp = Sagede.OfficeLine.Wawi.Tools.Positionstyp.Artikelposition Then
                                 If CType(DL.GetString("Artikelnummer", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & Replace(p.Artikelnummer, "'", "''") & "'"), String) <> "" Then
 
                                     ' Joins all serial numbers of the position into one string.
@@ -274,21 +274,21 @@ Public Class DCM
                                     ' position yields the same joined value.
                                     sSql = "STUFF((SELECT ';' + Seriennummer FROM KHKVKBelegePositionenSerienNr WHERE BelPosID=S.BelPosID FOR XML PATH('')),1,1,'')"
 
-                                    sSelect = CType(DL.GetString(sSql, "KHKVKBelegePositionenSerienNr S", "Mandant=" & _mandant.Id & " AND BelPosID=" & p.Handle & ""), String)
+                                    sSeriennummern = CType(DL.GetString(sSql, "KHKVKBelegePositionenSerienNr S", "Mandant=" & _mandant.Id & " AND BelPosID=" & p.Handle & ""), String)
 
                                     '' Nummer auslesen:
-                                    Bestellnummer = DL.GetInt32("DetailID", "jaldetoWebshopBelegePositionen", "Mandant = " & _mandant.Id & " AND ID = " & i & " AND Bestellnummer = '" & Replace(p.Artikelnummer, "'", "''") & "' AND AuspraegungID= " & p.AuspraegungsHandle & "")
+                                    iOrderDetailID = DL.GetInt32("DetailID", "jaldetoWebshopBelegePositionen", "Mandant = " & _mandant.Id & " AND ID = " & iBestellID & " AND Bestellnummer = '" & Replace(p.Artikelnummer, "'", "''") & "' AND AuspraegungID= " & p.AuspraegungsHandle & "")
                                     ' Collects each sent DetailID so the rest of the order's
                                     ' details can be found with NOT IN below.
                                     ReDim Preserve iDetailID(iCount)
-                                    iDetailID(iCount) = Bestellnummer
+                                    iDetailID(iCount) = iOrderDetailID
 
                                     ' An empty serial list still sends the detail, but with its ID
                                     ' only (mode 2).
-                                    If sSelect <> "" Then
-                                        Updatestring = GetUpdateStringSerienNr(Updatestring, Bestellnummer, sSelect, i2, 1)
+                                    If sSeriennummern <> "" Then
+                                        Updatestring = GetUpdateStringSerienNr(Updatestring, iOrderDetailID, sSeriennummern, i2, 1)
                                     Else
-                                        Updatestring = GetUpdateStringSerienNr(Updatestring, Bestellnummer, sSelect, i2, 2)
+                                        Updatestring = GetUpdateStringSerienNr(Updatestring, iOrderDetailID, sSeriennummern, i2, 2)
                                     End If
                                     iCount = iCount + 1
                                 End If
@@ -315,19 +315,19 @@ Public Class DCM
                         ' are not queried.
                         If iDetailID(0) > 0 Then
                             For a As Integer = 0 To iCount - 1
-                                If iCount2 = "" Then
-                                    iCount2 = iDetailID(a)
+                                If sDetailIDs = "" Then
+                                    sDetailIDs = iDetailID(a)
                                 Else
-                                    iCount2 = iCount2 & "," & iDetailID(a)
+                                    sDetailIDs = sDetailIDs & "," & iDetailID(a)
                                 End If
                             Next
 
-                            sSql2 = "SELECT DetailID FROM jaldetoWebshopBelegePositionen WHERE ID=" & i & " AND DetailID NOT IN(" & iCount2 & ")"
+                            sSql2 = "SELECT DetailID FROM jaldetoWebshopBelegePositionen WHERE ID=" & iBestellID & " AND DetailID NOT IN(" & sDetailIDs & ")"
 
                             ds2 = New GenericRecordset(_mandant.MainDevice)
                             ds2.Open(sSql2, True)
                             Do Until ds2.EOF
-                                Updatestring = GetUpdateStringSerienNr("", CType(ds2.Item("DetailID"), Integer), sSelect, i2, 2)
+                                Updatestring = GetUpdateStringSerienNr("", CType(ds2.Item("DetailID"), Integer), sSeriennummern, i2, 2)
                                 If Updatestring <> "" Then UpdatestringMain = UpdatestringMain & "," & """" & i2 & """:" & Updatestring
                                 ds2.MoveNext()
                             Loop
@@ -379,7 +379,7 @@ Public Class DCM
             ' nothing.
             If Not ds.EOF Then
                 If CType(ds.Item("Sachkonto"), String) <> "" Then
-                    Dim bBuchung As Boolean = Buchung(CType(ds.Item("Sachkonto"), String), ZahlungsartWebshop)
+                    Buchung(CType(ds.Item("Sachkonto"), String), ZahlungsartWebshop)
                 End If
 
             End If
@@ -394,20 +394,20 @@ Public Class DCM
     ''' returned.
     ''' </summary>
     Private Function Buchung(ByVal sSachkonto As String, ByVal sZahlungsart As String) As Boolean
-        Dim Beleghoechstsatz As Integer
+        Dim iHoechstsatzIndex As Integer
         Dim iSteuercodeHandle As Decimal
         iSteuercodeHandle = -1
         ' Picks the tax entry with the highest rate for the period. The start value -1 lets a 0 %
         ' rate win, and ties keep the first entry. With rates 7 and 19, the 19 entry is chosen.
         For i As Integer = 0 To _beleg.Steuern.Count - 1
             If CType(_beleg.Steuern(i).Umsatzsteuer.GetSteuersatz(Me._beleg.Periode), Decimal) > iSteuercodeHandle Then
-                Beleghoechstsatz = i
+                iHoechstsatzIndex = i
                 iSteuercodeHandle = CType(_beleg.Steuern(i).Umsatzsteuer.GetSteuersatz(Me._beleg.Periode), Decimal)
             End If
         Next
         ' iSteuercodeHandle is reused: above it held the highest rate, and from here on it holds
         ' that entry's tax code.
-        iSteuercodeHandle = CType(_beleg.Steuern(Beleghoechstsatz).Steuercode, Integer)
+        iSteuercodeHandle = CType(_beleg.Steuern(iHoechstsatzIndex).Steuercode, Integer)
 
         Dim Sitzung As New Sagede.OfficeLine.Rewe.Buchungsautomat.Sitzung(_mandant)
 
@@ -438,10 +438,9 @@ Public Class DCM
         conn = CType(_mandant.MainDevice, GenericDevice).GenericConnection
         Dim DL As New GenericDataLookup(conn)
 
-        Dim sadress As String
+        Dim sRechnungsempfaenger As String
 
-        sadress = _beleg.VKRechnungsempfaenger
-        ssachkonto = sSachkonto
+        sRechnungsempfaenger = _beleg.VKRechnungsempfaenger
 
         Try
             BA.AddNew()
@@ -451,8 +450,8 @@ Public Class DCM
                 .Journal = 1
                 .Periode = _beleg.Periode
                 .SitzungsHandle = iSitzungshandle
-                .KontoSoll = _mandant.KontenManager.GetKonto(sadress, 1)
-                .KontoHaben = _mandant.KontenManager.GetKonto(ssachkonto, 3)
+                .KontoSoll = _mandant.KontenManager.GetKonto(sRechnungsempfaenger, 1)
+                .KontoHaben = _mandant.KontenManager.GetKonto(sSachkonto, 3)
                 .AdressHandle = .KontoSoll.Adresse
                 .BuchungsDatum = _beleg.Belegdatum
                 .BelegDatum = _beleg.Belegdatum
@@ -475,7 +474,7 @@ Public Class DCM
                     .OPDatum = _beleg.Belegdatum
                     .OPNummer = _beleg.BelegnummerFormatiert
                     .Betrag = _beleg.Bruttobetrag * -1
-                    .KontokorrentNummer = ssachkonto
+                    .KontokorrentNummer = sSachkonto
                     .SteuerCode = iSteuercodeHandle
                     ' Payment terms come from the first ZKD entry, so the document must have at
                     ' least one.
@@ -508,12 +507,12 @@ Public Class DCM
     ''' </summary>
     Public Sub UpdateInstock()
         Dim sArtikelnummer As String
-        Dim UpdateShopwareArticleID As String
+        Dim sVaterArtikelnummer As String
         Dim Conn As IGenericConnection
         Dim DL As GenericDataLookup
-        Dim WSDL As IGenericRecordset = New GenericRecordset(_mandant.MainDevice)
+        Dim rsWebshopArtikel As IGenericRecordset = New GenericRecordset(_mandant.MainDevice)
         Dim sSql As String
-        Dim sShopwareID As Integer
+        Dim iWebshopID As Integer
         Dim AuspraegungsHandle As Integer
         Dim c As New ShopwareConnector.ShopwareConnector
         Dim Seriennummer As String
@@ -559,58 +558,58 @@ Public Class DCM
                     c.TextinFile("Artikelnummer: " & p.Artikelnummer, _Datei)
                 End If
                 sSql = "SELECT WebshopID, ShopwareID FROM jaldetoWebshopArtikel WHERE Mandant =" & _mandant.Id & " AND Artikelnummer ='" & Replace(sArtikelnummer, "'", "''") & "'"
-                WSDL = New GenericRecordset(_mandant.MainDevice)
-                WSDL.Open(sSql, True)
+                rsWebshopArtikel = New GenericRecordset(_mandant.MainDevice)
+                rsWebshopArtikel.Open(sSql, True)
                 ' An article that is not listed directly is looked up as a variant child when
                 ' 71125 is 0. Each parent article is then updated by its own number.
-                If WSDL.EOF Then
+                If rsWebshopArtikel.EOF Then
                     If CType(_mandant.PropertyManager.GetValue(71125), Int32) = 0 Then
-                        WSDL.Close()
-                        WSDL = Nothing
+                        rsWebshopArtikel.Close()
+                        rsWebshopArtikel = Nothing
                         sSql = "SELECT jaldetoWebshopArtikel.Artikelnummer,jaldetoWebshopArtikel.WebshopID,jaldetoWebshopArtikel.ShopwareID FROM jaldetoWebshopArtikel INNER JOIN jaldetoWebshopArtikelVariantenChildren ON jaldetoWebshopArtikelVariantenChildren.Mandant=jaldetoWebshopArtikel.Mandant AND jaldetoWebshopArtikelVariantenChildren.WebshopID=jaldetoWebshopArtikel.WebshopID AND jaldetoWebshopArtikelVariantenChildren.VaterArtikelnummer=jaldetoWebshopArtikel.Artikelnummer WHERE jaldetoWebshopArtikel.Mandant=" & _mandant.Id & " AND jaldetoWebshopArtikelVariantenChildren.Artikelnummer='" & Replace(sArtikelnummer, "'", "''") & "'"
-                        WSDL = New GenericRecordset(_mandant.MainDevice)
-                        WSDL.Open(sSql, True)
-                        Do Until WSDL.EOF
-                            sShopwareID = CType(WSDL.Item("WebshopID"), Integer)
-                            UpdateShopwareArticleID = CType(WSDL.Item("Artikelnummer"), String)
-                            c.UpdateArticle(CShort(sShopwareID), UpdateShopwareArticleID, False, False, False, True)
-                            WSDL.MoveNext()
+                        rsWebshopArtikel = New GenericRecordset(_mandant.MainDevice)
+                        rsWebshopArtikel.Open(sSql, True)
+                        Do Until rsWebshopArtikel.EOF
+                            iWebshopID = CType(rsWebshopArtikel.Item("WebshopID"), Integer)
+                            sVaterArtikelnummer = CType(rsWebshopArtikel.Item("Artikelnummer"), String)
+                            c.UpdateArticle(CShort(iWebshopID), sVaterArtikelnummer, False, False, False, True)
+                            rsWebshopArtikel.MoveNext()
                         Loop
                     End If
 
                 Else
-                    Do Until WSDL.EOF
+                    Do Until rsWebshopArtikel.EOF
 
 
-                        sShopwareID = CType(WSDL.Item("WebshopID"), Integer)
+                        iWebshopID = CType(rsWebshopArtikel.Item("WebshopID"), Integer)
                         ' AuspraegungsHandle 0 means there is no characteristic, so the whole
                         ' article is updated.
                         If AuspraegungsHandle = 0 Then
-                            c.UpdateArticle(CShort(sShopwareID), sArtikelnummer, False, False, False, True)
+                            c.UpdateArticle(CShort(iWebshopID), sArtikelnummer, False, False, False, True)
 
                             ''Wenn Variante
                         Else
                             ' Variants are updated per characteristic only when 71096 = -2. Other
                             ' negative values update the whole article.
                             If CType(_mandant.PropertyManager.GetValue(71096), Int32) = -2 Then
-                                c.UpdateInstockDCM(sShopwareID, sArtikelnummer, AuspraegungsHandle, True)
+                                c.UpdateInstockDCM(iWebshopID, sArtikelnummer, AuspraegungsHandle, True)
                             Else
-                                c.UpdateArticle(CShort(sShopwareID), sArtikelnummer, False, False, False, True)
+                                c.UpdateArticle(CShort(iWebshopID), sArtikelnummer, False, False, False, True)
                             End If
 
                             'Update ganzes Article
                         End If
-                        WSDL.MoveNext()
+                        rsWebshopArtikel.MoveNext()
                     Loop
                 End If
-                WSDL.Close()
-                WSDL = Nothing
+                rsWebshopArtikel.Close()
+                rsWebshopArtikel = Nothing
             Next p
             c = Nothing
-            WSDL = Nothing
+            rsWebshopArtikel = Nothing
         Catch ex As Exception
-            WSDL.Dispose()
-            WSDL = Nothing
+            rsWebshopArtikel.Dispose()
+            rsWebshopArtikel = Nothing
             If IsDebugMode Then
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "DCM Instock")
             Else
@@ -628,12 +627,12 @@ Public Class DCM
     ''' </summary>
     Public Sub UpdateInstockLagerplatzBuchung()
         Dim sArtikelnummer As String
-        Dim UpdateShopwareArticleID As String
+        Dim sVaterArtikelnummer As String
         Dim Conn As IGenericConnection
         Dim DL As GenericDataLookup
-        Dim WSDL As IGenericRecordset = New GenericRecordset(_mandant.MainDevice)
+        Dim rsWebshopArtikel As IGenericRecordset = New GenericRecordset(_mandant.MainDevice)
         Dim sSql As String
-        Dim sShopwareID As Integer
+        Dim iWebshopID As Integer
         Dim AuspraegungsHandle As Integer
         Dim c As New ShopwareConnector.ShopwareConnector
         Try
@@ -695,53 +694,53 @@ Public Class DCM
                         c.TextinFile("Artikelnummer: " & sArtikelnummer, _Datei)
                     End If
                     sSql = "SELECT WebshopID, ShopwareID FROM jaldetoWebshopArtikel WHERE Mandant =" & _mandant.Id & " AND Artikelnummer ='" & Replace(sArtikelnummer, "'", "''") & "'"
-                    WSDL = New GenericRecordset(_mandant.MainDevice)
-                    WSDL.Open(sSql, True)
+                    rsWebshopArtikel = New GenericRecordset(_mandant.MainDevice)
+                    rsWebshopArtikel.Open(sSql, True)
                     If Not IsDebugMode Then
                         c.TextinFile("UpdateInstockLagerplatzBuchung jaldetoWebshopArtikel Shopware DCM", _Datei)
                     Else
                         MsgBox("UpdateInstockLagerplatzBuchung jaldetoWebshopArtikel Shopware DCM")
                     End If
-                    If WSDL.EOF Then
+                    If rsWebshopArtikel.EOF Then
                         If CType(_mandant.PropertyManager.GetValue(71125), Int32) = 0 Then
-                            WSDL.Close()
-                            WSDL = Nothing
+                            rsWebshopArtikel.Close()
+                            rsWebshopArtikel = Nothing
                             sSql = "SELECT jaldetoWebshopArtikel.Artikelnummer,jaldetoWebshopArtikel.WebshopID,jaldetoWebshopArtikel.ShopwareID FROM jaldetoWebshopArtikel INNER JOIN jaldetoWebshopArtikelVariantenChildren ON jaldetoWebshopArtikelVariantenChildren.Mandant=jaldetoWebshopArtikel.Mandant AND jaldetoWebshopArtikelVariantenChildren.WebshopID=jaldetoWebshopArtikel.WebshopID AND jaldetoWebshopArtikelVariantenChildren.VaterArtikelnummer=jaldetoWebshopArtikel.Artikelnummer WHERE jaldetoWebshopArtikel.Mandant=" & _mandant.Id & " AND jaldetoWebshopArtikelVariantenChildren.Artikelnummer='" & Replace(sArtikelnummer, "'", "''") & "'"
-                            WSDL = New GenericRecordset(_mandant.MainDevice)
-                            WSDL.Open(sSql, True)
-                            Do Until WSDL.EOF
-                                sShopwareID = CType(WSDL.Item("WebshopID"), Integer)
-                                UpdateShopwareArticleID = CType(WSDL.Item("Artikelnummer"), String)
-                                c.UpdateArticle(CShort(sShopwareID), UpdateShopwareArticleID, False, False, False, True)
-                                WSDL.MoveNext()
+                            rsWebshopArtikel = New GenericRecordset(_mandant.MainDevice)
+                            rsWebshopArtikel.Open(sSql, True)
+                            Do Until rsWebshopArtikel.EOF
+                                iWebshopID = CType(rsWebshopArtikel.Item("WebshopID"), Integer)
+                                sVaterArtikelnummer = CType(rsWebshopArtikel.Item("Artikelnummer"), String)
+                                c.UpdateArticle(CShort(iWebshopID), sVaterArtikelnummer, False, False, False, True)
+                                rsWebshopArtikel.MoveNext()
                             Loop
                         End If
 
 
                     Else
-                        Do Until WSDL.EOF
+                        Do Until rsWebshopArtikel.EOF
 
-                            sShopwareID = CType(WSDL.Item("WebshopID"), Integer)
+                            iWebshopID = CType(rsWebshopArtikel.Item("WebshopID"), Integer)
                             If Not IsDebugMode Then
                                 c.TextinFile("UpdateInstockLagerplatzBuchung Before Update Shopware DCM", _Datei)
                             Else
                                 MsgBox("UpdateInstockLagerplatzBuchung Before Update Shopware DCM")
                             End If
                             If AuspraegungsHandle = 0 Then
-                                c.UpdateArticle(CShort(sShopwareID), sArtikelnummer, False, False, False, True)
+                                c.UpdateArticle(CShort(iWebshopID), sArtikelnummer, False, False, False, True)
                                 ''Wenn Variante
                             Else
                                 ' Unlike UpdateInstock, variants always go through
                                 ' UpdateInstockDCM here, whatever negative value 71096 holds.
-                                c.UpdateInstockDCM(sShopwareID, sArtikelnummer, AuspraegungsHandle, True)
+                                c.UpdateInstockDCM(iWebshopID, sArtikelnummer, AuspraegungsHandle, True)
                                 'Update ganzes Article
                             End If
-                            WSDL.MoveNext()
+                            rsWebshopArtikel.MoveNext()
                         Loop
                     End If
                 End If
-                WSDL.Close()
-                WSDL = Nothing
+                rsWebshopArtikel.Close()
+                rsWebshopArtikel = Nothing
             End If
             If Not IsDebugMode Then
                 c.TextinFile("UpdateInstockLagerplatzBuchung After Update Shopware DCM", _Datei)
@@ -750,8 +749,8 @@ Public Class DCM
             End If
             c = Nothing
         Catch ex As Exception
-            WSDL.Dispose()
-            WSDL = Nothing
+            rsWebshopArtikel.Dispose()
+            rsWebshopArtikel = Nothing
             If IsDebugMode Then
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "DCM Instock")
             Else
@@ -769,7 +768,7 @@ Public Class DCM
         Dim iState1 As State
         Dim iOrderID As Integer
         Dim iOrderDetailID As Integer
-        Dim iMode As Integer
+        Dim iBestellID As Integer
         Dim DL As GenericDataLookup
         Dim Conn As IGenericConnection
         Dim sSql As String
@@ -781,7 +780,7 @@ Public Class DCM
         Dim QuantityOrder As Decimal = 0
         Dim QuantityDelivery As Decimal = 0
         Dim iDetailID(0) As Integer
-        Dim iCount2 As String = ""
+        Dim sDetailIDs As String = ""
         Dim ds As IGenericRecordset
         Dim sSql2 As String = ""
         Dim UpdateStringMain As String = ""
@@ -892,10 +891,10 @@ Public Class DCM
                         End If
                     End If
                     If _beleg.Belegart.GleichgewichtsStatistikGeliefert Then
-                        ' iOrderID is the shop's order ID used in requests. iMode is the local ID
+                        ' iOrderID is the shop's order ID used in requests. iBestellID is the local ID
                         ' from USER_jaldetoWebshopBestellID that keys jaldetoWebshopBelegePositionen.
                         iOrderID = CType(DL.GetInt32("OrderID", "jaldetoWebshopBelege", "Mandant=" & _mandant.Id & " AND ID=" & CType(_beleg.UserProperty("USER_jaldetoWebshopBestellID"), Int32) & ""), Int32)
-                        iMode = CType(_beleg.UserProperty("USER_jaldetoWebshopBestellID"), Int32)
+                        iBestellID = CType(_beleg.UserProperty("USER_jaldetoWebshopBestellID"), Int32)
 
                         ' Only a delivery made from a reference document is compared against it.
                         ' Without one, the per-line check on KHKVKVorgaengePositionen below
@@ -906,14 +905,14 @@ Public Class DCM
                             Referenzbeleg.Load(_beleg.HandleReferenzbeleg)
 
                             For Each s As BelegPosition In Referenzbeleg.Positionen
-                                If s.Positionstyp = 1 Then
+                                If s.Positionstyp = Sagede.OfficeLine.Wawi.Tools.Positionstyp.Artikelposition Then
                                     QuantityOrder = QuantityOrder + s.Menge
                                     Bestellmenge = Bestellmenge + 1
                                 End If
                             Next
 
                             For Each s As BelegPosition In _beleg.Positionen
-                                If s.Positionstyp = 1 Then
+                                If s.Positionstyp = Sagede.OfficeLine.Wawi.Tools.Positionstyp.Artikelposition Then
                                     QuantityDelivery = QuantityDelivery + s.Menge
                                     Shipmenge = Shipmenge + 1
                                 End If
@@ -938,11 +937,11 @@ Public Class DCM
                                         ' shipped.
                                         If p.GleichgewichtsstatistikGeliefert >= p.GleichgewichtsstatistikBestellt Then
 
-                                            iOrderDetailID = DL.GetInt32("DetailID", "jaldetoWebshopBelegePositionen", "Mandant = " & _mandant.Id & " AND ID = " & iMode & " AND Bestellnummer = '" & Replace(p.Artikelnummer, "'", "''") & "' AND AuspraegungID= " & p.AuspraegungsHandle & "")
+                                            iOrderDetailID = DL.GetInt32("DetailID", "jaldetoWebshopBelegePositionen", "Mandant = " & _mandant.Id & " AND ID = " & iBestellID & " AND Bestellnummer = '" & Replace(p.Artikelnummer, "'", "''") & "' AND AuspraegungID= " & p.AuspraegungsHandle & "")
                                             UpdateString = GetUpdateString(UpdateString, iOrderDetailID, True, i, 1)
 
                                         Else
-                                            iOrderDetailID = DL.GetInt32("DetailID", "jaldetoWebshopBelegePositionen", "Mandant = " & _mandant.Id & " AND ID = " & iMode & " AND Bestellnummer = '" & Replace(p.Artikelnummer, "'", "''") & "' AND AuspraegungID= " & p.AuspraegungsHandle & "")
+                                            iOrderDetailID = DL.GetInt32("DetailID", "jaldetoWebshopBelegePositionen", "Mandant = " & _mandant.Id & " AND ID = " & iBestellID & " AND Bestellnummer = '" & Replace(p.Artikelnummer, "'", "''") & "' AND AuspraegungID= " & p.AuspraegungsHandle & "")
                                             UpdateString = GetUpdateString(UpdateString, iOrderDetailID, False, i, 1)
 
                                         End If
@@ -957,16 +956,16 @@ Public Class DCM
                                     ' the order are not queried.
                                     If iDetailID(0) > 0 Then
                                         For a = 0 To i - 1
-                                            If iCount2 = "" Then
-                                                iCount2 = iDetailID(a)
+                                            If sDetailIDs = "" Then
+                                                sDetailIDs = iDetailID(a)
                                             Else
-                                                iCount2 = iCount2 & "," & iDetailID(a)
+                                                sDetailIDs = sDetailIDs & "," & iDetailID(a)
                                             End If
                                         Next
 
                                         ' Order details missing from the reference document are
                                         ' appended in mode 2, carrying their ID only.
-                                        sSql2 = "SELECT DetailID FROM jaldetoWebshopBelegePositionen WHERE ID=" & iMode & " AND DetailID NOT IN(" & iCount2 & ")"
+                                        sSql2 = "SELECT DetailID FROM jaldetoWebshopBelegePositionen WHERE ID=" & iBestellID & " AND DetailID NOT IN(" & sDetailIDs & ")"
 
                                         ds = New GenericRecordset(_mandant.MainDevice)
                                         ds.Open(sSql2, True)
@@ -992,7 +991,7 @@ Public Class DCM
                             sSql = "SELECT GGBestellt, GGGeliefert, GGBerechnet FROM KHKVKVorgaengePositionen WHERE Mandant =" & _mandant.Id & " AND VorPosID = " & p.VorgangspositionsHandle & ""
                             ds = New GenericRecordset(_mandant.MainDevice)
                             ds.Open(sSql, False)
-                            iOrderDetailID = DL.GetInt32("DetailID", "jaldetoWebshopBelegePositionen", "Mandant = " & _mandant.Id & " AND ID = " & iMode & " AND Bestellnummer = '" & Replace(p.Artikelnummer, "'", "''") & "' AND AuspraegungID= " & p.AuspraegungsHandle & "")
+                            iOrderDetailID = DL.GetInt32("DetailID", "jaldetoWebshopBelegePositionen", "Mandant = " & _mandant.Id & " AND ID = " & iBestellID & " AND Bestellnummer = '" & Replace(p.Artikelnummer, "'", "''") & "' AND AuspraegungID= " & p.AuspraegungsHandle & "")
                             If Not ds.EOF Then
                                 ' GGBestellt above GGGeliefert marks the process line as partially
                                 ' shipped. The state for "3" is sent once for each such line, not
@@ -1033,14 +1032,14 @@ Public Class DCM
 
                             If iDetailID(0) > 0 Then
                                 For a = 0 To i - 1
-                                    If iCount2 = "" Then
-                                        iCount2 = iDetailID(a)
+                                    If sDetailIDs = "" Then
+                                        sDetailIDs = iDetailID(a)
                                     Else
-                                        iCount2 = iCount2 & "," & iDetailID(a)
+                                        sDetailIDs = sDetailIDs & "," & iDetailID(a)
                                     End If
                                 Next
 
-                                sSql2 = "SELECT DetailID FROM jaldetoWebshopBelegePositionen WHERE ID=" & iMode & " AND DetailID NOT IN(" & iCount2 & ")"
+                                sSql2 = "SELECT DetailID FROM jaldetoWebshopBelegePositionen WHERE ID=" & iBestellID & " AND DetailID NOT IN(" & sDetailIDs & ")"
 
                                 ds = New GenericRecordset(_mandant.MainDevice)
                                 ds.Open(sSql2, True)
@@ -1117,7 +1116,7 @@ Cancel:
         Dim Updatestring2 As String = ""
         Dim dict As New Dictionary(Of String, Integer)
         Dim keyValue() As String
-        Dim sbHtml As New StringBuilder
+        Dim sbJson As New StringBuilder
 
 
         If IsShipped Then
@@ -1139,13 +1138,13 @@ Cancel:
             keyValue = Split(s, ":")
             Select Case CType(keyValue(1), Integer)
                 Case 1
-                    Updatestring2 = sbHtml.Append("""" & keyValue(0) & """:""" & dict(s).ToString & """,").ToString
+                    Updatestring2 = sbJson.Append("""" & keyValue(0) & """:""" & dict(s).ToString & """,").ToString
                 Case 2
-                    Updatestring2 = sbHtml.Append("""" & keyValue(0) & """:" & dict(s).ToString & ",").ToString
+                    Updatestring2 = sbJson.Append("""" & keyValue(0) & """:" & dict(s).ToString & ",").ToString
                 Case 3
-                    Updatestring2 = sbHtml.Append("""" & keyValue(0) & """:""" & dict(s).ToString & """").ToString
+                    Updatestring2 = sbJson.Append("""" & keyValue(0) & """:""" & dict(s).ToString & """").ToString
                 Case 4
-                    Updatestring2 = sbHtml.Append("""" & keyValue(0) & """:" & dict(s).ToString).ToString
+                    Updatestring2 = sbJson.Append("""" & keyValue(0) & """:" & dict(s).ToString).ToString
             End Select
         Next
         Updatestring2 = "{" & Updatestring2 & "}"
@@ -1168,7 +1167,7 @@ Cancel:
         Dim Updatestring2 As String = ""
         Dim dict As New Dictionary(Of String, String)
         Dim keyValue() As String
-        Dim sbHtml As New StringBuilder
+        Dim sbJson As New StringBuilder
 
         ' Mode 1 sends the detail ID plus the serial numbers in attribute6, e.g.
         ' {"id":11,"attribute":{"attribute6":"A1;B2"}}. Mode 2 sends only {"id":11}.
@@ -1183,13 +1182,13 @@ Cancel:
             keyValue = Split(s, ":")
             Select Case CType(keyValue(1), Integer)
                 Case 1
-                    Updatestring2 = sbHtml.Append("""" & keyValue(0) & """:""" & dict(s).ToString & """,").ToString
+                    Updatestring2 = sbJson.Append("""" & keyValue(0) & """:""" & dict(s).ToString & """,").ToString
                 Case 2
-                    Updatestring2 = sbHtml.Append("""" & keyValue(0) & """:" & dict(s).ToString & ",").ToString
+                    Updatestring2 = sbJson.Append("""" & keyValue(0) & """:" & dict(s).ToString & ",").ToString
                 Case 3
-                    Updatestring2 = sbHtml.Append("""" & keyValue(0) & """:""" & dict(s).ToString & """").ToString
+                    Updatestring2 = sbJson.Append("""" & keyValue(0) & """:""" & dict(s).ToString & """").ToString
                 Case 4
-                    Updatestring2 = sbHtml.Append("""" & keyValue(0) & """:" & dict(s).ToString).ToString
+                    Updatestring2 = sbJson.Append("""" & keyValue(0) & """:" & dict(s).ToString).ToString
             End Select
         Next
         Updatestring2 = "{" & Updatestring2 & "}"
