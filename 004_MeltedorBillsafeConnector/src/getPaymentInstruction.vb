@@ -7,7 +7,7 @@ Imports System.Xml
 Module getPaymentInstruction
 
     Public Function IgetPaymentInstruction(transactionId As Integer) As CBankData
-        Dim iban As String
+        Dim sBetrag As String
         Dim oResult As New CBankData
 
         ' This is created outside Try, so an unset login or an invalid URL reaches the caller as
@@ -49,16 +49,15 @@ Module getPaymentInstruction
             ressource = xmlDoc.SelectSingleNode("response")
 
 
-            oResult = New CBankData
             oResult.Bank = ressource.SelectSingleNode("instruction/bankName").InnerText
             oResult.BIC = ressource.SelectSingleNode("instruction/bic").InnerText
             oResult.IBAN = ressource.SelectSingleNode("instruction/iban").InnerText
             oResult.Referenz = ressource.SelectSingleNode("instruction/reference").InnerText
-            iban = ressource.SelectSingleNode("instruction/amount").InnerText
+            sBetrag = ressource.SelectSingleNode("instruction/amount").InnerText
             ' Convert.ToDecimal uses the current culture, and "12.50" becomes "12,50", which reads
             ' as 12.50 where the comma is the decimal separator.
-            iban = Replace(iban, ".", ",")
-            oResult.Betrag = Convert.ToDecimal(iban)
+            sBetrag = Replace(sBetrag, ".", ",")
+            oResult.Betrag = Convert.ToDecimal(sBetrag)
             ' Default rounding goes to the even digit, so 12.345 becomes 12.34.
             oResult.Betrag = Math.Round(oResult.Betrag, 2)
             oResult.empfaenger = ressource.SelectSingleNode("instruction/recipient").InnerText
