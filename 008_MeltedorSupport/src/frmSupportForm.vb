@@ -21,44 +21,44 @@ Public Class frmSupportForm
     End Sub
     'Pflichfeldbereich
     Function pruefePflichfelder()
-            Dim Pruefsumme As Boolean = False
+            Dim bPflichtfeldLeer As Boolean = False
         If txtFirma.Text = "" Then
             txtFirma.BackColor = Color.LightCoral
-            Pruefsumme = True
+            bPflichtfeldLeer = True
         End If
         If txtName.Text = "" Then
             txtName.BackColor = Color.LightCoral
-            Pruefsumme = True
+            bPflichtfeldLeer = True
         End If
         If txtRufnummer.Text = "" Then
             txtRufnummer.BackColor = Color.LightCoral
-            Pruefsumme = True
+            bPflichtfeldLeer = True
         End If
         If txtMail.Text = "" Then
             txtMail.BackColor = Color.LightCoral
-            Pruefsumme = True
+            bPflichtfeldLeer = True
         End If
         If radAnfrage.Checked Then
             If txtAUser.Text = "" Then
                 txtAUser.BackColor = Color.LightCoral
-                Pruefsumme = True
+                bPflichtfeldLeer = True
             End If
         End If
         If radFehler.Checked Then
             If txtFAktion.Text = "" Then
                 txtFAktion.BackColor = Color.LightCoral
-                Pruefsumme = True
+                bPflichtfeldLeer = True
             End If
             If txtFWann.Text = "" Then
                 txtFWann.BackColor = Color.LightCoral
-                Pruefsumme = True
+                bPflichtfeldLeer = True
             End If
             If txtFUser.Text = "" Then
                 txtFUser.BackColor = Color.LightCoral
-                Pruefsumme = True
+                bPflichtfeldLeer = True
             End If
         End If
-            If Pruefsumme Then
+            If bPflichtfeldLeer Then
                 Return False
             Else
                 Return True
@@ -127,14 +127,12 @@ Public Class frmSupportForm
     Function aktuelleVersionSchnittstelle() As String
         Dim status As Boolean
         Dim webClient As New System.Net.WebClient
-        Dim Versionsnummer As String
+        Dim sVersionsUrl As String
         Dim result As String = Nothing
         Dim bytes() As Byte
 
         Dim enc As System.Text.Encoding
         enc = System.Text.Encoding.Default
-
-        Dim code() As String
 
         Dim VersionHoch As String = (Convert.ToInt16(Replace(Strings.Left(momentaneSchnittstellenVersion, 3), ".", "")) + 1) * 100
 
@@ -147,13 +145,11 @@ Public Class frmSupportForm
             anwendung = "ITS"
         End If
 
-        Versionsnummer = "http://versioncheck.example/Webservice.svc/Mode=1/Anwendung=" + anwendung + "/Version=" + momentaneSchnittstellenVersion + "/VersionBis=" + VersionHoch + ""
+        sVersionsUrl = "http://versioncheck.example/Webservice.svc/Mode=1/Anwendung=" + anwendung + "/Version=" + momentaneSchnittstellenVersion + "/VersionBis=" + VersionHoch + ""
 
-        result = webClient.DownloadString(Versionsnummer)
+        result = webClient.DownloadString(sVersionsUrl)
         bytes = enc.GetBytes(result)
         result = New System.Text.UTF8Encoding().GetString(bytes)
-
-        code = New String(0) {}
 
         If result = """0""" Then
             status = True
@@ -207,7 +203,7 @@ Public Class frmSupportForm
             txtFAktion.BackColor = Color.White
         End If
     End Sub
-    Private Sub txtFDatum_Leave(sender As Object, e As EventArgs) Handles txtFWann.Leave
+    Private Sub txtFWann_Leave(sender As Object, e As EventArgs) Handles txtFWann.Leave
         If txtFWann.Text = "" Then
             txtFWann.BackColor = Color.LightCoral
         Else
@@ -338,7 +334,7 @@ Public Class frmSupportForm
 
         cboFAnhaenge.Text = ""
     End Sub
-    Private Sub cmdPAnhaengeLoeschen_Click(sender As Object, e As EventArgs) Handles cmdAAnhaengeLoeschen.Click
+    Private Sub cmdAAnhaengeLoeschen_Click(sender As Object, e As EventArgs) Handles cmdAAnhaengeLoeschen.Click
         Dim Counter As Integer
         For Counter = 0 To cboAAnhaenge.Items.Count - 1
             cboAAnhaenge.Items.Remove(Counter)
@@ -350,17 +346,17 @@ Public Class frmSupportForm
 
     Function GetShopwareVersion()
         Dim sVersionResult As String = ""
-        Dim sAnmeldedatenID As String
+        Dim sUrlCredentials As String
         Dim webclient As New System.Net.WebClient
         Dim result As String
         Dim sAnfrage As String
-        sAnmeldedatenID = GetCredentials()
+        sUrlCredentials = GetCredentials()
 
-        If sAnmeldedatenID = "" Then
+        If sUrlCredentials = "" Then
             GetShopwareVersion = False
         Else
 
-            sAnfrage = sAnmeldedatenID & "&mode=20&section=version"
+            sAnfrage = sUrlCredentials & "&mode=20&section=version"
 
             Try
                 result = webclient.DownloadString(sAnfrage)
@@ -378,19 +374,19 @@ Public Class frmSupportForm
     End Function
 
     Function GetCredentials() As String
-        Dim APIUser As String
-        Dim Domain As String
-        Dim sAnmeldedatenID As String
+        Dim sShopApi As String
+        Dim sShopApiSecret As String
+        Dim sShopHost As String
 
-        APIUser = Convert.ToString(MeltedorSupport._mandant.PropertyManager.GetValue(71089))
-        Domain = Convert.ToString(MeltedorSupport._mandant.PropertyManager.GetValue(71090))
-        sAnmeldedatenID = Convert.ToString(MeltedorSupport._mandant.PropertyManager.GetValue(71091))
+        sShopApi = Convert.ToString(MeltedorSupport._mandant.PropertyManager.GetValue(71089))
+        sShopApiSecret = Convert.ToString(MeltedorSupport._mandant.PropertyManager.GetValue(71090))
+        sShopHost = Convert.ToString(MeltedorSupport._mandant.PropertyManager.GetValue(71091))
 
-        If APIUser = "" Or Domain = "" Then
+        If sShopApi = "" Or sShopApiSecret = "" Then
             GetCredentials = ""
             MsgBox("Es sind keine gültigen Anmeldedaten hinterlegt!", vbExclamation, "Fehlerhafte Anmeldung")
         Else
-            GetCredentials = APIUser & "?URL=" & sAnmeldedatenID & "&apikey=" & Domain
+            GetCredentials = sShopApi & "?URL=" & sShopHost & "&apikey=" & sShopApiSecret
         End If
 
     End Function
@@ -439,55 +435,54 @@ Public Class frmSupportForm
     End Sub
 
     Function CheckRadioButton()
-        Dim sString As String = "<tr><td>Tritt der Fehler auch auf anderen Clients auf?</td>"
+        Dim sTabellenzeilen As String = "<tr><td>Tritt der Fehler auch auf anderen Clients auf?</td>"
         If radClientsJaAlle.Checked = True Then
-            sString = sString + "<td>Ja auf Allen</td>"
+            sTabellenzeilen = sTabellenzeilen + "<td>Ja auf Allen</td>"
         ElseIf radClientsJa.Checked = True Then
-            sString = sString + "<td>Ja</td>"
+            sTabellenzeilen = sTabellenzeilen + "<td>Ja</td>"
         ElseIf radClientsNein.Checked = True Then
-            sString = sString + "<td>Nein</td>"
+            sTabellenzeilen = sTabellenzeilen + "<td>Nein</td>"
         End If
-        sString = sString + "</tr>"
+        sTabellenzeilen = sTabellenzeilen + "</tr>"
 
-        sString = sString + "<tr><td>Wurde bereits ein Neustart durchgeführt?</td>"
+        sTabellenzeilen = sTabellenzeilen + "<tr><td>Wurde bereits ein Neustart durchgeführt?</td>"
         If radNeustartJa.Checked = True Then
-            sString = sString + "<td>Ja</td>"
+            sTabellenzeilen = sTabellenzeilen + "<td>Ja</td>"
         ElseIf radNeustartNein.Checked = True Then
-            sString = sString + "<td>Nein</td>"
+            sTabellenzeilen = sTabellenzeilen + "<td>Nein</td>"
         End If
-        sString = sString + "</tr>"
+        sTabellenzeilen = sTabellenzeilen + "</tr>"
 
-        sString = sString + "<tr><td>Ist der Fehler reproduzierbar?</td>"
+        sTabellenzeilen = sTabellenzeilen + "<tr><td>Ist der Fehler reproduzierbar?</td>"
         If radReproduzierbarJa.Checked = True Then
-            sString = sString + "<td>Ja</td>"
+            sTabellenzeilen = sTabellenzeilen + "<td>Ja</td>"
         ElseIf radReproduzierbarNein.Checked = True Then
-            sString = sString + "<td>Nein</td>"
+            sTabellenzeilen = sTabellenzeilen + "<td>Nein</td>"
         End If
-        sString = sString + "</tr>"
+        sTabellenzeilen = sTabellenzeilen + "</tr>"
 
-        sString = sString + "<tr><td>Wird ein Terminalserver verwerdet?</td>"
+        sTabellenzeilen = sTabellenzeilen + "<tr><td>Wird ein Terminalserver verwerdet?</td>"
         If radTerminalJa.Checked = True Then
-            sString = sString + "<td>Ja</td>"
+            sTabellenzeilen = sTabellenzeilen + "<td>Ja</td>"
         ElseIf radTerminalNein.Checked = True Then
-            sString = sString + "<td>Nein</td>"
+            sTabellenzeilen = sTabellenzeilen + "<td>Nein</td>"
         End If
-        sString = sString + "</tr>"
+        sTabellenzeilen = sTabellenzeilen + "</tr>"
 
-        sString = sString + "<tr><td>Trat der Fehler schon einmal auf?</td>"
+        sTabellenzeilen = sTabellenzeilen + "<tr><td>Trat der Fehler schon einmal auf?</td>"
         If radWiederholtJa.Checked = True Then
-            sString = sString + "<td>Ja</td>"
+            sTabellenzeilen = sTabellenzeilen + "<td>Ja</td>"
         ElseIf radWiederholtNein.Checked = True Then
-            sString = sString + "<td>Nein</td>"
+            sTabellenzeilen = sTabellenzeilen + "<td>Nein</td>"
         End If
-        sString = sString + "</tr>"
+        sTabellenzeilen = sTabellenzeilen + "</tr>"
 
-        Return sString
+        Return sTabellenzeilen
     End Function
     Function createHTML()
         Dim sDetails As String
         Dim sBeschreibung As String
         Dim sKontaktdaten As String
-        Dim sHTML As String
         Dim sVersionen As String
 
         If Mode = 1 Then
@@ -535,9 +530,7 @@ Public Class frmSupportForm
                         & "<td>" & txtMail.Text & "</td>" _
                         & "</tr></table>"
 
-        sHTML = "Versionen:" & vbCrLf & sVersionen & vbCrLf & vbCrLf & "Details:" & vbCrLf & sDetails & vbCrLf & vbCrLf & "Beschreibung:" & vbCrLf & sBeschreibung & vbCrLf & vbCrLf & "Kontaktdaten" & vbCrLf & sKontaktdaten
-
-        Return sHTML
+        Return "Versionen:" & vbCrLf & sVersionen & vbCrLf & vbCrLf & "Details:" & vbCrLf & sDetails & vbCrLf & vbCrLf & "Beschreibung:" & vbCrLf & sBeschreibung & vbCrLf & vbCrLf & "Kontaktdaten" & vbCrLf & sKontaktdaten
     End Function
     Sub EmailSenden(sTo As String, sSubject As String, sBody As String, Kunde As String, Optional sAttachment() As String = Nothing, Optional iAttachmentCount As Integer = 0, Optional sBCC As String = "")
         'Aufsetzen des Mailinhalts, Emailaufbereitung
