@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Mandant properties the stock calculation reads by name; the same settings are read by number
-''' elsewhere (ArticleValues.4.vb).
+''' elsewhere (ArticleValues.InstockVar.vb).
 ''' </summary>
 Public Class PropertyMapping
     Public Class WebshopAllgemein
