@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Machine settings for the names the support form (008) fixes, and the local SMTP sink standing in for its
+# Machine settings for the names the support form (Meltedor.Support) fixes, and the local SMTP sink standing in for its
 # mail server: hosts entry for smtp.gmx.de and versioncheck.example, a self-signed certificate for
 # smtp.gmx.de that the machine and Mono trust, and stubs/MailSink/sink.py with STARTTLS on 127.0.0.1:587.
 # Messages land in MAIL_SINK_DIR (default /tmp/mail-sink). Needs root.

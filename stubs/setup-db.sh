@@ -29,7 +29,7 @@ SELECT format('DROP DATABASE IF EXISTS %I WITH (FORCE)', :'db')\gexec
 SELECT format('CREATE DATABASE %I OWNER %I ENCODING ''UTF8'' TEMPLATE template0', :'db', :'me')\gexec
 EOF
 
-for f in "$HERE/OfficeLine/sql/compat.sql" "$HERE/OfficeLine/sql/host.sql" "$HERE/../005_MeltedorShopwareConnector/sql/schema.sql"; do
+for f in "$HERE/OfficeLine/sql/compat.sql" "$HERE/OfficeLine/sql/host.sql" "$HERE/../Meltedor.ShopwareConnector/sql/schema.sql"; do
     psql_su -d "$DB" < "$f"
 done
 

@@ -1,5 +1,5 @@
-' The service (006) as its users start it, the schedule rules behind its licence check, and each job
-' class of 002 as the service calls it.
+' The service (Meltedor.ShopwareService) as its users start it, the schedule rules behind its licence check, and each job
+' class of Meltedor.ShopwareServiceDLL as the service calls it.
 Imports System.Reflection
 Imports System.Text.RegularExpressions
 Imports Meltedor.ShopwareService
@@ -79,7 +79,7 @@ Public Class ServiceTests
         Shell("bash stubs/service-setup.sh svc_start")
         Dim lockFile = "/tmp/svc_start.lock"
         IO.File.Delete(lockFile)
-        Dim start As New ProcessStartInfo("mono-service", "-l:" & lockFile & " -d:. MeltedorShopwareService.exe") With {.WorkingDirectory = IO.Path.Combine(Root, "006_MeltedorShopwareService/src/bin/Debug"), .UseShellExecute = False}
+        Dim start As New ProcessStartInfo("mono-service", "-l:" & lockFile & " -d:. MeltedorShopwareService.exe") With {.WorkingDirectory = IO.Path.Combine(Root, "Meltedor.ShopwareService/src/bin/Debug"), .UseShellExecute = False}
         start.EnvironmentVariables("OFFICELINE_SERIALNUMBER") = Serial
         Process.Start(start).WaitForExit()
 

@@ -1,4 +1,4 @@
-' ShopwareFunctions (001) reached as Office Line's import scripts reach it: CreateObject + InitMandant through the
+' ShopwareFunctions (jaldeto.Shopware80) reached as Office Line's import scripts reach it: CreateObject + InitMandant through the
 ' host stand-in, one database for the class with a template customer D10000, articles 4711/4712 and their settings.
 Imports System.Globalization
 Imports System.Windows.Forms

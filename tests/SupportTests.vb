@@ -1,4 +1,4 @@
-' Support dialog (008): driven as the user does, on a form opened after CreateObject + InitMandant as the host does.
+' Support dialog (Meltedor.Support): driven as the user does, on a form opened after CreateObject + InitMandant as the host does.
 ' The gateway stand-in knows shop version 5.4.6 and interface version 5.3.0; the form runs with interface 5.2.1.
 Imports System.Drawing
 Imports System.Text.RegularExpressions

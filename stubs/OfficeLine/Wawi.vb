@@ -1,5 +1,5 @@
-' Stand-in for Office Line's merchandise management (host program, not here) as the connector (005)
-' and the order updater (007) call it: sales documents (Beleg/BelegPosition, saved to and loaded
+' Stand-in for Office Line's merchandise management (host program, not here) as the connector (Meltedor.ShopwareConnector)
+' and the order updater (Meltedor.ShopwareServiceOrders) call it: sales documents (Beleg/BelegPosition, saved to and loaded
 ' from KHKVKBelege/KHKVKBelegePositionen, process quantities from KHKVKVorgaengePositionen),
 ' stock forecast (GetLagerMengen from KHKDispoArtikel), currencies (KHKWaehrungen), week numbers
 ' and the two-argument conversions.
