@@ -11,8 +11,8 @@ Public Class cArtikel
     Private _Mandant As Sagede.OfficeLine.Engine.Mandant
 
     ''' <summary>
-    ''' With no Mandant the connector is never created. Any exception from creating or initialising
-    ''' it is discarded, so construction itself never fails.
+    ''' With no Mandant the connector is never created. An exception from creating or initialising
+    ''' it reaches the caller.
     ''' </summary>
     Public Sub New(ByVal oMandant As Sagede.OfficeLine.Engine.Mandant)
 
@@ -31,7 +31,7 @@ Public Class cArtikel
             oShopware.InitMandantNET(_Mandant, False)
 
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -49,6 +49,7 @@ Public Class cArtikel
         Dim rs As New Sagede.OfficeLine.Data.GenericRecordset(_Mandant.MainDevice)
 
         rs.Open(SQLString, False)
+        Try
 
         If Not rs.EOF Then
 
@@ -71,6 +72,9 @@ Public Class cArtikel
             Loop
 
         End If
+        Finally
+            rs.Close()
+        End Try
 
         ' The log counts only articles whose flag was cleared. A row is written even when the
         ' count is 0.
@@ -93,6 +97,7 @@ Public Class cArtikel
         Dim rs As New Sagede.OfficeLine.Data.GenericRecordset(_Mandant.MainDevice)
 
         rs.Open(SQLString, False)
+        Try
 
         If Not rs.EOF Then
 
@@ -113,6 +118,9 @@ Public Class cArtikel
             Loop
 
         End If
+        Finally
+            rs.Close()
+        End Try
         SQLString = "INSERT INTO jaldetoWebshopServiceLog(Event,Zeitpunkt,Message) " _
         & "VALUES ('InsertArtikel','" & DateAndTime.Now & "','Anzahl Artikel: " & iAnzahl & "')"
         _Mandant.MainDevice.GenericConnection.ExecuteNonQuery(SQLString)
