@@ -24,7 +24,7 @@ Public Class cBestellungen
 
 
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
