@@ -25,7 +25,7 @@ Public Class cLagerbestand
             oShopware.InitMandantNET(_Mandant, False)
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
