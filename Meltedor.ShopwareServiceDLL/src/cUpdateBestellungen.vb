@@ -15,13 +15,12 @@ Public Class cUpdateBestellungen
             Try
                 oOrders = New MeltedorShopwareServiceOrders(_Mandant)
             Catch ex As Exception
-
+                Throw
             End Try
         End If
     End Sub
     ''' <summary>
-    ''' Precondition: oOrders is set; it stays Nothing when the client was Nothing or its
-    ''' construction failed.
+    ''' Precondition: oOrders is set; it stays Nothing when the client was Nothing.
     ''' </summary>
     Public Sub UpdateBestellungen()
         oOrders.UpdateOrders()
