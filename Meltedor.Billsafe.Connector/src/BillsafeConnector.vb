@@ -38,7 +38,7 @@ End Class
 ''' True.
 ''' </summary>
 Public Class CBankData
-    Private _success As String
+    Private _success As String = "False"
     Property success As Boolean
         Get
             Return _success
