@@ -16,12 +16,12 @@ Module AddMedia
         ' The builder accumulates, so each Append adds to the earlier fields and data holds the
         ' whole text so far.
         data = sb.Append("{" & """" & "album" & """" & ":" & """" & albumID & """" & ",").ToString
-        data = sb.Append("""" & "description" & """" & ":" & """" & description & """" & ",").ToString
-        data = sb.Append("""" & "file" & """" & ":" & """" & file & """" & ",").ToString
+        data = sb.Append("""" & "description" & """" & ":" & New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(description) & ",").ToString
+        data = sb.Append("""" & "file" & """" & ":" & New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(file) & ",").ToString
         ' The closing brace goes onto the string, not the builder.
         data = sb.Append("""" & "relations" & """" & ":" & """" & "&{Farbe:schwarz}" & """").ToString & "}"
 
-        url = credentials & "&mode=30&data=" & data
+        url = credentials & "&mode=30&data=" & Uri.EscapeDataString(data)
         ' Request errors are raised here, outside the Try, so they reach the caller.
         response = wbClient.DownloadString(url)
 
@@ -48,7 +48,7 @@ Module AddMedia
         credentials = GetCredentials()
 
         If credentials = "" Then
-            get_mediaPath = False
+            get_mediaPath = String.Empty
             Exit Function
         End If
 
