@@ -292,12 +292,12 @@ Partial Module ArticleValues
 
         Dim sbBereich As New StringBuilder()
 
-        ValueCollection.Add("name:1", rs("name"))
+        ValueCollection.Add("name:1", ReplaceZeichen(ConversionHelper.ToString(rs("name")), False, True))
         ValueCollection.Add("position:1", rs("position"))
         ValueCollection.Add("comparable:1", rs("comparable"))
         ' sortmode must stay the last key added, because it is the only field written without a
         ' trailing comma and the loop relies on the keys coming back in the order they were added.
-        ValueCollection.Add("sortmode:3", rs("sortmode"))
+        ValueCollection.Add("sortmode:3", ReplaceZeichen(ConversionHelper.ToString(rs("sortmode")), False, True))
 
         For Each key In ValueCollection.Keys
 
@@ -356,9 +356,10 @@ Partial Module ArticleValues
         Try
             Result = wClient.DownloadString(uristring)
         Catch ex As Exception
+            Exit Sub
         End Try
 
-        ' The local delete runs even if the request failed, because that exception is ignored.
+        ' The local delete runs only when the request succeeded.
         Query = "DELETE FROM jaldetoWebshopArtikelEigenschaftenOptionsValues WHERE SetID=" & ID & " AND Mandant=" & _mandant.Id & ""
         _mandant.MainDevice.GenericConnection.ExecuteNonQuery(Query)
 
