@@ -37,6 +37,7 @@ Partial Module ArticleValues
                 rs = New GenericRecordset(_mandant.MainDevice)
                 rs.Open(Relations_Rec, False)
                 If rs.EOF Then
+                    rs.Close()
                     Return "[[]]"
                 Else
                     AusID = 0
@@ -59,6 +60,11 @@ Partial Module ArticleValues
                     Relations_Rec = ("SELECT * FROM KHKVariantenAuspraegungen " & "WHERE Mandant=" & _mandant.Id & " AND AuspraegungID=" & AusID) & ""
                     rsGen = New GenericRecordset(_mandant.MainDevice)
                     rsGen.Open(Relations_Rec, False)
+                    If rsGen.EOF Then
+                        rsGen.Close()
+                        rs.Close()
+                        Return "[[]]"
+                    End If
 
                     Zusatz1 = ConversionHelper.ToString(GenericLookup.GetString("BezAuspraegung1", "KHKVarianten", "Mandant=" & _mandant.Id & " AND Variante='" & Tools.ReplaceHochkomma(CStr(rsGen.Item("Variante"))) & "'"))
                     Zusatz2 = ConversionHelper.ToString(GenericLookup.GetString("BezAuspraegung2", "KHKVarianten", "Mandant=" & _mandant.Id & " AND Variante='" & Tools.ReplaceHochkomma(CStr(rsGen.Item("Variante"))) & "'"))
@@ -76,6 +82,7 @@ Partial Module ArticleValues
                         ' [[{"name":"Farbe"},{"name":"Größe"}]].
                         Relations = "{""name"":""" & Tools.ReplaceZeichen(ConversionHelper.ToString(rsGen("Auspraegung1")), False, False) & """}" & "," & "{" & """" & "name" & """" & ":" & """" & Tools.ReplaceZeichen(ConversionHelper.ToString(rsGen("Auspraegung2")), False, False) & """" & "}"
                     End If
+                    rsGen.Close()
                 End If
             Else
                 Relations_Rec = ("SELECT * FROM jaldetoWebshopImages " & "WHERE Mandant =" & _mandant.Id & " AND Artikelnummer='" & Artikelnummer.Replace("'", "''") & "' " & "AND WebshopID =" & WebshopID & " AND (VariantenArtikelnummer <> '' OR VariantenArtikelnummer IS NOT NULL)")
@@ -83,6 +90,7 @@ Partial Module ArticleValues
                 rs.Open(Relations_Rec, False)
                 If rs.EOF Then
                     ' No linked image rows gives "[]" here, not the "[[]]" of the other branch.
+                    rs.Close()
                     Return "[]"
                 End If
 
@@ -102,8 +110,8 @@ Partial Module ArticleValues
 
 
                         If Not rsGen.EOF Then
-                            Zusatz1 = ConversionHelper.ToString(Tools.ReplaceHochkomma(CStr(Tools.ReplaceZeichen(ConversionHelper.ToString(rsGen("Variantentext")), False, False))))
-                            Zusatz2 = ConversionHelper.ToString(Tools.ReplaceHochkomma(CStr(Tools.ReplaceZeichen(ConversionHelper.ToString(rsGen("Variantentext2")), False, False))))
+                            Zusatz1 = ConversionHelper.ToString(rsGen("Variantentext"))
+                            Zusatz2 = ConversionHelper.ToString(rsGen("Variantentext2"))
                             If Zusatz2 = "" Then
                                 bestbefore = False
                             Else
@@ -154,10 +162,11 @@ Partial Module ArticleValues
             rsMaxID = New GenericRecordset(_mandant.MainDevice)
             rsMaxID.Open(sSQL, False)
             If Not rsMaxID.EOF Then
-                Return rsMaxID("MaxID") + 1
+                MaxID = ConversionHelper.ToInt32(rsMaxID("MaxID")) + 1
             Else
-                Return 0
+                MaxID = 0
             End If
+            rsMaxID.Close()
         End Get
     End Property
 
