@@ -94,6 +94,7 @@ Partial Module ArticleValues
                             lRet = 0
 
                         End If
+                        rsLager.Close()
 
                     End If
                 Else
@@ -169,6 +170,7 @@ Partial Module ArticleValues
                 If rs2.EOF Then
                     ' Stückliste nicht verfügbar
                     lRet = 0
+                    rs2.Close()
                 Else
 
                     ' The components are copied into parallel arrays so the recordset can be
