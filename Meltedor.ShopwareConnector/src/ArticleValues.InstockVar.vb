@@ -32,6 +32,7 @@ Partial Friend Module ArticleValues
 
         ' A list with no positive-quantity component counts as zero stock.
         If rsStuecklistenartikel.EOF Then
+            rsStuecklistenartikel.Close()
             Return 0
         End If
 
