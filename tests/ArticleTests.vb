@@ -128,6 +128,16 @@ Public Class ArticleTests
     End Sub
 
     <Fact>
+    Public Sub ArticleTakesTheCategoriesOfItsOwnWebshop()
+        Dim nr = NewArticle()
+        Sql(Mandant, "INSERT INTO jaldetowebshopartikelkategorien VALUES (1,1,'" & nr & "',4,'Stühle'),(1,2,'" & nr & "',5,'Bänke')")
+
+        Run("AddArticle", 1, nr)
+
+        Assert.Equal({3, 4}, ShopArticle(nr)("categories").Select(Function(c) CInt(c("id"))))
+    End Sub
+
+    <Fact>
     Public Sub HostMakesSeveralCallsOnOneObject()
         Dim nr = "NIX" & Guid.NewGuid().ToString("N").Substring(0, 6), output As New StringWriter, before = Console.Out
         Using dialogs As New Dialogs

@@ -147,8 +147,8 @@ Partial Module ArticleValues
             End While
             tmp.Close()
 
-            ' This query takes category rows whose WebshopID differs from the record's own.
-            sql = "SELECT KatID FROM jaldetoWebshopArtikelKategorien WHERE Mandant=" & _mandant.Id & " AND Artikelnummer='" & ConversionHelper.ToString(rs("Artikelnummer")).Replace("'", "''") & "' AND WebshopID <>" & rs("WebshopID") & ""
+            ' This query takes category rows whose WebshopID matches the record's own.
+            sql = "SELECT KatID FROM jaldetoWebshopArtikelKategorien WHERE Mandant=" & _mandant.Id & " AND Artikelnummer='" & ConversionHelper.ToString(rs("Artikelnummer")).Replace("'", "''") & "' AND WebshopID =" & rs("WebshopID") & ""
 
             tmp = New GenericRecordset(_mandant.MainDevice)
             tmp.Open(sql, False)
