@@ -121,7 +121,7 @@ Partial Module ArticleValues
                     lsComboboxName = ConversionHelper.ToString(lLookUp.GetString("ComboBoxSource", "USysClassFields", "Field='" & SqlText(attrSearch(0, 0)) & "' AND ComboBoxMode=2"))
                     If Not lsComboboxName = "" Then
                         lnComboboxVal = lLookUp.GetInt32("ID", "USysUserdefinedGroups", "Property ='" & SqlText(lsComboboxName) & "'")
-                        lsTemp = ConversionHelper.ToString(lLookUp.GetString("Bezeichnung", "KHKGruppen", "Mandant = " & _mandant.Id & " AND Typ = " & lnComboboxVal & " AND Gruppe = '" & SqlText(lsTemp) & "'"))
+                        lsTemp = ReplaceZeichen(ConversionHelper.ToString(lLookUp.GetString("Bezeichnung", "KHKGruppen", "Mandant = " & _mandant.Id & " AND Typ = " & lnComboboxVal & " AND Gruppe = '" & SqlText(attrSearch(0, 1)) & "'")), False, False)
                     End If
                     lsAttr = lsAttrb.Append("""attr1"":""" & lsTemp & """,").ToString
 
@@ -129,7 +129,7 @@ Partial Module ArticleValues
                     lsComboboxName = ConversionHelper.ToString(lLookUp.GetString("ComboBoxSource", "USysClassFields", "Field='" & SqlText(attrSearch(1, 0)) & "' AND ComboBoxMode=2"))
                     If Not lsComboboxName = "" Then
                         lnComboboxVal = lLookUp.GetInt32("ID", "USysUserdefinedGroups", "Property ='" & SqlText(lsComboboxName) & "'")
-                        lsTemp = ConversionHelper.ToString(lLookUp.GetString("Bezeichnung", "KHKGruppen", "Mandant = " & _mandant.Id & " AND Typ = " & lnComboboxVal & " AND Gruppe = '" & SqlText(lsTemp) & "'"))
+                        lsTemp = ReplaceZeichen(ConversionHelper.ToString(lLookUp.GetString("Bezeichnung", "KHKGruppen", "Mandant = " & _mandant.Id & " AND Typ = " & lnComboboxVal & " AND Gruppe = '" & SqlText(attrSearch(1, 1)) & "'")), False, False)
                     End If
                     lsAttr = lsAttrb.Append("""attr2"":""" & lsTemp & """,").ToString
                 Else 'Kind
@@ -174,7 +174,7 @@ Partial Module ArticleValues
                             lsComboboxName = ConversionHelper.ToString(lLookUp.GetString("ComboBoxSource", "USysClassFields", "Field='" & SqlText(attrSearch(j - 1, 0)) & "' AND ComboBoxMode=2"))
                             If Not lsComboboxName = "" Then
                                 lnComboboxVal = ConversionHelper.ToInt32(lLookUp.GetInt32("ID", "USysUserdefinedGroups", "Property ='" & SqlText(lsComboboxName) & "'"))
-                                lsTemp = ConversionHelper.ToString(lLookUp.GetString("Bezeichnung", "KHKGruppen", "Mandant = " & _mandant.Id & " AND Typ = " & lnComboboxVal & " AND Gruppe = '" & SqlText(lsTemp) & "'"))
+                                lsTemp = ReplaceZeichen(ConversionHelper.ToString(lLookUp.GetString("Bezeichnung", "KHKGruppen", "Mandant = " & _mandant.Id & " AND Typ = " & lnComboboxVal & " AND Gruppe = '" & SqlText(attrSearch(j - 1, 1)) & "'")), False, False)
                             End If
 
                             If _mandant.PropertyManager.GetValue(71362) = -1 Then
@@ -204,7 +204,7 @@ Partial Module ArticleValues
                             lsComboboxName = ConversionHelper.ToString(lLookUp.GetString("ComboBoxSource", "USysClassFields", "Field='" & SqlText(attrSearch(j - 1, 0)) & "' AND ComboBoxMode=2"))
                             If Not lsComboboxName = "" Then
                                 lnComboboxVal = ConversionHelper.ToInt32(lLookUp.GetInt32("ID", "USysUserdefinedGroups", "Property ='" & SqlText(lsComboboxName) & "'"))
-                                lsTemp = ConversionHelper.ToString(lLookUp.GetString("Bezeichnung", "KHKGruppen", "Mandant = " & _mandant.Id & " AND Typ = " & lnComboboxVal & " AND Gruppe = '" & SqlText(lsTemp) & "'"))
+                                lsTemp = ReplaceZeichen(ConversionHelper.ToString(lLookUp.GetString("Bezeichnung", "KHKGruppen", "Mandant = " & _mandant.Id & " AND Typ = " & lnComboboxVal & " AND Gruppe = '" & SqlText(attrSearch(j - 1, 1)) & "'")), False, False)
                             End If
 
                             If _mandant.PropertyManager.GetValue(71362) = -1 Then
@@ -241,18 +241,19 @@ Partial Module ArticleValues
                     Do Until rsAttr.EOF
                         Dim lsAttribut As String = ConversionHelper.ToString(rsAttr("Attribut"))
                         Dim lsRowname = ConversionHelper.ToString(rsAttr("USER_Feld"))
-                        lsTemp = ReplaceZeichen(ConversionHelper.ToString(lLookUp.GetString(lsRowname, "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(rs("Artikelnummer")) & "'")), False, False)
+                        lsTemp = ConversionHelper.ToString(lLookUp.GetString(lsRowname, "KHKArtikel", "Mandant=" & _mandant.Id & " AND Artikelnummer='" & SqlText(rs("Artikelnummer")) & "'"))
                         'Gruppen Prüfen
                         lsComboboxName = ConversionHelper.ToString(lLookUp.GetString("ComboBoxSource", "USysClassFields", "Field='" & SqlText(lsRowname) & "' AND ComboBoxMode=2"))
                         If Not lsComboboxName = "" Then
                             lnComboboxVal = ConversionHelper.ToInt32(lLookUp.GetInt32("ID", "USysUserdefinedGroups", "Property ='" & SqlText(lsComboboxName) & "'"))
                             lsTemp = ConversionHelper.ToString(lLookUp.GetString("Bezeichnung", "KHKGruppen", "Mandant = " & _mandant.Id & " AND Typ = " & lnComboboxVal & " AND Gruppe = '" & SqlText(lsTemp) & "'"))
                         End If
+                        lsTemp = ReplaceZeichen(lsTemp, False, False)
 
                         ' Unlike attrN entries, empty extra fields are left out entirely. The
-                        ' leading comma is there because these entries follow the attribute
-                        ' entries.
-                        If Not lsTemp = "" Then lsAttr = lsAttrb.Append(",""" & lsAttribut & """:""" & lsTemp & """").ToString
+                        ' leading comma is added only when the text so far is not empty and does
+                        ' not already end with one.
+                        If Not lsTemp = "" Then lsAttr = lsAttrb.Append(If(lsAttr = "" OrElse lsAttr.EndsWith(","), "", ",") & """" & lsAttribut & """:""" & lsTemp & """").ToString
 
                         rsAttr.MoveNext()
                     Loop
