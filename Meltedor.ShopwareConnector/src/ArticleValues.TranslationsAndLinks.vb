@@ -52,6 +52,7 @@ mainuse_longdes:
                     translationvalues.Add("descriptionLong:3", ReplaceZeichen(DescriptionTranslation(rs), False, False))
                     GoTo output_values
                 Else
+                    translationRS.Close()
                     Return "[]"
                 End If
             Else
@@ -114,7 +115,7 @@ mainuse_entry:
 
                     If Not MetadatenRS.EOF = True Then
                         If Not ConversionHelper.ToString(MetadatenRS("BezeichnungImShop")) = "" Then
-                            translationvalues.Add("name:1", ReplaceZeichen(ConversionHelper.ToString(MetadatenRS("BezeichnungImShop")), False, False))
+                            translationvalues("name:1") = ReplaceZeichen(ConversionHelper.ToString(MetadatenRS("BezeichnungImShop")), False, False)
                         End If
                         translationvalues.Add("keywords:1", ConversionHelper.ToString(ReplaceZeichen(CStr(MetadatenRS("Keywords")), False, False)))
                         translationvalues.Add("description:1", ConversionHelper.ToString(ReplaceZeichen(CStr(MetadatenRS("Kurzbeschreibung")), False, False)))
@@ -139,6 +140,7 @@ mainuse_entry:
                         translationvalues.Add("attr19:1", ConversionHelper.ToString(ReplaceZeichen(ConversionHelper.ToString(MetadatenRS("attr19")), False, False)))
                         translationvalues.Add("attr20:1", ConversionHelper.ToString(ReplaceZeichen(ConversionHelper.ToString(MetadatenRS("attr20")), False, False)))
                     End If
+                    MetadatenRS.Close()
 
                     ' packUnit is added to every object whether or not metadata exists, so the
                     ' metadata fields may be missing but the unit never is.
@@ -180,7 +182,7 @@ output_values:
                     ' Otherwise the loop starts at the first translation row, with MainUse reset
                     ' so those rows take the normal path.
                     If MainUse = True Then
-                        If translationRS.EOF Then GoTo Leave_Loop Else GoTo nextlanguage
+                        If translationRS.EOF Then translationRS.Close() : GoTo Leave_Loop Else GoTo nextlanguage
                     End If
 Nextitem:
                     translationRS.MoveNext()
