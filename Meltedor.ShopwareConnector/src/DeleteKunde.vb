@@ -19,8 +19,8 @@ Module DeleteKunde
             Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer()
             Dim data As Generic.Dictionary(Of String, Object) = serializer.Deserialize(Of Generic.Dictionary(Of String, Object))(RestQuery)
         Catch ex As Exception
-            ' RestQuery starts as "", so a download that throws shows an empty message.
-            MsgBox(RestQuery, MsgBoxStyle.Critical, "Fehler")
+            ' RestQuery starts as "", so a download that throws shows the exception message instead.
+            MsgBox(If(RestQuery = "", ex.Message, RestQuery), MsgBoxStyle.Critical, "Fehler")
             Exit Sub
         End Try
     End Sub
