@@ -20,8 +20,10 @@ Module DeleteSupplier
             sQuery = "DELETE FROM jaldetoWebshopHersteller WHERE Mandant=" & CInt(_mandant.Id) & " AND HerstellerID=" & SupplierID
             CType(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sQuery)
         Catch ex As Exception
-            ' Empty if the download itself failed.
-            MsgBox(response, MsgBoxStyle.Critical, "Fehler")
+            ' Server response (empty if the download itself failed) followed by the exception text.
+            MsgBox(response & vbCrLf & ex.Message, MsgBoxStyle.Critical, "Fehler")
+        Finally
+            client.Dispose()
         End Try
 
     End Sub
