@@ -29,6 +29,9 @@ Module ImportOrders
 
         'In dieser Methode wird eine Liste der IDs aller noch nicht ausgelieferten Bestellungen erzeugt
         ReadOpenOrders(mycredentials, form_res.OrderIDs)
+        If form_res.OrderIDs Is Nothing Then
+            Exit Sub
+        End If
 
         ' A one-element array may be the empty marker from GetIDsOpenOrders, so only a single
         ' element is tested. Any other length opens the dialog directly.
@@ -63,13 +66,16 @@ Module ImportOrders
         rs = New GenericRecordset(_mandant.MainDevice)
 
         rs.Open(strsql, False)
-        Do Until rs.EOF
-            ' A failing order shows its message and returns False, and the loop continues with the
-            ' next one.
-            IUpdatePaymentStatusByOrderID(CInt(rs("OrderID")))
-            rs.MoveNext()
-        Loop
-        rs.Close()
+        Try
+            Do Until rs.EOF
+                ' A failing order shows its message and returns False, and the loop continues with the
+                ' next one.
+                IUpdatePaymentStatusByOrderID(CInt(rs("OrderID")))
+                rs.MoveNext()
+            Loop
+        Finally
+            rs.Close()
+        End Try
         rs = Nothing
 
     End Function
@@ -676,13 +682,12 @@ Module ImportOrders
                         End If
 
 
-                        overallposition = InStr(1, xml_note("articleNumber").InnerText, "_", vbTextCompare)
+                        overallposition = InStr(1, JaldeToStr, "_", vbTextCompare)
                         If overallposition <> 0 Then
 
-                            ' overallposition is found in the shop article number but applied to
-                            ' JaldeToStr, which may already hold the ERP Artikelnummer from the lookup
-                            ' above. For an unmapped "ABC_12" this gives AuspraegungID "12" and
-                            ' Bestellnummer "ABC".
+                            ' overallposition is searched in JaldeToStr, which may already hold the
+                            ' ERP Artikelnummer from the lookup above. For an unmapped "ABC_12" this
+                            ' gives AuspraegungID "12" and Bestellnummer "ABC".
                             rs2("AuspraegungID") = Mid(JaldeToStr, overallposition + 1, Len(JaldeToStr) - overallposition)
                             JaldeToStr = Mid(JaldeToStr, 1, overallposition - 1)
                         Else
@@ -776,6 +781,7 @@ Module ImportOrders
 
 ErrorHandling:
         rs1.Close()
+        rs2.Close()
         Return False
     End Function
 
@@ -863,6 +869,12 @@ ErrorHandling:
         Catch ex As Exception
             If bService = False Then
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Fehler")
+            Else
+                If bSQLLog = True Then
+                    ExecuteSQL("INSERT INTO jaldetoWebshopServiceLog(Event,Zeitpunkt,Message) VALUES ('Bestellungen',@p0,@p1)", Now(), ex.Message)
+                Else
+                    Tools.WriteServiceLog(sPathServiceLog, "Bestellungen", ex.Message)
+                End If
             End If
 
         End Try
