@@ -134,6 +134,18 @@ Public Class OrderTests
     End Sub
 
     <Fact>
+    Public Sub ReadOrdersServiceGoesOnPastAnOrderThatFailsValidation()
+        Settings(Mandant, 71136, "-1", 71137, "D10000")
+        PutOrder(613, 30013, change:=Sub(o) o("details")(1)("articleNumber") = "X999")
+        PutOrder(614, 30014)
+        Call New ShopwareConnector().InitMandantNET(Mandant, False)
+
+        Assert.True(Task.Run(Sub() Run("ReadOrdersService")).Wait(60000), "ReadOrdersService did not end")
+
+        Assert.Equal({0, 1}, {Lookup.RowCount("KHKVKBelege", "USER_jaldetoWebshopBestellID=30013"), Lookup.RowCount("KHKVKBelege", "USER_jaldetoWebshopBestellID=30014")})
+    End Sub
+
+    <Fact>
     Public Sub HighestPropertyWithTheValueGivesTheState()
         Settings(Mandant, 73011, "1", 73014, "1")
         PutOrder(605, 30005)

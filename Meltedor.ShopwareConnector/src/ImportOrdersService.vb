@@ -125,7 +125,7 @@ Module ImportOrdersService
                             ' does (10), the shop is not updated.
                             orderState = GetState(1)
                             ' CInt needs a numeric order ID; a non-numeric one throws here after
-                            ' the import and is swallowed below, so n is not counted.
+                            ' the import and is caught and logged below, so n is not counted.
                             If Not orderState = State.StateOhne Then Call UpdateOrders.IUpdateOrderByID(CInt(OrderIDs(i)), orderState)
                         End If
                         Threading.Thread.Sleep(100)
@@ -133,13 +133,18 @@ Module ImportOrdersService
                         ' where ImportOrder2 returned False.
                         n += 1
                     Catch ex As Exception
+                        If bSQLLog = True Then
+                            ExecuteSQL("INSERT INTO jaldetoWebshopServiceLog(Event,Zeitpunkt,Message) VALUES ('Bestellungen',@p0,@p1)", Now, ex.Message)
+                        Else
+                            WriteServiceLog(sPathServiceLog, "Bestellungen", ex.Message)
+                        End If
                     End Try
                 End If
                 i += 1
             End While
             ' Pre-documents are only built when property 71136 is set (-1); property 71137
             ' supplies the customer account used in CreateVorbeleg.
-            If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71136)) = -1 And ConversionHelper.ToString(_mandant.PropertyManager.GetValue(71137)) >= "" Then Call CreateVorbeleg(iVorbelege)
+            If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71136)) = -1 And ConversionHelper.ToString(_mandant.PropertyManager.GetValue(71137)) <> "" Then Call CreateVorbeleg(iVorbelege)
 
         Catch ex As Exception
             If bSQLLog = True Then
@@ -160,7 +165,7 @@ Module ImportOrdersService
             End If
             ' Same condition as the CreateVorbeleg call above; keep both in step or the logged
             ' pre-document count will not match.
-            If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71136)) = -1 And ConversionHelper.ToString(_mandant.PropertyManager.GetValue(71137)) >= "" Then
+            If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71136)) = -1 And ConversionHelper.ToString(_mandant.PropertyManager.GetValue(71137)) <> "" Then
                 If bSQLLog = True Then
                     sSQL = "INSERT INTO jaldetoWebshopServiceLog(Event,Zeitpunkt,Message) VALUES('Bestellungen','" & Now & "','Anzahl Vorbelege Bestellungen: " & iVorbelege & "')"
                     _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sSQL)
@@ -245,6 +250,7 @@ Module ImportOrdersService
         Dim bSave As Boolean
         Dim iCount As Integer = 0
         Dim iNext As Integer = -1
+        Dim lFehlerIDs As New List(Of Integer)
         Dim curWaehrung As _Waehrung
 
         Try
@@ -252,8 +258,8 @@ Module ImportOrdersService
             RS = New GenericRecordset(_mandant.MainDevice)
             RS.Open(sSQL, False)
             iNext = RS.RecordCount
-            ' A nonzero iNext counts as True, so the loop runs while iNext is not zero. iNext only
-            ' drops when the document passed Validate.
+            ' A nonzero iNext counts as True, so the loop runs while iNext is not zero. iNext drops
+            ' once for each order processed in this run.
             While (iNext)
                 ' The set is read again each time because a saved document carries
                 ' USER_jaldetoWebshopBestellID, which removes its order from the result. The first row
@@ -262,11 +268,15 @@ Module ImportOrdersService
                     sSQL = "SELECT * FROM jaldetoWebshopBelege SB WHERE SB.Mandant=" & _mandant.Id & " AND SB.Erzeugt=0 AND (SELECT COUNT(BelID) FROM KHKVKBelege WHERE USER_jaldetoWebshopBestellID=SB.ID)=0"
                     RS = New GenericRecordset(_mandant.MainDevice)
                     RS.Open(sSQL, False)
-                    If RS.RecordCount = 0 Then GoTo schluss
+                    ' Orders that failed in this run are still in the result and are passed over.
+                    While Not RS.EOF AndAlso lFehlerIDs.Contains(ConversionHelper.ToInt32(RS("ID")))
+                        RS.MoveNext()
+                    End While
+                    If RS.EOF Then GoTo schluss
                 End If
                 beleg = New Beleg(_mandant, Erfassungsart.ID_Auftrag)
 
-                beleg.Initialize("VWA", Now.Date, 2017)
+                beleg.Initialize("VWA", Now.Date, Now.Year)
                 beleg.Bearbeiter = ConversionHelper.ToString(_mandant.Benutzer.Name)
                 ' Property 71137 is the customer account all shop documents are booked to.
                 beleg.SetKonto(_mandant.PropertyManager.GetValue(71137), False)
@@ -464,7 +474,9 @@ Module ImportOrdersService
                     Else
                         WriteServiceLog(sPathServiceLog, "Bestellungen", beleg.Errors(0).Description)
                     End If
+                    iNext -= 1
                 End If
+                If Not bSave Then lFehlerIDs.Add(ConversionHelper.ToInt32(beleg.UserProperty("USER_jaldetoWebshopBestellID")))
                 iCount += 1
             End While
             Exit Sub
