@@ -74,6 +74,7 @@ Module UpdateArticles
             Dim Serializer As New Web.Script.Serialization.JavaScriptSerializer
             Dim Dwn As Dictionary(Of String, Object) = Serializer.Deserialize(Of Dictionary(Of String, Object))(downloadString)
             bSuccess = CBool(Dwn("success"))
+            If Not bSuccess Then Throw New InvalidOperationException(downloadString)
 
         Catch ex As Exception
             ' downloadString is still Nothing here if the request itself threw before returning.
@@ -157,6 +158,7 @@ Module UpdateArticles
         rs.Open(strSQL, False)
         If rs.EOF Then
             MsgBox("Es wurden keine Daten zum Artikel " & Artikelnummer & " gefunden!", MsgBoxStyle.Exclamation, "Keine Daten")
+            rs.Close()
             Exit Sub
         End If
 
@@ -260,6 +262,7 @@ Module UpdateArticles
         rs.Open(strSQL, False)
         If rs.EOF Then
             MsgBox("Es wurden keine Daten zum Artikel " & Artikelnummer & " gefunden!", MsgBoxStyle.Exclamation, "Keine Daten")
+            rs.Close()
             Exit Sub
         End If
 
@@ -355,6 +358,7 @@ Module UpdateArticles
         If Not (ShopwareConnector._mandant.PropertyManager.GetValue(71088) < -1 AndAlso (Sagede.Core.Tools.ConversionHelper.ToString(_Lookup.GetString("Artikelnummer", "jaldetoWebshopImages", "Mandant=" & ShopwareConnector._mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & EscapeSql(Sagede.Core.Tools.ConversionHelper.ToString(rs.Item("Artikelnummer"))) & "' AND Position=1")) = "" And Sagede.Core.Tools.ConversionHelper.ToString(_Lookup.GetString("Artikelnummer", "jaldetoWebshopDownloads", "Mandant=" & ShopwareConnector._mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & EscapeSql(Sagede.Core.Tools.ConversionHelper.ToString(rs.Item("Artikelnummer"))) & "' AND Position=1")) = "")) Then
             If rs.EOF Then
                 MsgBox("Es wurden keine Daten zum Artikel " & Artikelnummer & " gefunden!", MsgBoxStyle.Exclamation, "Keine Daten")
+                rs.Close()
                 Exit Sub
             End If
 
