@@ -18,7 +18,7 @@ Module UpdateCategories
 
         Dim cred As String = Meltedor.ShopwareConnector.Tools.GetCredentials
         If cred = "" Then Exit Sub
-        Dim rsKat As Sagede.OfficeLine.Data.IGenericRecordset
+        Dim rsKat As Sagede.OfficeLine.Data.IGenericRecordset = Nothing
 
         Try
             Dim strSQL As String = "SELECT * from jaldetoWebshopKategorien WHERE Mandant =" & CInt(ShopwareConnector._mandant.Id) & " AND KatID =" & catId & ""
@@ -45,15 +45,15 @@ Module UpdateCategories
                 'V5
 
                 sUrl = cred & "&mode=2&id=categories/" & catId & "&data=" & add_Category(catId, iOLPID, CStr(rsKat("KategorienName")), CInt(rsKat("Position")),
-                CStr(rsKat("MetaDescription")), CStr(rsKat("MetaKeywords")), CStr(rsKat("cmsHeadline")), Sagede.Core.Tools.ConversionHelper.ToString(rsKat("Beschreibung")),
-                CStr(rsKat("Template")), Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("Active")), Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("Darstellungswechsel")), Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("blog")),
+                Sagede.Core.Tools.ConversionHelper.ToString(rsKat("MetaDescription")), Sagede.Core.Tools.ConversionHelper.ToString(rsKat("MetaKeywords")), Sagede.Core.Tools.ConversionHelper.ToString(rsKat("cmsHeadline")), Sagede.Core.Tools.ConversionHelper.ToString(rsKat("Beschreibung")),
+                Sagede.Core.Tools.ConversionHelper.ToString(rsKat("Template")), Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("Active")), Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("Darstellungswechsel")), Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("blog")),
                 Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("TopN")), Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("FilterG")), Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("FilterA")))
 
             ElseIf ShopwareConnector._mandant.PropertyManager.GetValue(71088) < -1 Or ShopwareConnector._mandant.PropertyManager.GetValue(71088) = -4 Then
                 'v5.1.x,v5.2.x
                 sUrl = cred & "&mode=26&id=" & catId & "&data=" & add_Category(catId, iOLPID, CStr(rsKat("KategorienName")), CInt(rsKat("Position")),
-                CStr(rsKat("MetaDescription")), CStr(rsKat("MetaKeywords")), CStr(rsKat("cmsHeadline")), Sagede.Core.Tools.ConversionHelper.ToString(rsKat("Beschreibung")),
-                CStr(rsKat("Template")), Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("Active")), Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("Darstellungswechsel")), Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("blog")),
+                Sagede.Core.Tools.ConversionHelper.ToString(rsKat("MetaDescription")), Sagede.Core.Tools.ConversionHelper.ToString(rsKat("MetaKeywords")), Sagede.Core.Tools.ConversionHelper.ToString(rsKat("cmsHeadline")), Sagede.Core.Tools.ConversionHelper.ToString(rsKat("Beschreibung")),
+                Sagede.Core.Tools.ConversionHelper.ToString(rsKat("Template")), Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("Active")), Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("Darstellungswechsel")), Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("blog")),
                 Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("TopN")), Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("FilterG")), Sagede.Core.Tools.ConversionHelper.ToBoolean(rsKat("FilterA")))
 
             End If
@@ -68,6 +68,10 @@ Module UpdateCategories
 
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation, "Fehler")
+        Finally
+            If rsKat IsNot Nothing Then
+                rsKat.Close()
+            End If
         End Try
     End Sub
 
