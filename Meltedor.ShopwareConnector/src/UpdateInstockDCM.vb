@@ -35,7 +35,7 @@ Module UpdateInstockDCM
         credentials = GetCredentials()
         ' credentials is the URL prefix that the query parameters are added to. If it is empty,
         ' nothing is read or sent.
-        If credentials = "" Then Exit Sub
+        If credentials = "" Then wc.Dispose() : Exit Sub
 
         Dim conn As IGenericConnection
         conn = _mandant.MainDevice.GenericConnection
@@ -189,6 +189,7 @@ Module UpdateInstockDCM
         ' rs stays Nothing when bVar is False, so it is only closed if it was opened.
         If rs IsNot Nothing Then rs.Close()
         rs = Nothing
+        wc.Dispose()
         BasicFunctions = Nothing
         DateFunctions = Nothing
 
