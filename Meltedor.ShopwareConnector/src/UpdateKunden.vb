@@ -17,10 +17,11 @@ Module UpdateKunden
         Try
             sResult = Client.DownloadString(sUrl)
             Dim serializer As New JavaScriptSerializer()
-            ' Errors from the request or from parsing the reply show no message.
+            ' Errors from the request or from parsing the reply are shown in a message.
             Dim arrJSONDecode As Dictionary(Of String, Object) = serializer.Deserialize(Of Dictionary(Of String, Object))(sResult)
 
         Catch ex As Exception
+            MsgBox(ex.Message, vbCritical, "Fehler")
         End Try
     End Sub
 
@@ -39,11 +40,11 @@ Module UpdateKunden
             Dim serializer As New JavaScriptSerializer()
             Dim arrJSONDecode As Dictionary(Of String, Object) = serializer.Deserialize(Of Dictionary(Of String, Object))(sResult)
             ' The reply must be a JSON object whose "data" entry has an "id". Otherwise the Catch
-            ' shows the raw reply, which is empty when the request itself failed.
+            ' shows the raw reply, or the exception message when the request itself failed.
             CustomerGroupID = CInt(arrJSONDecode("data")("id"))
 
         Catch ex As Exception
-            MsgBox(sResult, vbCritical, "Fehler")
+            MsgBox(If(sResult = "", ex.Message, sResult), vbCritical, "Fehler")
         End Try
     End Sub
 
