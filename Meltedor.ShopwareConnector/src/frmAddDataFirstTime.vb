@@ -70,6 +70,7 @@ Public Class frmAddDataFirstTime
                 ' Answering No closes the dialog without creating categories or showing the
                 ' completion message.
                 add_catid = False
+                objMain.Close()
                 Me.Close()
                 Exit Sub
 
