@@ -75,6 +75,7 @@ Public Class frmGetCategories
                 lpRS = New GenericRecordset(ShopwareConnector._mandant.MainDevice)
 
                 lpRS.Open(sString2, False)
+                Try
 
                 Dim Tabelle As String = "categories/" & lpCatIDs(i)
                 URL = strCredentials & "&mode=20" & "&section=" & Tabelle
@@ -92,10 +93,13 @@ Public Class frmGetCategories
                     node2.Save(Convert.ToString(ShopwareConnector._mandant.PropertyManager.GetValue(71067)) & "Category.xml")
                     AddCategories.UpdateCategory(lpRS)
                 Catch ex As Exception
+                    MsgBox(ex.Message)
                 End Try
 
+                Finally
                 lpRS.Close()
                 lpRS = Nothing
+                End Try
             Else
                 'Prüfen ob Artikel in Shopware angelegt ist bzw. die Kategorie zugewiesen ist
                 If (lpCatIDs(i) = 1) Then
@@ -130,6 +134,7 @@ Public Class frmGetCategories
                             node3.Save(Convert.ToString(ShopwareConnector._mandant.PropertyManager.GetValue(71067)) & "Category.xml")
                             AddCategories.ImportCategories(node3)
                         Catch ex As Exception
+                            MsgBox(ex.Message)
                         End Try
                     End If
                 End If
