@@ -71,7 +71,13 @@ Public Class frmImportArticles
         url = authinfo & "&mode=50"
 
         'XML Daten downloaden
-        responsebody = client.DownloadString(url)
+        Try
+            responsebody = client.DownloadString(url)
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Fehler")
+            Close()
+            Exit Sub
+        End Try
         Dim iMsgBox As Integer
         Dim Attributes As Boolean
         Dim ArtB As Boolean
@@ -127,12 +133,11 @@ Public Class frmImportArticles
                 ' downloaded.
                 If lookup.GetInt32("ShopwareID", "jaldetoWebshopArtikel", "Mandant=" & _mandant.Id & " AND ShopwareID=" & ConversionHelper.ToInt32(ArticleIDs(iIndex)) & "") = 0 Then         'URL für einzelen Artikel
                     url = authinfo & "&mode=51&id=" & ArticleIDs(iIndex)
-                    'Download des einzelnen Artikels
-                    responsebody = client.DownloadString(url)
-
                     ' A failure for one article shows a message and the loop goes on; such
                     ' articles are not counted in iFehler or written to the log.
                     Try
+                        'Download des einzelnen Artikels
+                        responsebody = client.DownloadString(url)
                         'Pasen der einzelnen Artikels in ein Dictionary
                         Dim serializer As New System.Web.Script.Serialization.JavaScriptSerializer
                         Dim dictArticle As Dictionary(Of String, Object) = serializer.Deserialize(Of Dictionary(Of String, Object))(responsebody)
@@ -392,7 +397,7 @@ Public Class frmImportArticles
                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                     Catch ex As Exception
                         sFehlertext = ex.Message
-                        ' The err label removes only the jaldetoWebshopArtikel row.
+                        ' The err label removes the rows written for this article.
                         GoTo err
                     End Try
                 Next
@@ -547,12 +552,14 @@ Public Class frmImportArticles
                             sArtikelFehler = sArtikelFehler & vbCrLf & ArtikelNr & ": " & ex.Message
                         End If
                         jaldetoRecset = Nothing
-                        ' This rollback removes the main row, the node row and every variant row
-                        ' with this parent number.
+                        ' This rollback removes the main row, the link, category and node rows and
+                        ' every variant row with this parent number.
                         sSQL = "DELETE FROM jaldetoWebshopArtikel WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & sArtikelNrSql & "'"
                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                         sSQL = "DELETE FROM jaldetoWebshopArtikelNode WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & sArtikelNrSql & "'"
                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
+                        ExecuteSQL("DELETE FROM jaldetoWebshopArtikelKategorien WHERE Mandant=@p0 AND WebshopID=@p1 AND Artikelnummer=@p2", _mandant.Id, WebshopID, ArtikelNr)
+                        ExecuteSQL("DELETE FROM jaldetoWebshopArtikelLinks WHERE Mandant=@p0 AND WebshopID=@p1 AND Artikelnummer=@p2", _mandant.Id, WebshopID, ArtikelNr)
                         sSQL = "DELETE FROM jaldetoWebshopArtikelVariantenChildren WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND VaterArtikelnummer='" & sArtikelNrSql & "'"
                         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
                         Exit Sub
@@ -590,6 +597,9 @@ err:
         'Rückabwicklung
         sSQL = "DELETE FROM jaldetoWebshopArtikel WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & WebshopID & " AND Artikelnummer='" & sArtikelNrSql & "'"
         DirectCast(_mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQL)
+        ExecuteSQL("DELETE FROM jaldetoWebshopArtikelLinks WHERE Mandant=@p0 AND WebshopID=@p1 AND Artikelnummer=@p2", _mandant.Id, WebshopID, ArtikelNr)
+        ExecuteSQL("DELETE FROM jaldetoWebshopArtikelKategorien WHERE Mandant=@p0 AND WebshopID=@p1 AND Artikelnummer=@p2", _mandant.Id, WebshopID, ArtikelNr)
+        ExecuteSQL("DELETE FROM jaldetoWebshopArtikelNode WHERE Mandant=@p0 AND WebshopID=@p1 AND Artikelnummer=@p2", _mandant.Id, WebshopID, ArtikelNr)
     End Sub
 #End Region
 End Class
