@@ -70,11 +70,12 @@ Public Class frmImportCategoryPositions
 
             ' Only categories already stored for this Mandant and webshop are updated. A
             ' non-numeric ID makes CLng throw and ends the import.
-            If ConversionHelper.ToInt32(oLookup.GetInt32("KatID", "jaldetoWebshopKategorien", "Mandant=" & _Mandant.Id & " AND WebshopID = " & WebshopID & " AND KatID=" & CLng(aKatIDs(i)) & "")) Then
+            If aKatIDs(i) <> vbNullString AndAlso ConversionHelper.ToInt32(oLookup.GetInt32("KatID", "jaldetoWebshopKategorien", "Mandant=" & _Mandant.Id & " AND WebshopID = " & WebshopID & " AND KatID=" & CLng(aKatIDs(i)) & "")) Then
                 sSQL = "SELECT KatID,Mandant,WebshopID,KategorienName,Position FROM jaldetoWebshopKategorien WHERE Mandant=" & _Mandant.Id & " AND WebshopID = " & WebshopID & " AND KatID=" & CLng(aKatIDs(i)) & ""
 
                 oRecordset = New GenericRecordset(_Mandant.MainDevice)
                 oRecordset.Open(sSQL, False)
+                Try
 
                 sKatID = "categories/" & aKatIDs(i)
                 ' An ID of 12 requests section=categories/12.
@@ -98,8 +99,10 @@ Public Class frmImportCategoryPositions
                 Catch ex As Exception
                 End Try
 
-                oRecordset.Close()
-                oRecordset = Nothing
+                Finally
+                    oRecordset.Close()
+                    oRecordset = Nothing
+                End Try
 
             End If
 
