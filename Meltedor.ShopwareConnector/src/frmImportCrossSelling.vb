@@ -76,7 +76,7 @@ Public Class frmImportCrossSelling
             ' ends at Maximum.
             Do Until iCounter = ArticleIDs.Length
 
-                If ArticleIDs(i) = vbNullString Then
+                If ArticleIDs(iCounter) = vbNullString Then
                     lblAnzahl.Text = "[" + CStr(iCounter) + " / " + CStr(iCounter) + "]"
                 Else
                     ' A zero-based iCounter of 2 with 10 IDs shows "[3 / 10]".
@@ -128,7 +128,7 @@ Public Class frmImportCrossSelling
         Catch ex As Exception
             ' An error here ends the loop for all remaining articles, but the error file is still
             ' closed and the form still closes.
-            Logger.LogInformation("ArticleID: " + ArticleIDs(iCounter) + "|" & ex.Message)
+            Logger.LogInformation("ArticleID: " + If(ArticleIDs Is Nothing, "", ArticleIDs(iCounter)) + "|" & ex.Message)
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Fehler")
         End Try
 
