@@ -109,6 +109,7 @@ Public Class frmUpdatePrices
 
         WArticle = New Sagede.OfficeLine.Data.GenericRecordset(_mandant.MainDevice)
         WArticle.Open(strSQL, False)
+        Try
         Me.ProgressBar.Step = 1
         ' Skipped rows also step the bar, so it reaches Maximum exactly at the end.
         Me.ProgressBar.Maximum = WArticle.RecordCount
@@ -160,7 +161,7 @@ Public Class frmUpdatePrices
                                 ' ArtID comes from the parent's jaldetoWebshopArtikel row, and the
                                 ' variant number is the child number, so each child row updates
                                 ' one variant of its parent.
-                                url = cred & "&mode=15&id=articles/" & ArtID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString(WArticle("Artikelnummer")) & """,""prices"":" & AddArticles.add_prices(WArticle) & "}]}"
+                                url = cred & "&mode=15&id=articles/" & ArtID & "&data={""variants"":[{""number"":""" & Uri.EscapeDataString(ConversionHelper.ToString(WArticle("Artikelnummer")).Replace("\", "\\").Replace("""", "\""")) & """,""prices"":" & AddArticles.add_prices(WArticle) & "}]}"
 
                                 result = shopware.DownloadString(url)
                             End If
@@ -177,7 +178,10 @@ Public Class frmUpdatePrices
             WArticle.MoveNext()
             i = i + 1
         End While
+        Finally
         WArticle.Close()
+        shopware.Dispose()
+        End Try
         MsgBox("Die Preise wurden aktualisiert!", MsgBoxStyle.Information, "Aktualisierung Preise")
         Me.Close()
     End Sub
