@@ -59,6 +59,8 @@ Module UpdateOrderService
 
         Catch ex As Exception
 
+            MsgBox(ex.Message, MsgBoxStyle.Critical, "Fehler")
+
 
 
         End Try
@@ -92,6 +94,8 @@ Module UpdateSupplier
             Dim response As Dictionary(Of String, Object) = javaScriptSerializer.Deserialize(Of Dictionary(Of String, Object))(Body)
 
         Catch myexception As Exception
+
+            MsgBox(myexception.Message, MsgBoxStyle.Critical, "Fehler")
 
 
         End Try
@@ -133,7 +137,7 @@ Module CreateSupplier
             CType(ShopwareConnector._mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sString)
         Catch myexception As Exception
 
-            MsgBox(Body, MsgBoxStyle.Critical, "Fehler")
+            MsgBox(myexception.Message & vbCrLf & Body, MsgBoxStyle.Critical, "Fehler")
 
         End Try
 
