@@ -52,7 +52,7 @@ Public Class cLogin
         strIniPath = subKey.GetValue("InstallLocation") & "Shared\ShopwareServiceLogin.ini"
 
         Try
-            Dim sr As StreamReader = My.Computer.FileSystem.OpenTextFileReader(strIniPath)
+            Using sr As StreamReader = My.Computer.FileSystem.OpenTextFileReader(strIniPath)
             Dim strLine As String
             Dim strLine2 As String
 
@@ -65,6 +65,7 @@ Public Class cLogin
             ' unchanged.
             iMandant = sr.ReadLine()
             sr.Close()
+            End Using
 
         Catch ex As Exception
 
