@@ -51,7 +51,7 @@ Public Class cMandant
 
         Dim strSQL As String
         Dim sw As StreamWriter
-        If MeltedorShopwareService.bSQLLog = True Then
+        If MeltedorShopwareService.bSQLLog = True AndAlso _Mandant IsNot Nothing Then
 
             ' Single quotes are doubled so the values stay inside the SQL literals. Now is written
             ' in the current culture's date format.
