@@ -20,5 +20,6 @@ Public Class MeltedorSupport
         frm.momentaneSchnittstellenVersion = SchnittstellenVersion
         ' Modal, so this call returns only after the user closes the form.
         frm.ShowDialog()
+        frm.Dispose()
     End Sub
 End Class
