@@ -165,10 +165,12 @@ Public Class ShopwareFunctions
             Loop
             lAdressen.Close()
             lAdressen = Nothing
+            Dim bGespeichert As Boolean = False
             Try
                 Adresse.Save()
+                bGespeichert = True
                 ' Runs after Save because the UPDATE uses the key of the stored address. If it
-                ' throws, the method returns False although the address is already saved.
+                ' throws, the saved address is deleted again and the method returns False.
                 If _Mandant.PropertyManager.GetValue(71088) < 0 Then
                     Dim sSQLKopfdatentext As String
 
@@ -176,6 +178,13 @@ Public Class ShopwareFunctions
                     CType(_Mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQLKopfdatentext)
                 End If
             Catch ex As Exception
+                If bGespeichert Then
+                    Try
+                        Adresse.Delete()
+                    Catch ex2 As Exception
+
+                    End Try
+                End If
                 Return False
             End Try
             ' Set only after a successful save; callers read it through AdressID to pass to
@@ -599,6 +608,7 @@ Public Class ShopwareFunctions
             Exit Sub
         End If
         sSQLstring = "SELECT * FROM jaldetoWebshopKunden WHERE 1=2"
+        WebshopkundenExt.Dispose()
         WebshopkundenExt = New GenericRecordset(_Mandant.MainDevice)
         WebshopkundenExt.Open(sSQLstring, False)
         WebshopkundenExt.AddNew()
@@ -614,7 +624,7 @@ Public Class ShopwareFunctions
 #Region "Bilder auslesen"
 
     ''' <summary>
-    ''' Removes every image row with AuspraegungID 0 regardless of Mandant or WebshopID before
+    ''' Removes every image row with AuspraegungID 0 of this Mandant and WebshopID before
     ''' re-reading the folder. Pfad must end with a path separator, since file names are appended
     ''' directly.
     ''' </summary>
@@ -630,7 +640,7 @@ Public Class ShopwareFunctions
         BildID = 0
         _Mandant = Mandant.GetRealObject
         Try
-            sSQLString = "DELETE FROM jaldetoWebshopImages WHERE AuspraegungID=0"
+            sSQLString = "DELETE FROM jaldetoWebshopImages WHERE AuspraegungID=0 AND Mandant = " & _Mandant.Id & " AND WebshopID = " & WebshopID
             CType(_Mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(sSQLString)
             ' Files run in reverse order, and each new image takes the next position, so this
             ' order decides the image order. An exception stops the loop, keeps rows already
@@ -662,8 +672,8 @@ Public Class ShopwareFunctions
             dir = New DirectoryInfo(Pfad)
 
             ' Matches any file whose name starts with the article number, so "100" also picks up
-            ' "1001_1.jpg". Such files are stored under their own base name, but the existence
-            ' check and the position use Artikel.
+            ' "1001_1.jpg". Such files are stored and checked under their own base name, but the
+            ' position uses Artikel.
             diar1 = dir.GetFiles(Artikel & "*")
 
             i = 0
@@ -684,7 +694,7 @@ Public Class ShopwareFunctions
                     If diar1(n).Extension = ".jpg" Or diar1(n).Extension = ".jpeg" Or diar1(n).Extension = ".JPG" Or diar1(n).Extension = ".JPEG" Or diar1(n).Extension = ".png" Or diar1(n).Extension = ".PNG" Then
                         ' A file already registered under this path for the article is skipped, so
                         ' repeated runs do not add duplicates.
-                        If BildVorhanden(Artikel, Pfad & diar1(n).Name) = False Then
+                        If BildVorhanden(BildnameErmitteln(diar1(n).Name), Pfad & diar1(n).Name) = False Then
                             i = i + 1
 
                             BildID = GetBildID()
@@ -833,10 +843,11 @@ Public Class ShopwareFunctions
         Dim lImages As New GenericRecordset(_Mandant.MainDevice)
         lImages.Open(sSQLString, False)
         If lImages.EOF = False Then
-            Return ConversionHelper.ToInt32(lImages("Max")) + 1
+            GetPDFID = ConversionHelper.ToInt32(lImages("Max")) + 1
         Else
-            Return 1
+            GetPDFID = 1
         End If
+        lImages.Close()
     End Function
     ''' <summary>
     ''' Same as GetPDFID, for BildID across all of jaldetoWebshopImages.
@@ -847,10 +858,11 @@ Public Class ShopwareFunctions
         Dim lImages As New GenericRecordset(_Mandant.MainDevice)
         lImages.Open(sSQLString, False)
         If lImages.EOF = False Then
-            Return ConversionHelper.ToInt32(lImages("Max")) + 1
+            GetBildID = ConversionHelper.ToInt32(lImages("Max")) + 1
         Else
-            Return 1
+            GetBildID = 1
         End If
+        lImages.Close()
     End Function
     ''' <summary>
     ''' Cuts the name at the first separator from SetZeichen, else at the last dot. With "_":
@@ -924,10 +936,11 @@ Public Class ShopwareFunctions
         Dim lImages As New GenericRecordset(_Mandant.MainDevice)
         lImages.Open(sSQLString, False)
         If lImages.EOF = False Then
-            Return ConversionHelper.ToInt32(lImages("Max"))
+            MaxBildPosition = ConversionHelper.ToInt32(lImages("Max"))
         Else
-            Return 0
+            MaxBildPosition = 0
         End If
+        lImages.Close()
     End Function
 
 
@@ -969,10 +982,11 @@ Public Class ShopwareFunctions
         Dim lDownloads As New GenericRecordset(_Mandant.MainDevice)
         lDownloads.Open(sSQLString, False)
         If lDownloads.EOF = False Then
-            Return ConversionHelper.ToInt32(lDownloads("Max"))
+            MaxPDFPosition = ConversionHelper.ToInt32(lDownloads("Max"))
         Else
-            Return 0
+            MaxPDFPosition = 0
         End If
+        lDownloads.Close()
     End Function
 
     ''' <summary>
