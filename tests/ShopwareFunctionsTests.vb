@@ -111,6 +111,11 @@ Public Class ShopwareFunctionsTests
         Assert.True(Run("BilderAuslesenEinzeln", "@Mandant", path, 1, "4711"))
         Assert.Equal($"4711|{path}4711_3.jpg|Schraube|3", images()(2))
         Assert.Equal(4, images().Count)
+
+        ' Reading the folder again for webshop 1 leaves webshop 2's images alone.
+        Query("INSERT INTO jaldetoWebshopImages (Mandant, WebshopID, Artikelnummer, Bild, Position) VALUES (1, 2, '4712', 'anders.png', 1)")
+        Assert.True(Run("BilderAuslesen", "@Mandant", path, 1))
+        Assert.Equal({"4712|anders.png"}, Query("SELECT Artikelnummer, Bild FROM jaldetoWebshopImages WHERE WebshopID=2"))
     End Sub
 
     <Fact>

@@ -151,8 +151,10 @@ Public Class ShopwareFunctions
         ufRS.Close()
         ufRS = Nothing
 
+        Dim bGespeichert As Boolean = False
         Try
             eItem.Save()
+            bGespeichert = True
             ' The shop customer number is written with plain SQL after Save, because the new
             ' Adresse key exists only once the row has been saved.
             If _Mandant.PropertyManager.GetValue(71088) < 0 Then
@@ -162,6 +164,13 @@ Public Class ShopwareFunctions
             End If
 
         Catch ex As Exception
+            ' An address that was saved but could not get its shop customer number is removed again.
+            If bGespeichert Then
+                Try
+                    eItem.Delete()
+                Catch exDelete As Exception
+                End Try
+            End If
             CreateAdresse = False
             Exit Function
         End Try
@@ -556,6 +565,7 @@ Public Class ShopwareFunctions
             pubRS.Dispose()
         Else
             strSQL = "SELECT * FROM jaldetoWebshopKunden WHERE 1=2"
+            pubRS.Dispose()
             pubRS = New GenericRecordset(CType(_Mandant.MainDevice, IGenericDevice))
             pubRS.Open(strSQL, False)
             pubRS.AddNew()
@@ -580,9 +590,9 @@ Public Class ShopwareFunctions
 
         Try
             Dim i As Integer
-            ' Every image row with AuspraegungID 0 is removed, with no Mandant or webshop filter,
-            ' before the directory is read again.
-            strSQL = "DELETE FROM jaldetoWebshopImages WHERE AuspraegungID=0"
+            ' Every image row with AuspraegungID 0 of this Mandant and webshop is removed before the
+            ' directory is read again.
+            strSQL = "DELETE FROM jaldetoWebshopImages WHERE AuspraegungID=0 AND Mandant = " & _Mandant.Id & " AND WebshopID = " & WebshopID
             CType(_Mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strSQL)
             For i = dirFiles.Length - 1 To 0 Step -1
                 ' The extension match is case-sensitive and covers only these six spellings, so
@@ -809,6 +819,7 @@ Public Class ShopwareFunctions
         Else
             GetPDFID = 1
         End If
+        pubRS.Close()
     End Function
     Private Function GetBildID() As Long
         Dim strSQL As String
@@ -823,6 +834,7 @@ Public Class ShopwareFunctions
         Else
             GetBildID = 1
         End If
+        pubRS.Close()
     End Function
     Public Function BildnameErmitteln(ByVal Bild As String) As String
         Dim iPos As Integer
@@ -899,6 +911,7 @@ Public Class ShopwareFunctions
         Else
             MaxBildPosition = 0
         End If
+        pubRS.Close()
     End Function
     Public Function PDFpositionErmitteln(ByVal PDF As String, Optional ByVal WebshopID As Integer = 0, Optional ByVal Artikelnummer As String = "") As Long
         Dim iPos, iPos2, iLaenge As Integer
@@ -938,6 +951,7 @@ Public Class ShopwareFunctions
         Else
             MaxPDFPosition = 0
         End If
+        pubRS.Close()
     End Function
     Public Sub Bildeintrag(ByVal WebshopID As Long, ByVal Artikel As String, ByVal MandantID As Integer, ByVal AuspraegungID As Long, ByVal BildPfad As String, ByVal Titel As String, ByVal Position As Long, ByVal BildID As Long)
         Dim strSQL As String
