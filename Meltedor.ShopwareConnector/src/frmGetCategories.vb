@@ -77,28 +77,28 @@ Public Class frmGetCategories
                 lpRS.Open(sString2, False)
                 Try
 
-                Dim Tabelle As String = "categories/" & lpCatIDs(i)
-                URL = strCredentials & "&mode=20" & "&section=" & Tabelle
+                    Dim Tabelle As String = "categories/" & lpCatIDs(i)
+                    URL = strCredentials & "&mode=20" & "&section=" & Tabelle
 
-                Body = (myClient.DownloadString(URL))
+                    Body = (myClient.DownloadString(URL))
 
-                ' Text as XML
-                Dim node2 As XmlDocument = New XmlDocument
+                    ' Text as XML
+                    Dim node2 As XmlDocument = New XmlDocument
 
-                Dim root2 As XmlElement = node.CreateElement("RootNode")
+                    Dim root2 As XmlElement = node.CreateElement("RootNode")
 
-                Try
-                    node2 = JsonConvert.DeserializeXmlNode(Body, "RootNode")
+                    Try
+                        node2 = JsonConvert.DeserializeXmlNode(Body, "RootNode")
 
-                    node2.Save(Convert.ToString(ShopwareConnector._mandant.PropertyManager.GetValue(71067)) & "Category.xml")
-                    AddCategories.UpdateCategory(lpRS)
-                Catch ex As Exception
-                    MsgBox(ex.Message)
-                End Try
+                        node2.Save(Convert.ToString(ShopwareConnector._mandant.PropertyManager.GetValue(71067)) & "Category.xml")
+                        AddCategories.UpdateCategory(lpRS)
+                    Catch ex As Exception
+                        MsgBox(ex.Message)
+                    End Try
 
                 Finally
-                lpRS.Close()
-                lpRS = Nothing
+                    lpRS.Close()
+                    lpRS = Nothing
                 End Try
             Else
                 'Prüfen ob Artikel in Shopware angelegt ist bzw. die Kategorie zugewiesen ist

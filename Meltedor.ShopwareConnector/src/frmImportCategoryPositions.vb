@@ -77,27 +77,27 @@ Public Class frmImportCategoryPositions
                 oRecordset.Open(sSQL, False)
                 Try
 
-                sKatID = "categories/" & aKatIDs(i)
-                ' An ID of 12 requests section=categories/12.
-                sUrl = sUrlCredentials + "&mode=20&section=" + sKatID
-                ' Open the web page.
-                sData = oWebClient.DownloadString(sUrl)
+                    sKatID = "categories/" & aKatIDs(i)
+                    ' An ID of 12 requests section=categories/12.
+                    sUrl = sUrlCredentials + "&mode=20&section=" + sKatID
+                    ' Open the web page.
+                    sData = oWebClient.DownloadString(sUrl)
 
-                Dim dictJson As System.Web.Script.Serialization.JavaScriptSerializer = New System.Web.Script.Serialization.JavaScriptSerializer()
-                Dim dictCategory As Dictionary(Of String, Object)
-                dictCategory = dictJson.Deserialize(Of Dictionary(Of String, Object))(sData)
+                    Dim dictJson As System.Web.Script.Serialization.JavaScriptSerializer = New System.Web.Script.Serialization.JavaScriptSerializer()
+                    Dim dictCategory As Dictionary(Of String, Object)
+                    dictCategory = dictJson.Deserialize(Of Dictionary(Of String, Object))(sData)
 
-                ' A failure here is ignored and the next category follows. If Update fails,
-                ' ImportPosition is not reset.
-                Try
-                    oRecordset.Item("Position") = ConversionHelper.ToDecimal(dictCategory("data")("position"))
-                    oRecordset.Update()
+                    ' A failure here is ignored and the next category follows. If Update fails,
+                    ' ImportPosition is not reset.
+                    Try
+                        oRecordset.Item("Position") = ConversionHelper.ToDecimal(dictCategory("data")("position"))
+                        oRecordset.Update()
 
-                    strSQLUpdate = "UPDATE jaldetoWebshopKategorien SET ImportPosition = 0 WHERE Mandant=" & _Mandant.Id & " AND WebshopID = " & WebshopID & " AND KatID=" & oRecordset.Item("KatID") & ""
-                    CType(_Mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strSQLUpdate)
+                        strSQLUpdate = "UPDATE jaldetoWebshopKategorien SET ImportPosition = 0 WHERE Mandant=" & _Mandant.Id & " AND WebshopID = " & WebshopID & " AND KatID=" & oRecordset.Item("KatID") & ""
+                        CType(_Mandant.MainDevice, GenericDevice).GenericConnection.ExecuteNonQuery(strSQLUpdate)
 
-                Catch ex As Exception
-                End Try
+                    Catch ex As Exception
+                    End Try
 
                 Finally
                     oRecordset.Close()

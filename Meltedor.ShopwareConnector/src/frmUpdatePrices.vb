@@ -110,77 +110,77 @@ Public Class frmUpdatePrices
         WArticle = New Sagede.OfficeLine.Data.GenericRecordset(_mandant.MainDevice)
         WArticle.Open(strSQL, False)
         Try
-        Me.ProgressBar.Step = 1
-        ' Skipped rows also step the bar, so it reaches Maximum exactly at the end.
-        Me.ProgressBar.Maximum = WArticle.RecordCount
+            Me.ProgressBar.Step = 1
+            ' Skipped rows also step the bar, so it reaches Maximum exactly at the end.
+            Me.ProgressBar.Maximum = WArticle.RecordCount
 
-        i = 1
-        While Not WArticle.EOF
-            Dim pricetoupdate As Boolean = ConversionHelper.ToBoolean(WArticle("Preisuebertragung"))
-            boolVariante = False
-            Me.lblAnzahl.Text = "[" & i & " / " & WArticle.RecordCount & "]"
-            Me.lblAnzahl.Visible = True
-            If pricetoupdate = True Then
-                ' -1 is the Boolean True value stored in the column.
-                If WArticle("IstSichtbar") = -1 Then
-                    ArtID = ConversionHelper.ToInt32(WArticle("ShopwareID"))
-                    ' A ShopwareID of 0 means the shop article is unknown. The message blocks
-                    ' until confirmed, then the loop continues with the next row.
-                    If ArtID = 0 Then
-                        MsgBox("Der Artikel " & WArticle("Artikelnummer") & " konnte nicht ermittelt werden!", MsgBoxStyle.Exclamation, "Fehler bei Aktualisierung")
-                    Else
-                        If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71125)) = -1 Then
-                            ' GROUP BY with HAVING returns at most one row, and only its existence
-                            ' is used.
-                            strSQL = "SELECT Artikelnummer FROM jaldetoWebshopArtikelVarianten GROUP BY Artikelnummer, Mandant, WebshopID " & _
-                                                "HAVING (Mandant = " & _mandant.Id & ") AND (WebshopID = " & WebshopID & ") AND (Artikelnummer='" & Replace(ConversionHelper.ToString(WArticle("Artikelnummer")), "'", "''") & "')"
-                            VarArticle = New Sagede.OfficeLine.Data.GenericRecordset(_mandant.MainDevice)
-
-                            VarArticle.Open(strSQL, False)
-                            If Not VarArticle.EOF Then
-                                boolVariante = True
-                                ArticleValues.Set_Variantenmoeglichkeiten(WArticle("Artikelnummer"), WebshopID)
-                            End If
-                            VarArticle.Close()
-                        Else
-                            If ConversionHelper.ToString(WArticle("VariantenArtikelnummer")) <> "" Then
-                                boolVariante = True
-                            End If
-                        End If
-
-                        If boolVariante = False Then
-                            url = cred & "&mode=15&id=articles/" & ArtID & "&data={""mainDetail"":" & AddArticles.add_mainDetailForPrices(WArticle) & "}"
-
-                            ' DownloadString throws on an HTTP error status, which stops the loop
-                            ' and leaves the remaining rows unsent.
-                            result = shopware.DownloadString(url)
+            i = 1
+            While Not WArticle.EOF
+                Dim pricetoupdate As Boolean = ConversionHelper.ToBoolean(WArticle("Preisuebertragung"))
+                boolVariante = False
+                Me.lblAnzahl.Text = "[" & i & " / " & WArticle.RecordCount & "]"
+                Me.lblAnzahl.Visible = True
+                If pricetoupdate = True Then
+                    ' -1 is the Boolean True value stored in the column.
+                    If WArticle("IstSichtbar") = -1 Then
+                        ArtID = ConversionHelper.ToInt32(WArticle("ShopwareID"))
+                        ' A ShopwareID of 0 means the shop article is unknown. The message blocks
+                        ' until confirmed, then the loop continues with the next row.
+                        If ArtID = 0 Then
+                            MsgBox("Der Artikel " & WArticle("Artikelnummer") & " konnte nicht ermittelt werden!", MsgBoxStyle.Exclamation, "Fehler bei Aktualisierung")
                         Else
                             If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71125)) = -1 Then
-                                UpdateArticles.IUpdateArticle(WebshopID, ConversionHelper.ToString(WArticle("Artikelnummer")), False, False, False, False)
-                            Else
-                                ' ArtID comes from the parent's jaldetoWebshopArtikel row, and the
-                                ' variant number is the child number, so each child row updates
-                                ' one variant of its parent.
-                                url = cred & "&mode=15&id=articles/" & ArtID & "&data={""variants"":[{""number"":""" & Uri.EscapeDataString(ConversionHelper.ToString(WArticle("Artikelnummer")).Replace("\", "\\").Replace("""", "\""")) & """,""prices"":" & AddArticles.add_prices(WArticle) & "}]}"
+                                ' GROUP BY with HAVING returns at most one row, and only its existence
+                                ' is used.
+                                strSQL = "SELECT Artikelnummer FROM jaldetoWebshopArtikelVarianten GROUP BY Artikelnummer, Mandant, WebshopID " & _
+                                                    "HAVING (Mandant = " & _mandant.Id & ") AND (WebshopID = " & WebshopID & ") AND (Artikelnummer='" & Replace(ConversionHelper.ToString(WArticle("Artikelnummer")), "'", "''") & "')"
+                                VarArticle = New Sagede.OfficeLine.Data.GenericRecordset(_mandant.MainDevice)
 
+                                VarArticle.Open(strSQL, False)
+                                If Not VarArticle.EOF Then
+                                    boolVariante = True
+                                    ArticleValues.Set_Variantenmoeglichkeiten(WArticle("Artikelnummer"), WebshopID)
+                                End If
+                                VarArticle.Close()
+                            Else
+                                If ConversionHelper.ToString(WArticle("VariantenArtikelnummer")) <> "" Then
+                                    boolVariante = True
+                                End If
+                            End If
+
+                            If boolVariante = False Then
+                                url = cred & "&mode=15&id=articles/" & ArtID & "&data={""mainDetail"":" & AddArticles.add_mainDetailForPrices(WArticle) & "}"
+
+                                ' DownloadString throws on an HTTP error status, which stops the loop
+                                ' and leaves the remaining rows unsent.
                                 result = shopware.DownloadString(url)
+                            Else
+                                If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71125)) = -1 Then
+                                    UpdateArticles.IUpdateArticle(WebshopID, ConversionHelper.ToString(WArticle("Artikelnummer")), False, False, False, False)
+                                Else
+                                    ' ArtID comes from the parent's jaldetoWebshopArtikel row, and the
+                                    ' variant number is the child number, so each child row updates
+                                    ' one variant of its parent.
+                                    url = cred & "&mode=15&id=articles/" & ArtID & "&data={""variants"":[{""number"":""" & Uri.EscapeDataString(ConversionHelper.ToString(WArticle("Artikelnummer")).Replace("\", "\\").Replace("""", "\""")) & """,""prices"":" & AddArticles.add_prices(WArticle) & "}]}"
+
+                                    result = shopware.DownloadString(url)
+                                End If
                             End If
                         End If
-                    End If
 
+                    End If
                 End If
-            End If
-            Me.ProgressBar.PerformStep()
-            ' The loop runs on the UI thread without pumping messages, so the bar and label only
-            ' repaint through these explicit Refresh calls.
-            Me.ProgressBar.Refresh()
-            Me.Refresh()
-            WArticle.MoveNext()
-            i = i + 1
-        End While
+                Me.ProgressBar.PerformStep()
+                ' The loop runs on the UI thread without pumping messages, so the bar and label only
+                ' repaint through these explicit Refresh calls.
+                Me.ProgressBar.Refresh()
+                Me.Refresh()
+                WArticle.MoveNext()
+                i = i + 1
+            End While
         Finally
-        WArticle.Close()
-        shopware.Dispose()
+            WArticle.Close()
+            shopware.Dispose()
         End Try
         MsgBox("Die Preise wurden aktualisiert!", MsgBoxStyle.Information, "Aktualisierung Preise")
         Me.Close()

@@ -53,18 +53,18 @@ Public Class cLogin
 
         Try
             Using sr As StreamReader = My.Computer.FileSystem.OpenTextFileReader(strIniPath)
-            Dim strLine As String
-            Dim strLine2 As String
+                Dim strLine As String
+                Dim strLine2 As String
 
-            strLine = sr.ReadLine()
-            strLine2 = sr.ReadLine()
-            sDatenbank = sr.ReadLine()
-            sBenutzer = sr.ReadLine()
-            sPasswort = DecodeString(sr.ReadLine(), "meltedor")
-            ' A non-numeric line throws on conversion here and is swallowed, leaving iMandant
-            ' unchanged.
-            iMandant = sr.ReadLine()
-            sr.Close()
+                strLine = sr.ReadLine()
+                strLine2 = sr.ReadLine()
+                sDatenbank = sr.ReadLine()
+                sBenutzer = sr.ReadLine()
+                sPasswort = DecodeString(sr.ReadLine(), "meltedor")
+                ' A non-numeric line throws on conversion here and is swallowed, leaving iMandant
+                ' unchanged.
+                iMandant = sr.ReadLine()
+                sr.Close()
             End Using
 
         Catch ex As Exception

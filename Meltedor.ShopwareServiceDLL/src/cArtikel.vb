@@ -51,27 +51,27 @@ Public Class cArtikel
         rs.Open(SQLString, False)
         Try
 
-        If Not rs.EOF Then
+            If Not rs.EOF Then
 
-            Do Until rs.EOF
+                Do Until rs.EOF
 
-                Logger.LogInformation("UpdateArtikel: " & ConversionHelper.ToString(rs("Artikelnummer")))
+                    Logger.LogInformation("UpdateArtikel: " & ConversionHelper.ToString(rs("Artikelnummer")))
 
-                oShopware.MedienUploadNET(ConversionHelper.ToString(rs("Artikelnummer")), ConversionHelper.ToInt32(rs("WebshopID")), True)
-                oShopware.UpdateArticle(ConversionHelper.ToInt32(rs("WebshopID")), ConversionHelper.ToString(rs("Artikelnummer")), True, True, False)
+                    oShopware.MedienUploadNET(ConversionHelper.ToString(rs("Artikelnummer")), ConversionHelper.ToInt32(rs("WebshopID")), True)
+                    oShopware.UpdateArticle(ConversionHelper.ToInt32(rs("WebshopID")), ConversionHelper.ToString(rs("Artikelnummer")), True, True, False)
 
-                ' The flag is cleared only after both shop calls return. If one throws, this and
-                ' all later articles keep their flag for the next pass, and no log row is written.
-                SQLString = "UPDATE KHKArtikel SET USER_jaldetoWebshopArtikelUpdate=0 " _
-                            & "WHERE Mandant=" & CStr(_Mandant.Id) & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(rs("Artikelnummer")), "'", "''") & "'"
-                _Mandant.MainDevice.GenericConnection.ExecuteNonQuery(SQLString)
+                    ' The flag is cleared only after both shop calls return. If one throws, this and
+                    ' all later articles keep their flag for the next pass, and no log row is written.
+                    SQLString = "UPDATE KHKArtikel SET USER_jaldetoWebshopArtikelUpdate=0 " _
+                                & "WHERE Mandant=" & CStr(_Mandant.Id) & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(rs("Artikelnummer")), "'", "''") & "'"
+                    _Mandant.MainDevice.GenericConnection.ExecuteNonQuery(SQLString)
 
-                iAnzahl += 1
-                rs.MoveNext()
+                    iAnzahl += 1
+                    rs.MoveNext()
 
-            Loop
+                Loop
 
-        End If
+            End If
         Finally
             rs.Close()
         End Try
@@ -99,25 +99,25 @@ Public Class cArtikel
         rs.Open(SQLString, False)
         Try
 
-        If Not rs.EOF Then
+            If Not rs.EOF Then
 
-            Do Until rs.EOF
+                Do Until rs.EOF
 
-                oShopware.MedienUploadNET(ConversionHelper.ToString(rs("Artikelnummer")), ConversionHelper.ToInt32(rs("WebshopID")), True)
-                ' CShort narrows the ID to Int16, so IDs above 32767 raise an OverflowException.
-                oShopware.AddArticle(CShort(ConversionHelper.ToInt32(rs("WebshopID"))), ConversionHelper.ToString(rs("Artikelnummer")), False, False, True)
+                    oShopware.MedienUploadNET(ConversionHelper.ToString(rs("Artikelnummer")), ConversionHelper.ToInt32(rs("WebshopID")), True)
+                    ' CShort narrows the ID to Int16, so IDs above 32767 raise an OverflowException.
+                    oShopware.AddArticle(CShort(ConversionHelper.ToInt32(rs("WebshopID"))), ConversionHelper.ToString(rs("Artikelnummer")), False, False, True)
 
-                SQLString = "UPDATE KHKArtikel SET USER_jaldetoWebshopArtikelInsert=0 " _
-                            & "WHERE Mandant=" & CStr(_Mandant.Id) & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(rs("Artikelnummer")), "'", "''") & "'"
+                    SQLString = "UPDATE KHKArtikel SET USER_jaldetoWebshopArtikelInsert=0 " _
+                                & "WHERE Mandant=" & CStr(_Mandant.Id) & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(rs("Artikelnummer")), "'", "''") & "'"
 
-                _Mandant.MainDevice.GenericConnection.ExecuteNonQuery(SQLString)
+                    _Mandant.MainDevice.GenericConnection.ExecuteNonQuery(SQLString)
 
-                iAnzahl += 1
-                rs.MoveNext()
+                    iAnzahl += 1
+                    rs.MoveNext()
 
-            Loop
+                Loop
 
-        End If
+            End If
         Finally
             rs.Close()
         End Try
