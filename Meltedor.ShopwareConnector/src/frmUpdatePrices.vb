@@ -161,7 +161,7 @@ Public Class frmUpdatePrices
                                     ' ArtID comes from the parent's jaldetoWebshopArtikel row, and the
                                     ' variant number is the child number, so each child row updates
                                     ' one variant of its parent.
-                                    url = cred & "&mode=15&id=articles/" & ArtID & "&data={""variants"":[{""number"":""" & Uri.EscapeDataString(ConversionHelper.ToString(WArticle("Artikelnummer")).Replace("\", "\\").Replace("""", "\""")) & """,""prices"":" & AddArticles.add_prices(WArticle) & "}]}"
+                                    url = cred & "&mode=15&id=articles/" & ArtID & "&data={""variants"":[{""number"":""" & Tools.ReplaceZeichen(ConversionHelper.ToString(WArticle("Artikelnummer")), False, True) & """,""prices"":" & AddArticles.add_prices(WArticle) & "}]}"
 
                                     result = shopware.DownloadString(url)
                                 End If
