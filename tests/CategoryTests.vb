@@ -49,6 +49,16 @@ Public Class CategoryTests
         Run("AddCategory", R + 2, R, 1)
         Assert.Equal({R, R + 1}, {CInt(InShop(R + 1)("parentId")), CInt(InShop(R + 2)("parentId"))})
 
+        ' The key=value format (71088 = -1) takes a row whose template and meta fields are empty.
+        LocalCategories($"{R + 3},NULL,'Zange',3")
+        Sql(Mandant, $"UPDATE jaldetoWebshopKategorien SET Template=NULL, MetaDescription=NULL, MetaKeywords=NULL, cmsHeadline=NULL WHERE KatID={R + 3}; UPDATE KHKMandanten SET Wert='-1' WHERE Eigenschaft=71088")
+        Try
+            Run("AddCategory", R + 3, R, 1)
+        Finally
+            Sql(Mandant, "UPDATE KHKMandanten SET Wert='-5' WHERE Eigenschaft=71088")
+        End Try
+        Assert.Equal(R, CInt(InShop(R + 3)("parentId")))
+
         Sql(Mandant, $"UPDATE jaldetoWebshopKategorien SET KategorienName='Hämmer & Co', Active=0 WHERE KatID={R + 2}")
         Run("UpdateCategory", R + 2, R)
         Assert.Equal("Hämmer & Co|0", InShop(R + 2)("name").ToString() & "|" & InShop(R + 2)("active").ToString())
@@ -113,13 +123,15 @@ Public Class CategoryTests
     Public Sub SubshopGetsACopyOfTheTreeUnderNewKatIDs()
         LocalCategories($"{R + 1},NULL,'Garten',1", $"{R + 2},{R + 1},'Spaten',2")
         ShopCategory(R + 10, R, "Subshop")
+        ' Another shop of the Mandant already holds a higher KatID; another Mandant has its own counter.
+        Sql(Mandant, $"INSERT INTO jaldetoWebshopKategorien(Mandant,WebshopID,KatID,KategorienName) VALUES (1,3,{R + 5},'Andere'); INSERT INTO KHKTan(Mandant,Tabelle,Tan) VALUES(2,'jaldetoWebshopKategorien',{R + 50})")
 
         Run("AddSubshopCategories", 1, R + 10, 2)
         Assert.Empty(Boxes.Seen)
 
-        Assert.Equal($"{R + 3}:{R + 1}:Garten,{R + 4}:{R + 2}:Spaten", Lookup.GetString("string_agg(KatID || ':' || OldKatID || ':' || KategorienName, ',' ORDER BY KatID)", "jaldetoWebshopKategorien", "WebshopID=2"))
-        Assert.Equal({R + 10, R + 3}, {CInt(InShop(R + 3)("parentId")), CInt(InShop(R + 4)("parentId"))})
-        Assert.Equal(R + 4, Lookup.GetInt32("Tan", "KHKTan", "Tabelle='jaldetoWebshopKategorien'"))
+        Assert.Equal($"{R + 6}:{R + 1}:Garten,{R + 7}:{R + 2}:Spaten", Lookup.GetString("string_agg(KatID || ':' || OldKatID || ':' || KategorienName, ',' ORDER BY KatID)", "jaldetoWebshopKategorien", "WebshopID=2"))
+        Assert.Equal({R + 10, R + 6}, {CInt(InShop(R + 6)("parentId")), CInt(InShop(R + 7)("parentId"))})
+        Assert.Equal({R + 7, R + 50}, {Lookup.GetInt32("Tan", "KHKTan", "Mandant=1 AND Tabelle='jaldetoWebshopKategorien'"), Lookup.GetInt32("Tan", "KHKTan", "Mandant=2 AND Tabelle='jaldetoWebshopKategorien'")})
     End Sub
 
     <Fact>

@@ -50,7 +50,7 @@ Module AddCategories
         ' Setting 71088 picks the payload format: -1 sends mode=1 with key=value pairs, and values
         ' below -1 send mode=25 with JSON.
         If _mandant.PropertyManager.GetValue(71088) = -1 Then
-            url = userAndPass & "&mode=1&data=" & add_Category(CInt(catId), CInt(iVaterKatID), CStr(rsKategorienJTL.Item("KategorienName")), CInt(rsKategorienJTL.Item("Position")), rsKategorienJTL.Item("MetaDescription"), rsKategorienJTL.Item("MetaKeywords"), rsKategorienJTL.Item("cmsHeadline"), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("Beschreibung")), CStr(rsKategorienJTL.Item("Template")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("Active")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("Darstellungswechsel")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("blog")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("TopN")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("FilterG")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("FilterA")))
+            url = userAndPass & "&mode=1&data=" & add_Category(CInt(catId), CInt(iVaterKatID), CStr(rsKategorienJTL.Item("KategorienName")), CInt(rsKategorienJTL.Item("Position")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("MetaDescription")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("MetaKeywords")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("cmsHeadline")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("Beschreibung")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("Template")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("Active")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("Darstellungswechsel")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("blog")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("TopN")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("FilterG")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("FilterA")))
         ElseIf _mandant.PropertyManager.GetValue(71088) < -1 Then
             url = userAndPass & "&mode=25&data=" & add_Category(CInt(catId), CInt(iVaterKatID), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("KategorienName")), Core.Tools.ConversionHelper.ToInt32(rsKategorienJTL.Item("Position")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("MetaDescription")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("MetaKeywords")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("cmsHeadline")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("Beschreibung")), Core.Tools.ConversionHelper.ToString(rsKategorienJTL.Item("Template")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("Active")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("Darstellungswechsel")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("blog")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("TopN")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("FilterG")), Core.Tools.ConversionHelper.ToBoolean(rsKategorienJTL.Item("FilterA")))
         End If
@@ -254,15 +254,10 @@ Module AddCategories
         Dim maxCategoryID As Integer
         Dim iOffset As Integer
 
-        Dim sql_maxKatID As String = "SELECT TOP 1 MAX(KatID) as KatIDMax FROM jaldetoWebshopKategorien GROUP BY KatID,WebshopID,Mandant HAVING  WebShopID=" & WebshopID & " AND Mandant=" & _mandant.Id & " ORDER BY KatID DESC"
-        Dim rs_maxKatID As IGenericRecordset = New GenericRecordset(_mandant.MainDevice)
-        rs_maxKatID.Open(sql_maxKatID, False)
+        maxCategoryID = get_MaxKatID()
 
-        maxCategoryID = CInt(rs_maxKatID.Item("KatIDMax"))
-        rs_maxKatID.Close()
-
-        ' New IDs are max plus 1, 2, 3, and so on. For example, with a highest source KatID of 120
-        ' and three categories, the copies get 121, 122 and 123.
+        ' New IDs are max plus 1, 2, 3, and so on. For example, with a highest KatID of 120 in any
+        ' shop of the Mandant and three categories, the copies get 121, 122 and 123.
         iOffset = 1
 
         Try
@@ -273,7 +268,7 @@ Module AddCategories
                 IAddCategory(Core.Tools.ConversionHelper.ToInt32(maxCategoryID + iOffset), StammKat, newWebshopID)
                 ' The KHKTan counter for jaldetoWebshopKategorien is moved to each ID as it is
                 ' assigned, so it always matches the last copied category.
-                sql_plattform_ID = "UPDATE KHKTan SET Tan=" & Core.Tools.ConversionHelper.ToInt32(maxCategoryID + iOffset) & " WHERE Tabelle='jaldetoWebshopKategorien'"
+                sql_plattform_ID = "UPDATE KHKTan SET Tan=" & Core.Tools.ConversionHelper.ToInt32(maxCategoryID + iOffset) & " WHERE Mandant=" & _mandant.Id & " AND Tabelle='jaldetoWebshopKategorien'"
                 _mandant.MainDevice.GenericConnection.ExecuteNonQuery(sql_plattform_ID)
                 rs_plattform_ID.MoveNext()
                 iOffset += 1
