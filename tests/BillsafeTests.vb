@@ -14,6 +14,15 @@ Public Class BillsafeTests
         Assert.True(data.success)
         Assert.Equal({"Billsafe GmbH", "DE02120300000000202051", "BYLADEM1001", "DKB", "BS-4711"}, {data.empfaenger, data.IBAN, data.BIC, data.Bank, data.Referenz})
         Assert.Equal(59.95D, data.Betrag)
+
+        ' Where the point is the decimal separator, the amount is read the same.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            Assert.Equal(59.95D, connector.getPaymentInstruction(4711).Betrag)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>

@@ -54,9 +54,9 @@ Module getPaymentInstruction
             oResult.IBAN = ressource.SelectSingleNode("instruction/iban").InnerText
             oResult.Referenz = ressource.SelectSingleNode("instruction/reference").InnerText
             sBetrag = ressource.SelectSingleNode("instruction/amount").InnerText
-            ' Convert.ToDecimal uses the current culture, and "12.50" becomes "12,50", which reads
-            ' as 12.50 where the comma is the decimal separator.
-            sBetrag = Replace(sBetrag, ".", ",")
+            ' Convert.ToDecimal uses the current culture, so the point of "12.50" becomes that
+            ' culture's decimal separator first.
+            sBetrag = Replace(sBetrag, ".", Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator)
             oResult.Betrag = Convert.ToDecimal(sBetrag)
             ' Default rounding goes to the even digit, so 12.345 becomes 12.34.
             oResult.Betrag = Math.Round(oResult.Betrag, 2)
