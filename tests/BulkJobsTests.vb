@@ -77,6 +77,13 @@ Public Class BulkJobsTests
         Assert.NotNull(InShop(changed)("mainDetail")("active"))
         Assert.Null(InShop(kept)("mainDetail")("active"))
         Assert.Equal("0", Value("COUNT(*)", "jaldetoWebshopArtikel", "Updated<>0"))
+
+        ' An article without a shop ID, and then missing credentials, end the run; the dialog closes.
+        Article("U4", 1, 0)
+        Sql("UPDATE jaldetoWebshopArtikel SET Updated=-1 WHERE Artikelnummer='U4'")
+        Assert.Equal({"Der Artikel U4 konnte nicht ermittelt werden!"}, Job("UpdateArticles", {1, False, True}))
+        Sql("UPDATE KHKMandanten SET Wert='' WHERE Eigenschaft=71090")
+        Assert.Equal({"Es sind keine gültigen Anmeldedaten hinterlegt!"}, Job("UpdateArticles", {1, False, True}))
     End Sub
 
     <Fact>
@@ -86,8 +93,9 @@ Public Class BulkJobsTests
         Article("K1", 1, ids(0), 10)
         Article("K2", 1, ids(1), 11)
         Article("K3", 1, ids(2), 3)
+        Article("K4", 1, 0, 11)
 
-        Assert.Equal({"Die Artikel wurden aktualisiert!"}, Job("UpdateArticlesByKatId", {1, 10, False}))
+        Assert.Equal({"Der Artikel K4 konnte nicht ermittelt werden!", "Die Artikel wurden aktualisiert!"}, Job("UpdateArticlesByKatId", {1, 10, False}))
 
         Assert.Equal({True, True, False}, ids.Select(Function(id) InShop(id)("mainDetail")("active") IsNot Nothing))
     End Sub
@@ -252,6 +260,8 @@ Public Class BulkJobsTests
         For Each table In {"jaldetoWebshopArtikelZubehoer", "jaldetoWebshopArtikelAehnlicheArtikel"}
             Assert.Equal("A|502|B", Value("Artikelnummer || '|' || ShopwareID || '|' || Artikel", table, "1=1"))
         Next
+
+        Assert.Equal({"Es ist ein Fehler beim Importieren der ArticleIDs aufgetreten!"}, Job("XMLArticleIDImport", {LogDir & "fehlt.xml"}))
     End Sub
 
     <Fact>
@@ -261,12 +271,14 @@ Public Class BulkJobsTests
         Dim file = LogDir & "grundlagen.xml", backup = LogDir & "backup.xml"
 
         Assert.Equal({"Der Export war erfolgreich"}, Job("ImportExport", {2, file, ""}))
+        ' A file exported under another Mandant fills the current one.
+        IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace("MandantHersteller=""1""", "MandantHersteller=""2"""), Text.Encoding.Unicode)
         Sql("UPDATE KHKMandanten SET Wert='-3' WHERE Eigenschaft=71088")
         Sql("DELETE FROM jaldetoWebshopHersteller")
         Sql("INSERT INTO jaldetoWebshopZahlungsabgleich VALUES('Rechnung','RE','UPS','frei','1400')")
         Assert.Equal({"Der Import war erfolgreich!"}, Job("ImportExport", {1, file, backup}))
 
-        Assert.Equal("-5|ACME|Vorkasse", Value("Wert || '|' || (SELECT Name FROM jaldetoWebshopHersteller) || '|' || (SELECT STRING_AGG(ZahlungsartWebshop, ',') FROM jaldetoWebshopZahlungsabgleich)", "KHKMandanten", "Eigenschaft=71088"))
+        Assert.Equal("-5|1 ACME|Vorkasse", Value("Wert || '|' || (SELECT Mandant || ' ' || Name FROM jaldetoWebshopHersteller) || '|' || (SELECT STRING_AGG(ZahlungsartWebshop, ',') FROM jaldetoWebshopZahlungsabgleich)", "KHKMandanten", "Eigenschaft=71088"))
         Assert.Contains("ZahlungsartWebshop=""Rechnung""", IO.File.ReadAllText(backup))
     End Sub
 End Class

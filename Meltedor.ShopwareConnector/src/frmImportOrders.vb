@@ -80,6 +80,7 @@ Public Class frmImportOrders
         ConnectionString = Tools.GetCredentials()
 
         If ConnectionString = "" Then
+            Me.Close()
             Exit Sub
         End If
 
@@ -107,14 +108,13 @@ Public Class frmImportOrders
             Dim wsIDArticle As String = "orders/" & OrderIDs(OrderIDsCount)
             ConnectionParameter = ConnectionString & "&mode=8&section=" & wsIDArticle 'Bestellungdaten holen
 
-            RestQuery = webClient.DownloadString(ConnectionParameter)
-
             Dim orderState As State
             Dim doc As New Xml.XmlDocument()
             Dim root As Xml.XmlElement
             root = doc.CreateElement("RootNode")
 
             Try
+                RestQuery = webClient.DownloadString(ConnectionParameter)
                 doc = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(RestQuery, "RootNode")
                 If ImportOrders.ImportOrder2(False, doc) Then
                     ' The integer 1 becomes the string "1", so every loaded order gets the same

@@ -51,10 +51,11 @@ Partial Public Class frmUpdateArticles
         ' so after two failures it is 1.
         intfehler = -1
 
-        ' An empty Credentials ends the update before any query runs. In CSV mode Credentials is
+        ' An empty Credentials ends the update and closes the form before any query runs. In CSV mode Credentials is
         ' also the start of every request URL.
         Credentials = GetCredentials()
         If Credentials = "" Then
+            Close()
             Exit Sub
         End If
 
@@ -78,10 +79,11 @@ Partial Public Class frmUpdateArticles
 
             Call IUpdateUSERAttr(ConversionHelper.ToString(rs("Artikelnummer")), WebshopID)
             Dim iShopwareID As Integer = ConversionHelper.ToInt32(rs("ShopwareID"))
-            ' Without a shop ID the whole run stops here. The remaining articles are skipped and
-            ' no error log is offered.
+            ' Without a shop ID the whole run stops here. The remaining articles are skipped, no
+            ' error log is offered and the form closes.
             If iShopwareID = 0 Then
                 MsgBox("Der Artikel " & rs("Artikelnummer") & " konnte nicht ermittelt werden!", MsgBoxStyle.Exclamation, "Fehler bei Aktualisierung")
+                Close()
                 Exit Sub
             End If
 

@@ -80,9 +80,8 @@ Public Class frmUpdateArticlesByKatId
                     ArticleID = ConversionHelper.ToInt32(rs.Item("ShopwareID"))
                     If ArticleID = 0 Then
                         MsgBox("Der Artikel " & rs.Item("Artikelnummer") & " konnte nicht ermittelt werden!", MsgBoxStyle.Exclamation, "Fehler bei Aktualisierung")
-                        ' Leaves this call at once: the remaining articles and subcategories at
-                        ' this level are not processed, and iTiefe is not decremented.
-                        Exit Sub
+                        ' The article is skipped like an invisible one, and the run goes on.
+                        GoTo nexti
                     End If
                     If Me.WithMedia = True Then
                         ' Existing media are removed before UploadMedien, so uploads replace them

@@ -35,9 +35,6 @@ Public Class frmXMLImport
         Dim connection As IGenericConnection = CType(_mandant.MainDevice, GenericDevice).GenericConnection
         Dim lookup As New GenericDataLookup(connection)
         Dim xmlDoc As New Xml.XmlDocument
-        ' Load runs before the Try, so a missing or malformed file raises out of this method
-        ' instead of showing the import error message.
-        xmlDoc.Load(XMLFile)
         Dim rootNode As Xml.XmlNode
         Dim ArticlesNode As Xml.XmlNode
         Dim ArticleNode As Xml.XmlNode
@@ -55,6 +52,8 @@ Public Class frmXMLImport
 
         i = 0
         Try
+            ' A missing, locked or malformed file lands in the Catch like any other import error.
+            xmlDoc.Load(XMLFile)
             ' The expected layout is shopware/articles/article with mainDetail/articleId and
             ' number, related/related/id and similar/similar/id. A missing element raises and ends
             ' the whole import through the Catch below.
