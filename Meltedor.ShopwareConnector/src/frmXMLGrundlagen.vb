@@ -477,8 +477,8 @@ Public Class frmXMLGrundlagen
                                     nodeKtoDummy = ConversionHelper.ToString(MyXmlTextReader.Value)
                                 Case "MandantDummy"
                                     ' MandantDummy, MandantHersteller and MandantSprache all fill
-                                    ' nodeMandant. Each entry type carries only its own one, and
-                                    ' the branch for that type reads it.
+                                    ' nodeMandant. The rows are written to the current Mandant
+                                    ' all the same.
                                     nodeMandant = ConversionHelper.ToString(MyXmlTextReader.Value)
                                 Case "MatchcodeDummy"
                                     nodeMatchcodeDummy = ConversionHelper.ToString(MyXmlTextReader.Value)
@@ -614,10 +614,9 @@ Public Class frmXMLGrundlagen
 
                         ElseIf Not nodeZeichen = "" And jaldetoWebshopDummykunden = True Then
 
-                            ' Mandant is written as it stands in the file (MandantDummy), not from
-                            ' _mandant.Id, while the delete above only cleared the current
-                            ' Mandant's rows.
-                            Sql = "INSERT INTO jaldetoWebshopDummykunden(Zeichen,Kto,Mandant,Matchcode) VALUES('" & SqlText(nodeZeichen) & "','" & SqlText(nodeKtoDummy) & "','" & SqlText(nodeMandant) & "','" & SqlText(nodeMatchcodeDummy) & "')"
+                            ' The rows go to the current Mandant, whose rows the delete above
+                            ' cleared, whatever Mandant the file was exported under.
+                            Sql = "INSERT INTO jaldetoWebshopDummykunden(Zeichen,Kto,Mandant,Matchcode) VALUES('" & SqlText(nodeZeichen) & "','" & SqlText(nodeKtoDummy) & "'," & _mandant.Id & ",'" & SqlText(nodeMatchcodeDummy) & "')"
                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(Sql)
 
                             ProgressBar.PerformStep()
@@ -637,7 +636,7 @@ Public Class frmXMLGrundlagen
 
                         ElseIf Not nodeHerstellerID = "" And jaldetoWebshopHersteller = True Then
 
-                            Sql = "INSERT INTO jaldetoWebshopHersteller(HerstellerID,Name,Mandant,Kto,Matchcode,Link) VALUES('" & SqlText(nodeHerstellerID) & "','" & SqlText(nodeNameHersteller) & "','" & SqlText(nodeMandant) & "','" & SqlText(nodeKtoHersteller) & "','" & SqlText(nodeMatchcodeHersteller) & "','" & SqlText(nodeLink) & "')"
+                            Sql = "INSERT INTO jaldetoWebshopHersteller(HerstellerID,Name,Mandant,Kto,Matchcode,Link) VALUES('" & SqlText(nodeHerstellerID) & "','" & SqlText(nodeNameHersteller) & "'," & _mandant.Id & ",'" & SqlText(nodeKtoHersteller) & "','" & SqlText(nodeMatchcodeHersteller) & "','" & SqlText(nodeLink) & "')"
                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(Sql)
 
                             ProgressBar.PerformStep()
@@ -657,7 +656,7 @@ Public Class frmXMLGrundlagen
 
                         ElseIf Not nodeSprache = "" And jaldetoWebshopSprache = True Then
 
-                            Sql = "INSERT INTO jaldetoWebshopSprachen(Sprache,SprachID,Mandant) VALUES('" & SqlText(nodeSprache) & "','" & SqlText(nodeSprachIDSprache) & "','" & SqlText(nodeMandant) & "')"
+                            Sql = "INSERT INTO jaldetoWebshopSprachen(Sprache,SprachID,Mandant) VALUES('" & SqlText(nodeSprache) & "','" & SqlText(nodeSprachIDSprache) & "'," & _mandant.Id & ")"
                             _mandant.MainDevice.GenericConnection.ExecuteNonQuery(Sql)
 
                             ProgressBar.PerformStep()
