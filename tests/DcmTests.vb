@@ -108,6 +108,16 @@ Public Class DcmTests
         Dim store = Raise("VKBelegSave", 1, Refused, Refused)
 
         Assert.Equal(4, CInt(store.SelectToken("orders[0].orderStatusId")))
+
+        ' Saved through the proxy, the document takes the same path.
+        Admin("/admin/orders", "{'id':701,'number':'30001'}")
+        Dim beleg As New Beleg(Mandant, Sagede.OfficeLine.Wawi.Tools.Erfassungsart.fWDisposition)
+        beleg.Load(1)
+        Using dialogs As New Dialogs
+            Assert.True(New DCM().Entry(New Sagede.OfficeLine.Wawi.BelegProxyEngine.DcmContextBelegProxyAfterSave(Mandant, DcmDefinitionManager.DcmListId.VKBelegSave, beleg)))
+            Assert.Equal({Refused, Refused}, dialogs.Seen)
+        End Using
+        Assert.Equal(4, CInt(JObject.Parse(Admin("/admin/store")).SelectToken("orders[0].orderStatusId")))
     End Sub
 
     <Fact>

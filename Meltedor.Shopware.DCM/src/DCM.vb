@@ -61,15 +61,16 @@ Public Class DCM
                     _Datei = "DCM_EK.txt"
                     'Beleg nach dem Speichenr
                     Try
-                        ' The context is either DcmContextBeleg or DcmContextBelegProxyAfterSave,
-                        ' and a failed cast selects the proxy type.
-                        _dcmContextBeleg = CType(_context, Sagede.OfficeLine.Wawi.BelegEngine.DcmContextBeleg)
+                        ' The context is either DcmContextBeleg or DcmContextBelegProxyAfterSave.
+                        ' For the proxy the cast gives Nothing, and reading its Beleg selects the
+                        ' proxy type; the later steps then keep the Beleg read here.
+                        _dcmContextBeleg = TryCast(_context, Sagede.OfficeLine.Wawi.BelegEngine.DcmContextBeleg)
                         _beleg = _dcmContextBeleg.Beleg
                     Catch ex As Exception
                         _dcmContextBelegProxy = CType(_context, Sagede.OfficeLine.Wawi.BelegProxyEngine.DcmContextBelegProxyAfterSave)
                         _beleg = _dcmContextBelegProxy.Beleg
                     End Try
-                    _mandant = CType(_dcmContextBeleg, Sagede.OfficeLine.Engine.DcmContextEngine).Mandant
+                    _mandant = CType(_context, Sagede.OfficeLine.Engine.DcmContextEngine).Mandant
 
                     ' 71092 = -1 switches to message boxes instead of the log file. The field is
                     ' only ever set to True, never back to False.
@@ -96,13 +97,13 @@ Public Class DCM
                     _Datei = "DCM_VK.txt"
                     'Beleg nach dem Speichenr
                     Try
-                        _dcmContextBeleg = CType(_context, Sagede.OfficeLine.Wawi.BelegEngine.DcmContextBeleg)
+                        _dcmContextBeleg = TryCast(_context, Sagede.OfficeLine.Wawi.BelegEngine.DcmContextBeleg)
                         _beleg = _dcmContextBeleg.Beleg
                     Catch ex As Exception
                         _dcmContextBelegProxy = CType(_context, Sagede.OfficeLine.Wawi.BelegProxyEngine.DcmContextBelegProxyAfterSave)
                         _beleg = _dcmContextBelegProxy.Beleg
                     End Try
-                    _mandant = CType(_dcmContextBeleg, Sagede.OfficeLine.Engine.DcmContextEngine).Mandant
+                    _mandant = CType(_context, Sagede.OfficeLine.Engine.DcmContextEngine).Mandant
 
                     If CType(_mandant.PropertyManager.GetValue(71092), Int32) = -1 Then IsDebugMode = True
 
@@ -196,8 +197,8 @@ Public Class DCM
         Conn = CType(_mandant.MainDevice, GenericDevice).GenericConnection
         DL = New GenericDataLookup(Conn)
 
-        _beleg = _dcmContextBeleg.Beleg
-        _mandant = CType(_dcmContextBeleg, DcmContextEngine).Mandant
+        If _dcmContextBeleg IsNot Nothing Then _beleg = _dcmContextBeleg.Beleg
+        _mandant = CType(_context, DcmContextEngine).Mandant
 
 
         Try
@@ -523,9 +524,9 @@ Public Class DCM
             Else
                 MsgBox("Entry UpdateInstock Shopware DCM")
             End If
-            _dcmContextBeleg = CType(_context, Sagede.OfficeLine.Wawi.BelegEngine.DcmContextBeleg)
-            _beleg = _dcmContextBeleg.Beleg
-            _mandant = CType(_dcmContextBeleg, DcmContextEngine).Mandant
+            _dcmContextBeleg = TryCast(_context, Sagede.OfficeLine.Wawi.BelegEngine.DcmContextBeleg)
+            If _dcmContextBeleg IsNot Nothing Then _beleg = _dcmContextBeleg.Beleg
+            _mandant = CType(_context, DcmContextEngine).Mandant
             Conn = CType(_mandant.MainDevice, GenericDevice).GenericConnection
             DL = New GenericDataLookup(Conn)
 
@@ -799,14 +800,14 @@ Public Class DCM
             Else
                 MsgBox("1st Try UpdateState Shopware DCM")
             End If
-            _dcmContextBeleg = CType(_context, Sagede.OfficeLine.Wawi.BelegEngine.DcmContextBeleg)
+            _dcmContextBeleg = TryCast(_context, Sagede.OfficeLine.Wawi.BelegEngine.DcmContextBeleg)
             If Not IsDebugMode Then
                 c.TextinFile("SetContext UpdateState Shopware DCM", _Datei)
             Else
                 MsgBox("SetContext UpdateState Shopware DCM")
             End If
-            _beleg = _dcmContextBeleg.Beleg
-            _mandant = CType(_dcmContextBeleg, DcmContextEngine).Mandant
+            If _dcmContextBeleg IsNot Nothing Then _beleg = _dcmContextBeleg.Beleg
+            _mandant = CType(_context, DcmContextEngine).Mandant
             If Not IsDebugMode Then
                 c.TextinFile("BeforeGenericConnection UpdateState Shopware DCM", _Datei)
             Else
@@ -1213,9 +1214,9 @@ Cancel:
                 MsgBox("Entry UpdateTrackingCode Shopware DCM")
             End If
         End If
-        _dcmContextBeleg = CType(_context, Sagede.OfficeLine.Wawi.BelegEngine.DcmContextBeleg)
-        _beleg = _dcmContextBeleg.Beleg
-        _mandant = CType(_dcmContextBeleg, DcmContextEngine).Mandant
+        _dcmContextBeleg = TryCast(_context, Sagede.OfficeLine.Wawi.BelegEngine.DcmContextBeleg)
+        If _dcmContextBeleg IsNot Nothing Then _beleg = _dcmContextBeleg.Beleg
+        _mandant = CType(_context, DcmContextEngine).Mandant
 
 
         Dim Conn As IGenericConnection = CType(_mandant.MainDevice, GenericDevice).GenericConnection
