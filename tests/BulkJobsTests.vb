@@ -199,6 +199,10 @@ Public Class BulkJobsTests
         Dim detail = InShop(id)("details").Single()
         Assert.Equal({3, 1}, {CInt(detail("inStock")), CInt(detail("active"))})
         Assert.Equal("-1", Value("IstSichtbar", "jaldetoWebshopArtikel", "Artikelnummer='V'"))
+
+        ' A shop that cannot be reached is reported to the caller.
+        Setting(71089, "http://127.0.0.1:1/gateway.php")
+        Assert.ThrowsAny(Of Exception)(Sub() Job("UpdateInstockDCM", {1, "V", 5, True}))
     End Sub
 
     <Fact>

@@ -79,8 +79,7 @@ Module UpdateInstockDCM
                 If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71135)) = 0 Then
                     ' 71138 chooses the visibility mode. 0 sends only the stock. -1 sets active by
                     ' stock. -2 sets active by stock only for clearance articles. For any other
-                    ' value url stays Nothing, the call below fails inside the Try, and nothing is
-                    ' sent.
+                    ' value url stays Nothing, the call below fails, and nothing is sent.
                     If ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71138)) = 0 Then
                         'Standard
                         url = credentials & "&mode=15&id=articles/" & shopwareID & "&data={""variants"":[{""number"":""" & ConversionHelper.ToString((rs.Item("Artikelnummer"))) & "_" & ConversionHelper.ToString((rs.Item("AuspraegungID"))) & """,""instock"":""" & InStock & """}]}"
@@ -176,12 +175,11 @@ Module UpdateInstockDCM
                         End If
                     End If
                 End If
-                ' Any error from the web call is caught and dropped, so the caller gets no sign of
-                ' failure.
+                ' An error from the web call goes on to the caller; the DCM writes it to its log.
                 Try
                     sResponse = wc.DownloadString(url)
                 Catch ex As Exception
-
+                    Throw
                 End Try
 
             End If
