@@ -113,6 +113,13 @@ Public Class ShopDataTests
         Sql(Mandant, "UPDATE KHKAdressen SET LieferOrt='Hamburg' WHERE Adresse=500")
         Run("Kunden", 500, "D10000", 3)
         Assert.Equal("Hamburg", InShop("customers", id).SelectToken("shipping.city").ToString())
+
+        ' A company as delivery address is sent with its own contact.
+        Sql(Mandant, "INSERT INTO KHKAdressen(Mandant,Adresse,Anrede,Name1,LieferStrasse,LieferPLZ,LieferOrt,LieferLand) VALUES(1,510,'Firma','Lager GmbH','Werkstr. 1','14467','Potsdam','DE');" &
+             "INSERT INTO KHKAdressenverweise(Mandant,Adresse,Verweis,Kategorie) VALUES(1,510,'D10000.0001',41);" &
+             "INSERT INTO KHKAnsprechpartner(Mandant,Adresse,Anrede,Vorname,Nachname) VALUES(1,500,'Herr','Max','Muster'),(1,510,'Frau','Lena','Lager')")
+        Run("Kunden", 500, "D10000", 3)
+        Assert.Equal("ms|Lena|Lager|Potsdam", String.Join("|", {"salutation", "firstName", "lastName", "city"}.Select(Function(k) InShop("customers", id)("shipping")(k).ToString())))
         Assert.Equal(3, Lookup.GetInt32("Zahlungsart", "jaldetoWebshopKunden", "Kto='D10000'"))
         Assert.Equal("D10000", Run("ReadCustomer", id))
         Assert.Empty(Boxes.Seen)

@@ -908,7 +908,7 @@ Module CreateKunde
                         If _AbwAdresse.Anrede <> "Firma" Then
                             dict.Add("salutation:1", IIf(ReplaceZeichen(ConversionHelper.ToString(_AbwAdresse.Anrede), False, False) = "Herr", "mr", IIf(ReplaceZeichen(ConversionHelper.ToString(_AbwAdresse.Anrede), False, False) = "Frau", "ms", "")))
                         Else
-                            get_Ansprechpartner(_Adresse.Adresse, sAPAnrede, sAPVorname, sAPNachname, bAnrede)
+                            get_Ansprechpartner(_AbwAdresse.Adresse, sAPAnrede, sAPVorname, sAPNachname, bAnrede)
 
                             If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71362)) = 0 Then
                                 Select Case ConversionHelper.ToString(sAPAnrede)
@@ -1134,13 +1134,13 @@ Module CreateKunde
 
 
         If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71088)) > -4 Then
-            If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71334)) = 0 And ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71335)) = 0 Then
+            If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71334)) = 0 Then
                 dict.Add("countryId:3", ReplaceZeichen(add_country(_AbwAdresse.LieferLand), False, False))
             Else
                 dict.Add("countryId:1", ReplaceZeichen(add_country(_AbwAdresse.LieferLand), False, False))
             End If
         Else
-            If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71334)) = 0 And ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71335)) = 0 Then
+            If ConversionHelper.ToInt32(ShopwareConnector._mandant.PropertyManager.GetValue(71334)) = 0 Then
                 dict.Add("country:3", ReplaceZeichen(add_country(_AbwAdresse.LieferLand), False, False))
             Else
                 dict.Add("country:1", ReplaceZeichen(add_country(_AbwAdresse.LieferLand), False, False))
