@@ -474,5 +474,17 @@ Public Class ArticleTests
 
         Assert.Equal("%PDF " & names(1), File.ReadAllText(Ftp & "invoices/" & names(1)))
         Assert.Empty(Directory.GetFiles(folder))
+
+        ' A failed upload is not reported as a success, and its local file stays.
+        File.WriteAllText(folder & names(0), "%PDF")
+        SetProperty(71105, folder)
+        SetProperty(71106, "/invoices/fehlt/")
+        Try
+            Assert.StartsWith("Fehler bei Upload der Datei " & names(0), Assert.Single(Boxes({DialogResult.OK, DialogResult.Yes}, "PDFMultiUpload")))
+        Finally
+            SetProperty(71105, before)
+            SetProperty(71106, "/invoices/")
+        End Try
+        Assert.True(File.Exists(folder & names(0)))
     End Sub
 End Class

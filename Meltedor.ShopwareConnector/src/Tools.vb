@@ -816,6 +816,7 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
             oStream.Dispose()
 
             Dim ftpResponse As System.Net.WebResponse = request.GetResponse()
+            ftpResponse.Close()
 
             IPDFRechnungUpload = True
         Catch ex As Exception
@@ -829,11 +830,14 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
             Dim oDir As New DirectoryInfo(CStr(ShopwareConnector._mandant.PropertyManager.GetValue(71105)))
             Dim files As FileInfo() = oDir.GetFiles()
             Dim result As MsgBoxResult
+            Dim bFehler As Boolean = False
             For I = 0 To files.Length - 1
                 If files(I).Extension = ".pdf" Then
-                    IPDFRechnungUpload(files(I).Name)
+                    If Not IPDFRechnungUpload(files(I).Name) Then bFehler = True
                 End If
             Next
+            ' A failed upload has shown its own message; the local files are kept for another try.
+            If bFehler Then Return False
             MsgBox("Die Übertragung der Datei(en) war erfolgreich!", vbInformation, "Erfolgreich")
 
             result = MsgBox("Möchten Sie die Dokumente lokal löschen?", vbQuestion + vbDefaultButton2 + vbYesNo, "Löschen")
@@ -975,6 +979,7 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
             oStream.Dispose()
 
             Dim ftpResponse As System.Net.WebResponse = request.GetResponse()
+            ftpResponse.Close()
 
             Logger.LogInformation("Bildupload: " & Datei & " erfolgreich")
 
@@ -1014,6 +1019,7 @@ Nicht_Verfuegbar:   szSQL = "UPDATE KHKGruppen SET Bezeichnung='" & ReplaceHochk
             oStream.Dispose()
 
             Dim ftpResponse As System.Net.WebResponse = request.GetResponse()
+            ftpResponse.Close()
 
             IDownloadUpload = True
         Catch ex As Exception
