@@ -101,6 +101,12 @@ Public Class ServiceTests
         Assert.Equal(7, ShopStock(id))
         Assert.Equal(7D, New GenericDataLookup(m.MainDevice).GetDecimal("Lagerbestand", "tswiWebshopLagerbestand", "Artikelnummer='T-1'"))
         Assert.EndsWith("Anzahl Artikel: 1", IO.File.ReadAllLines(m.PropertyManager.GetValue(71067) & "Log.log").Last())
+
+        ' Forecast stock counts an incoming order up to the shipment offset, also with no offset for the sale date.
+        Support.Sql(m, "INSERT INTO KHKMandanten (Mandant, Jahr, Eigenschaft, Wert) VALUES (1, 0, 71135, '-1'), (1, 0, 71151, '7') ON CONFLICT (Mandant, Jahr, Eigenschaft) DO UPDATE SET Wert=EXCLUDED.Wert;" &
+               "INSERT INTO KHKDispoArtikel (Mandant, Artikelnummer, AuspraegungID, Type, Liefertermin, Menge) VALUES (1, 'T-1', 0, 1, @p0, 5)", Date.Today.AddDays(3))
+        Call New cLagerbestand(m).UpdateLagerbestaende()
+        Assert.Equal(5, ShopStock(id))
     End Sub
 
     <Fact>

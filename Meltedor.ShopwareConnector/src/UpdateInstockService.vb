@@ -633,9 +633,9 @@ setNextDataRowValue:
                 Else
                     dtAvailableFrom = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
                     iAvailableFromKW = Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dtAvailableFrom, Globalization.CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
-                    dtShipmentTime = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
-                    dtReleaseDate = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
                 End If
+                dtShipmentTime = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
+                dtReleaseDate = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
 
                 ' Forecast stock for this variant comes from getDispoBestand.
                 Bestand = getDispoBestand(CStr(rs("Artikelnummer")), CInt(rs("AuspraegungID")), dtAvailableFrom, dtShipmentTime, dtReleaseDate)
@@ -770,9 +770,9 @@ setNextDataRowValue:
                         Else
                             dtAvailableFrom = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
                             iAvailableFromKW = Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dtAvailableFrom, Globalization.CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
-                            dtShipmentTime = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
-                            dtReleaseDate = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
                         End If
+                        dtShipmentTime = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
+                        dtReleaseDate = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
 
                         dDispoTemp(laeufer2) = getDispoBestand(sArtikelnummerStueckliste(laeufer2), iAuspraegung(laeufer2), dtAvailableFrom, dtShipmentTime, dtReleaseDate)
                     Else
@@ -931,9 +931,9 @@ setNextDataRowValue:
                     Else
                         dtAvailableFrom = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71146)), dtAppDate)
                         iAvailableFromKW = Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(dtAvailableFrom, Globalization.CalendarWeekRule.FirstFullWeek, DayOfWeek.Monday)
-                        dtShipmentTime = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
-                        dtReleaseDate = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
                     End If
+                    dtShipmentTime = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71151)), dtAppDate)
+                    dtReleaseDate = DateAdd("d", ConversionHelper.ToInt32(_mandant.PropertyManager.GetValue(71152)), dtAppDate)
 
                     dDispoTemp(laeufer2) = getDispoBestand(sArtikelnummerStueckliste(laeufer2), iAuspraegung(laeufer2), dtAvailableFrom, dtShipmentTime, dtReleaseDate)
                 Else
