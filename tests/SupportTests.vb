@@ -70,5 +70,12 @@ Public Class SupportTests
             Assert.Equal(Color.Red, Find(form, "lblSNr3").ForeColor)
             Assert.True(Find(form, "lblNeusteVersion").Visible)
         End Using
+
+        ' Without an answer from the version check the form still opens, and nothing is marked.
+        Admin("/admin/settings", "{""interfaceVersion"":""""}")
+        Using form As New frmSupportForm With {.Mode = 1, .momentaneSchnittstellenVersion = "5.2.1"}
+            form.Show()
+            Assert.False(Find(form, "lblNeusteVersion").Visible)
+        End Using
     End Sub
 End Class

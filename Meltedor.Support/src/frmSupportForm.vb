@@ -147,7 +147,12 @@ Public Class frmSupportForm
 
         sVersionsUrl = "http://versioncheck.example/Webservice.svc/Mode=1/Anwendung=" + anwendung + "/Version=" + momentaneSchnittstellenVersion + "/VersionBis=" + VersionHoch + ""
 
-        result = webClient.DownloadString(sVersionsUrl)
+        Try
+            result = webClient.DownloadString(sVersionsUrl)
+        Catch ex As System.Net.WebException
+            ' Without an answer the version is not marked as outdated.
+            Return True
+        End Try
         bytes = enc.GetBytes(result)
         result = New System.Text.UTF8Encoding().GetString(bytes)
 
