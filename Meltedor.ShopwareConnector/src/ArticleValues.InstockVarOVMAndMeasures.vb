@@ -56,8 +56,8 @@ Partial Module ArticleValues
                         ' The stock is divided by UmrechnungsfaktorGP only when property 71144 is
                         ' -1 and the factor exceeds 1. For example, 12 with factor 3 gives 4.
                         If _mandant.PropertyManager.GetValue(71144) = -1 Then
-                            If ConversionHelper.ToInt16(rs("UmrechnungsfaktorGP")) > 1 Then
-                                dBestand = dBestand / ConversionHelper.ToInt16(rs("UmrechnungsfaktorGP"))
+                            If ConversionHelper.ToDecimal(rs("UmrechnungsfaktorGP")) > 1 Then
+                                dBestand = dBestand / ConversionHelper.ToDecimal(rs("UmrechnungsfaktorGP"))
                             End If
                         End If
                         Return dBestand
