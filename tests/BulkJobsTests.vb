@@ -78,12 +78,20 @@ Public Class BulkJobsTests
         Assert.Null(InShop(kept)("mainDetail")("active"))
         Assert.Equal("0", Value("COUNT(*)", "jaldetoWebshopArtikel", "Updated<>0"))
 
-        ' An article without a shop ID, and then missing credentials, end the run; the dialog closes.
+        ' An article without a shop ID ends the run; the dialog closes.
         Article("U4", 1, 0)
         Sql("UPDATE jaldetoWebshopArtikel SET Updated=-1 WHERE Artikelnummer='U4'")
         Assert.Equal({"Der Artikel U4 konnte nicht ermittelt werden!"}, Job("UpdateArticles", {1, False, True}))
-        Sql("UPDATE KHKMandanten SET Wert='' WHERE Eigenschaft=71090")
-        Assert.Equal({"Es sind keine gültigen Anmeldedaten hinterlegt!"}, Job("UpdateArticles", {1, False, True}))
+    End Sub
+
+    <Fact>
+    Public Sub ProgressDialogsCloseWithoutCredentials()
+        Setting(71090, "")
+        For Each c In New Object()() {New Object() {"UpdateArticles", 1, False, True}, New Object() {"UpdateArticlesByKatId", 1, 3, False}, New Object() {"UpdatePrices", 1, 0},
+                                      New Object() {"UpdateInstock", 1, 1, False}, New Object() {"GetCategory"}, New Object() {"ImportSupplier"}, New Object() {"ImportUnits"},
+                                      New Object() {"ImportArticles", 1}, New Object() {"ImportProperties", 1}, New Object() {"ImportCrossSelling", 1}, New Object() {"ImportCategoryPositions", 1}}
+            Assert.Equal({"Es sind keine gültigen Anmeldedaten hinterlegt!"}, Job(CStr(c(0)), c.Skip(1).ToArray()))
+        Next
     End Sub
 
     <Fact>
@@ -134,6 +142,10 @@ Public Class BulkJobsTests
 
         Assert.Equal(7, CInt(InShop(id)("mainDetail")("inStock")))
         Assert.Equal(Date.Today, CDate(Value("Uploaddatum", "jaldetoWebshop", "WebshopID=1")).Date)
+
+        ' An article without a shop ID ends the run with its message; the dialog closes.
+        Article("S0", 1, 0)
+        Assert.Equal({"Der Artikel S0 konnte nicht ermittelt werden!"}, Job("UpdateInstock", {1, 1, False}))
     End Sub
 
     <Fact>

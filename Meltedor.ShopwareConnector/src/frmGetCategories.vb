@@ -38,6 +38,7 @@ Public Class frmGetCategories
         strCredentials = Tools.GetCredentials()
 
         If strCredentials = "" Then
+            Me.Close()
             Exit Sub
         End If
 

@@ -65,7 +65,7 @@ Public Class frmImportArticles
         Dim lookup As New GenericDataLookup(connection)
         'Einstellungen abrufen
         Dim authinfo As String = GetCredentials()
-        If authinfo = "" Then Exit Sub
+        If authinfo = "" Then Me.Close() : Exit Sub
         ' authinfo is used as a URL that already carries a query string; mode=50 fetches the list,
         ' mode=51 with an id a single article.
         url = authinfo & "&mode=50"

@@ -35,7 +35,7 @@ Public Class frmImportCategoryPositions
 
         ' Einstellungen
         sUrlCredentials = GetCredentials()
-        If sUrlCredentials = "" Then Exit Sub
+        If sUrlCredentials = "" Then Me.Close() : Exit Sub
 
         sUrl = sUrlCredentials + "&mode=20&section=categories"
         ' Open the web page.

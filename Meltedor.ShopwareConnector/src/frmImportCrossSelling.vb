@@ -42,8 +42,8 @@ Public Class frmImportCrossSelling
 
         ' Einstellungen
         sUrlCredentials = GetCredentials()
-        ' Without credentials nothing is downloaded and no error file is started.
-        If sUrlCredentials = "" Then Exit Sub
+        ' Without credentials nothing is downloaded, no error file is started and the form closes.
+        If sUrlCredentials = "" Then Me.Close() : Exit Sub
 
         sFehler = ""
         ' The error file is opened before any article is processed, because ImportCrossSelling

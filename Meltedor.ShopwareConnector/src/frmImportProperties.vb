@@ -31,7 +31,7 @@ Public Class frmImportProperties
         Dim oWebClient As New System.Net.WebClient
         Dim oSerializer As New System.Web.Script.Serialization.JavaScriptSerializer()
         Dim sUrlCredentials As String = GetCredentials()
-        If sUrlCredentials = "" Then Exit Sub
+        If sUrlCredentials = "" Then Me.Close() : Exit Sub
 
         Try
             For Each dictGroup As Dictionary(Of String, Object) In GetShopData(sUrlCredentials, "propertyGroups")

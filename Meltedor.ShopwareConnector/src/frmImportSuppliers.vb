@@ -24,7 +24,7 @@ Public Class frmImportSuppliers
 
     Private Sub IImportSuppliers()
         Dim sUrlCredentials As String = GetCredentials()
-        If sUrlCredentials = "" Then Exit Sub
+        If sUrlCredentials = "" Then Me.Close() : Exit Sub
 
         Try
             Dim aSuppliers As Object = GetShopData(sUrlCredentials, "manufacturers")

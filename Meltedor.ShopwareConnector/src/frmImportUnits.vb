@@ -25,7 +25,7 @@ Public Class frmImportUnits
 
     Private Sub IImportUnits()
         Dim sUrlCredentials As String = GetCredentials()
-        If sUrlCredentials = "" Then Exit Sub
+        If sUrlCredentials = "" Then Me.Close() : Exit Sub
 
         Try
             Dim aUnits As Object = GetShopData(sUrlCredentials, "units")

@@ -36,7 +36,7 @@ Public Class frmUpdateArticlesByKatId
         ' and ExpURL are kept the same length.
         Dim Fehler As Integer = -1
         Credentials = GetCredentials()
-        If Credentials = "" Then Exit Sub
+        If Credentials = "" Then Me.Close() : Exit Sub
         Me.iTiefe = Me.iTiefe + 1
         If Kat <> 0 Then KatId = Kat
         Sql = "SELECT * FROM jaldetoWebshopKategorien WHERE Mandant=" & _mandant.Id & " AND WebshopID=" & Me.WebshopID & " AND VaterkatID=" & KatId & ""

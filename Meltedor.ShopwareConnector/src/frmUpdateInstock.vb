@@ -49,9 +49,9 @@ Partial Public Class frmUpdateInstock
         ' "&mode=15&id=articles/<ShopwareID>&data=<JSON>". Parameters are appended with '&'.
         sUrlAuth = GetCredentials()
 
-        ' Without credentials nothing is queried or sent, the form stays open and Uploaddatum
-        ' keeps its old value.
-        If sUrlAuth = "" Then Exit Sub
+        ' Without credentials nothing is queried or sent, the form closes and Uploaddatum keeps
+        ' its old value.
+        If sUrlAuth = "" Then Me.Close() : Exit Sub
 
         ' An empty Lagerkennung selects the queries driven by iMode. Otherwise sLager and iKatID
         ' decide the storage-place and category filters.
@@ -283,10 +283,11 @@ Partial Public Class frmUpdateInstock
             id = ConversionHelper.ToInt32(oRs("ShopwareID"))
 
             ' A row without a ShopwareID ends the whole run after the message. Rows already sent
-            ' keep their new stock and flags, later rows are skipped, the form stays open and
+            ' keep their new stock and flags, later rows are skipped, the form closes and
             ' Uploaddatum is not written.
             If id = 0 Then
                 MsgBox("Der Artikel " & oRs("Artikelnummer") & " konnte nicht ermittelt werden!", MsgBoxStyle.OkOnly + MsgBoxStyle.Exclamation, "Fehler bei Aktualisierung")
+                Me.Close()
                 Exit Sub
             End If
 

@@ -33,6 +33,7 @@ Public Class frmUpdatePrices
         ' Empty credentials end the run before any query or request. The credentials string is the
         ' prefix of every request URL.
         If cred = "" Then
+            Me.Close()
             Exit Sub
         End If
         Dim boolVariante As Boolean
