@@ -51,8 +51,8 @@ Partial Public Class frmUpdateArticles
         ' so after two failures it is 1.
         intfehler = -1
 
-        ' An empty Credentials ends the update and closes the form before any query runs. In CSV mode Credentials is
-        ' also the start of every request URL.
+        ' An empty Credentials ends the update and closes the form before any query runs. In CSV
+        ' mode Credentials is also the start of every request URL.
         Credentials = GetCredentials()
         If Credentials = "" Then
             Close()
