@@ -157,9 +157,9 @@ Public Class ServiceTests
     Public Sub ArticleJobsSendFlaggedArticlesAndClearTheirFlags()
         Dim m = FreshMandant("svc_articles")
         Admin("/admin/reset", "{}")
-        Sql(m, "INSERT INTO KHKArtikel (Mandant, Artikelnummer, Bezeichnung1, USER_jaldetoWebshopArtikelInsert) VALUES (1, 'A-1', 'Becher', -1);" &
-               "INSERT INTO KHKArtikelVarianten (Mandant, Artikelnummer, AuspraegungID) VALUES (1, 'A-1', 0);" &
-               "INSERT INTO jaldetoWebshopArtikel (Mandant, WebshopID, Artikelnummer) VALUES (1, 1, 'A-1');" &
+        Sql(m, "INSERT INTO KHKArtikel (Mandant, Artikelnummer, Bezeichnung1, USER_jaldetoWebshopArtikelInsert) VALUES (1, 'A-1', 'Becher', -1), (1, 'A-2', 'Teller', -1);" &
+               "INSERT INTO KHKArtikelVarianten (Mandant, Artikelnummer, AuspraegungID) VALUES (1, 'A-1', 0), (1, 'A-2', 0);" &
+               "INSERT INTO jaldetoWebshopArtikel (Mandant, WebshopID, Artikelnummer) VALUES (1, 1, 'A-1'), (1, 40000, 'A-2');" &
                "INSERT INTO jaldetoWebshopArtikelNode (Mandant, WebshopID, Artikelnummer, KatID) VALUES (1, 1, 'A-1', 3)")
 
         Using New Dialogs
@@ -174,7 +174,7 @@ Public Class ServiceTests
 
         Assert.Matches("""name"":""Kaffeebecher"".*""number"":""A-1""", Admin("/admin/articles"))
         Assert.Equal(0, New GenericDataLookup(m.MainDevice).RowCount("KHKArtikel", "USER_jaldetoWebshopArtikelInsert<>0 OR USER_jaldetoWebshopArtikelUpdate<>0"))
-        Assert.Equal({"InsertArtikel: Anzahl Artikel: 1", "UpdateArtikel: Anzahl Artikel: 1"}, Log(m))
+        Assert.Equal({"InsertArtikel: Anzahl Artikel: 2", "UpdateArtikel: Anzahl Artikel: 1"}, Log(m))
     End Sub
 
     <Fact>

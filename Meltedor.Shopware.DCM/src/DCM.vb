@@ -573,7 +573,7 @@ Public Class DCM
                         Do Until rsWebshopArtikel.EOF
                             iWebshopID = CType(rsWebshopArtikel.Item("WebshopID"), Integer)
                             sVaterArtikelnummer = CType(rsWebshopArtikel.Item("Artikelnummer"), String)
-                            c.UpdateArticle(CShort(iWebshopID), sVaterArtikelnummer, False, False, False, True)
+                            c.UpdateArticle(iWebshopID, sVaterArtikelnummer, False, False, False, True)
                             rsWebshopArtikel.MoveNext()
                         Loop
                     End If
@@ -586,7 +586,7 @@ Public Class DCM
                         ' AuspraegungsHandle 0 means there is no characteristic, so the whole
                         ' article is updated.
                         If AuspraegungsHandle = 0 Then
-                            c.UpdateArticle(CShort(iWebshopID), sArtikelnummer, False, False, False, True)
+                            c.UpdateArticle(iWebshopID, sArtikelnummer, False, False, False, True)
 
                             ''Wenn Variante
                         Else
@@ -595,7 +595,7 @@ Public Class DCM
                             If CType(_mandant.PropertyManager.GetValue(71096), Int32) = -2 Then
                                 c.UpdateInstockDCM(iWebshopID, sArtikelnummer, AuspraegungsHandle, True)
                             Else
-                                c.UpdateArticle(CShort(iWebshopID), sArtikelnummer, False, False, False, True)
+                                c.UpdateArticle(iWebshopID, sArtikelnummer, False, False, False, True)
                             End If
 
                             'Update ganzes Article
@@ -712,7 +712,7 @@ Public Class DCM
                             Do Until rsWebshopArtikel.EOF
                                 iWebshopID = CType(rsWebshopArtikel.Item("WebshopID"), Integer)
                                 sVaterArtikelnummer = CType(rsWebshopArtikel.Item("Artikelnummer"), String)
-                                c.UpdateArticle(CShort(iWebshopID), sVaterArtikelnummer, False, False, False, True)
+                                c.UpdateArticle(iWebshopID, sVaterArtikelnummer, False, False, False, True)
                                 rsWebshopArtikel.MoveNext()
                             Loop
                         End If
@@ -728,7 +728,7 @@ Public Class DCM
                                 MsgBox("UpdateInstockLagerplatzBuchung Before Update Shopware DCM")
                             End If
                             If AuspraegungsHandle = 0 Then
-                                c.UpdateArticle(CShort(iWebshopID), sArtikelnummer, False, False, False, True)
+                                c.UpdateArticle(iWebshopID, sArtikelnummer, False, False, False, True)
                                 ''Wenn Variante
                             Else
                                 ' Unlike UpdateInstock, variants always go through

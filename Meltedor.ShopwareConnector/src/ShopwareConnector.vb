@@ -130,7 +130,7 @@ Public Class ShopwareConnector
 #End Region
 
 #Region "Artikel"
-    Sub AddArticle(ByVal WebshopID As Short, ByVal Artikelnummer As String, Optional ByVal ShopUpload As Boolean = False, Optional ByVal Demo As Boolean = False, Optional ByVal bService As Boolean = False)        'Anlegen von ArtNr mit Service
+    Sub AddArticle(ByVal WebshopID As Integer, ByVal Artikelnummer As String, Optional ByVal ShopUpload As Boolean = False, Optional ByVal Demo As Boolean = False, Optional ByVal bService As Boolean = False)        'Anlegen von ArtNr mit Service
 
         IAddArticle(WebshopID, Artikelnummer, ShopUpload, Demo, bService)
     End Sub 'AddArticle

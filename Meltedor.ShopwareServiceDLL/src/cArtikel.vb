@@ -104,8 +104,7 @@ Public Class cArtikel
                 Do Until rs.EOF
 
                     oShopware.MedienUploadNET(ConversionHelper.ToString(rs("Artikelnummer")), ConversionHelper.ToInt32(rs("WebshopID")), True)
-                    ' CShort narrows the ID to Int16, so IDs above 32767 raise an OverflowException.
-                    oShopware.AddArticle(CShort(ConversionHelper.ToInt32(rs("WebshopID"))), ConversionHelper.ToString(rs("Artikelnummer")), False, False, True)
+                    oShopware.AddArticle(ConversionHelper.ToInt32(rs("WebshopID")), ConversionHelper.ToString(rs("Artikelnummer")), False, False, True)
 
                     SQLString = "UPDATE KHKArtikel SET USER_jaldetoWebshopArtikelInsert=0 " _
                                 & "WHERE Mandant=" & CStr(_Mandant.Id) & " AND Artikelnummer='" & Replace(ConversionHelper.ToString(rs("Artikelnummer")), "'", "''") & "'"
