@@ -81,10 +81,10 @@ Public Class ShopDataTests
 
     <Fact>
     Public Sub CustomerGroupsFollowTheGroupTable()
-        Sql(Mandant, "INSERT INTO jaldetoWebshopKundengruppen(Mandant,Kuerzel,KundengruppeShop,PreislistenID,BruttoNetto,Rabatt) VALUES(1,'H','Händler',2,'Netto',5)")
+        Sql(Mandant, "INSERT INTO jaldetoWebshopKundengruppen(Mandant,Kuerzel,KundengruppeShop,PreislistenID,BruttoNetto,Rabatt) VALUES(1,'H','Händler',2,'Netto',2.5)")
         Run("CreateKundengruppe", "H")
         Dim id = Lookup.GetInt32("CustomerGroupID", "jaldetoWebshopKundengruppen", "Kuerzel='H'")
-        Assert.Equal("H|Händler|0|1|5", String.Join("|", {"key", "name", "tax", "mode", "discount"}.Select(Function(k) InShop("customerGroups", id)(k).ToString())))
+        Assert.Equal("H|Händler|0|1|2.5", String.Join("|", {"key", "name", "tax", "mode", "discount"}.Select(Function(k) InShop("customerGroups", id)(k).ToString(Newtonsoft.Json.Formatting.None).Trim(""""c))))
 
         Sql(Mandant, "UPDATE jaldetoWebshopKundengruppen SET KundengruppeShop='Großhandel', BruttoNetto='Brutto' WHERE Kuerzel='H'")
         Run("UpdateKundengruppe", "H", id)

@@ -1445,7 +1445,7 @@ Module CreateKunde
             Else
                 dict.Add("mode:1", "0")
             End If
-            dict.Add("discount:4", ConversionHelper.ToDouble(rs("Rabatt")))
+            dict.Add("discount:4", Replace(CStr(ConversionHelper.ToDouble(rs("Rabatt"))), ",", "."))
         Else
             dict.Add("mode:1", "0")
             dict.Add("discount:4", 0)
