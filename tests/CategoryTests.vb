@@ -131,6 +131,7 @@ Public Class CategoryTests
 
         Assert.Equal($"{R + 6}:{R + 1}:Garten,{R + 7}:{R + 2}:Spaten", Lookup.GetString("string_agg(KatID || ':' || OldKatID || ':' || KategorienName, ',' ORDER BY KatID)", "jaldetoWebshopKategorien", "WebshopID=2"))
         Assert.Equal({R + 10, R + 6}, {CInt(InShop(R + 6)("parentId")), CInt(InShop(R + 7)("parentId"))})
+        Assert.Equal({"1", "1"}, {R + 6, R + 7}.Select(Function(id) InShop(id)("active").ToString()))
         Assert.Equal({R + 7, R + 50}, {Lookup.GetInt32("Tan", "KHKTan", "Mandant=1 AND Tabelle='jaldetoWebshopKategorien'"), Lookup.GetInt32("Tan", "KHKTan", "Mandant=2 AND Tabelle='jaldetoWebshopKategorien'")})
     End Sub
 

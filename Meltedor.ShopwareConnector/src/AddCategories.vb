@@ -322,6 +322,12 @@ Module AddCategories
             rs_katalog.Item("MetaDescription") = ReplaceHochkomma(Core.Tools.ConversionHelper.ToString(rs_plattform.Item("MetaDescription")))
             rs_katalog.Item("cmsHeadline") = ReplaceHochkomma(Core.Tools.ConversionHelper.ToString(rs_plattform.Item("cmsHeadline")))
             rs_katalog.Item("Position") = rs_plattform.Item("Position")
+            rs_katalog.Item("Active") = rs_plattform.Item("Active")
+            rs_katalog.Item("Darstellungswechsel") = rs_plattform.Item("Darstellungswechsel")
+            rs_katalog.Item("blog") = rs_plattform.Item("blog")
+            rs_katalog.Item("TopN") = rs_plattform.Item("TopN")
+            rs_katalog.Item("FilterG") = rs_plattform.Item("FilterG")
+            rs_katalog.Item("FilterA") = rs_plattform.Item("FilterA")
             ' OldKatID keeps the source KatID so that children copied later can find this row as
             ' their parent.
             rs_katalog.Item("OldKatID") = oldKatID
