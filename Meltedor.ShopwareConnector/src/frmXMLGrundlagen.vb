@@ -753,14 +753,14 @@ errhandler:
 
         Dim counter As Integer
 
+        On Error GoTo errhandler
+
         Dim Unicode As New System.Text.UnicodeEncoding
         ' XmlTextWriter creates the file or overwrites an existing one. UnicodeEncoding writes
         ' UTF-16 little-endian with a byte order mark, and the declaration states utf-16.
         Dim MyXmlWriter As New XmlTextWriter(OrdnerPfad, Unicode)
 
         Me.Text = "Grundlageneinstellungen exportieren"
-
-        On Error GoTo errhandler
 
         Dim Sql As String
         Dim MyRecordSet As IGenericRecordset
