@@ -76,11 +76,12 @@ Public Class BulkJobsTests
         Assert.StartsWith("Bei der Aktualisierung der Artikel sind Fehler aufgetreten!", Assert.Single(seen))
         Assert.NotNull(InShop(changed)("mainDetail")("active"))
         Assert.Null(InShop(kept)("mainDetail")("active"))
-        Assert.Equal("0", Value("COUNT(*)", "jaldetoWebshopArtikel", "Updated<>0"))
+        ' The failed article keeps its changed flag for the next run.
+        Assert.Equal("U3", Value("STRING_AGG(Artikelnummer, ',')", "jaldetoWebshopArtikel", "Updated<>0"))
 
         ' An article without a shop ID ends the run; the dialog closes.
         Article("U4", 1, 0)
-        Sql("UPDATE jaldetoWebshopArtikel SET Updated=-1 WHERE Artikelnummer='U4'")
+        Sql("UPDATE jaldetoWebshopArtikel SET Updated=CASE WHEN Artikelnummer='U4' THEN -1 ELSE 0 END")
         Assert.Equal({"Der Artikel U4 konnte nicht ermittelt werden!"}, Job("UpdateArticles", {1, False, True}))
     End Sub
 
@@ -106,6 +107,14 @@ Public Class BulkJobsTests
         Assert.Equal({"Der Artikel K4 konnte nicht ermittelt werden!", "Die Artikel wurden aktualisiert!"}, Job("UpdateArticlesByKatId", {1, 10, False}))
 
         Assert.Equal({True, True, False}, ids.Select(Function(id) InShop(id)("mainDetail")("active") IsNot Nothing))
+
+        ' A failure in a subcategory is reported there; the run ends without a success message.
+        Article("K5", 1, Integer.MaxValue, 11)
+        Sql("UPDATE jaldetoWebshopArtikel SET Updated=-1 WHERE Artikelnummer<>'K3'")
+        Dim seen = Job("UpdateArticlesByKatId", {1, 10, False}, DialogResult.No)
+        Assert.Equal(2, seen.Count)
+        Assert.StartsWith("Bei der Aktualisierung der Artikel sind Fehler aufgetreten!", seen(1))
+        Assert.Equal("K5", Value("STRING_AGG(Artikelnummer, ',')", "jaldetoWebshopArtikel", "Updated<>0"))
     End Sub
 
     <Fact>
@@ -286,6 +295,7 @@ Public Class BulkJobsTests
         Sql("INSERT INTO jaldetoWebshopZahlungsabgleich VALUES('Vorkasse','VK','DHL','frei','1200')")
         Dim file = LogDir & "grundlagen.xml", backup = LogDir & "backup.xml"
 
+        Assert.Contains("fehlt", Assert.Single(Job("ImportExport", {2, LogDir & "fehlt/grundlagen.xml", ""})))
         Assert.Equal({"Der Export war erfolgreich"}, Job("ImportExport", {2, file, ""}))
         ' A file exported under another Mandant fills the current one.
         IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace("MandantHersteller=""1""", "MandantHersteller=""2"""), Text.Encoding.Unicode)

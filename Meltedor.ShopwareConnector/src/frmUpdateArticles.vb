@@ -185,14 +185,16 @@ Partial Public Class frmUpdateArticles
                 ErrString(intfehler) = response
                 ' The data that was sent is kept so the log can show it next to the shop's reply.
                 ErrArtikelData(intfehler) = ConversionHelper.ToString(sRequest)
+            Else
+                ' Only an article that went through loses its changed flag; a failed one is sent
+                ' again by the next run.
+                ResetArticleUpdated(rs("Artikelnummer"))
             End If
 
             ProgressBar.PerformStep()
             ProgressBar.Refresh()
             ' The loop runs on the UI thread, so the form has to be repainted explicitly.
             Refresh()
-            ' This runs for failed articles as well.
-            ResetArticleUpdated(rs("Artikelnummer"))
             rs.MoveNext()
             intartikel = intartikel + 1
         End While

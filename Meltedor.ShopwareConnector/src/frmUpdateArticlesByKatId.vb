@@ -13,6 +13,7 @@ Public Class frmUpdateArticlesByKatId
     Public KatId As Integer
     Public WithMedia As Boolean
     Private iTiefe As Integer = 0
+    Private bFehler As Boolean = False
     Dim Kats As New List(Of Integer)
     Private Sub frmUpdateArticlesByKatId_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' The update starts from the timer rather than from Load, so it runs only after loading
@@ -23,8 +24,8 @@ Public Class frmUpdateArticlesByKatId
 
     ''' <summary>
     ''' Recursive; Kat = 0 keeps the KatId set by the caller. iTiefe counts how deep the nesting
-    ''' is, and only the outermost call (iTiefe back to 0) shows the success message and closes
-    ''' the form.
+    ''' is, and only the outermost call (iTiefe back to 0) closes the form, with the success
+    ''' message only when no level had failures (bFehler).
     ''' Failures are collected per call, so every level that had failures shows its own prompt.
     ''' </summary>
     Public Sub IUpdateArticles(Optional Kat As Integer = 0)
@@ -174,8 +175,9 @@ nexti:
                 Me.ProgressBar.PerformStep()
                 Me.ProgressBar.Refresh()
                 Me.Refresh()
-                ' Runs for every row, including skipped and failed articles.
-                ResetArticleUpdated(rs.Item("Artikelnummer"))
+                ' Runs for every row, including skipped articles, but not for one whose update
+                ' failed: that one keeps its changed flag and is sent again.
+                If Fehler = -1 OrElse ErrArtikelNummer(Fehler) <> ConversionHelper.ToString(rs.Item("Artikelnummer")) Then ResetArticleUpdated(rs.Item("Artikelnummer"))
                 rs.MoveNext()
                 y = y + 1
             End While
@@ -193,11 +195,12 @@ Beenden:
         Me.iTiefe = Me.iTiefe - 1
         If Fehler = -1 Then
             If iTiefe = 0 Then
-                MsgBox("Die Artikel wurden aktualisiert!", MsgBoxStyle.Information, "Aktualisierung Artikel")
+                If Not bFehler Then MsgBox("Die Artikel wurden aktualisiert!", MsgBoxStyle.Information, "Aktualisierung Artikel")
                 Me.Close()
             End If
 
         Else
+            bFehler = True
             Select Case MsgBox("Bei der Aktualisierung der Artikel sind Fehler aufgetreten!" & vbNewLine & vbNewLine & "Möchten Sie weitere Informationen?", MsgBoxStyle.Exclamation + vbYesNo + vbDefaultButton2, "Aktualisierung Artikel")
 
                 Case MsgBoxResult.Yes
@@ -210,7 +213,7 @@ Beenden:
                     System.Diagnostics.Process.Start(_mandant.PropertyManager.GetValue(71067) & "Fehler_KatAktualisierung" & ".txt")
                 Case MsgBoxResult.No
             End Select
-            Me.Close()
+            If iTiefe = 0 Then Me.Close()
 
         End If
     End Sub
